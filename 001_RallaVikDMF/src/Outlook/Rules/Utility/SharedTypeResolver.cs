@@ -1,0 +1,130 @@
+using System;
+
+using System.Reflection;
+
+using System.Runtime.Serialization;
+
+using System.Xml;
+
+
+
+namespace RallaVik.DMF.Outlook.Rules.Utility
+
+{
+
+    /// <summary>
+    /// Lets data-contract serialization round-trip types missing from the known-types list by
+    /// writing the type's full name, with its assembly's full name as namespace.
+    /// </summary>
+    public class SharedTypeResolver : DataContractResolver
+
+    {
+
+        /// <summary>
+        /// Always returns true; known types keep their normal contract name.
+        /// </summary>
+        public override bool TryResolveType(Type type, Type declaredType, DataContractResolver knownTypeResolver, out XmlDictionaryString typeName, out XmlDictionaryString typeNamespace)
+
+        {
+
+            typeName = null;
+
+            typeNamespace = null;
+
+            if (!knownTypeResolver.TryResolveType(type, declaredType, null, out typeName, out typeNamespace))
+
+            {
+
+                var dictionary = new XmlDictionary();
+
+                typeName = dictionary.Add(type.FullName);
+
+                typeNamespace = dictionary.Add(type.Assembly.FullName);
+
+            }
+
+            return true;
+
+        }
+
+
+
+        /// <summary>
+        /// Known types are resolved first. Only if that throws is the assembly named in the
+        /// namespace loaded, first by the text before the first comma, then by the whole string. A
+        /// type found that way is returned only if it equals Type.GetType for that name and
+        /// assembly; otherwise null.
+        /// </summary>
+        public override Type ResolveName(string typeName, string typeNamespace, Type declaredType, DataContractResolver knownTypeResolver)
+
+        {
+
+            try
+
+            {
+
+                if (knownTypeResolver.ResolveName(typeName, typeNamespace, declaredType, null) != null)
+
+                {
+
+                    return knownTypeResolver.ResolveName(typeName, typeNamespace, declaredType, null);
+
+                }
+
+            }
+
+            catch
+
+            {
+
+                Assembly assembly;
+
+                try
+
+                {
+
+                    assembly = Assembly.Load(typeNamespace.Substring(0, typeNamespace.IndexOf(",", StringComparison.OrdinalIgnoreCase)));
+
+                }
+
+                catch
+
+                {
+
+                    try
+
+                    {
+
+                        assembly = Assembly.Load(typeNamespace);
+
+                    }
+
+                    catch
+
+                    {
+
+                        return null;
+
+                    }
+
+                }
+
+                if (assembly != null && knownTypeResolver.ResolveName(typeName, assembly.FullName, declaredType, null) == Type.GetType(typeName + ", " + assembly.FullName))
+
+                {
+
+                    return knownTypeResolver.ResolveName(typeName, assembly.FullName, declaredType, null);
+
+                }
+
+                return null;
+
+            }
+
+            return null;
+
+        }
+
+    }
+
+}

@@ -1,0 +1,14 @@
+using System.Collections.Generic;
+
+namespace RallaVik.DMF.ServiceTypes
+{
+    /// <summary>
+    /// A content type with the names of its columns.
+    /// </summary>
+    public class ContentTypeData
+    {
+        public string Name { get; set; }
+        public string Id { get; set; }
+        public List<string> ColumnNames { get; set; }
+    }
+}

@@ -1,0 +1,11 @@
+namespace RallaVik.DMF.ServiceTypes
+{
+    public enum PredictiveFilingType
+    {
+        /// <summary>
+        /// Starts at 1, so a zero value matches no filing type.
+        /// </summary>
+        TrackingTag = 1,
+        UserDefinedTag = 2,
+    }
+}

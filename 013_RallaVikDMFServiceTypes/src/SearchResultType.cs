@@ -1,0 +1,17 @@
+namespace RallaVik.DMF.ServiceTypes
+{
+    public enum SearchResultType
+    {
+        /// <summary>
+        /// Unknown is zero, so an unset result type reads as Unknown.
+        /// </summary>
+        Unknown = 0,
+        SiteCollection = 1,
+        Web = 2,
+        Library = 3,
+        Folder = 4,
+        DocumentSet = 5,
+        TeamSite = 6,
+        PersonalSite = 7,
+    }
+}

@@ -1,0 +1,9 @@
+namespace RallaVik.DMF.ServiceTypes
+{
+    public class ViewFieldInfo
+    {
+        public string DisplayName { get; set; }
+        public string InternalName { get; set; }
+        public bool IsSelected { get; set; }
+    }
+}

@@ -1,0 +1,57 @@
+using System;
+using System.Collections.Generic;
+using RallaVik.DMF.Utilities;
+using System.Runtime.InteropServices;
+using RallaVik.DMF.Extensibility;
+using System.Windows;
+using System.Windows.Input;
+using System.Windows.Controls;
+
+namespace RallaVik.DMF.Extensibility.Commands
+{
+    /// <summary>
+    /// Used by the installer utility and final product consumption.
+    /// </summary>
+    [ComVisible(true)]
+    [Guid("28355526-F2DD-4A59-BE6E-B556646998AC")]
+    public interface IExternalItemCommandDefinition
+    {
+        /// <summary>
+        /// Gets or sets the command to initialize.
+        /// </summary>
+        IExternalItemCommand Command { get; }
+        /// <summary>
+        /// Points to the executed event handler.
+        /// </summary>
+        ExecutedRoutedEventHandler CommandExecuted { get; }
+        /// <summary>
+        /// Points to the canexecute event handler.
+        /// </summary>
+        CanExecuteRoutedEventHandler CommandCanExecute { get; }
+        /// <summary>
+        /// Gets the command name this command will occur before on a toolbar.
+        /// </summary>
+        string InsertBefore { get; }
+        /// <summary>
+        /// Get the command name this command will follow on a toolbar.
+        /// </summary>
+        string InsertAt { get; }
+        /// <summary>
+        /// Get whether to insert before or after the InsertAt command.
+        /// </summary>
+        InsertPosition InsertPosition { get; }
+
+        /// <summary>
+        /// Gets the icon for this command to use.
+        /// </summary>
+        Image Icon { get; }
+        /// <summary>
+        /// Gets the list of child commands.
+        /// </summary>
+        IEnumerable<IExternalItemCommandDefinition> Children { get; }
+        /// <summary>
+        /// Get the command name this command will be placed under.
+        /// </summary>
+        string InsertParent { get; }
+    }
+}

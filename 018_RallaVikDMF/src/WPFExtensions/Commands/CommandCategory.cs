@@ -1,0 +1,31 @@
+using System.Runtime.Serialization;
+
+namespace RallaVik.DMF.WPFExtensions.Commands
+{
+    /// <summary>
+    /// Each member needs [EnumMember]; a member added without it is outside the data contract and
+    /// cannot be serialized.
+    /// </summary>
+    [DataContract]
+    public enum CommandCategory
+    {
+        [EnumMember]
+        Backstage,
+        [EnumMember]
+        Form,
+        [EnumMember]
+        InfoBar,
+        [EnumMember]
+        Item,
+        [EnumMember]
+        ListData,
+        [EnumMember]
+        Application,
+        [EnumMember]
+        Ribbon,
+        [EnumMember]
+        SearchPanel,
+        [EnumMember]
+        Tree
+    }
+}

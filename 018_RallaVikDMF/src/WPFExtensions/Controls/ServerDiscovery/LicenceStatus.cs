@@ -1,0 +1,13 @@
+namespace RallaVik.DMF.WPFExtensions.Controls.ServerDiscovery
+{
+    /// <summary>
+    /// These are the same names and values as the first four members of Controls.LicenceStatus.
+    /// </summary>
+    public enum LicenceStatus
+    {
+        Unknown,
+        Unlicensed,
+        Licensed,
+        Expired
+    }
+}

@@ -1,0 +1,8 @@
+namespace RallaVik.DMF.WPFExtensions.Interfaces
+{
+    public interface IDpiAware
+    {
+        double CurrentDpiScale { get; }
+
+    }
+}

@@ -1,0 +1,7 @@
+namespace RallaVik.DMF.WPFExtensions.Interfaces
+{
+    public interface IFolderVMContainer
+    {
+        void HandleFolderUrlChange(string fromUrl, string toUrl);
+    }
+}

@@ -1,0 +1,3 @@
+namespace RallaVik.DMF.WPFExtensions
+{      
+}

@@ -1,0 +1,626 @@
+using RallaVik.DMF.DataLogger.Services.ServiceContracts;
+using RallaVik.DMF.LocalService.Job;
+using RallaVik.DMF.LocalService.Sync;
+using RallaVik.DMF.LocalService.Sync.Notifications;
+using RallaVik.DMF.LocalService.Utilities;
+using RallaVik.DMF.Outlook.Rules.Locations;
+using RallaVik.DMF.ServiceProxy.ChooserProxy;
+using RallaVik.DMF.ServiceProxy.RegistryProxy;
+using RallaVik.DMF.ServiceTypes;
+using RallaVik.DMF.ServiceTypes.DataContracts;
+using RallaVik.DMF.ServiceTypes.GenericRegistryItems;
+using RallaVik.DMF.ServiceTypes.ServiceContracts;
+using RallaVik.DMF.SharePointArtifacts;
+using RallaVik.DMF.SharePointArtifacts.ListSchema;
+using RallaVik.DMF.Types;
+using RallaVik.DMF.WPFExtensions;
+using RallaVik.DMF.WPFExtensions.Models;
+using RallaVik.DMF.WPFExtensions.Properties;
+using RallaVik.DMF.WPFExtensions.Search;
+using RallaVik.DMF.WPFExtensions.Services.Interfaces;
+using RallaVik.DMF.WPFExtensions.Utilities;
+using RallaVik.DMF.WPFExtensions.Utilities.Messaging;
+using RallaVik.DMF.WPFExtensions.ViewModels;
+using RallaVik.SharePoint.WebServices.Core;
+using RallaVik.SharePoint.WebServices.DMF;
+using Microsoft.VisualStudio.Threading;
+using Newtonsoft.Json;
+using System;
+using System.Collections.Concurrent;
+using System.Collections.Generic;
+using System.Collections.ObjectModel;
+using System.Data;
+using System.Globalization;
+using System.IO;
+using System.Linq;
+using System.Runtime.Caching;
+using System.ServiceModel;
+using System.ServiceModel.Activation;
+using System.Threading;
+using System.Threading.Tasks;
+using System.Web;
+using System.Xml;
+using System.Xml.Linq;
+
+namespace RallaVik.DMF.LocalService.Service
+{
+	public partial class LocalDMFService : ILocalDMFService, ILocalDMFServiceNoCallBack, IRegistryServices, IRegistryServicesNoCallBack
+	{
+		private miveRenFolder SetMiveRenFolderAttributes(miveRenFolder miveRenFolder, miveRenList miveRenList, Server currentServer, string fullUrl)
+		{
+			if (Convert.ToBoolean(currentServer.IsLite))
+			{
+				miveRenFolder folder = LiteServerUtils.GetFolder(miveRenList.WebUrl, miveRenFolder.ListID, fullUrl);
+				miveRenFolder.ISDocSet = folder.ISDocSet;
+				miveRenFolder.ID = folder.ID;
+				miveRenFolder.ItemId = folder.ItemId;
+				return miveRenFolder;
+			}
+			DMFServiceWrapper dmfServiceWrapper = new DMFServiceWrapper(miveRenList.WebUrl, currentServer);
+			XmlNode folderItemDetails = dmfServiceWrapper.GetFolderItemDetails(fullUrl);
+			XmlAttributeCollection attributes = folderItemDetails.Attributes;
+			XmlNode namedItem = attributes.GetNamedItem("ows_ContentTypeId");
+			if (namedItem != null && !string.IsNullOrWhiteSpace(namedItem.Value))
+			{
+				// Document set content type IDs begin with 0x0120D5; the value is lowered first so
+				// the prefix test ignores case.
+				miveRenFolder.ISDocSet = namedItem.Value.ToLowerInvariant().StartsWith("0x0120d5");
+			}
+			string text = ((attributes.GetNamedItem("ows_FolderChildCount") != null) ? attributes.GetNamedItem("ows_FolderChildCount").Value : "0");
+			// Child count may arrive as "id;#count"; splitting on '#' takes the part after ";#",
+			// e.g. "7;#12" gives 12. A missing attribute counts as 0.
+			miveRenFolder.Children = (text.Contains(";#") ? Convert.ToInt32(text.Split('#')[1]) : Convert.ToInt32(text));
+			XmlNode namedItem2 = attributes.GetNamedItem("ows_UniqueId");
+			if (namedItem2 != null)
+			{
+				// Unique IDs in the "id;#guid" form keep only the text after ";#" before parsing.
+				miveRenFolder.ID = (namedItem2.Value.Contains(";#") ? new Guid(namedItem2.Value.Substring(namedItem2.Value.IndexOf(";#") + 2)) : new Guid(namedItem2.Value));
+			}
+			if (attributes.GetNamedItem("ows_Id") != null)
+			{
+				miveRenFolder.ItemId = folderItemDetails.Attributes.GetNamedItem("ows_Id").Value;
+			}
+			return miveRenFolder;
+		}
+
+		private ListVM GetNewRecentLocationListVM(Server currentServer, string siteUrl, miveRenList list, DateTime lastAccessed)
+		{
+			SiteVM siteVM = null;
+			try
+			{
+				miveRenWebApp miveRenWebApp = new miveRenWebApp();
+				miveRenWebApp.DisplayText = list.WebUrl;
+				miveRenWebApp.FullPathString = currentServer.path.ToString();
+				WebAppVM webApp = new WebAppVM(miveRenWebApp);
+				string text = new RallaVik.SharePoint.WebServices.DMF.WebsService(list.WebUrl).GetWeb(siteUrl).Attributes["Title"].Value;
+				siteVM = new SiteVM(new miveRenSite(new Uri(siteUrl), text), webApp);
+				siteVM.Name = text;
+			}
+			catch (Exception value)
+			{
+				DMFUtilities.Trace.WriteError(value);
+			}
+			// The list's WebUrl is overwritten with the site URL even when the site lookup above
+			// failed, so the list always points at the site it was opened from.
+			list.WebUrl = siteUrl;
+			ListVM listVM = new ListVM(list) { LastAccessed = lastAccessed };
+			if (siteVM != null)
+			{
+				listVM.Parent = siteVM;
+				// The parent chain is cut to the site level and its children cleared so a recent
+				// entry carries only its own branch, not the whole tree.
+				listVM.Parent.Children?.Clear();
+				listVM.Parent.Parent = null;
+			}
+			return listVM;
+		}
+
+		private DocumentSetVM GetNewRecentLocationDocumentSetVM(miveRenFolder miveRenFolder, ListVM listVM, miveRenList list)
+		{
+			DocumentSetVM documentSetVM = new DocumentSetVM(miveRenFolder)
+			{
+				List = list,
+				Parent = listVM
+			};
+			if (documentSetVM.Parent != null)
+			{
+				documentSetVM.Parent.Children?.Clear();
+				documentSetVM.Parent.Parent = null;
+			}
+			return documentSetVM;
+		}
+
+		private FolderVM GetNewRecentLocationFolderVM(miveRenFolder miveRenFolder, ListVM listVM, miveRenList list, DateTime lastAccessed)
+		{
+			FolderVM folderVM = new FolderVM(miveRenFolder);
+			folderVM.List = list;
+			folderVM.Parent = listVM;
+			folderVM.LastAccessed = lastAccessed;
+			if (folderVM.Parent != null)
+			{
+				folderVM.Parent.Children?.Clear();
+				folderVM.Parent.Parent = null;
+			}
+			return folderVM;
+		}
+
+		private void UpdateRecentLocation(string path, DateTime lastAccessed, string sitePath)
+		{
+			RecentLocationsVM recentLocationsVM = GetRecents().GetRecentLocationsVM();
+			// Paths are compared URL-decoded and upper-cased so encoded and plain forms of the
+			// same location match.
+			TreeItemVM treeItemVM = recentLocationsVM.RecentLocations.FirstOrDefault((TreeItemVM i) => HttpUtility.UrlDecode(i.Path).ToUpper() == HttpUtility.UrlDecode(path).ToUpper());
+			if (treeItemVM != null)
+			{
+				treeItemVM.Parent?.Children?.Clear();
+				if (treeItemVM.Parent?.Parent != null)
+				{
+					treeItemVM.Parent.Parent = null;
+				}
+				treeItemVM.WebUrl = sitePath;
+				treeItemVM.LastAccessed = lastAccessed;
+				// The match moves to the front, keeping the list ordered most recent first.
+				recentLocationsVM.RecentLocations.Move(recentLocationsVM.RecentLocations.IndexOf(treeItemVM), 0);
+			}
+		}
+
+		private void DeleteRecentLocation(TreeItemVM recentLocationToDelete)
+		{
+			RecentRootVM recents = GetRecents();
+			ObservableCollection<TreeItemVM> recentLocations = recents.GetRecentLocationsVM().RecentLocations;
+			DeleteRecentLocation(recents, recentLocations, recentLocationToDelete);
+		}
+
+		private void DeleteRecentLocation(RecentRootVM recData, ICollection<TreeItemVM> recentLocations, TreeItemVM recentLocationToDelete)
+		{
+			if (recData == null || recentLocationToDelete == null || recentLocations == null || !recentLocations.Contains(recentLocationToDelete))
+			{
+				return;
+			}
+			recentLocations.Remove(recentLocationToDelete);
+			UpdateCache("Recents", recData);
+			ProcessCallbacks(LocalServiceCallbackSubscribers, delegate(IMessageCallbacks callback)
+			{
+				callback.PublishDeleteRecentLocation(recentLocationToDelete);
+			});
+		}
+
+		private void DeleteRecentLocations(RecentRootVM recData, IList<TreeItemVM> recentLocationsToDelete)
+		{
+			ObservableCollection<TreeItemVM> recentLocations = recData.GetRecentLocationsVM().RecentLocations;
+			foreach (TreeItemVM recentLocationToDelete in recentLocationsToDelete)
+			{
+				DeleteRecentLocation(recData, recentLocations, recentLocationToDelete);
+			}
+		}
+
+		public void SaveLastSearch(SearchVM rec)
+		{
+			Task.Run(delegate
+			{
+				try
+				{
+					rec.Mask.RefinerList.ClearRefinerFilters();
+					foreach (Refiner refiner in rec.Mask.RefinerList.Refiners)
+					{
+						refiner.IsExpanded = false;
+					}
+					LocalServiceCache.Default.Set("LastSearch", rec, null);
+					PersistLastSearch();
+				}
+				catch (Exception value)
+				{
+					DMFUtilities.Trace.WriteError(value);
+				}
+			});
+		}
+
+		public void AddRecentSearch(SearchVM rec)
+		{
+			Task.Run(delegate
+			{
+				RecentRootVM recents = GetRecents();
+				SearchVM[] recentSearches = recents.RecentSearches;
+				if (recentSearches != null && recentSearches.Contains(rec))
+				{
+					return;
+				}
+				List<SearchVM> list = ((recentSearches == null) ? new List<SearchVM>() : recentSearches.ToList());
+				// A search with the same mask replaces the stored one only when it is newer;
+				// otherwise the list is left unchanged but still saved and published.
+				if (list.Any() && list.Select((SearchVM s) => s.Mask).Contains(rec.Mask))
+				{
+					int num = list.Select((SearchVM s) => s.Mask).ToList().IndexOf(rec.Mask);
+					if (list[num].LastAccessed < rec.LastAccessed)
+					{
+						list.RemoveAt(num);
+						list.Insert(0, rec);
+					}
+				}
+				else
+				{
+					list.Insert(0, rec);
+					// The list is capped at 100 entries by dropping the oldest after inserting at
+					// the front.
+					if (list.Count() > 100)
+					{
+						list.RemoveAt(100);
+					}
+				}
+				recents.RecentSearches = list.ToArray();
+				UpdateCache("Recents", recents);
+				ProcessCallbacks(LocalServiceCallbackSubscribers, delegate(IMessageCallbacks callback)
+				{
+					callback.PublishSearchUpdated(rec);
+				});
+			});
+		}
+
+		public void DeleteRecentSearch(SearchVM rec)
+		{
+			Task.Run(delegate
+			{
+				RecentRootVM recents = GetRecents();
+				List<SearchVM> list = ((recents.RecentSearches == null) ? new List<SearchVM>() : recents.RecentSearches.ToList());
+				Guid maskId = rec.MaskId;
+				Guid folderId = rec.FolderId;
+				Guid listId = rec.ListId;
+				// Starting one above Count forces the first pass; the loop stops when a pass
+				// removes nothing, removing one mask, folder and list match per pass, but stops at
+				// once after an exact match.
+				int num = list.Count + 1;
+				while (list.Count > 0 && list.Count != num)
+				{
+					num = list.Count;
+					if (list.Contains(rec))
+					{
+						list.Remove(rec);
+						break;
+					}
+					for (int i = 0; i < list.Count; i++)
+					{
+						if (list[i].MaskId == maskId && list[i].FolderId == folderId && list[i].ListId == listId)
+						{
+							list.Remove(list[i]);
+							break;
+						}
+					}
+				}
+				recents.RecentSearches = list.ToArray();
+				recents.LastAccessed = DateTime.Now;
+				UpdateCache("Recents", recents);
+				ProcessCallbacks(LocalServiceCallbackSubscribers, delegate(IMessageCallbacks callback)
+				{
+					callback.PublishDeleteRecentSearch(rec);
+				});
+			});
+		}
+
+		public async Task<bool> AddFavoriteItemOrGroupAsync(TreeItemVM parentNode, TreeItemVM itemToAdd)
+		{
+			return await FavoriteSyncManager.AddFavoriteItemOrGroupAsync(parentNode, itemToAdd);
+		}
+
+		public async Task<bool> RemoveFavoriteItemOrGroupAsync(TreeItemVM parentNode, TreeItemVM itemToRemove)
+		{
+			return await FavoriteSyncManager.RemoveFavoriteItemOrGroupAsync(parentNode, itemToRemove);
+		}
+
+		public async Task<bool> RenameFavoriteItemOrGroupAsync(TreeItemVM parentNode, TreeItemVM itemToRename, string newName)
+		{
+			return await FavoriteSyncManager.RenameFavoriteItemOrGroupAsync(parentNode, itemToRename, newName);
+		}
+
+		public void UpdateFavorites(FavouriteRootVM favData, bool forceSave)
+		{
+			Task.Run(delegate
+			{
+				DateTime? dateTime = null;
+				if (DMFUtilities.RegistrySettings(DMFUtilities.DMFLocalServiceRegistryKey).OpenSubKey("Favourites") != null)
+				{
+					dateTime = DMFUtilities.RegistrySettings(DMFUtilities.DMFLocalServiceRegistryKey).OpenSubKey("Favourites").GetValue("LastAccessed") as DateTime?;
+				}
+				// Favourites are reloaded when a save is forced, no data was passed, no saved time
+				// exists, or the registry copy is newer than the data supplied.
+				if (forceSave || favData == null || dateTime == null || (LocalServiceCache.Default.Contains("Favourites") && dateTime.HasValue && dateTime > favData.LastAccessed))
+				{
+					favData = GetFavourites();
+				}
+				foreach (TreeItemVM childNode in favData.FavouritesVM.ChildNodes)
+				{
+					if (childNode is FavouriteGroupVM)
+					{
+						recurseFavouriteGroupVMOrder((FavouriteGroupVM)childNode);
+					}
+				}
+				UpdateCache("Favourites", favData);
+				ProcessCallbacks(LocalServiceCallbackSubscribers, delegate(IMessageCallbacks callback)
+				{
+					callback.PublishFavourites(favData, forceSave);
+				});
+			});
+		}
+
+		private void recurseFavouriteGroupVMOrder(FavouriteGroupVM parentFavGroupVM)
+		{
+			try
+			{
+				// Groups sort by name ahead of items, each group is sorted recursively, and the
+				// children are rewritten only when the order changed to avoid needless collection
+				// change events.
+				List<TreeItemVM> list = (from c in parentFavGroupVM.Children
+					where c is FavouriteGroupVM
+					select c into f
+					orderby f.Name
+					select f).ToList();
+				List<TreeItemVM> list2 = (from c in parentFavGroupVM.Children
+					where !(c is FavouriteGroupVM)
+					orderby c.Name
+					select c).ToList();
+				if (list == null)
+				{
+					list = new List<TreeItemVM>();
+				}
+				else
+				{
+					foreach (TreeItemVM item in list)
+					{
+						recurseFavouriteGroupVMOrder(item as FavouriteGroupVM);
+					}
+				}
+				if (list2 == null)
+				{
+					list2 = new List<TreeItemVM>();
+				}
+				list.AddRange(list2);
+				if (!parentFavGroupVM.Children.ToList().SequenceEqual(list))
+				{
+					parentFavGroupVM.Children.Clear();
+					list.ForEach(delegate(TreeItemVM c)
+					{
+						parentFavGroupVM.Children.Add(c);
+					});
+				}
+			}
+			catch (Exception)
+			{
+				DMFUtilities.Trace.WriteError($"Failed to sort Favourites node {parentFavGroupVM.Name}");
+			}
+		}
+
+		public void UpdateQat(string state, Guid instanceId)
+		{
+			Task.Run(delegate
+			{
+				try
+				{
+					if (!string.IsNullOrEmpty(state))
+					{
+						LocalServiceCache.Default.Set("Qat", state, null);
+					}
+					else
+					{
+						// An empty or null state clears the cached toolbar, and subscribers
+						// receive an empty string rather than null.
+						state = string.Empty;
+						LocalServiceCache.Default.Remove("Qat");
+					}
+					ProcessCallbacks(LocalServiceCallbackSubscribers, delegate(IMessageCallbacks callback)
+					{
+						callback.PublishQatUpdated(state, instanceId);
+					});
+					PersistQAT();
+				}
+				catch (Exception value)
+				{
+					DMFUtilities.Trace.WriteError(value.ToString());
+				}
+			});
+		}
+
+		public IDMFItemsCollection GetRecycleBinItems(RecycledItemFilter filter)
+		{
+			return GetRecycleBinItems(filter, "");
+		}
+
+		private IDMFItemsCollection GetRecycleBinItems(RecycledItemFilter filter, string lastchangetoken)
+		{
+			try
+			{
+				DMFUtilities.DMFLanguageCentre.SetLanguageForCurrentThread();
+				DMFServiceWrapper dmfServiceWrapper = new DMFServiceWrapper(filter.Location.OriginalString);
+				IDMFItemsCollection dMFItemsCollection = new DMFItemsCollection();
+				IDMFItemsCollection iDMFItemsCollection = dMFItemsCollection;
+				// The change token returned with every page is "1;3;<siteId>;<current ticks>;-1",
+				// so it marks the moment of this read, not a position in the bin; e.g. site 0000…
+				// at 638000000000000000 ticks gives "1;3;<guid>;638000000000000000;-1".
+				string[] obj = new string[5] { "1;3;", null, null, null, null };
+				Guid siteId = filter.SiteId;
+				obj[1] = siteId.ToString();
+				obj[2] = ";";
+				obj[3] = DateTime.Now.Ticks.ToString();
+				obj[4] = ";-1";
+				iDMFItemsCollection.ChangeToken = string.Concat(obj);
+				string value = string.Empty;
+				filter.PageInfo = filter.PageInfo ?? string.Empty;
+				// The site is accepted when its authority matches a registered server's authority,
+				// compared case-insensitively, either through Location or through WebAppUrl when
+				// that is set; paths and ports beyond the authority are ignored.
+				if (GetServers().Where((Server srv) => srv.path.GetLeftPart(UriPartial.Authority).ToLowerInvariant() == filter.Location.GetLeftPart(UriPartial.Authority).ToLowerInvariant() || (!string.IsNullOrWhiteSpace(filter.WebAppUrl) && srv.path.GetLeftPart(UriPartial.Authority).ToLowerInvariant() == new Uri(filter.WebAppUrl).GetLeftPart(UriPartial.Authority).ToLowerInvariant())).Count() == 0)
+				{
+					// This message text is matched by StartsWith in the catch block below to turn
+					// the failure into an InvalidServerFault, so the wording must stay in step
+					// with that check.
+					throw new Exception("Server does not exist");
+				}
+				string text = string.Empty;
+				// An empty view name or the localised general recycle bin name both map to
+				// "RecycleBin"; a view name matching none of the three localised names leaves the
+				// stage empty.
+				if (string.IsNullOrEmpty(filter.ViewName) || filter.ViewName == DMFUtilities.DMFLanguageCentre._RecycleBin())
+				{
+					text = "RecycleBin";
+				}
+				else if (filter.ViewName == DMFUtilities.DMFLanguageCentre._FirstStageRecycleBinItems())
+				{
+					text = "FirstStageRecycleBin";
+				}
+				else if (filter.ViewName == DMFUtilities.DMFLanguageCentre._SecondStageRecycleBinItems())
+				{
+					text = "SecondStageRecycleBin";
+				}
+				// Lite servers return an empty collection before any web service call, yet still
+				// after the registration check, so an unregistered lite site still faults.
+				if (RallaVik.DMF.LocalService.Utilities.ServiceUtils.IsLiteServer(DMFUtilities.DMFStringProcessing.GetPathAuthority(filter.WebAppUrl)))
+				{
+					dMFItemsCollection.ItemsCollection.Clear();
+					return dMFItemsCollection;
+				}
+				value = dmfServiceWrapper.GetRecycleBinItems(filter.Location.OriginalString, filter.PageSize.ToString(), filter.PageInfo.ToString(), filter.OrderBy.ToString(), filter.SortAscending.ToString(), text);
+				// Threshold and disabled-bin responses come back as text in place of XML, so they
+				// are raised here before parsing would fail on them.
+				if (RallaVik.DMF.WPFExtensions.Utilities.StringResourceUtility.IsListViewThresholdException(value))
+				{
+					throw new Exception(value);
+				}
+				if (value.Contains("Recycle Bin is disabled"))
+				{
+					throw new Exception(value);
+				}
+				// The LCID comes from the server entry keyed by WebAppUrl and is copied onto every
+				// item so dates and sizes format in the site's culture.
+				int lCID = filter.Location.OriginalString.GetCultureInfo(DMFUtilities.ServerCollection.Current[filter.WebAppUrl]).LCID;
+				if (!string.IsNullOrEmpty(value))
+				{
+					new XmlDocument().LoadXml(value);
+					new XmlDocument().LoadXml(value);
+					XDocument xDocument = XDocument.Parse(value);
+					_ = new RecycleBinVM();
+					XElement xElement = xDocument.Descendants("items").FirstOrDefault();
+					// Every listed attribute must be present on each item; a missing one throws
+					// NullReferenceException, which reaches the catch block and shows the error
+					// balloon.
+					foreach (XElement item in xElement.Descendants("item"))
+					{
+						RecycledFileItem item2 = new RecycledFileItem(new Dictionary<string, string>
+						{
+							{
+								"authoremail",
+								item.Attribute("authoremail").Value
+							},
+							{
+								"authorname",
+								item.Attribute("authorname").Value
+							},
+							{
+								"deletedby",
+								item.Attribute("deletedby").Value
+							},
+							{
+								"deletedbyemail",
+								item.Attribute("deletedbyemail").Value
+							},
+							{
+								"deletedbyid",
+								item.Attribute("deletedbyid").Value
+							},
+							{
+								"deletedbyname",
+								item.Attribute("deletedbyname").Value
+							},
+							{
+								"deleteddate",
+								item.Attribute("deleteddate").Value
+							},
+							{
+								"dirname",
+								item.Attribute("dirname").Value
+							},
+							{
+								"id",
+								item.Attribute("id").Value
+							},
+							{
+								"imageurl",
+								item.Attribute("imageurl").Value
+							},
+							{
+								"itemstate",
+								item.Attribute("itemstate").Value
+							},
+							{
+								"itemtype",
+								item.Attribute("itemtype").Value
+							},
+							{
+								"leafname",
+								item.Attribute("leafname").Value
+							},
+							{
+								"size",
+								item.Attribute("size").Value
+							},
+							{
+								"title",
+								item.Attribute("title").Value
+							},
+							{
+								"lcid",
+								lCID.ToString()
+							}
+						}, lCID);
+						dMFItemsCollection.ItemsCollection.Add(item2);
+					}
+					if (xElement.Attribute("datetimeformat") != null)
+					{
+						dMFItemsCollection.DateTimeFormat = xElement.Attribute("datetimeformat").Value;
+					}
+					if (xElement.Attribute("dateonlyformat") != null)
+					{
+						dMFItemsCollection.DateOnlyFormat = xElement.Attribute("dateonlyformat").Value;
+					}
+					// An empty nextPageInfo tells the caller this is the last page; a missing or
+					// empty attribute both become string.Empty so the caller can test one value.
+					if (xElement.Attribute("nextpageinfo") != null && !string.IsNullOrEmpty(xElement.Attribute("nextpageinfo").Value))
+					{
+						dMFItemsCollection.nextPageInfo = xElement.Attribute("nextpageinfo").Value;
+					}
+					else
+					{
+						dMFItemsCollection.nextPageInfo = string.Empty;
+					}
+					dMFItemsCollection.ViewName = filter.ViewName;
+					dMFItemsCollection.ListSchema = value;
+					dMFItemsCollection.CorrelationId = filter.CorrelationId;
+					// The public overload passes "" rather than null, so every public call also
+					// starts a background publish to subscribers; the returned task is not
+					// awaited.
+					if (lastchangetoken != null)
+					{
+						_ = PublishRecycleBinItemsAsync(filter, null);
+						return dMFItemsCollection;
+					}
+					return dMFItemsCollection;
+				}
+				dMFItemsCollection.ItemsCollection.Clear();
+				return dMFItemsCollection;
+			}
+			catch (Exception ex)
+			{
+				// The balloon is shown for every failure, including an unregistered server, before
+				// the exception is rethrown to the client.
+				LocalServiceApplication.Current.TrayApp.NotifyIcon.ShowBalloonTip(10000, DMFUtilities.DMFLanguageCentre._UnexpectedError(), DMFUtilities.DMFLanguageCentre._UnexpectedErrorOccurred(), System.Windows.Forms.ToolTipIcon.Error);
+				if (ex.Message.StartsWith("Server does not exist"))
+				{
+					// The UI culture is saved and restored around building the fault reason so
+					// that creating localised text cannot leave the thread's culture changed.
+					CultureInfo currentUICulture = Thread.CurrentThread.CurrentUICulture;
+					FaultReasonText reason = new FaultReasonText(DMFUtilities.DMFLanguageCentre._ServerNotInRegistry(), Thread.CurrentThread.CurrentUICulture);
+					Thread.CurrentThread.CurrentUICulture = currentUICulture;
+					throw new FaultException<InvalidServerFault>(new InvalidServerFault(DMFUtilities.DMFLanguageCentre._ServerNotInRegistry(), DMFUtilities.DMFStringProcessing.GetPathAuthority(filter.Location.OriginalString)), new FaultReason(reason));
+				}
+				throw ex;
+			}
+		}
+	}
+}

@@ -1,0 +1,3 @@
+Namespace Extensibility
+
+End Namespace

@@ -1,0 +1,18 @@
+using RallaVik.DMF.PnpCore.Domain.Common;
+using RallaVik.DMF.PnpCore.Domain.MV;
+using System;
+using System.Collections.Generic;
+using System.Xml.Serialization;
+
+namespace RallaVik.DMF.PnpCore.Domain.Components
+{
+  [Serializable(), XmlType(TypeName = "Component")]
+  public class ComponentSiteLists_DeleteContentTypes : CommonBase
+  {
+    /// <summary>
+    /// There is no initializer, so the list can be null when the XML has no ContentType elements.
+    /// </summary>
+    [XmlElement(ElementName = "ContentType")]
+    public List<SiteList_DeleteContentType> ContentTypes { get; set; }
+  }
+}

@@ -1,0 +1,18 @@
+using RallaVik.DMF.PnpCore.Domain.Common;
+using RallaVik.DMF.PnpCore.Domain.MV;
+using System;
+using System.Collections.Generic;
+using System.Xml.Serialization;
+
+namespace RallaVik.DMF.PnpCore.Domain.Components
+{
+  [Serializable(), XmlType(TypeName = "Component")]
+  public class ComponentSiteLists_DeleteViews : CommonBase
+  {
+    /// <summary>
+    /// There is no initializer, so the list can be null when the XML has no View elements.
+    /// </summary>
+    [XmlElement(ElementName = "View")]
+    public List<SiteList_DeleteViews> Views { get; set; }
+  }
+}

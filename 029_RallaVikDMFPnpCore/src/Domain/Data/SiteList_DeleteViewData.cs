@@ -1,0 +1,17 @@
+using RallaVik.DMF.PnpCore.Domain.Components;
+using System;
+using System.Collections.Generic;
+using System.Xml.Serialization;
+
+namespace RallaVik.DMF.PnpCore.Domain.Data
+{
+  /// <summary>
+  /// Root of the delete-view file. Each Component element becomes one entry in the list.
+  /// </summary>
+  [Serializable(), XmlRoot(ElementName = "RallaVik")]
+  public class SiteList_DeleteViewData
+  {
+    [XmlElement(ElementName = "Component")]
+    public List<ComponentSiteLists_DeleteViews> Components { get; set; } = new List<ComponentSiteLists_DeleteViews>();
+  }
+}

@@ -1,0 +1,22 @@
+using RallaVik.DMF.PnpCore.Domain.Components;
+using System;
+using System.Collections.Generic;
+using System.Xml.Serialization;
+
+namespace RallaVik.DMF.PnpCore.Domain.Data
+{
+    /// <summary>
+    /// Root of the provisioning document for term sets, bound to the PnP provisioning schema
+    /// namespace.
+    /// </summary>
+    [Serializable]
+    [XmlRoot(ElementName = "Provisioning", Namespace = "http://schemas.dev.office.com/PnP/2018/05/ProvisioningSchema")]
+    public class TermSetData
+    {
+        /// <summary>
+        /// Component elements are read with no namespace, although the root is namespaced.
+        /// </summary>
+        [XmlElement(ElementName = "Component", Namespace = "")]
+        public List<ComponentTermSets> Components { get; set; } = new List<ComponentTermSets>();
+    }
+}

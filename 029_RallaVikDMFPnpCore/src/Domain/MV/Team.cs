@@ -1,0 +1,15 @@
+using Microsoft.Graph;
+using System;
+using System.Xml.Serialization;
+namespace RallaVik.DMF.PnpCore.Domain.MV
+{
+    /// <summary>
+    /// XML element placeholder with no members.
+    /// </summary>
+    [Serializable]
+    [XmlType("Team")]
+    public class Team
+    {
+
+    }
+}

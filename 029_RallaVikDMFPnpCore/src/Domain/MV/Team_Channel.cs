@@ -1,0 +1,14 @@
+using System;
+using System.Xml.Serialization;
+namespace RallaVik.DMF.PnpCore.Domain.MV
+{
+    /// <summary>
+    /// XML element placeholder with no members.
+    /// </summary>
+    [Serializable]
+    [XmlType("Channel")]
+    public class Team_Channel
+    {
+
+    }
+}

@@ -1,0 +1,17 @@
+namespace RallaVik.DMF.PnpCore.Domain.SP
+{
+    public enum SpScope
+    {
+        /// <summary>
+        /// Numbered from Tenant 1 down to File 8, so 0 is not a member.
+        /// </summary>
+        Tenant = 1,
+        WebApplication = 2,
+        SiteCollection = 3,
+        Site = 4,
+        SiteList = 5,
+        DocumentSet = 6,
+        Folder = 7,
+        File = 8
+    }
+}

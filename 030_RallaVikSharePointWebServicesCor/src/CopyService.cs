@@ -1,0 +1,98 @@
+using System;
+using RallaVik.SharePoint.WebServices.Core.Copy;
+
+namespace RallaVik.SharePoint.WebServices.Core
+{
+    public abstract class CopyService : mvSPwebService<Copy.Copy> 
+    {
+        #region Constructors
+        /// <summary>
+        /// Create instance of service with the service server address, leave it to detect the authentication mode.
+        /// </summary>
+        /// <param name="serverPath">The service root uri.</param>
+        public CopyService(string serverPath)
+            : base(serverPath)
+        {
+            // Relative to the server path given to the base constructor.
+            this.serviceRelPath = "/_vti_bin/Copy.asmx";
+        }
+
+        /// <summary>
+        /// Create instance of service with the service server address and authentication mode.
+        /// </summary>
+        /// <param name="serverPath">The service root uri.</param>
+        /// <param name="isWebpath">Whether the service path is SharePoint subsite</param>
+        public CopyService(string serverPath, bool isWebpath)
+            : base(serverPath, isWebpath)
+        {
+            this.serviceRelPath = "/_vti_bin/Copy.asmx";
+        }
+        #endregion
+
+        #region Properties
+        /// <summary>
+        /// Null when the base class holds a client of another type.
+        /// </summary>
+        private Copy.Copy versionsService
+        {
+            get
+            {
+                return this.service as Copy.Copy;
+            }
+        }
+        #endregion
+
+        #region Method
+        /// <summary>
+        /// Copies a source document to one or more destination documents.
+        /// </summary>
+        /// <param name="SourceUrl">The URL of the source document.</param>
+        /// <param name="DestinationUrls">An array of URLs of destination documents.</param>
+        /// <param name="Fields">An array of field name arrays. The names of the source document's fields to be copied.</param>
+        /// <param name="Stream">A byte stream of the file as returned by the GetItem method.</param>
+        /// <param name="Results">An array of result structures. The result of each destination document copy.</param>
+        /// <returns></returns>
+        public uint CopyIntoItems(string SourceUrl, string[] DestinationUrls, FieldInformation[] Fields, byte[] Stream, out CopyResult[] Results)
+        {
+            CopyResult[] results1 = null;
+            // Out parameters cannot be captured by a lambda, so results go through locals and are
+            // copied out after the call.
+            var res = (uint)invokeWebMethod(() => { return versionsService.CopyIntoItems(SourceUrl, DestinationUrls, Fields, Stream, out results1); });
+            Results = results1;
+            return res;
+        }
+        /// <summary>
+        /// Copies a source document to one or more destination documents within the same server.
+        /// </summary>
+        /// <param name="SourceUrl">The URL of the source document.</param>
+        /// <param name="DestinationUrls">An array of URLs of destination documents.</param>
+        /// <param name="Results">An array of result structures. The result of each destination document copy.</param>
+        /// <returns></returns>
+        public uint CopyIntoItemsLocal(string SourceUrl, string[] DestinationUrls, out CopyResult[] Results)
+        {
+            CopyResult[] results1 = null;
+            var res = (uint)invokeWebMethod(() => { return versionsService.CopyIntoItemsLocal(SourceUrl, DestinationUrls, out results1); });
+            Results = results1;
+            return res;
+        }
+
+        /// <summary>
+        /// Fetches a file in byte stream form from the specified URL.
+        /// </summary>
+        /// <param name="Url">The URL of the file to be returned as a byte stream.</param>
+        /// <param name="Fields">An array of field objects. The file's corresponding fields in the document library.</param>
+        /// <param name="Stream">A byte stream of the file.</param>
+        /// <returns></returns>
+        public uint GetItem(string Url, out FieldInformation[] Fields, out byte[] Stream)
+        {
+            Byte[] Stream1 = null;
+            FieldInformation[] Fields1 = null;
+            // On a failed call the outs stay null, since the locals start as null.
+            var res = (uint)invokeWebMethod(() => { return versionsService.GetItem(Url, out Fields1, out Stream1); });
+            Stream = Stream1;
+            Fields = Fields1;
+            return res;
+        }
+        #endregion
+    }
+}

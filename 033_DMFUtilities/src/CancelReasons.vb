@@ -1,0 +1,12 @@
+''' <summary>
+''' None is value zero, the default for any unset CancelReasons variable.
+''' </summary>
+Public Enum CancelReasons
+    None
+    [AutoDuplicate] 'Document was exact duplication of existing document - no need to file
+    [UserDuplicate]
+    [UserOther] 'place holder only - not used yet
+    [AutoNoContentType] 'Content type required for Automatic Filing
+    [IsAutomaticFiling]
+    [CheckedOut]
+End Enum
