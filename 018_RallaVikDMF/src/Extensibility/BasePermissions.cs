@@ -1,4 +1,3 @@
-using RallaVik.DMF.Utilities;
 using System;
 using System.Runtime.InteropServices;
 #pragma warning disable 1591

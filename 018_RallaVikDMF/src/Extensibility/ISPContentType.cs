@@ -1,4 +1,5 @@
 using System.Runtime.InteropServices;
+using System.Collections.Generic;
 
 namespace RallaVik.DMF.Extensibility
 {
@@ -18,5 +19,30 @@ namespace RallaVik.DMF.Extensibility
         /// Gets the name of the content type
         /// </summary>
         string Name { get; }
+
+        /// <summary>
+        /// The description of the content type.
+        /// </summary>
+        string Description { get; }
+
+        /// <summary>
+        /// The fields available in the content type including inherited fields.
+        /// </summary>
+        IEnumerable<ISPField> Fields { get; }
+
+        /// <summary>
+        /// The List containing the content type.
+        /// </summary>
+        ISPList List { get; }
+
+        /// <summary>
+        /// The (Major.Minor) version of the content type.
+        /// </summary>
+        string Version { get; }
+
+        /// <summary>
+        /// The xml string representing the content type.
+        /// </summary>
+        string XML { get; }
     }
 }

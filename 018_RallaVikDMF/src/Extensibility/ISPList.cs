@@ -40,5 +40,25 @@ namespace RallaVik.DMF.Extensibility
         /// Gets the web relative URL of the web.
         /// </summary>
         string WebServerRelativeURL { get; }
+
+        bool EnableMinorVersion { get; }
+
+        bool EnableModeration { get; }
+
+        bool EnableVersioning { get; }
+
+        ISPFieldCollection Fields { get; }
+
+        /// <summary>
+        /// Maps a field's display name to its internal name, which is the key that
+        /// ISPListItem.FieldExists and GetFieldValue take.
+        /// </summary>
+        string GetInternalFieldName(string displayName);
+
+        bool IsPictureLibrary { get; }
+
+        string Name { get; }
+
+        bool RequireCheckout { get; }
     }
 }

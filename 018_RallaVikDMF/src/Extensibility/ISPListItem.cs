@@ -34,5 +34,35 @@ namespace RallaVik.DMF.Extensibility
         /// Gets the values of the list item.
         /// </summary>
         IDictionary<string, string> Values { get; }
+
+        string ContentType { get; }
+
+        string ContentTypeId { get; }
+
+        string FileLeafRef { get; }
+
+        string FileName { get; }
+
+        string FileRef { get; }
+
+        string GUID { get; }
+
+        string Modified { get; }
+
+        string PermissionMask { get; }
+
+        string RootServerURL { get; }
+
+        string Title { get; }
+
+        /// <summary>
+        /// Check this before calling GetFieldValue, because the argument is an internal name and
+        /// not a display name.
+        /// </summary>
+        bool FieldExists(string internalName);
+
+        string GetFieldValue(string internalName);
+
+        bool IsCheckedOut();
     }
 }

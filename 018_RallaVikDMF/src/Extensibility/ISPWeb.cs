@@ -24,5 +24,16 @@ namespace RallaVik.DMF.Extensibility
         /// Gets the title of the web.
         /// </summary>
         string Title { get; }
+
+        /// <summary>
+        /// Both change tokens are opaque strings; compare them only for equality.
+        /// </summary>
+        string ChangeToken { get; }
+
+        long Children { get; }
+
+        string SiteChangeToken { get; }
+
+        Guid SiteId { get; }
     }
 }

@@ -37,5 +37,11 @@ namespace RallaVik.DMF.Extensibility
         /// Gets the display title for the server
         /// </summary>
         string Title { get; }
+
+        /// <summary>
+        /// A path relative to the server's host. When it is blank, subscriptions are read from Path
+        /// itself.
+        /// </summary>
+        string SubscriptionsServerRelativePath { get; }
     }
 }

@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using RallaVik.DMF.Utilities;
 using System.Runtime.InteropServices;
 using RallaVik.DMF.Extensibility;
 using System.Windows;

@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using RallaVik.DMF.Utilities;
 using System.Runtime.InteropServices;
 using System.Windows;
 using System.Windows.Input;

@@ -11,5 +11,19 @@ namespace RallaVik.DMF.Extensibility.Email
     public interface IDmfOutlookAddIn
     {
         msol.Application Application { get; }
+
+        /// <summary>
+        /// Item arguments are typed object so any kind of Outlook item can cross COM.
+        /// </summary>
+        IOutlookItemProperties GetItemProperties(object outlookItem);
+
+        IOutlookItemSaveInfo PrepareItemForSave(string entryId, string storeId, string fileName);
+
+        /// <summary>
+        /// Returns at once; completion is signalled through tcs.
+        /// </summary>
+        void SaveOutlookItemsAsync(string saveLocationUrl, string storeId, string[] itemEntryIds, bool showUploadDialog = true, IRemoteTaskCompletionSource tcs = null);
+
+        string GetManagedFilingTag(string path);
     }
 }

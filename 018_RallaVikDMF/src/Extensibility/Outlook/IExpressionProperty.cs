@@ -1,7 +1,6 @@
 using System;
 using System.ComponentModel;
 using System.Runtime.InteropServices;
-using RallaVik.DMF.Utilities;
 
 namespace RallaVik.DMF.Extensibility.Outlook
 {
@@ -15,5 +14,6 @@ namespace RallaVik.DMF.Extensibility.Outlook
         /// </summary>
         string DisplayName { get; set; }
         string PropertyName { get; set; }
+        bool Equals(object obj);
     }
 }

@@ -2,6 +2,8 @@ using System;
 using System.Collections.Generic;
 using System.Runtime.InteropServices;
 using System.Xml.Serialization;
+using System.CodeDom;
+using System.Workflow.Activities.Rules;
 
 namespace RallaVik.DMF.Extensibility.Outlook
 {
@@ -23,5 +25,12 @@ namespace RallaVik.DMF.Extensibility.Outlook
         /// the saved one.
         /// </summary>
         IWorkflowRule Clone(); 
+        string AddressProperty { get; set; }
+        string Scope { get; set; }
+        OutgoingRuleType RuleType { get; set; }
+        Rule GetWorkflowRule();
+        CodeExpression GetWorkflowExpression();
+        void UpdateValues(IWorkflowRule source);
+        bool AllowInsertingTag { get; set; }
     }
 }

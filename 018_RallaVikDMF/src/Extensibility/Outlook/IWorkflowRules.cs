@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Xml.Serialization;
 using System.Runtime.InteropServices;
 using System.Xml.Schema;
-using RallaVik.DMF.Utilities;
+using System.Workflow.Activities.Rules;
 
 namespace RallaVik.DMF.Extensibility.Outlook
 {
@@ -21,5 +21,10 @@ namespace RallaVik.DMF.Extensibility.Outlook
         /// </summary>
         IWorkflowRules DeserializeWorkflowRules(string xmlString);
         string SerializeWorkflowRulesToString(IWorkflowRules rules);
+        RuleSet GetWorkflowRulesetIncludingDisabled();
+        RuleSet GetWorkflowRuleset();
+        IMatchedRule GetMatchedRuleLocation(RuleSet rs, IMailItem mailItem, RuleScope scope);
+        IList<IMatchedRule> GetMatchedRuleLocations(RuleSet rs, IMailItem mailItem,
+                                                    RuleScope scope, bool stopRuleEvaluationAfterFirstMatch = true);
     }
 }

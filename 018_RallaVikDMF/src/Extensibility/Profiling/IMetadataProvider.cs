@@ -1,6 +1,5 @@
 using System;
 using System.Runtime.InteropServices;
-using RallaVik.DMF.SharePointArtifacts;
 
 namespace RallaVik.DMF.Extensibility.Profiling
 {
@@ -18,5 +17,10 @@ namespace RallaVik.DMF.Extensibility.Profiling
         /// </summary>
         bool OnValidateProfiling(IMetadataPrompter prompter);
         void OnNewUpload(IFileUploader uploader);
+
+        /// <summary>
+        /// Called during an Office file save; the implementation can set Cancel or change Location.
+        /// </summary>
+        void OnOfficeFileSave(IOfficeFileSave fileSave);
     }
 }

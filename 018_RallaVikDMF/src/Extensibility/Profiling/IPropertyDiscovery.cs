@@ -1,6 +1,5 @@
 using System.Collections.Generic;
 using System.Runtime.InteropServices;
-using RallaVik.DMF.SharePointArtifacts;
 
 namespace RallaVik.DMF.Extensibility.Profiling
 {

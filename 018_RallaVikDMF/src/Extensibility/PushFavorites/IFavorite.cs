@@ -27,5 +27,10 @@ namespace RallaVik.DMF.Extensibility.PushFavorites
         Guid WebID { get; set; }
         string WebTitle { get; set; }
         string ItemId { get; set; }
+
+        /// <summary>
+        /// Gets or sets the server URL.
+        /// </summary>
+        string ServerURL { get; set; }
     }
 }

@@ -1,5 +1,6 @@
 using System.Collections.Generic;
 using System.Runtime.InteropServices;
+using System;
 
 namespace RallaVik.DMF.Extensibility.PushFavorites
 {
@@ -14,5 +15,10 @@ namespace RallaVik.DMF.Extensibility.PushFavorites
         IEnumerable<IFavorite> Favorites { get; }
         string Name { get; set; }
         IEnumerable<ILiteFavorite> LiteFavorites { get; }
+
+        /// <summary>
+        /// Gets the group ID.
+        /// </summary>
+        Guid Id { get; }
     }
 }

@@ -1,4 +1,5 @@
 using System.Runtime.InteropServices;
+using System;
 
 namespace RallaVik.DMF.Extensibility.PushFavorites
 {
@@ -12,5 +13,10 @@ namespace RallaVik.DMF.Extensibility.PushFavorites
         string Name { get; set; }
         string Path { get; set; }
         FavoriteType Type { get; set; }
+
+        /// <summary>
+        /// Gets the favorite ID.
+        /// </summary>
+        Guid Id { get; }
     }
 }
