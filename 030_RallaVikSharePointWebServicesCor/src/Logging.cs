@@ -21,7 +21,7 @@ namespace RallaVik.SharePoint.WebServices.Core
         /// The logged method name comes from StackFrame(1), so this must be called directly from
         /// the method being logged. parms must follow that method's parameter order.
         /// </summary>
-        public static void writeWebServiceCall(object[] parms)
+        public static void writeWebServiceCall(params object[] parms)
         {
             // Any failure while building the message is swallowed, so logging never breaks the
             // call itself. If parms is shorter than the parameter list, nothing is logged.
@@ -111,21 +111,21 @@ namespace RallaVik.SharePoint.WebServices.Core
         {
             if (CallerSettings.logger == null)
                 return;
-            CallerSettings.logger.writeError(s);
+            CallerSettings.logger.LogError(s);
         }
 
         public static void writeInformation(string s)
         {
             if (CallerSettings.logger == null)
                 return;
-            CallerSettings.logger.writeInformation(s);
+            CallerSettings.logger.LogInformation(s);
         }
 
         public static void writeWarning(string s)
         {
             if (CallerSettings.logger == null)
                 return;
-            CallerSettings.logger.writeWarning(s);
+            CallerSettings.logger.LogWarning(s);
         }
 
     }

@@ -236,6 +236,8 @@ namespace RallaVik.SharePoint.WebServices.Core
             this.ConfigureRequest(_request);
         }
 
+        public void Dispose() => _requestStream?.Dispose();
+
         public Dictionary<string, string> Headers => _requestHeaders;
 
         public string Method

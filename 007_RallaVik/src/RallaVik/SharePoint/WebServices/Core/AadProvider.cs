@@ -61,7 +61,7 @@ namespace RallaVik.SharePoint.WebServices.Core
                 .WithAuthority(authority, validateAuthority: true)
                 .WithRedirectUri(appInfo.RedirectUri.OriginalString)
                 .WithLegacyCacheCompatibility(false)
-                .WithWindowsBroker(UseBroker)
+                .WithWindowsBroker(this)
                 .Build();
 
             await RegisterTokenCacheAsync(path, pca);
@@ -146,7 +146,7 @@ namespace RallaVik.SharePoint.WebServices.Core
                     .WithAuthority(authority, validateAuthority: true)
                     .WithRedirectUri(appConfig.RedirectUri)
                     .WithLegacyCacheCompatibility(false)
-                    .WithWindowsBroker(UseBroker)
+                    .WithWindowsBroker(this)
                     .Build();
                 try
                 {

@@ -1,4 +1,4 @@
-using Microsoft.Identity.Client.Desktop;
+using Microsoft.Identity.Client.Broker;
 using Microsoft.Identity.Client;
 
 namespace RallaVik.SharePoint.WebServices.Core

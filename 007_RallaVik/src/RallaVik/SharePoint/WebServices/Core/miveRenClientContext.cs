@@ -62,7 +62,7 @@ namespace RallaVik.SharePoint.WebServices.Core
             ServiceExecutor.Execute(Url, this, new Action(() =>
             {
                 base.ExecuteQuery();
-            }), classicMode: true);
+            }), isWebPath: true);
         }
 
         public override Task ExecuteQueryAsync()
@@ -70,7 +70,7 @@ namespace RallaVik.SharePoint.WebServices.Core
             return ServiceExecutor.ExecuteAsync(Url, this, () =>
             {
                 return base.ExecuteQueryAsync();
-            }, classicMode: true);
+            }, isWebPath: true);
         }
 
         /// <summary>

@@ -1,0 +1,4 @@
+namespace RallaVik.SharePoint.WebServices.Core
+{
+    public delegate void AuthenticationPromptEventHandler();
+}

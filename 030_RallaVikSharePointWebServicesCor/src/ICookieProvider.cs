@@ -1,0 +1,9 @@
+using System.Net;
+
+namespace RallaVik.SharePoint.WebServices.Core
+{
+    public interface ICookieProvider
+    {
+        CookieContainer GetCookieContainer(string url);
+    }
+}

@@ -1,0 +1,41 @@
+using System.ServiceModel;
+using RallaVik.SharePoint.WebServices.Core;
+using Xunit;
+
+namespace DMF.Tests.WebServicesCore
+{
+    public class ServiceAuthenticatorTests
+    {
+        [Fact]
+        public void GetClientCredentialType_ReadsTheSchemeOfTheChallenge()
+        {
+            using (var server = new LoopbackServer(context =>
+            {
+                context.Response.StatusCode = 401;
+                context.Response.AddHeader("WWW-Authenticate", "NTLM");
+            }))
+            {
+                Assert.Equal(HttpClientCredentialType.Ntlm, ServiceAuthenticator.GetClientCredentialType(server.Url + "/sites/a"));
+            }
+        }
+
+        [Fact]
+        public void IsAadAuth_SharePointOnlineAndTheAppProxyRedirect()
+        {
+            Assert.True(ServiceAuthenticator.IsAadAuth("https://contoso.sharepoint.com/sites/a", out AadAppClientInfo none));
+            Assert.Null(none);
+
+            using (var server = new LoopbackServer(context =>
+            {
+                context.Response.StatusCode = 302;
+                context.Response.AddHeader("x-ms-proxy-app-id", "11111111-2222-3333-4444-555555555555");
+                context.Response.AddHeader("Location", "https://login.microsoftonline.com/contoso.example/oauth2/authorize?client_id=x");
+            }))
+            {
+                Assert.True(ServiceAuthenticator.IsAadAuth(server.Url + "/sites/a", out AadAppClientInfo info));
+                Assert.Equal("https://login.microsoftonline.com/contoso.example/", info.Authority);
+                Assert.Equal(new[] { "11111111-2222-3333-4444-555555555555/.default" }, info.Scopes);
+            }
+        }
+    }
+}
