@@ -247,7 +247,7 @@ namespace RallaVik.SharePoint.Types
 
                 var value = match.Groups[3].ToString();
                 convertedItem = CreateFromFieldValue(value);
-                convertedItem.LookupId = int.TryParse(match.Groups[1].ToString(), NumberStyles.Integer, CultureInfo.InvariantCulture, out int lookupId) ? lookupId : -1;
+                convertedItem.LookupId = int.TryParse(match.Groups[1].ToString().Trim(';', '#'), NumberStyles.Integer, CultureInfo.InvariantCulture, out int lookupId) ? lookupId : -1;
                 return true;
 
             }

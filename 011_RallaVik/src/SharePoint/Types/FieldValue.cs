@@ -8,7 +8,6 @@ using System.Runtime.CompilerServices;
 using System.Threading;
 using RallaVik.DMF.Extensibility;
 using RallaVik.DMF.Extensibility.Profiling;
-using RallaVik.SharePoint.Services.DataAccess.Ext;
 using RallaVik.SharePoint.Types.Utilities;
 using System.Xml.Linq;
 // ReSharper disable MemberCanBeInternal
@@ -752,7 +751,7 @@ namespace RallaVik.SharePoint.Types
             }
             // An LCID of zero or less falls back to the invariant culture.
             CultureInfo fieldCultureInfo = _field.LCID > 0 ? new CultureInfo(_field.LCID, false) : CultureInfo.InvariantCulture;
-            return NumberFieldValueConverter.ConvertToDisplayValue(value, XDocument.Parse(_field.Xml), fieldCultureInfo, fieldCultureInfo, showAsPercentage: false, alternate: _field.Format);
+            return NumberFieldValueConverter.ConvertToDisplayValue(value, XDocument.Parse(_field.Xml), fieldCultureInfo, fieldCultureInfo, renderForDisplayOnly: false, displayFormat: _field.Format);
         }
 
 

@@ -1,6 +1,5 @@
 namespace RallaVik.SharePoint.Types
 {
-    using DMF.Interop;
     using System;
     
     /// <summary>

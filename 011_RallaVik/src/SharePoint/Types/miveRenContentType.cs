@@ -131,7 +131,7 @@ namespace RallaVik.SharePoint.Types
             // Keeps only the scheme, host and port of siteUri and joins the root folder path with
             // exactly one slash. Any path on siteUri is dropped.
             string siteUrl = siteUri.GetLeftPart(UriPartial.Authority).TrimEnd('/') + "/" + rootFolderServerRelativeUrl.TrimStart('/').TrimEnd('/');
-            List = new miveRenList(listSchemaXml, siteUrl);
+            List = new miveRenList(listSchemaXml, siteUrl, -1);
         }
 
         public miveRenContentType(XmlNode node, Uri siteuri)
