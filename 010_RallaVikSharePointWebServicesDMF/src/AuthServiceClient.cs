@@ -24,5 +24,10 @@ namespace RallaVik.SharePoint.WebServices.DMF {
             Url = path;
         }
 
+        // Holds no resources of its own.
+        public void Dispose()
+        {
+        }
+
     }
 }
