@@ -2,7 +2,7 @@ using System.Collections.Generic;
 using System.ComponentModel.Composition;
 using RallaVik.DMF.Extensibility;
 
-namespace RallaVik.DMF.OutlookSave
+namespace RallaVik.DMF.WPFExtensions.Outlook
 {
     public class SaveAttachment : ISaveAttachment
     {        

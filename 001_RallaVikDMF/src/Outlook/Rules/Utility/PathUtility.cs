@@ -40,7 +40,7 @@ namespace RallaVik.DMF.Outlook.Rules.Utility
         /// Keeps an escaped "\/" inside its segment by swapping it for a placeholder absent from
         /// the path, e.g. "a/b\/c/d" gives "a", "b\/c", "d".
         /// </summary>
-        public static string[] GetSavePathSegments(string savePath, string[] pathSegmentDelimiter, StringSplitOptions stringSplitOptions)
+        public static string[] GetSavePathSegments(string savePath, string[] pathSegmentDelimiter, StringSplitOptions stringSplitOptions = StringSplitOptions.None)
 
         {
 
