@@ -6,6 +6,10 @@ using Microsoft.SharePoint.Client;
 using RallaVik.DMF.ServiceTypes.DataContracts;
 using RallaVik.DMF.ServiceTypes.Rest;
 using RallaVik.DMF.SharePointArtifacts;
+using miveRenSite = RallaVik.DMF.SharePointArtifacts.miveRenSite;
+using miveRenList = RallaVik.DMF.SharePointArtifacts.miveRenList;
+using miveRenFolder = RallaVik.DMF.SharePointArtifacts.miveRenFolder;
+using TaxonomyTerm = RallaVik.DMF.SharePointArtifacts.TaxonomyTerm;
 
 namespace RallaVik.DMF.ServiceTypes
 {

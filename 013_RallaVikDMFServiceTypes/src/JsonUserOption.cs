@@ -24,6 +24,10 @@ namespace RallaVik.DMF.ServiceTypes
         /// <summary>
         /// Loads the value at construction, so the file is read before the object is first used.
         /// </summary>
+        public JsonUserOption(string name) : this(name, default)
+        {
+        }
+
         public JsonUserOption(string name, T defaultValue)
         {
             _defaultValue = defaultValue;

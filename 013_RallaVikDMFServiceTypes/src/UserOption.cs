@@ -1,4 +1,3 @@
-using RallaVik.Core.Enums;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;

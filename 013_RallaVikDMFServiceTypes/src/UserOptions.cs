@@ -1,4 +1,3 @@
-using RallaVik.DMF.UtilityServices;
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;

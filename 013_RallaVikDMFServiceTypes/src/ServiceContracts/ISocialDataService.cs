@@ -1,6 +1,6 @@
 namespace RallaVik.DMF.ServiceTypes.ServiceContracts
 {
-    using RallaVik.SharePoint.WebServices.Core;
+    using SocialData = RallaVik.SharePoint.WebServices.Core.SocialData;
     using System;
     using System.ServiceModel;
 
