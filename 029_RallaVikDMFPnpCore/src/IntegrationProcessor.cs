@@ -283,9 +283,9 @@ namespace RallaVik.DMF.PnpCore
             PackageParameters parameters = new PackageParameters(packageProcessor.CsomHelper, packageProcessor.HttpClientHelper, uiMenu, spContext.SpItem, false, false, false, false);
 
             GenericSite genericSite = new GenericSite(
-                templateName: null,
+                baseSiteTemplate: null,
                 description: spSite.Description,
-                packageLanguageId: spSite.LanguageId > 1000 ? spSite.LanguageId.ToString() : null,
+                language: spSite.LanguageId > 1000 ? spSite.LanguageId.ToString() : null,
                 title: spSite.Title,
                 urlSegment: spContext.UrlSegment?.Trim());
 
@@ -330,7 +330,7 @@ namespace RallaVik.DMF.PnpCore
                 {
                     // Each administrator name is given the current user's claim prefix. This
                     // assumes additional administrators use the same claim type as the caller.
-                    additionalAdministrators.Add(new SpUser(userName: spUser.SpClaim.AddClaimPrefix(administrator), administrator, spUser.GetCloneSpClaim()));
+                    additionalAdministrators.Add(new SpUser(loginName: spUser.SpClaim.AddClaimPrefix(administrator), administrator, spUser.GetCloneSpClaim()));
                 }
             }
 
@@ -464,25 +464,25 @@ namespace RallaVik.DMF.PnpCore
             // the DMF licence folder all depend on whether the DMF assembly is loaded. The
             // extension subfolder and DMF licence folder are null when it is not.
             return new PackageProcessor(
-                enableCredentialCache: !isDmf,
-                standaloneLicenceFolderLocation: FilePaths.Standalone_AppData_Roaming_MIVEREN_Licence_Location,
-                source: isDmf ? "DMS" : "API",
-                execution: "Not Applicable",
+                standalone: !isDmf,
+                standaloneLicenceDirectory: FilePaths.Standalone_AppData_Roaming_MIVEREN_Licence_Location,
+                hostApplicationName: isDmf ? "DMS" : "API",
+                hostApplicationVersion: "Not Applicable",
                 clientExecutionFolderPath: clientExecutionFolderPath,
                 clientCodeBaseFolderPath: clientCodeBaseFolderPath,
                 sourceFolderPath: sourceFolderPath,
-                packageFilePathData: InitialiseFilePathData(DataType.Package, false),
-                configFilePathData: InitialiseFilePathData(DataType.Config, !isDmf),
-                clientVersion: "3.19.2003.0",
-                extensionSubFolderLocation: isDmf ? FilePaths.ExtensionSubFolder_Path : null,
-                standaloneExportLocation: FilePaths.Standalone_Export_Location,
-                standaloneOutputLocation: FilePaths.Standalone_Output_Location,
-                appDataRoamingDMFLicenceFolderLocation: isDmf ? FilePaths.AppData_Roaming_DMF_Licence_Location : null,
-                standaloneDiagnosticLocation: FilePaths.Standalone_Diagnostics_Location,
-                storePayloadSourceFolderLocation: FilePaths.Payload_Source_Location,
-                storePayloadDestinationLocation: FilePaths.Payload_Destination_Location,
-                storeConfigurationSourceFolderLocation: FilePaths.Configuration_Source_Location,
-                csomFactory: csomFactory,
+                builtInFilePathData: InitialiseFilePathData(DataType.BuiltIn, false),
+                customFilePathData: InitialiseFilePathData(DataType.Config, !isDmf),
+                pnpVersion: "3.19.2003.0",
+                extensionsSubFolderPath: isDmf ? FilePaths.ExtensionSubFolder_Path : null,
+                exportDirectory: FilePaths.Standalone_Export_Location,
+                outputDirectory: FilePaths.Standalone_Output_Location,
+                licenceDirectory: isDmf ? FilePaths.AppData_Roaming_DMF_Licence_Location : null,
+                diagnosticsDirectory: FilePaths.Standalone_Diagnostics_Location,
+                payloadSourceDirectory: FilePaths.Payload_Source_Location,
+                payloadDestinationRootDirectory: FilePaths.Payload_Destination_Location,
+                configurationSourceDirectory: FilePaths.Configuration_Source_Location,
+                clientContextFactory: csomFactory,
                 httpClientFactory: httpClientFactory);
         }
 
@@ -493,32 +493,32 @@ namespace RallaVik.DMF.PnpCore
         private static FilePathData InitialiseFilePathData(DataType dataType, bool standalone)
         {
             return new FilePathData(
-                packagesFilePath: FilePaths.Packages_FilePath(dataType, standalone),
-                deleteSiteListsFilePath: FilePaths.DeleteSiteLists_FilePath(dataType, standalone),
-                findSiteListFilePath: FilePaths.FindSiteList_FilePath(dataType, standalone),
-                siteCollectionFilePath: FilePaths.SiteCollections_FilePath(dataType, standalone),
-                siteContentTypesAdditionalSettingsFilePath: FilePaths.SiteContentTypes_AdditionalSettings_FilePath(dataType, standalone),
-                siteListContentsFilePath: FilePaths.SiteListContents_FilePath(dataType, standalone),
-                siteListItemFilePath: FilePaths.SiteListItems_FilePath(dataType, standalone),
-                siteListsAdditionalSettingFilePath: FilePaths.SiteLists_AdditionalSettings_FilePath(dataType, standalone),
-                siteListsCalculatedColumnsFilePath: FilePaths.SiteLists_CalculatedColumns_FilePath(dataType, standalone),
-                siteListsColumnDefaultsFilePath: FilePaths.SiteLists_ColumnDefaultValues_FilePath(dataType, standalone),
-                siteListsContentTypesAddColumnsFilePath: FilePaths.SiteLists_ContentTypes_AddColumns_FilePath(dataType, standalone),
-                siteListsContentTypesHideColumnsFilePath: FilePaths.SiteLists_ContentTypes_HideColumns_FilePath(dataType, standalone),
-                siteListsContentTypesRequiredColumnsFilePath: FilePaths.SiteLists_ContentTypes_RequiredColumns_FilePath(dataType, standalone),
-                siteListsContentTypesDeleteContentTypesFilePath: FilePaths.SiteLists_DeleteContentTypes_FilePath(dataType, standalone),
-                siteListsContentTypesDeleteViewsFilePath: FilePaths.SiteLists_DeleteViews_FilePath(dataType, standalone),
-                siteFilePath: FilePaths.Sites_FilePath(dataType, standalone),
-                teamFilePath: FilePaths.Teams_FilePath(dataType, standalone),
-                channelFilePath: FilePaths.Channels_FilePath(dataType, standalone),
-                siteColumnsFilePath: FilePaths.SiteColumns_FilePath(dataType, standalone),
-                siteContentTypesFilePath: FilePaths.SiteContentTypes_FilePath(dataType, standalone),
-                siteCollectionFeaturesFilePath: FilePaths.SiteCollectionFeatures_FilePath(dataType, standalone),
-                siteListsFilePath: FilePaths.SiteLists_FilePath(dataType, standalone),
-                termSetsFilePath: FilePaths.TermSets_FilePath(dataType, standalone),
-                ruleUIFilePath: FilePaths.RuleUI_FilePath(dataType, standalone),
-                uiFilePath: FilePaths.UI_FilePath(dataType, standalone),
-                searchConfigurationsFilePath: FilePaths.SearchConfigurations_FilePath(dataType, standalone));
+                packages_FilePath: FilePaths.Packages_FilePath(dataType, standalone),
+                deleteSiteLists_FilePath: FilePaths.DeleteSiteLists_FilePath(dataType, standalone),
+                findSiteList_FilePath: FilePaths.FindSiteList_FilePath(dataType, standalone),
+                siteCollections_FilePath: FilePaths.SiteCollections_FilePath(dataType, standalone),
+                siteContentTypes_AdditionalSettings_FilePath: FilePaths.SiteContentTypes_AdditionalSettings_FilePath(dataType, standalone),
+                siteListContents_FilePath: FilePaths.SiteListContents_FilePath(dataType, standalone),
+                siteListItems_FilePath: FilePaths.SiteListItems_FilePath(dataType, standalone),
+                siteLists_AdditionalSettings_FilePath: FilePaths.SiteLists_AdditionalSettings_FilePath(dataType, standalone),
+                siteLists_CalculatedColumns_FilePath: FilePaths.SiteLists_CalculatedColumns_FilePath(dataType, standalone),
+                siteLists_ColumnDefaultValues_FilePath: FilePaths.SiteLists_ColumnDefaultValues_FilePath(dataType, standalone),
+                siteLists_ContentTypes_AddColumns_FilePath: FilePaths.SiteLists_ContentTypes_AddColumns_FilePath(dataType, standalone),
+                siteLists_ContentTypes_HideColumns_FilePath: FilePaths.SiteLists_ContentTypes_HideColumns_FilePath(dataType, standalone),
+                siteLists_ContentTypes_RequiredColumns_FilePath: FilePaths.SiteLists_ContentTypes_RequiredColumns_FilePath(dataType, standalone),
+                siteLists_DeleteContentTypes_FilePath: FilePaths.SiteLists_DeleteContentTypes_FilePath(dataType, standalone),
+                siteLists_DeleteViews_FilePath: FilePaths.SiteLists_DeleteViews_FilePath(dataType, standalone),
+                sites_FilePath: FilePaths.Sites_FilePath(dataType, standalone),
+                teams_FilePath: FilePaths.Teams_FilePath(dataType, standalone),
+                channels_FilePath: FilePaths.Channels_FilePath(dataType, standalone),
+                siteColumns_FilePath: FilePaths.SiteColumns_FilePath(dataType, standalone),
+                siteContentTypes_FilePath: FilePaths.SiteContentTypes_FilePath(dataType, standalone),
+                siteCollectionFeatures_FilePath: FilePaths.SiteCollectionFeatures_FilePath(dataType, standalone),
+                siteLists_FilePath: FilePaths.SiteLists_FilePath(dataType, standalone),
+                termSets_FilePath: FilePaths.TermSets_FilePath(dataType, standalone),
+                ruleUI_FilePath: FilePaths.RuleUI_FilePath(dataType, standalone),
+                ui_FilePath: FilePaths.UI_FilePath(dataType, standalone),
+                searchConfigurations_FilePath: FilePaths.SearchConfigurations_FilePath(dataType, standalone));
         }
 
         #endregion Private Static Methods

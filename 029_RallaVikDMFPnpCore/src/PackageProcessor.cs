@@ -193,11 +193,27 @@ namespace RallaVik.DMF.PnpCore
                     return new SpContext(webSpItem, safeFeaturePlusWebUrlIdentifier);
                 case OperationType.AddSiteListView:
                 case OperationType.CreateSiteListForumSubfolder:
+                case OperationType.AddToLibrary:
+                case OperationType.CreateDocumentSet:
                     //optionScope = scope + siteListUrl
                     var siteListUrl = url.TrimEnd(_forwardslash);
                     var siteListParentUrl = UrlHelper.GetParentUrl(siteListUrl);
                     var siteListSpItem = new SpItem(SpScope.SiteList, siteListUrl, siteListParentUrl, webAppUrl);
                     return new SpContext(siteListSpItem, string.Empty);
+                case OperationType.CreateLibrary:
+                case OperationType.CreateSite:
+                    //optionScope = scope + parentSiteUrl + urlSegment of the new list or site
+                    var newItemUrl = url.TrimEnd(_forwardslash);
+                    var newItemParentUrl = UrlHelper.GetParentUrl(newItemUrl);
+                    return new SpContext(new SpItem(SpScope.Site, newItemParentUrl, newItemParentUrl, webAppUrl), UrlHelper.GetLastSegment(newItemUrl));
+                case OperationType.CreateChannel:
+                    //optionScope = scope + teamSiteUrl
+                    var teamSiteUrl = url.TrimEnd(_forwardslash);
+                    return new SpContext(new SpItem(SpScope.Site, teamSiteUrl, teamSiteUrl, webAppUrl), string.Empty);
+                case OperationType.CreateSiteCollection:
+                case OperationType.CreateTeam:
+                    //optionScope = scope + webAppUrl + urlSegment of the new site collection
+                    return new SpContext(new SpItem(SpScope.WebApplication, webAppUrl, string.Empty, webAppUrl), UrlHelper.GetLastSegment(url.TrimEnd(_forwardslash)));
                 default:
                     throw new ArgumentException($"Invalid argument, operation type is not a valid enum", nameof(operationType));
             }

@@ -14,6 +14,23 @@ namespace Microsoft.SharePoint.Client
         {
         }
 
+        /// <summary>The web at the context's URL in the in-memory farm (an empty web for any other URL).</summary>
+        public Web Web => InMemoryFarm.FindWeb(Url) ?? new Web(this);
+
+        /// <summary>The site collection that holds the context's URL in the in-memory farm.</summary>
+        public Site Site => InMemoryFarm.FindSite(Url) ?? new Site(this);
+
+        /// <summary>A URL of the in-memory farm is answered by the farm; any other goes to the server.</summary>
+        public override void ExecuteQuery()
+        {
+            if (InMemoryFarm.Holds(Url))
+            {
+                InMemoryFarm.Execute();
+                return;
+            }
+            base.ExecuteQuery();
+        }
+
         /// <summary>Asks the site's sites.asmx for a new form digest, as CSOM does.</summary>
         public FormDigestInfo GetFormDigestDirect()
         {

@@ -33,6 +33,25 @@ namespace Microsoft.SharePoint.Client
             ExecuteRequest("_vti_bin/client.svc/ProcessQuery", "text/xml", "<Request xmlns=\"http://schemas.microsoft.com/sharepoint/clientquery/2009\"><Actions /></Request>", "[");
         }
 
+        /// <summary>The server's CSOM version; the in-memory farm reports its own.</summary>
+        public Version ServerLibraryVersion => InMemoryFarm.Holds(Url) ? InMemoryFarm.ServerLibraryVersion : null;
+
+        /// <summary>Marks the object as loaded; the in-memory model's objects always hold their values.</summary>
+        public void Load<T>(T clientObject, params System.Linq.Expressions.Expression<Func<T, object>>[] retrievals) where T : ClientObject
+        {
+            clientObject.Loaded();
+        }
+
+        public System.Collections.Generic.IEnumerable<T> LoadQuery<T>(System.Linq.IQueryable<T> clientObjects) where T : ClientObject
+        {
+            return System.Linq.Enumerable.ToList(clientObjects);
+        }
+
+        public T CastTo<T>(ClientObject obj) where T : ClientObject
+        {
+            return (T)obj;
+        }
+
         public virtual Task ExecuteQueryAsync()
         {
             return Task.Run(() => ExecuteQuery());

@@ -21,6 +21,8 @@ using System.Linq;
 using System.Reflection;
 using System.Text;
 using System.Threading;
+using SiteList = RallaVik.DMF.PnpCore.Domain.PnP.SiteList;
+using TermGroup = Microsoft.SharePoint.Client.Taxonomy.TermGroup;
 
 namespace RallaVik.DMF.PnpCore.Helpers
 {
@@ -349,7 +351,7 @@ namespace RallaVik.DMF.PnpCore.Helpers
             {
                 // Only the first site list in the component is handled; an empty collection makes
                 // First throw, which is wrapped below.
-                SiteList theSiteList = deleteSiteListsComponent.SiteLists.First();
+                var theSiteList = deleteSiteListsComponent.SiteLists.First();
                 using (ClientContext context = _clientContextFactory.CreateClient(siteUrl))
                 {
                     List list = FindList(context, siteUrl, theSiteList, false);
@@ -384,7 +386,7 @@ namespace RallaVik.DMF.PnpCore.Helpers
                 // Only the first site list is used; an empty collection is rejected up front.
                 if (!findSiteListComponent.SiteLists.Any())
                     throw new ArgumentException("There is no site list in the findSiteListComponent component.", nameof(findSiteListComponent));
-                SiteList siteList = findSiteListComponent.SiteLists[0];
+                var siteList = findSiteListComponent.SiteLists[0];
                 using (ClientContext context = _clientContextFactory.CreateClient(siteUrl))
                 {
                     List list = FindList(context, siteUrl, siteList, true);

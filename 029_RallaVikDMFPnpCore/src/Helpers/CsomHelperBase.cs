@@ -6,7 +6,6 @@ using RallaVik.DMF.PnpCore.Domain.Csom;
 using RallaVik.DMF.PnpCore.Domain.MV;
 using RallaVik.DMF.PnpCore.Domain.PnP;
 using RallaVik.DMF.PnpCore.Domain.SP;
-using RallaVik.Solutions.Provisioning.Interfaces.SharePoint;
 using Microsoft.Online.SharePoint.TenantAdministration;
 using Microsoft.SharePoint.Client;
 using Microsoft.SharePoint.Client.DocumentSet;
@@ -17,6 +16,10 @@ using System.IO;
 using System.Linq;
 using System.Text;
 using SiteList = RallaVik.DMF.PnpCore.Domain.PnP.SiteList;
+using ContentType = Microsoft.SharePoint.Client.ContentType;
+using Site = Microsoft.SharePoint.Client.Site;
+using TermSet = Microsoft.SharePoint.Client.Taxonomy.TermSet;
+using SiteProperties = Microsoft.Online.SharePoint.TenantAdministration.SiteProperties;
 
 namespace RallaVik.DMF.PnpCore.Helpers
 {

@@ -22,18 +22,28 @@ namespace RallaVik.DMF.PnpCore.Helpers
     {
         private const string _graphV1Endpoint = "https://graph.microsoft.com/v1.0";
         private readonly HttpClient _httpClient;
-        private readonly GraphServiceClient _graphServiceClient;
 
         public GraphHelper(HttpClient httpClient)
         {
             _httpClient = httpClient;
-            // The Graph SDK client reuses whatever Authorization header the shared HttpClient
-            // holds at request time, so a token refreshed on that client applies to both paths.
-            _graphServiceClient = new GraphServiceClient(new DelegateAuthenticationProvider(delegate (HttpRequestMessage requestMessage)
+        }
+
+        /// <summary>
+        /// Sends one Graph request on the shared HttpClient (and its Authorization header) and reads
+        /// the answer as T; a status other than success throws.
+        /// </summary>
+        private async Task<T> SendGraphAsync<T>(HttpMethod method, string relativeUrl, object body)
+        {
+            var request = new HttpRequestMessage(method, _graphV1Endpoint + relativeUrl);
+            if (body != null)
+                request.Content = new StringContent(JsonConvert.SerializeObject(body), System.Text.Encoding.UTF8, "application/json");
+            using (var response = await _httpClient.SendAsync(request))
             {
-                requestMessage.Headers.Authorization = httpClient.DefaultRequestHeaders.Authorization;
-                return Task.CompletedTask;
-            }));
+                string json = await response.Content.ReadAsStringAsync();
+                if (!response.IsSuccessStatusCode)
+                    throw new ProvisioningException($"HTTP status code of '{response.StatusCode}' encountered. {json}");
+                return JsonConvert.DeserializeObject<T>(json);
+            }
         }
 
         public string CreateTeam(TmTeam team, PackageContext context)
@@ -189,10 +199,7 @@ namespace RallaVik.DMF.PnpCore.Helpers
                 {
                     { "owners@odata.bind", owners.Select(o => $"https://graph.microsoft.com/v1.0/users/{o.Id}").ToArray() },
                 };
-            Group graphGroup = await _graphServiceClient.Groups
-                .Request()
-                .WithMaxRetry(5)
-                .AddAsync(newGroup);
+            Group graphGroup = await SendGraphAsync<Group>(HttpMethod.Post, "/groups", newGroup);
 
             // Thread.Sleep to resolve problem of Group was created but Team add failed because Group was not completed provisioned.
             Thread.Sleep(5000);
@@ -206,23 +213,19 @@ namespace RallaVik.DMF.PnpCore.Helpers
                     ODataType = null
                 },
             };
-            // ODataType is cleared on the team and its guest settings so the SDK does not
-            // serialize a type annotation into the PUT body.
+            // ODataType is cleared on the team and its guest settings so no type annotation is
+            // serialized into the PUT body.
             team5.ODataType = null;
             int maxRetries = 11;
             int retries = 0;
             // Up to 11 attempts; after failures 0 to 4 wait 10 s, 5 and 6 wait 20 s, 7 to 9 wait
-            // 30 s, and failure 10 throws, so about 4.3 minutes of waiting at most besides the
-            // SDK's own five retries per call.
+            // 30 s, and failure 10 throws, so about 4.3 minutes of waiting at most.
             while (retries < maxRetries)
             {
                 try
                 {
                     context.DiagnosticsAppendLineIndented($"{MethodBase.GetCurrentMethod().Name};AddTeamToGroup;Retries={retries}");
-                    Team graphTeam = await _graphServiceClient.Groups[graphGroup.Id].Team
-                        .Request()
-                        .WithMaxRetry(5)
-                        .PutAsync(team5);
+                    Team graphTeam = await SendGraphAsync<Team>(HttpMethod.Put, $"/groups/{graphGroup.Id}/team", team5);
                     // The returned team id equals the group id, since a team is put onto an
                     // existing group.
                     return graphTeam.Id;
@@ -255,9 +258,7 @@ namespace RallaVik.DMF.PnpCore.Helpers
             {
                 // Users are fetched one by one in input order, so the array lines up with the UPN
                 // list; an empty list gives an empty array.
-                var user = await _graphServiceClient.Users[userUpn].Request()
-                    .WithMaxRetry(3)
-                    .GetAsync();
+                var user = await SendGraphAsync<User>(HttpMethod.Get, $"/users/{userUpn}", null);
                 users.Add(user);
             }
             return users.ToArray();
@@ -270,8 +271,7 @@ namespace RallaVik.DMF.PnpCore.Helpers
                 Description = channel.Description,
             };
             // Teams[groupId] works because a team shares its group's id.
-            Channel graphChannel = await _graphServiceClient.Teams[groupId].Channels
-                .Request().WithMaxRetry(5).AddAsync(newChannel);
+            Channel graphChannel = await SendGraphAsync<Channel>(HttpMethod.Post, $"/teams/{groupId}/channels", newChannel);
             return graphChannel.Id;
         }
     }

@@ -41,7 +41,7 @@ namespace RallaVik.DMF.PnpCore.Helpers
         /// The body must already hold its section wrappers. The result nests Provisioning, then
         /// Templates, then ProvisioningTemplate around it.
         /// </summary>
-        public static string AddTemplateWrapperXml(string body_Xml, string baseSiteTemplate, 
+        public static string AddTemplateWrapperXml(this string body_Xml, string baseSiteTemplate, 
             string templateScope, TemplateParameters parameters = null)
         {
             var sb = new StringBuilder();
@@ -60,7 +60,7 @@ namespace RallaVik.DMF.PnpCore.Helpers
             return sb.ToString();
         }
 
-        public static string AddSiteColumnsWrapperXml(string siteColumns_Xml)
+        public static string AddSiteColumnsWrapperXml(this string siteColumns_Xml)
         {
             var sb = new StringBuilder();
             sb.AppendLine(SiteFieldsStart);
@@ -69,7 +69,7 @@ namespace RallaVik.DMF.PnpCore.Helpers
             return sb.ToString();
         }
 
-        public static string AddSiteContentTypesWrapperXml(string siteContentTypes_Xml)
+        public static string AddSiteContentTypesWrapperXml(this string siteContentTypes_Xml)
         {
             var sb = new StringBuilder();
             sb.AppendLine(ContentTypesStart);
@@ -92,7 +92,7 @@ namespace RallaVik.DMF.PnpCore.Helpers
             return sb.ToString();
         }
 
-        public static string AddSiteListsWrapperXml(string siteLists_Xml)
+        public static string AddSiteListsWrapperXml(this string siteLists_Xml)
         {
             var sb = new StringBuilder();
             sb.AppendLine(ListsStart);

@@ -14,6 +14,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Reflection;
+using SiteList = RallaVik.DMF.PnpCore.Domain.PnP.SiteList;
 namespace RallaVik.DMF.PnpCore.Provision
 {
     internal static class ProvisionList
@@ -191,7 +192,7 @@ namespace RallaVik.DMF.PnpCore.Provision
             CsomWeb csomWeb = packageProcessor.CsomHelper.GetWeb(context.GetSiteListParentUrl());
             // PnP templates are applied against the parent web's template and configuration, not
             // the list's.
-            packageProcessor.ExecuteTemplate(SpScope.Site, context.GetSiteListXml(), csomWeb.WebTemplateNameAndConfigurationId, "Web", nodeName, false, ProvisionedComponentType.List, context);
+            packageProcessor.ExecuteTemplate(SpScope.Site, context.GetSiteListXml(), csomWeb.WebTemplateNameAndConfigurationId, "Web", nodeName, false, (int)Handlers.Lists, context);
         }
         private static void DeleteContentTypesFromList(PackageProcessor packageProcessor, PackageContext context)
         {

@@ -1,9 +1,7 @@
 using RallaVik.DMF.PnpCore.Domain.Catalogue;
 using RallaVik.DMF.PnpCore.Domain.Common;
 using RallaVik.DMF.PnpCore.Domain.SP;
-using RallaVik.DMF.PnpCore.Extensions;
 using RallaVik.DMF.PnpCore.Helpers;
-using RallaVik.DMF.PnpCore.Logic;
 using RallaVik.Solutions.Provisioning.Shared.Domain.Response;
 using System;
 using System.Collections.Generic;

@@ -10,6 +10,12 @@ namespace RallaVik.Solutions.Provisioning.Interfaces
     [Guid("E8C4A3B9-6FA6-4EE8-B13A-E86E8C707457")]
     public interface IProvisioningSettings
     {
+        bool StandaloneMode { get; set; }
+
+        string CustomXmlFileLocation { get; set; }
+
+        string LogFileLocation { get; set; }
+
         string SourceFolderPath { get; set; }
 
         string LicenceFolderPath { get; set; }

@@ -13,6 +13,7 @@ namespace RallaVik.Solutions.Provisioning.Interfaces
         None,
         Valid,
         IsExpiring,
-        Expired
+        Expired,
+        Invalid
     }
 }

@@ -13,9 +13,8 @@ namespace RallaVik.DMF.PnpCore.Domain.Common
 		/// For items in builtin with same key as an item in customer config, remove from builtin and update the DataType to BuiltInToModifyRuntime
 		///  Also, add all the customer config items to the builtin that aren't already there
 		/// </summary>
-		protected virtual void Merge<T, D>(D builtIn, D custom)
+		protected virtual void Merge<T>(Dictionary<string, T> builtIn, Dictionary<string, T> custom)
 			where T : CommonBase
-			where D : Dictionary<string, T>
 		{
 			// A custom entry always replaces the built-in entry with the same key. Its DataType
 			// shows whether it overrode a built-in one (BuiltInToModifyRuntime) or is new

@@ -3,6 +3,7 @@ using System.Linq;
 using Microsoft.SharePoint.Client.Taxonomy;
 using RallaVik.DMF.PnpCore.Domain.PnP;
 using TermSet = RallaVik.DMF.PnpCore.Domain.PnP.TermSet;
+using TermGroup = Microsoft.SharePoint.Client.Taxonomy.TermGroup;
 
 namespace RallaVik.DMF.PnpCore.Domain.Csom
 {

@@ -9,6 +9,7 @@ namespace RallaVik.DMF.PnpCore.Domain.Discrepancy
         No_Discrepancies = 2,
 
         Discrepancies_Detected_Exclude_UI_Option = 3,
-        Discrepancies_Detected_Include_UI_Option = 4
+        Discrepancies_Detected_Include_UI_Option = 4,
+        Empty_Library = 5
     }
 }

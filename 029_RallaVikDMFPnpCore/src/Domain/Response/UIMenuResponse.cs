@@ -1,6 +1,5 @@
 using System;
 using RallaVik.Solutions.Provisioning.Shared.Domain.SP;
-using RallaVik.Solutions.Provisioning.Shared.Domain.Common;
 using RallaVik.DMF.PnpCore.Domain.UI;
 using RallaVik.DMF.PnpCore.Domain.SP;
 using System.Collections.Generic;

@@ -12,6 +12,7 @@ namespace RallaVik.DMF.PnpCore.Domain.SP
         SiteList = 5,
         DocumentSet = 6,
         Folder = 7,
-        File = 8
+        File = 8,
+        SubSite = 9
     }
 }

@@ -10,13 +10,13 @@ using RallaVik.DMF.PnpCore.Domain.Rule;
 using RallaVik.DMF.PnpCore.Domain.Csom;
 using RallaVik.DMF.PnpCore.Domain.SP;
 using RallaVik.DMF.PnpCore.Helpers;
-using RallaVik.DMF.PnpCore.Domain.MSOL;
 using RallaVik.Solutions.Provisioning.Interfaces;
 using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Reflection;
+using SiteList = RallaVik.DMF.PnpCore.Domain.PnP.SiteList;
 
 namespace RallaVik.DMF.PnpCore.Domain.UI
 {

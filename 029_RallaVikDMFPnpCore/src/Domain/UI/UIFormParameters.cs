@@ -1,7 +1,5 @@
 using RallaVik.DMF.PnpCore.Domain.Common;
-using RallaVik.DMF.PnpCore.Domain.Provisioning;
 using RallaVik.DMF.PnpCore.Domain.SP;
-using RallaVik.DMF.PnpCore.Extensions;
 
 namespace RallaVik.DMF.PnpCore.Domain.UI
 {

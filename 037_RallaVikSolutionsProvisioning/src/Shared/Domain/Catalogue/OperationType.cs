@@ -14,6 +14,13 @@ namespace RallaVik.Solutions.Provisioning.Shared.Domain.Catalogue
         AddToLibrary,
         CreateTeam,
         CreateChannel,
-        CreateDocumentSet
+        CreateDocumentSet,
+        UpgradeSiteCollection,
+        AddSiteListView,
+        AddWebFeature,
+        RemoveWebFeature,
+        AddWebApplicationFeature,
+        RemoveWebApplicationFeature,
+        CreateSiteListForumSubfolder
     }
 }

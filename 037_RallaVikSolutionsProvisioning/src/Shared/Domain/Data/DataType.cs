@@ -10,6 +10,20 @@ namespace RallaVik.Solutions.Provisioning.Shared.Domain.Data
         BuiltIn = 0x2,
         Updated = 0x3,
         Replaced = 0x4,
-        Support = 0x5
+        Support = 0x5,
+        Package,
+        Config,
+        Configuration,
+        Default,
+        New,
+        New_IsCustom,
+        Override,
+        Mixture,
+        BuiltInToModifyRuntime,
+        Builtin_And_Custom,
+        Builtin_And_Custom_And_Solution,
+        Command,
+        Template,
+        Invitation
     }
 }

@@ -37,6 +37,11 @@ namespace RallaVik.Solutions.Provisioning.Shared.Domain.Paths {
         private const string Project_PnpCore_Folder = "RallaVik.DMF.PnpCore";
 
         /// <summary>
+        /// The platform's directory separator, so the paths below also name the right files outside Windows.
+        /// </summary>
+        private static char S => Path.DirectorySeparatorChar;
+
+        /// <summary>
         /// ProgramW6432 gives the 64-bit Program Files folder even from a 32-bit process, where
         /// SpecialFolder.ProgramFiles returns the x86 folder. It is absent on 32-bit Windows, hence
         /// the fallback.
@@ -51,7 +56,7 @@ namespace RallaVik.Solutions.Provisioning.Shared.Domain.Paths {
         /// The trailing backslash is required because names are appended directly to
         /// Get_Xml_Location results, e.g. ...\RallaVik\MIVEREN\XML\ + Functions.xml.
         /// </summary>
-        private static readonly string Xml_BuiltIn_Location = ProgramFiles_MIVEREN_Location + $@"\{Xml_Folder}\";
+        private static readonly string Xml_BuiltIn_Location = ProgramFiles_MIVEREN_Location + $@"{S}{Xml_Folder}{S}";
         public static readonly string Payload_Source_Location = Path.Combine(ProgramFiles_MIVEREN_Location, Payloads_Folder);
         public static readonly string Configuration_Source_Location = Path.Combine(ProgramFiles_MIVEREN_Location, Configuration_Folder);
         public static readonly string ProgramFiles_LicenceCheck_Location = Path.Combine(ProgramFiles_MIVEREN_Location, LicenceCheck_Folder);
@@ -63,16 +68,16 @@ namespace RallaVik.Solutions.Provisioning.Shared.Domain.Paths {
         /// Roaming profile folder with a trailing backslash; Path.Combine on the next line accepts
         /// it without doubling.
         /// </summary>
-        private static readonly string Standalone_AppData_Roaming_MIVEREN_Location = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + $@"\{RallaVik_MIVEREN_Folder}\";
+        private static readonly string Standalone_AppData_Roaming_MIVEREN_Location = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + $@"{S}{RallaVik_MIVEREN_Folder}{S}";
         public static readonly string Standalone_AppData_Roaming_MIVEREN_Licence_Location = Path.Combine(Standalone_AppData_Roaming_MIVEREN_Location, Licence_Folder);
         /// <summary>
         /// Concatenated rather than combined, to keep the trailing backslash: ...\RallaVik
         /// MIVEREN\Store\.
         /// </summary>
-        public static readonly string StandaloneAppDataRoamingMiverenStoreLocation = Standalone_AppData_Roaming_MIVEREN_Location + $@"{Store_Folder}\";
+        public static readonly string StandaloneAppDataRoamingMiverenStoreLocation = Standalone_AppData_Roaming_MIVEREN_Location + $@"{Store_Folder}{S}";
 
 
-        private static readonly string AppData_Roaming_DMF_Location = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + $@"\{DMF_Folder}\";
+        private static readonly string AppData_Roaming_DMF_Location = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + $@"{S}{DMF_Folder}{S}";
 
         public static readonly string AppData_Roaming_DMF_Licence_Location = Path.Combine(AppData_Roaming_DMF_Location, Licence_Folder);
         /// <summary>
@@ -81,35 +86,35 @@ namespace RallaVik.Solutions.Provisioning.Shared.Domain.Paths {
         /// </summary>
         public static readonly string AppData_Roaming_DMF_Store_Location = Path.Combine(AppData_Roaming_DMF_Location, Store_Folder);
 
-        public static readonly string Support_Functions_FilePath = AppData_Roaming_DMF_Location + $@"\{Support_Folder}\Functions.xml";
+        public static readonly string Support_Functions_FilePath = AppData_Roaming_DMF_Location + $@"{S}{Support_Folder}{S}Functions.xml";
 
-        private static readonly string AppData_Roaming_DMF_Store_Extensions_MIVEREN_Location = AppData_Roaming_DMF_Store_Location + $@"\{Extensions_Folder}\{MIVEREN_Folder}\";
+        private static readonly string AppData_Roaming_DMF_Store_Extensions_MIVEREN_Location = AppData_Roaming_DMF_Store_Location + $@"{S}{Extensions_Folder}{S}{MIVEREN_Folder}{S}";
 
-        private static readonly string AppData_Local_DMF_Location = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + $@"\{DMF_Folder}\";
+        private static readonly string AppData_Local_DMF_Location = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + $@"{S}{DMF_Folder}{S}";
         /// <summary>
         /// No trailing separator here; the next line supplies it before MIVEREN.
         /// </summary>
         private static readonly string AppData_Local_DMF_Tracing_Location = Path.Combine(AppData_Local_DMF_Location, Tracing_Folder);
-        private static readonly string AppData_Local_DMF_Tracing_MIVEREN_Location = AppData_Local_DMF_Tracing_Location + $@"\{MIVEREN_Folder}\";
+        private static readonly string AppData_Local_DMF_Tracing_MIVEREN_Location = AppData_Local_DMF_Tracing_Location + $@"{S}{MIVEREN_Folder}{S}";
         /// <summary>
         /// These four end with a backslash so file names such as TempLog.txt can be appended
         /// directly.
         /// </summary>
-        public static readonly string Diagnostics_Location = AppData_Local_DMF_Tracing_MIVEREN_Location + $@"{Diagnostics_Folder}\";
-        public static readonly string Export_Location = AppData_Local_DMF_Tracing_MIVEREN_Location + $@"{Exports_Folder}\";
-        public static readonly string Log_Location = AppData_Local_DMF_Tracing_MIVEREN_Location + $@"{Logs_Folder}\";
-        public static readonly string Output_Location = AppData_Local_DMF_Tracing_MIVEREN_Location + $@"{Output_Folder}\";
+        public static readonly string Diagnostics_Location = AppData_Local_DMF_Tracing_MIVEREN_Location + $@"{Diagnostics_Folder}{S}";
+        public static readonly string Export_Location = AppData_Local_DMF_Tracing_MIVEREN_Location + $@"{Exports_Folder}{S}";
+        public static readonly string Log_Location = AppData_Local_DMF_Tracing_MIVEREN_Location + $@"{Logs_Folder}{S}";
+        public static readonly string Output_Location = AppData_Local_DMF_Tracing_MIVEREN_Location + $@"{Output_Folder}{S}";
         public static readonly string TempLog_FilePath = Output_Location + "TempLog.txt";
 
         /// <summary>
         /// Standalone logs and exports go under local app data RallaVik MIVEREN, not the DMF tracing
         /// tree.
         /// </summary>
-        private static readonly string Standalone_AppData_Local_MIVEREN_Location = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + $@"\{RallaVik_MIVEREN_Folder}\";
-        public static readonly string Standalone_Diagnostics_Location = Standalone_AppData_Local_MIVEREN_Location + $@"{Diagnostics_Folder}\";
-        public static readonly string Standalone_Export_Location = Standalone_AppData_Local_MIVEREN_Location + $@"{Exports_Folder}\";
-        public static readonly string Standalone_Log_Location = Standalone_AppData_Local_MIVEREN_Location + $@"{Logs_Folder}\";
-        public static readonly string Standalone_Output_Location = Standalone_AppData_Local_MIVEREN_Location + $@"{Output_Folder}\";
+        private static readonly string Standalone_AppData_Local_MIVEREN_Location = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + $@"{S}{RallaVik_MIVEREN_Folder}{S}";
+        public static readonly string Standalone_Diagnostics_Location = Standalone_AppData_Local_MIVEREN_Location + $@"{Diagnostics_Folder}{S}";
+        public static readonly string Standalone_Export_Location = Standalone_AppData_Local_MIVEREN_Location + $@"{Exports_Folder}{S}";
+        public static readonly string Standalone_Log_Location = Standalone_AppData_Local_MIVEREN_Location + $@"{Logs_Folder}{S}";
+        public static readonly string Standalone_Output_Location = Standalone_AppData_Local_MIVEREN_Location + $@"{Output_Folder}{S}";
         public static readonly string Standalone_TempLog_FilePath = Standalone_Output_Location + "TempLog.txt";
 
 
@@ -137,7 +142,7 @@ namespace RallaVik.Solutions.Provisioning.Shared.Domain.Paths {
         /// Ends with a backslash; the MV file paths below append their names to it, e.g.
         /// ...\MV\Sites.xml.
         /// </summary>
-        public static string MV_Location(DataType dataType, bool standalone) => Get_Xml_Location(dataType, standalone) + @"MV\";
+        public static string MV_Location(DataType dataType, bool standalone) => Get_Xml_Location(dataType, standalone) + $@"MV{S}";
         public static string DeleteSiteLists_FilePath(DataType dataType, bool standalone) => MV_Location(dataType, standalone) + "DeleteSiteLists.xml";
         public static string FindSiteList_FilePath(DataType dataType, bool standalone) => MV_Location(dataType, standalone) + "FindSiteLists.xml";
         public static string SiteCollections_FilePath(DataType dataType, bool standalone) => MV_Location(dataType, standalone) + "SiteCollections.xml";
@@ -156,14 +161,14 @@ namespace RallaVik.Solutions.Provisioning.Shared.Domain.Paths {
         public static string Teams_FilePath(DataType dataType, bool standalone) => MV_Location(dataType, standalone) + "Teams.xml";
         public static string Channels_FilePath(DataType dataType, bool standalone) => MV_Location(dataType, standalone) + "Channels.xml";
 
-        public static string Pnp_Location(DataType dataType, bool standalone) => Get_Xml_Location(dataType, standalone) + @"PnP\";
+        public static string Pnp_Location(DataType dataType, bool standalone) => Get_Xml_Location(dataType, standalone) + $@"PnP{S}";
         public static string SiteColumns_FilePath(DataType dataType, bool standalone) => Pnp_Location(dataType, standalone) + "SiteColumns.xml";
         public static string SiteContentTypes_FilePath(DataType dataType, bool standalone) => Pnp_Location(dataType, standalone) + "SiteContentTypes.xml";
         public static string SiteCollectionFeatures_FilePath(DataType dataType, bool standalone) => Pnp_Location(dataType, standalone) + "SiteCollectionFeatures.xml";
         public static string SiteLists_FilePath(DataType dataType, bool standalone) => Pnp_Location(dataType, standalone) + "SiteLists.xml";
         public static string TermSets_FilePath(DataType dataType, bool standalone) => Pnp_Location(dataType, standalone) + "TermSets.xml";
 
-        public static string Search_Location(DataType dataType, bool standalone) => Get_Xml_Location(dataType, standalone) + @"Search\";
+        public static string Search_Location(DataType dataType, bool standalone) => Get_Xml_Location(dataType, standalone) + $@"Search{S}";
         public static string SearchConfigurations_FilePath(DataType dataType, bool standalone) => Search_Location(dataType, standalone) + "SearchConfigurations.xml";
 
         /// <summary>

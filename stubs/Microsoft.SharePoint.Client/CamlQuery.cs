@@ -1,0 +1,10 @@
+// Stand-in for Microsoft.SharePoint.Client.CamlQuery (SharePoint CSOM, not served here).
+namespace Microsoft.SharePoint.Client
+{
+    public class CamlQuery
+    {
+        public string ViewXml { get; set; }
+
+        public static CamlQuery CreateAllItemsQuery() => new CamlQuery { ViewXml = "<View Scope=\"RecursiveAll\" />" };
+    }
+}

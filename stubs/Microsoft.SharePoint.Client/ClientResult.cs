@@ -1,0 +1,13 @@
+// Stand-in for Microsoft.SharePoint.Client.ClientResult<T> (SharePoint CSOM, not served here).
+namespace Microsoft.SharePoint.Client
+{
+    public class ClientResult<T>
+    {
+        public ClientResult(T value)
+        {
+            Value = value;
+        }
+
+        public T Value { get; }
+    }
+}

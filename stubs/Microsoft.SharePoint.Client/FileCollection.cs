@@ -1,0 +1,43 @@
+// Stand-in for Microsoft.SharePoint.Client.FileCollection (SharePoint CSOM, not served here).
+using System;
+using System.IO;
+using System.Linq;
+
+namespace Microsoft.SharePoint.Client
+{
+    public class FileCollection : ClientObjectCollection<File>
+    {
+        private readonly Folder _folder;
+
+        public FileCollection(ClientRuntimeContext context, Folder folder) : base(context)
+        {
+            _folder = folder;
+        }
+
+        /// <summary>Stores the uploaded content; an existing file is replaced only when Overwrite is set.</summary>
+        public File Add(FileCreationInformation parameters)
+        {
+            string name = parameters.Url.Substring(parameters.Url.LastIndexOf('/') + 1);
+            File existing = Items.FirstOrDefault(f => f.Name.Equals(name, StringComparison.OrdinalIgnoreCase));
+            if (existing != null && !parameters.Overwrite)
+            {
+                InMemoryFarm.Fail($"A file with the name {_folder.ServerRelativeUrl}/{name} already exists.", "Microsoft.SharePoint.SPFileCollisionException");
+                return existing;
+            }
+            using (MemoryStream memory = new MemoryStream())
+            {
+                if (parameters.ContentStream != null)
+                {
+                    parameters.ContentStream.CopyTo(memory);
+                }
+                else if (parameters.Content != null)
+                {
+                    memory.Write(parameters.Content, 0, parameters.Content.Length);
+                }
+                File file = existing ?? AddItem(new File(Context) { Name = name, ServerRelativeUrl = _folder.ServerRelativeUrl + "/" + name });
+                file.Content = memory.ToArray();
+                return file;
+            }
+        }
+    }
+}

@@ -1,0 +1,78 @@
+// Stand-in for Microsoft.SharePoint.Client.List (SharePoint CSOM, not served here): a list of the in-memory farm.
+using System;
+
+namespace Microsoft.SharePoint.Client
+{
+    public class List : ClientObject
+    {
+        public List(ClientRuntimeContext context) : base(context)
+        {
+            ContentTypes = new ContentTypeCollection(context, this);
+            Fields = new FieldCollection(context);
+            Views = new ViewCollection(context, this);
+            Items = new ListItemCollection(context);
+        }
+
+        internal Web ParentWeb { get; set; }
+
+        public Guid Id { get; internal set; }
+
+        public string Title { get; set; }
+
+        public string Description { get; set; }
+
+        public int BaseTemplate { get; internal set; }
+
+        public BaseType BaseType { get; internal set; }
+
+        public string DocumentTemplateUrl { get; set; }
+
+        public bool Hidden { get; set; }
+
+        public bool IsApplicationList { get; set; }
+
+        public bool ContentTypesEnabled { get; set; }
+
+        public bool EnableVersioning { get; set; }
+
+        public string ParentWebUrl => ParentWeb?.ServerRelativeUrl;
+
+        public string SchemaXml => $"<List ID=\"{Id:B}\" Title=\"{System.Security.SecurityElement.Escape(Title)}\" ServerTemplate=\"{BaseTemplate}\" />";
+
+        public int ItemCount => Items.Count;
+
+        public Folder RootFolder { get; internal set; }
+
+        public ContentTypeCollection ContentTypes { get; }
+
+        public FieldCollection Fields { get; }
+
+        public ViewCollection Views { get; }
+
+        internal ListItemCollection Items { get; }
+
+        public ListItem AddItem(ListItemCreationInformation parameters)
+        {
+            ListItem item = new ListItem(Context) { Id = Items.Count + 1, ParentList = this };
+            if (ContentTypes.Count > 0)
+            {
+                item.ContentType = ContentTypes[0];
+            }
+            return Items.AddItem(item);
+        }
+
+        public ListItemCollection GetItems(CamlQuery query)
+        {
+            return Items;
+        }
+
+        public void Update()
+        {
+        }
+
+        public void DeleteObject()
+        {
+            RemoveFromParent();
+        }
+    }
+}

@@ -1,0 +1,14 @@
+// Stand-in for Microsoft.SharePoint.Client.ListCreationInformation (SharePoint CSOM, not served here).
+namespace Microsoft.SharePoint.Client
+{
+    public class ListCreationInformation
+    {
+        public string Title { get; set; }
+
+        public string Url { get; set; }
+
+        public string Description { get; set; }
+
+        public int TemplateType { get; set; }
+    }
+}

@@ -1,0 +1,35 @@
+// Stand-in for Microsoft.SharePoint.Client.ListItem (SharePoint CSOM, not served here).
+using System.Collections.Generic;
+
+namespace Microsoft.SharePoint.Client
+{
+    public class ListItem : ClientObject
+    {
+        public ListItem(ClientRuntimeContext context) : base(context)
+        {
+        }
+
+        internal List ParentList { get; set; }
+
+        public int Id { get; internal set; }
+
+        public ContentType ContentType { get; internal set; }
+
+        public Dictionary<string, object> FieldValues { get; } = new Dictionary<string, object>();
+
+        public object this[string fieldName]
+        {
+            get => FieldValues.TryGetValue(fieldName, out object value) ? value : null;
+            set => FieldValues[fieldName] = value;
+        }
+
+        public void Update()
+        {
+        }
+
+        public void DeleteObject()
+        {
+            RemoveFromParent();
+        }
+    }
+}

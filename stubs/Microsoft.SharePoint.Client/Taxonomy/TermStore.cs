@@ -1,0 +1,48 @@
+// Stand-in for Microsoft.SharePoint.Client.Taxonomy.TermStore (SharePoint CSOM, not served here).
+using System;
+using System.Linq;
+
+namespace Microsoft.SharePoint.Client.Taxonomy
+{
+    public class TermStore : ClientObject
+    {
+        public TermStore(ClientRuntimeContext context) : base(context)
+        {
+            Groups = new TermGroupCollection(context);
+        }
+
+        public Guid Id { get; internal set; }
+
+        public string Name { get; internal set; }
+
+        public int DefaultLanguage { get; internal set; } = 1033;
+
+        public TermGroupCollection Groups { get; }
+
+        public TermSet GetTermSet(Guid termSetId)
+        {
+            return Groups.SelectMany(g => g.TermSets).FirstOrDefault(ts => ts.Id == termSetId) ?? new TermSet(Context) { Missing = true, Id = termSetId };
+        }
+
+        /// <summary>The site collection's own term group; it is made when asked for and missing.</summary>
+        public TermGroup GetSiteCollectionGroup(Site currentSite, bool createIfMissing)
+        {
+            string name = "Site Collection - " + new Uri(currentSite.Url).Host + new Uri(currentSite.Url).AbsolutePath.Replace('/', '-').TrimEnd('-');
+            TermGroup group = Groups.FirstOrDefault(g => g.IsSiteCollectionGroup && g.Name == name);
+            if (group == null && createIfMissing)
+            {
+                group = Groups.AddItem(new TermGroup(Context) { Id = Guid.NewGuid(), Name = name, IsSiteCollectionGroup = true });
+            }
+            return group ?? new TermGroup(Context) { Missing = true, Name = name };
+        }
+
+        public TermGroup CreateGroup(string name, Guid id)
+        {
+            return Groups.AddItem(new TermGroup(Context) { Id = id, Name = name });
+        }
+
+        public void CommitAll()
+        {
+        }
+    }
+}

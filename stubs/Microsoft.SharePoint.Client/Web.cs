@@ -1,0 +1,196 @@
+// Stand-in for Microsoft.SharePoint.Client.Web (SharePoint CSOM, not served here): a web of the in-memory farm.
+using System;
+using System.Collections.Generic;
+using System.Linq;
+
+namespace Microsoft.SharePoint.Client
+{
+    public class Web : ClientObject
+    {
+        private BasePermissions _effectiveBasePermissions;
+
+        public Web(ClientRuntimeContext context) : base(context)
+        {
+            Lists = new ListCollection(context, this);
+            Webs = new WebCollection(context, this);
+            ContentTypes = new ContentTypeCollection(context);
+            Fields = new FieldCollection(context);
+            Navigation = new Navigation(context);
+            AllProperties = new PropertyValues(context);
+            RoleDefinitions = new RoleDefinitionCollection(context);
+            RoleAssignments = new RoleAssignmentCollection(context);
+            Features = new FeatureCollection(context);
+            SiteUsers = new UserCollection(context);
+        }
+
+        internal static Web Create(ClientRuntimeContext context, Site site, Web parent, string url, string title, string webTemplateAndConfiguration, int language)
+        {
+            string[] template = (webTemplateAndConfiguration ?? "STS#0").Split('#');
+            Web web = new Web(context)
+            {
+                Id = Guid.NewGuid(),
+                Url = url,
+                Title = title,
+                Description = string.Empty,
+                WebTemplate = template[0],
+                Configuration = template.Length > 1 && short.TryParse(template[1], out short configuration) ? configuration : (short)0,
+                Language = (uint)language,
+                Site = site,
+                ParentWeb = parent,
+            };
+            web.ServerRelativeUrl = new Uri(url).AbsolutePath.TrimEnd('/');
+            if (web.ServerRelativeUrl.Length == 0)
+            {
+                web.ServerRelativeUrl = "/";
+            }
+            return web;
+        }
+
+        internal Site Site { get; set; }
+
+        internal Web ParentWeb { get; set; }
+
+        public Guid Id { get; internal set; }
+
+        public string Title { get; set; }
+
+        public string Description { get; set; }
+
+        public string Url { get; internal set; }
+
+        public string ServerRelativeUrl { get; internal set; }
+
+        public ResourcePath ServerRelativePath => new ResourcePath(ServerRelativeUrl);
+
+        public string WebTemplate { get; internal set; }
+
+        public short Configuration { get; internal set; }
+
+        public uint Language { get; internal set; }
+
+        public IEnumerable<int> SupportedUILanguageIds => new[] { (int)Language };
+
+        public bool CustomSiteActionsDisabled { get; set; }
+
+        public bool HasUniqueRoleAssignments { get; internal set; }
+
+        public Navigation Navigation { get; }
+
+        public PropertyValues AllProperties { get; }
+
+        public ListCollection Lists { get; }
+
+        public WebCollection Webs { get; }
+
+        /// <summary>The content types defined on this web.</summary>
+        public ContentTypeCollection ContentTypes { get; }
+
+        /// <summary>The site columns defined on this web.</summary>
+        public FieldCollection Fields { get; }
+
+        /// <summary>The content types of this web and of the webs above it.</summary>
+        public ContentTypeCollection AvailableContentTypes
+        {
+            get
+            {
+                ContentTypeCollection available = new ContentTypeCollection(Context);
+                for (Web web = this; web != null; web = web.ParentWeb)
+                {
+                    available.Items.AddRange(web.ContentTypes);
+                }
+                return available;
+            }
+        }
+
+        /// <summary>The site columns of this web and of the webs above it.</summary>
+        public FieldCollection AvailableFields
+        {
+            get
+            {
+                FieldCollection available = new FieldCollection(Context);
+                for (Web web = this; web != null; web = web.ParentWeb)
+                {
+                    available.Items.AddRange(web.Fields);
+                }
+                return available;
+            }
+        }
+
+        public RoleDefinitionCollection RoleDefinitions { get; }
+
+        public RoleAssignmentCollection RoleAssignments { get; }
+
+        public FeatureCollection Features { get; }
+
+        public UserCollection SiteUsers { get; }
+
+        public BasePermissions EffectiveBasePermissions
+        {
+            get => _effectiveBasePermissions ?? InMemoryFarm.CurrentUserPermissions;
+            internal set => _effectiveBasePermissions = value;
+        }
+
+        public User CurrentUser => EnsureUser(InMemoryFarm.CurrentUserLoginName);
+
+        /// <summary>Returns the user with the login name, adding it to the web's users when it is new.</summary>
+        public User EnsureUser(string logonName)
+        {
+            if (string.IsNullOrWhiteSpace(logonName))
+            {
+                InMemoryFarm.Fail("The specified user could not be found.");
+                return new User(Context) { Missing = true };
+            }
+            Web root = Site?.RootWeb ?? this;
+            User user = root.SiteUsers.FirstOrDefault(u => u.LoginName.Equals(logonName, StringComparison.OrdinalIgnoreCase));
+            if (user == null)
+            {
+                user = root.SiteUsers.AddItem(new User(Context) { Id = root.SiteUsers.Count + 1, LoginName = logonName, Title = logonName });
+            }
+            return user;
+        }
+
+        public Folder GetFolderByServerRelativeUrl(string serverRelativeUrl)
+        {
+            string wanted = serverRelativeUrl.StartsWith("/") ? serverRelativeUrl : ServerRelativeUrl.TrimEnd('/') + "/" + serverRelativeUrl;
+            Folder folder = Lists.SelectMany(l => l.RootFolder.AllFolders()).FirstOrDefault(f => f.ServerRelativeUrl.Equals(wanted.TrimEnd('/'), StringComparison.OrdinalIgnoreCase));
+            if (folder == null)
+            {
+                InMemoryFarm.Fail("File Not Found.", "System.IO.FileNotFoundException");
+                return new Folder(Context) { Missing = true, Name = wanted.Substring(wanted.LastIndexOf('/') + 1), ServerRelativeUrl = wanted };
+            }
+            return folder;
+        }
+
+        public WebTemplateCollection GetAvailableWebTemplates(uint lcid, bool doIncludeCrossLanguage)
+        {
+            WebTemplateCollection templates = new WebTemplateCollection(Context);
+            templates.AddItem(new WebTemplate(Context) { Name = "STS#3", Title = "Team site (no Office 365 group)", Lcid = lcid });
+            templates.AddItem(new WebTemplate(Context) { Name = "STS#0", Title = "Team site (classic experience)", Lcid = lcid });
+            return templates;
+        }
+
+        public void ResetRoleInheritance()
+        {
+            HasUniqueRoleAssignments = false;
+            RoleAssignments.Items.Clear();
+        }
+
+        public void Update()
+        {
+        }
+
+        public void DeleteObject()
+        {
+            ParentWeb?.Webs.Items.Remove(this);
+        }
+
+        internal IEnumerable<Web> AllWebs()
+        {
+            yield return this;
+            foreach (Web web in Webs.SelectMany(w => w.AllWebs()))
+            {
+                yield return web;
+            }
+        }
+    }
+}
