@@ -20,7 +20,7 @@ namespace RallaVik.DMF.ServiceProxy
         /// </summary>
         private DMFServiceEvents()
             : base(
-                  string.Format("net.pipe://localhost/DMF{0}/PipeDMFServiceAsyncProxy", SessionId),
+                  LocalServiceChannel.GetAddress("PipeDMFServiceAsyncProxy"),
                   proxy => proxy.CheckReady(),
                   proxy => proxy.Subscribe())
         {

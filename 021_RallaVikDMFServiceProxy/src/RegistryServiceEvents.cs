@@ -20,7 +20,7 @@ namespace RallaVik.DMF.ServiceProxy
         /// </summary>
         private RegistryServiceEvents()
             : base(
-                  string.Format("net.pipe://localhost/DMF{0}/PipeDMFRegistry", SessionId),
+                  LocalServiceChannel.GetAddress("PipeDMFRegistry"),
                   proxy => proxy.CheckReady(),
                   proxy => proxy.RegistrySubscribe())
         {

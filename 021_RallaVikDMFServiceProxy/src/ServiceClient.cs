@@ -24,56 +24,54 @@ namespace RallaVik.DMF.ServiceProxy
 
         static ServiceClient()
         {
-            int sessionId = Process.GetCurrentProcess().SessionId;
-
             LocalServiceProxy = new ServiceProxy<IDMFService>(
-                        string.Format("net.pipe://localhost/DMF{0}/PipeDMFServiceProxy", sessionId),
+                        LocalServiceChannel.GetAddress("PipeDMFServiceProxy"),
                         proxy => proxy.CheckReady());
 
             // Same pipe as RegistryServiceEvents, but through a contract without callbacks.
             RegistryServiceNoCallBack = new ServiceProxy<IRegistryServicesNoCallBack>(
-                string.Format("net.pipe://localhost/DMF{0}/PipeDMFRegistry", sessionId),
+                LocalServiceChannel.GetAddress("PipeDMFRegistry"),
                 proxy => proxy.CheckReady());
 
             PEFService = new ServiceProxy<IPEFService>(
-                string.Format("net.pipe://localhost/DMF{0}/PEFServiceProxy", sessionId),
+                LocalServiceChannel.GetAddress("PEFServiceProxy"),
                 proxy => proxy.CheckReady());
 
             // Same pipe as DMFServiceEvents uses for callbacks, but here with a one-way contract.
             LocalServiceAsync = new ServiceProxy<IDMFServiceAsync>(
-                string.Format("net.pipe://localhost/DMF{0}/PipeDMFServiceAsyncProxy", sessionId),
+                LocalServiceChannel.GetAddress("PipeDMFServiceAsyncProxy"),
                 proxy => proxy.CheckReady());
 
             TraceService = new ServiceProxy<ITraceService>(
-                string.Format("net.pipe://localhost/DMF{0}/PipeDMFTraceProxy", sessionId),
+                LocalServiceChannel.GetAddress("PipeDMFTraceProxy"),
                 proxy => proxy.CheckReady());
 
             WebService = new ServiceProxy<IDMFWebService>(
-                string.Format("net.pipe://localhost/DMF{0}/PipeDMFWebServiceProxy", sessionId),
+                LocalServiceChannel.GetAddress("PipeDMFWebServiceProxy"),
                 proxy => proxy.CheckReady());
 
             ListService = new ServiceProxy<IListsService>(
-                string.Format("net.pipe://localhost/DMF{0}/PipeListServiceProxy", sessionId),
+                LocalServiceChannel.GetAddress("PipeListServiceProxy"),
                 proxy => proxy.CheckReady());
 
             VersionsService = new ServiceProxy<IVersionsService>(
-                string.Format("net.pipe://localhost/DMF{0}/PipeVersionServiceProxy", sessionId),
+                LocalServiceChannel.GetAddress("PipeVersionServiceProxy"),
                 proxy => proxy.CheckReady());
 
             UDNService = new ServiceProxy<IUDNService>(
-                string.Format("net.pipe://localhost/DMF{0}/UDN", sessionId),
+                LocalServiceChannel.GetAddress("UDN"),
                 proxy => proxy.CheckReady());
 
             SearchService = new ServiceProxy<ISearchService>(
-                string.Format("net.pipe://localhost/DMF{0}/PipeSearchServiceProxy", sessionId),
+                LocalServiceChannel.GetAddress("PipeSearchServiceProxy"),
                 proxy => proxy.CheckReady());
 
             EdlsService = new ServiceProxy<IEdlsService>(
-                string.Format("net.pipe://localhost/DMF{0}/Edls", sessionId),
+                LocalServiceChannel.GetAddress("Edls"),
                 proxy => proxy.CheckReady());
 
             TelemetryService = new ServiceProxy<ITelemetryService>(
-                string.Format("net.pipe://localhost/DMF{0}/PipeDMFTelemetryProxy", sessionId),
+                LocalServiceChannel.GetAddress("PipeDMFTelemetryProxy"),
                 proxy => proxy.CheckReady());
         }
     }

@@ -54,21 +54,7 @@ namespace RallaVik.DMF.ServiceProxy
 
         private ChannelFactory CreateChannelFactory()
         {
-            // Receive timeout and every size quota are raised to their maximum so large XML
-            // payloads and idle pooled channels are not cut off by binding limits.
-            var binding = new NetNamedPipeBinding
-            {
-                // this Namespace MUST match the NetNamedPipeActivationListener namespace!!
-                Namespace = BindingNamespace,
-                MaxReceivedMessageSize = int.MaxValue,
-                ReceiveTimeout = TimeSpan.MaxValue
-            };
-
-            binding.ReaderQuotas.MaxBytesPerRead = int.MaxValue;
-            binding.ReaderQuotas.MaxArrayLength = int.MaxValue;
-            binding.ReaderQuotas.MaxDepth = int.MaxValue;
-            binding.ReaderQuotas.MaxNameTableCharCount = int.MaxValue;
-            binding.ReaderQuotas.MaxStringContentLength = int.MaxValue;
+            var binding = LocalServiceChannel.CreateBinding(BindingNamespace);
 
             var channelFactory = CreateChannelFactory(binding, new EndpointAddress(_address));
 

@@ -9,4 +9,15 @@ Public Enum CancelReasons
     [AutoNoContentType] 'Content type required for Automatic Filing
     [IsAutomaticFiling]
     [CheckedOut]
+    ' Reasons the upload code of other parts sets and reads.
+    UploadCancel
+    ProfilingRequired
+    SaveStubEmail
+    VersionControl
+    RestoreCancelled
+    RestoreNotAllowed
+    PasteEmailNotAllowed
+    RuleSetToCancel
+    NoContentTypeSpecified
+    AtLeastOneCheckedOutOrHold
 End Enum

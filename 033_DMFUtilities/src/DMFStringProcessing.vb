@@ -88,6 +88,17 @@ Public Class DMFStringProcessing
         Return result
     End Function
 
+    ''' <summary>
+    ''' The host, with the port when it is not the scheme's default: "https://a:8443/b" gives "a:8443".
+    ''' </summary>
+    Public Shared Function GetPathHostPort(ByVal path As String) As String
+        If IsNothing(path) OrElse path.Trim = String.Empty Then
+            Return String.Empty
+        End If
+
+        Return New Uri(path).Authority
+    End Function
+
     Public Shared Function GetDecodedUrl(path As String) As String
         Dim result As String = HttpUtility.UrlDecode(path)
         Return result
@@ -499,9 +510,9 @@ Public Class DMFStringProcessing
         'paths should not end and start with '/' character when joined manually with a `&`
         containerUrl = containerUrl?.TrimEnd("/")
 
-        ' A blank URL returns the URL limit for NotSet, not a filename limit.
+        ' A blank URL returns the URL limit for None, not a filename limit.
         If String.IsNullOrWhiteSpace(containerUrl) Then
-            Return UrlUtility.GetMaxUrlLengthForServerType(ServerBuildType.NotSet)
+            Return UrlUtility.GetMaxUrlLengthForServerType(ServerBuildType.None)
         End If
 
         Dim buildType = ServerCollection.GetServerBuildType(containerUrl)
@@ -529,14 +540,14 @@ Public Class DMFStringProcessing
     Public Shared Function GetMaxFilenameLengthForServerType(buildType As ServerBuildType) As Integer
 
         Select Case buildType
-            Case ServerBuildType.Office365
+            Case ServerBuildType.SPOnline
                 Return 255
-            Case ServerBuildType.SharePoint2016
+            Case ServerBuildType.SP2016
                 Return 255
-            Case ServerBuildType.SharePoint2013
+            Case ServerBuildType.SP2013
 
                 Return 255
-            ' NotSet and any other build type fall back to 128.
+            ' None and any other build type fall back to 128.
             Case Else
 
                 Return 128

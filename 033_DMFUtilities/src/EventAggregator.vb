@@ -172,7 +172,7 @@ Public NotInheritable Class EventAggregator
                         Try
                             ' An exception escaping a thread-pool work item would end the process,
                             ' so it is logged here instead.
-                            action.Value(payload)
+                            action.Value.Invoke(payload)
                         Catch ex As Exception
                             Trace.WriteWarning($"Background handler for {GetType(T).Name} failed: {ex}")
                         End Try
@@ -180,7 +180,7 @@ Public NotInheritable Class EventAggregator
             Else
                 ' Every option other than BackgroundThread runs inline on the publishing thread.
                 ' An exception here reaches the caller and skips the remaining handlers.
-                action.Value(payload)
+                action.Value.Invoke(payload)
             End If
         Next
     End Sub

@@ -124,25 +124,25 @@ Public Class FileUtils
         Return (True, shouldProcess)
     End Function
     ''' <summary>
-    ''' Returning Nothing from a Boolean function yields False. So only Allow, or Warn answered Yes,
-    ''' returns True. Reject shows an error first, while Ignore and unknown values return False
+    ''' Returning Nothing from a Boolean function yields False. So only Ok, or Warning answered Yes,
+    ''' returns True. Error shows an error first, while Fail and unknown values return False
     ''' without any message.
     ''' </summary>
     Public Shared Function PromptForMaxLimitExceededBehavior(maxLimit As Integer) As Boolean
         Select Case DMFSettings.Current.MaxFileUploadExceededBehaviour.Value
-            Case MaxFileUploadExceededBehaviourType.Reject
+            Case MaxFileUploadExceededBehaviourType.Error
                 DMFMessageBox.ShowError(DMFLanguageCentre._LargeNumberFilesError(maxLimit))
                 Return Nothing ' do not initiate file child windows
-            Case MaxFileUploadExceededBehaviourType.Warn
+            Case MaxFileUploadExceededBehaviourType.Warning
                 Dim res = DMFMessageBox.ShowYesNo(DMFLanguageCentre._LargeNumberFilesWarning(maxLimit))
                 If res = DialogResult.Yes Then
                     Return True
                 Else
                     Return Nothing ' do not initiate file child windows
                 End If
-            Case MaxFileUploadExceededBehaviourType.Allow
+            Case MaxFileUploadExceededBehaviourType.Ok
                 Return True ' initiate file child windows
-            Case MaxFileUploadExceededBehaviourType.Ignore
+            Case MaxFileUploadExceededBehaviourType.Fail
                 Return Nothing ' do not initiate file child windows
             Case Else
                 Return Nothing ' do not initiate file child windows
@@ -555,5 +555,34 @@ Public Class FileUtils
         ' so a 260-character path passes and 261 fails.
         Dim localMaxPath As Integer = If(maxPathField Is Nothing, 260, CInt(maxPathField.GetValue(Nothing))) 'Dynamically check maxPath, with a hardcoded default fallback
         Return localFilePath.Length > localMaxPath
+    End Function
+
+    ''' <summary>
+    ''' A byte count as text in the largest unit that keeps it at or above one, e.g. 1536 gives
+    ''' "1.5 KB".
+    ''' </summary>
+    Public Shared Function FormatFileSize(bytes As Double) As String
+        Dim units() As String = {"B", "KB", "MB", "GB", "TB"}
+        Dim unit = 0
+        While Math.Abs(bytes) >= 1024 AndAlso unit < units.Length - 1
+            bytes /= 1024
+            unit += 1
+        End While
+        Return $"{bytes:0.#} {units(unit)}"
+    End Function
+
+    ''' <summary>
+    ''' True for an extension (with or without its dot) that FileHelper opens in Excel.
+    ''' </summary>
+    Public Shared Function IsExcelFileType(extension As String) As Boolean
+        Return FileHelper.IsSupportedExcelType("." & extension.TrimStart("."c))
+    End Function
+
+    ''' <summary>
+    ''' True for a file name whose extension is an Office Open XML format.
+    ''' </summary>
+    Public Shared Function IsXmlFileFormat(fileName As String) As Boolean
+        Dim xmlTypes() As String = {"docx", "docm", "dotx", "dotm", "xlsx", "xlsm", "xlsb", "xltx", "xltm", "xlam", "pptx", "pptm", "potx", "potm", "ppsx", "ppsm", "ppam"}
+        Return xmlTypes.Contains(Path.GetExtension(fileName).TrimStart("."c).ToLowerInvariant())
     End Function
 End Class

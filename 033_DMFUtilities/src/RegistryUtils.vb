@@ -53,4 +53,11 @@ Public Class RegistryUtils
     End Sub
 
 
+    ''' <summary>
+    ''' The folder of the user's stored settings files (WindowsUtils.StoreLocation).
+    ''' </summary>
+    Public Shared Function GetStoreFolder() As String
+        Return WindowsUtils.StoreLocation()
+    End Function
+
 End Class

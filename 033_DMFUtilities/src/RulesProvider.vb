@@ -4,6 +4,17 @@ Public Enum RulesProvider
     Personal = 1
     CEF = 2
     PEF = 4
+    Outlook = 8
+    ''' <summary>
+    ''' Other names the filing code uses: personal rules (bit 1, which also gates save on send)
+    ''' and corporate email filing (bit 2).
+    ''' </summary>
+    PersonalRules = Personal
+    SaveOnSend = Personal
+    Corporate = CEF
+    CorporateRules = CEF
+    CorporateEmailFiling = CEF
+    CollaborativeEmailingFramework = CEF
     ''' <summary>
     ''' All is -1, every bit set, so HasFlag matches any provider.
     ''' </summary>

@@ -21,7 +21,7 @@ Public Class Serializer
     ''' </summary>
     Public Shared Function CopyObject(ByVal source As Object) As Object
 
-        Dim serializer As New Runtime.Serialization.DataContractSerializer(source.GetType, Nothing, Integer.MaxValue, False, False, Nothing, New WCFServiceReference.SharedTypeResolver)
+        Dim serializer As New Runtime.Serialization.DataContractSerializer(source.GetType, Nothing, Integer.MaxValue, False, False, Nothing, New SharedTypeResolver)
         Using stream As New System.IO.MemoryStream
             serializer.WriteObject(stream, source)
             ' Rewinds so ReadObject starts at the beginning of what was just written.
@@ -31,7 +31,7 @@ Public Class Serializer
 
     End Function
     Public Shared Function DataContractSerialize(ByVal source As Object) As String
-        Dim serializer As New Runtime.Serialization.DataContractSerializer(source.GetType, Nothing, Integer.MaxValue, False, False, Nothing, New WCFServiceReference.SharedTypeResolver)
+        Dim serializer As New Runtime.Serialization.DataContractSerializer(source.GetType, Nothing, Integer.MaxValue, False, False, Nothing, New SharedTypeResolver)
         Dim result As String
         Using stream As New System.IO.MemoryStream
             serializer.WriteObject(stream, source)
@@ -46,7 +46,7 @@ Public Class Serializer
         Return result
     End Function
     Public Shared Function DataContractDeSerialize(ByVal data As String, ByVal type As Type) As Object
-        Dim serializer As New Runtime.Serialization.DataContractSerializer(type, Nothing, Integer.MaxValue, False, False, Nothing, New WCFServiceReference.SharedTypeResolver)
+        Dim serializer As New Runtime.Serialization.DataContractSerializer(type, Nothing, Integer.MaxValue, False, False, Nothing, New SharedTypeResolver)
         ' The type must match the root element of the data, or ReadObject throws.
         Dim result As Object = serializer.ReadObject(XmlReader.Create(New IO.StringReader(data)))
         Return result

@@ -118,12 +118,12 @@ Public Class ServerCollection
             Return _servers.Count
         End Get
     End Property
-    Public ReadOnly Property Item(ByVal i As Integer) As Server
+    Default Public ReadOnly Property Item(ByVal i As Integer) As Server
         Get
             Return _servers(i)
         End Get
     End Property
-    Public ReadOnly Property Item(ByVal serverName As String) As Server
+    Default Public ReadOnly Property Item(ByVal serverName As String) As Server
         Get
             Try
                 If String.IsNullOrEmpty(serverName) Then Return Nothing
@@ -160,7 +160,7 @@ Public Class ServerCollection
             End Try
         End Get
     End Property
-    Public ReadOnly Property Item(ByVal serverPath As Uri) As Server
+    Default Public ReadOnly Property Item(ByVal serverPath As Uri) As Server
         Get
             For Each p As Server In _servers
                 ' The full address is compared case-insensitively before falling back to host

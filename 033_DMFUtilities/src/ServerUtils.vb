@@ -81,7 +81,7 @@ Public Class ServerUtils
     End Function
 
     ''' <summary>
-    ''' Only the two SharePoint 2010 build types support the path selector. Any error while
+    ''' Only the SharePoint 2010 build type supports the path selector. Any error while
     ''' getting the build type gives False.
     ''' </summary>
     Public Shared Function ServerSupportsPathSelector(url As String) As Boolean
@@ -89,7 +89,7 @@ Public Class ServerUtils
             If String.IsNullOrWhiteSpace(url) Then Return False
 
             Dim build = ServerCollection.GetServerBuildType(url)
-            Return build = ServerBuildType.Sp2010 OrElse build = ServerBuildType.Sp2010PlusTs
+            Return build = ServerBuildType.SP2010
         Catch
             Return False
         End Try
@@ -128,13 +128,13 @@ Public Class ServerUtils
         Try
             ' Unknown style values and failures reading the setting fall back to the title.
             Select Case CType(DMFSettings.Current.SiteNamesStyle.Value, WebAppDisplayNameStyle)
-                Case WebAppDisplayNameStyle.Title
+                Case WebAppDisplayNameStyle.TitleOnly
                     Return title
 
-                Case WebAppDisplayNameStyle.Url
+                Case WebAppDisplayNameStyle.UrlOnly
                     Return url
 
-                Case WebAppDisplayNameStyle.TitleAndUrl
+                Case WebAppDisplayNameStyle.Both
                     Return String.Format("{0} ({1})", title, url)
 
                 Case Else
@@ -152,7 +152,7 @@ Public Class ServerUtils
     ''' <returns></returns>
     Public Shared Function IsBuildTypeNoneOr2013(url As String) As Boolean
         Dim build = ServerCollection.GetServerBuildType(url)
-        Return build = ServerBuildType.Undetermined OrElse build = ServerBuildType.Sp2013
+        Return build = ServerBuildType.None OrElse build = ServerBuildType.Sp2013
     End Function
 
     ''' <summary>

@@ -7,15 +7,15 @@ Partial Public Class Trace
         Implements ILogger
         Implements RallaVik.SharePoint.Types.ITraceProvider
 
-        Private Sub LogError(message As String) Implements RallaVik.SharePoint.Types.ITraceProvider.LogError
+        Private Sub LogError(message As String) Implements RallaVik.SharePoint.Types.ITraceProvider.WriteError, ILogger.LogError
             Trace.WriteError(message)
         End Sub
 
-        Private Sub LogInformation(message As String) Implements RallaVik.SharePoint.Types.ITraceProvider.LogInformation
+        Private Sub LogInformation(message As String) Implements RallaVik.SharePoint.Types.ITraceProvider.WriteInformation, ILogger.LogInformation
             Trace.WriteInformation(message)
         End Sub
 
-        Private Sub LogWarning(message As String) Implements RallaVik.SharePoint.Types.ITraceProvider.LogWarning
+        Private Sub LogWarning(message As String) Implements RallaVik.SharePoint.Types.ITraceProvider.WriteWarning, ILogger.LogWarning
             Trace.WriteWarning(message)
         End Sub
 

@@ -36,7 +36,7 @@ Partial Public Class Trace
 	Public Shared Property WindowsVersion As String = String.Empty
 	Public Shared Property AssemblyVersion As String = String.Empty
 
-	Private Shared _level As TraceLevel = TraceLevel.Error
+	Private Shared _level As TraceLevel = TraceLevel.Exception
 
 
 	''' <summary>
@@ -55,13 +55,13 @@ Partial Public Class Trace
 
 			' TraceLevel.Off and Verbose match no case and leave the log4net level unchanged.
 			Select Case _level
-				Case TraceLevel.Info
+				Case TraceLevel.Information
 					CType(s_log.Logger, Logger).Level = log4net.Core.Level.Info
 
 				Case TraceLevel.Warning
 					CType(s_log.Logger, Logger).Level = log4net.Core.Level.Warn
 
-				Case TraceLevel.Error
+				Case TraceLevel.Exception
 					CType(s_log.Logger, Logger).Level = log4net.Core.Level.Error
 
 			End Select
@@ -74,13 +74,13 @@ Partial Public Class Trace
 			' consumer.
 			Level = DMFSettings.Current.LoggingLevel.Value
 			Select Case _level
-				Case TraceLevel.Info
+				Case TraceLevel.Information
 					CType(s_log.Logger, Logger).Level = log4net.Core.Level.Info
 
 				Case TraceLevel.Warning
 					CType(s_log.Logger, Logger).Level = log4net.Core.Level.Warn
 
-				Case TraceLevel.Error
+				Case TraceLevel.Exception
 					CType(s_log.Logger, Logger).Level = log4net.Core.Level.Error
 
 			End Select
@@ -137,9 +137,9 @@ Partial Public Class Trace
 			If ex IsNot Nothing Then
 				' The stack is captured on the caller's thread at enqueue time, because the
 				' consumer's own stack does not contain the caller.
-				s_logQueue.SendAsync((New ExceptionLogQueueItem(ex, GetStackFrames, TraceLevel.Error)))
+				s_logQueue.SendAsync((New ExceptionLogQueueItem(ex, GetStackFrames, TraceLevel.Exception)))
 			Else
-				s_logQueue.SendAsync(New LogQueueItem(String.Empty, GetStackFrames, TraceLevel.Error))
+				s_logQueue.SendAsync(New LogQueueItem(String.Empty, GetStackFrames, TraceLevel.Exception))
 			End If
 		Catch e As Exception
 
@@ -150,7 +150,7 @@ Partial Public Class Trace
 	''' <param name="message"></param>
 	Public Shared Sub WriteError(ByVal message As String)
 		' Errors are always queued, whatever Level is.
-		s_logQueue.SendAsync(New LogQueueItem(message, GetStackFrames, TraceLevel.Error))
+		s_logQueue.SendAsync(New LogQueueItem(message, GetStackFrames, TraceLevel.Exception))
 	End Sub
 
 	'Begin TFS#8083 - Develop the trace levels for the logs.
@@ -168,13 +168,22 @@ Partial Public Class Trace
 	End Sub
 
 	Public Shared Sub WriteInformation(ByVal message As String)
-		If Not Level >= TraceLevel.Info Then
+		If Not Level >= TraceLevel.Information Then
 			Exit Sub
 		End If
 		If Not s_log.IsInfoEnabled Then
 			Exit Sub
 		End If
-		s_logQueue.SendAsync(New LogQueueItem(message, GetStackFrames, TraceLevel.Info))
+		s_logQueue.SendAsync(New LogQueueItem(message, GetStackFrames, TraceLevel.Information))
+	End Sub
+
+	''' <summary>Information-level entries under the names other parts call.</summary>
+	Public Shared Sub WriteVerbose(ByVal message As String)
+		WriteInformation(message)
+	End Sub
+
+	Public Shared Sub WriteEvent(ByVal message As String)
+		WriteInformation(message)
 	End Sub
 
 	Public Shared Function GetProcessVersionWithBitness(processName As String) As String
@@ -452,13 +461,13 @@ Partial Public Class Trace
 				EnsureStackFramesAndProperties(nextLogItem.CallStack)
 
 				Select Case nextLogItem.Level
-					Case TraceLevel.Info
+					Case TraceLevel.Information
 						s_log.Info(NormalizeMessage(nextLogItem.Message))
 
 					Case TraceLevel.Warning
 						s_log.Warn(NormalizeMessage(nextLogItem.Message))
 
-					Case TraceLevel.Error
+					Case TraceLevel.Exception
 						s_log.Error(NormalizeMessage(nextLogItem.Message))
 						' Reads the ThreadContext properties just set, so it must stay after
 						' EnsureStackFramesAndProperties in the same synchronous stretch.

@@ -385,14 +385,14 @@ Public Class UrlUtility
 		End If
 		Dim result As String
 		If uri.StartsWith("dmf://https://", StringComparison.OrdinalIgnoreCase) OrElse uri.StartsWith("dmf://http://", StringComparison.OrdinalIgnoreCase) Then
-			result = Uri.UnescapeDataString(uri.Substring(6))
+			result = System.Uri.UnescapeDataString(uri.Substring(6))
 		ElseIf uri.StartsWith("dmf:https://", StringComparison.OrdinalIgnoreCase) OrElse uri.StartsWith("dmf:http://", StringComparison.OrdinalIgnoreCase) Then
 			' Substring(4) strips "dmf:" and keeps the embedded scheme.
-			result = Uri.UnescapeDataString(uri.Substring(4))
+			result = System.Uri.UnescapeDataString(uri.Substring(4))
 		ElseIf uri.StartsWith("dmfs://", StringComparison.OrdinalIgnoreCase) AndAlso uri.Length > 7 Then
-			result = $"https://{Uri.UnescapeDataString(uri.Substring(7))}"
+			result = $"https://{System.Uri.UnescapeDataString(uri.Substring(7))}"
 		ElseIf uri.StartsWith("dmf://", StringComparison.OrdinalIgnoreCase) AndAlso uri.Length > 6 Then
-			result = $"http://{Uri.UnescapeDataString(uri.Substring(6))}"
+			result = $"http://{System.Uri.UnescapeDataString(uri.Substring(6))}"
 		Else
 			result = uri
 		End If
@@ -443,9 +443,9 @@ Public Class UrlUtility
 	''' </summary>
 	''' <param name="buildType"></param>
 	Public Shared Function GetMaxUrlLengthForServerType(buildType As ServerBuildType) As Integer
-		' SPO and ODB get 400 characters; every other build type gets 260.
+		' SharePoint Online gets 400 characters; every other build type gets 260.
 		Select Case buildType
-			Case ServerBuildType.SPO, ServerBuildType.ODB
+			Case ServerBuildType.SPOnline
 				Return 400
 			Case Else
 				Return 260

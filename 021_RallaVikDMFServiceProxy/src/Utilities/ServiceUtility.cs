@@ -29,7 +29,7 @@ namespace RallaVik.DMF.ServiceProxy.Utilities
 
             // Falls back to this assembly's own folder when the app base folder does not contain
             // RallaVik.DMF.dll.
-            return Assembly.GetExecutingAssembly().Location.Substring(0, Assembly.GetExecutingAssembly().Location.LastIndexOf("\\"));
+            return Assembly.GetExecutingAssembly().Location.Substring(0, Assembly.GetExecutingAssembly().Location.LastIndexOf(Path.DirectorySeparatorChar));
         }
 
         public static string GetInstallLocationFromRegistry()

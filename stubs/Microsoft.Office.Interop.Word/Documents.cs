@@ -1,0 +1,10 @@
+// Stand-in for Microsoft.Office.Interop.Word.Documents (Word interop, not served here).
+using System.Collections;
+
+namespace Microsoft.Office.Interop.Word
+{
+    public interface Documents : IEnumerable
+    {
+        Document Open(object FileName, object ConfirmConversions = null, object ReadOnly = null);
+    }
+}

@@ -1,0 +1,8 @@
+// Stand-in for Microsoft.Office.Interop.Word.Window (Word interop, not served here).
+namespace Microsoft.Office.Interop.Word
+{
+    public interface Window
+    {
+        string Caption { get; }
+    }
+}

@@ -1,0 +1,50 @@
+Imports DMFUtilities
+
+Public Class SettingsAndServersTests
+
+    Public Sub New()
+        LocalServiceSetup.Ensure()
+    End Sub
+
+    <Fact>
+    Public Sub DMFSettings_ValueWrittenToTheRegistryIsReadBack()
+        Dim openCsv = DMFSettings.Current.OpenCsvInExcel
+        Try
+            openCsv.Value = True
+            openCsv.Update()
+            Dim reread As New RallaVik.DMF.ServiceTypes.UserOptions(IO.Path.Combine(IO.Path.GetTempPath(), "DMFUtilities.Tests"))
+            Assert.True(reread.OpenCsvInExcel.Value)
+            Assert.True(FileHelper.IsSupportedExcelType("list.CSV"))
+        Finally
+            openCsv.Value = False
+            openCsv.Update()
+        End Try
+        Assert.False(FileHelper.IsSupportedExcelType("list.csv"))
+    End Sub
+
+    <Fact>
+    Public Sub ServerCollection_AddFindRemove()
+        Dim servers As New ServerCollection
+        Dim intranet = NewServer("Intranet", "http://intranet.example:8080/")
+        servers.Add(intranet)
+        servers.Add(NewServer("Intranet", "http://other.example/"))
+        Assert.Equal(1, servers.Count)
+
+        Assert.Same(intranet, servers("/Intranet/"))
+        Assert.Same(intranet, servers("http://intranet.example:8080/sites/team"))
+        Assert.Same(intranet, servers(New Uri("http://INTRANET.example:8080/")))
+        Assert.Same(intranet, servers(0))
+        Assert.Null(servers("http://intranet.example/"))
+        Assert.Null(servers("not a url"))
+
+        servers.Remove(intranet)
+        Assert.Equal(0, servers.Count)
+        Assert.Null(servers("Intranet"))
+    End Sub
+
+    <Fact>
+    Public Sub ServerCollection_CurrentInTheLocalServiceComesFromTheCallback()
+        LocalServiceSetup.Servers.Add(NewServer("Callback", "https://callback.example/"))
+        Assert.Equal("Callback", ServerCollection.Current("https://callback.example/sites/x").Title)
+    End Sub
+End Class

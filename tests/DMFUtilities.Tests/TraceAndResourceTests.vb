@@ -1,0 +1,40 @@
+Imports System.Threading
+Imports log4net.Appender
+
+Public Class TraceAndResourceTests
+
+    Public Sub New()
+        LocalServiceSetup.Ensure()
+    End Sub
+
+    <Fact>
+    Public Sub Trace_WritesErrorsFromEverySourceAndDropsInformationBelowTheLevel()
+        Dim appender As New MemoryAppender()
+        log4net.Config.BasicConfigurator.Configure(appender)
+
+        ' The level comes from the user options: Exception (errors only) unless changed.
+        DMFUtilities.Trace.WriteInformation("info-below-level")
+        DMFUtilities.Trace.WriteError("error-from-trace")
+        RallaVik.SharePoint.Types.Logger.WriteError("error-from-types")
+        RallaVik.SharePoint.WebServices.Core.CallerSettings.logger.LogError("error-from-web-services")
+
+        Dim messages As String() = {}
+        For i = 1 To 100
+            messages = appender.GetEvents().Select(Function(e) e.RenderedMessage).ToArray()
+            If messages.Contains("error-from-web-services") Then Exit For
+            Thread.Sleep(100)
+        Next
+        Assert.Contains("error-from-trace", messages)
+        Assert.Contains("error-from-types", messages)
+        Assert.Contains("error-from-web-services", messages)
+        Assert.DoesNotContain("info-below-level", messages)
+    End Sub
+
+    <Fact>
+    Public Sub FileTypeImages_LoadFromTheResources()
+        Dim images = DMFUtilities.ImageListHelper.GetDMFImages()
+        Assert.True(images.Images.ContainsKey("ICDOCX"))
+        Assert.True(images.Images.ContainsKey("wss_logo"))
+        Assert.Equal(16, images.Images("FOLDER").Width)
+    End Sub
+End Class
