@@ -34,8 +34,8 @@ namespace DMF.Tests.WebServicesCore
                     try { context = _listener.GetContext(); }
                     catch { return; }
                     try { handler(context); }
-                    catch { context.Response.StatusCode = 500; }
-                    finally { context.Response.Close(); }
+                    catch { try { context.Response.StatusCode = 500; } catch { } }
+                    try { context.Response.Close(); } catch { }
                 }
             }) { IsBackground = true }.Start();
         }
