@@ -6,11 +6,11 @@ Public Enum RulesProvider
     PEF = 4
     Outlook = 8
     ''' <summary>
-    ''' Other names the filing code uses: personal rules (bit 1, which also gates save on send)
-    ''' and corporate email filing (bit 2).
+    ''' Other names the filing code uses: personal rules (bit 1) and corporate email filing (bit 2),
+    ''' whose filing tags save on send replaces in the conversation topic.
     ''' </summary>
     PersonalRules = Personal
-    SaveOnSend = Personal
+    SaveOnSend = CEF
     Corporate = CEF
     CorporateRules = CEF
     CorporateEmailFiling = CEF
