@@ -14,7 +14,7 @@ namespace DMF.Tests.ServiceTypes
         [Fact]
         public void PolicyFileAndPolicyKeyOverrideTheUsersValues_AndAreNeverSavedAsThem()
         {
-            var store = Path.Combine(Path.GetTempPath(), "h7_" + Guid.NewGuid().ToString("N"));
+            var store = ProgramRunner.NewFolder();
             Directory.CreateDirectory(Path.Combine(store, "Config"));
             File.WriteAllText(Path.Combine(store, "Config", "userOptions.json.config"), "{\"FileListReturnRows\": 100}");
             try

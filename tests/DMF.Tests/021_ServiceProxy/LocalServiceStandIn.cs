@@ -35,8 +35,7 @@ namespace DMF.Tests
 
         public LocalServiceStandIn()
         {
-            string dir = Path.Combine(Path.GetTempPath(), "dmf-tests-" + Guid.NewGuid().ToString("N"));
-            Directory.CreateDirectory(dir);
+            string dir = ProgramRunner.NewFolder();
             ShellReceived = Path.Combine(dir, "received.txt");
             File.Copy("/bin/sh", Path.Combine(dir, "RallaVik.DMF.LocalService"));
             File.WriteAllText(Path.Combine(dir, "explorer.exe"), "#!/bin/sh\necho \"$1\" > '" + dir + "/r.tmp'; mv '" + dir + "/r.tmp' '"
@@ -48,7 +47,7 @@ namespace DMF.Tests
             // The launcher is looked for beside RallaVik.DMF.ServiceProxy.dll (xunit's shadow copy, if any), and goes on only
             // when the service's file lies beside it.
             string install = ServiceUtility.GetAssemblyPath(), launcher = Path.Combine(install, "LocalServiceLauncher.exe");
-            if (!File.Exists(launcher)) File.Copy(Path.Combine(Path.GetDirectoryName(new Uri(GetType().Assembly.CodeBase).LocalPath), "LocalServiceLauncher.exe"), _createdLauncher = launcher);
+            if (!File.Exists(launcher)) File.Copy(Path.Combine(ProgramRunner.OutputFolder, "LocalServiceLauncher.exe"), _createdLauncher = launcher);
             string service = Path.Combine(install, "RallaVik.DMF.LocalService.exe");
             if (!File.Exists(service)) File.WriteAllText(_createdService = service, "");
 

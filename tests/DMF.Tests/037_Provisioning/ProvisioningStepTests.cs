@@ -57,8 +57,7 @@ namespace DMF.Tests.Provisioning
         [Fact]
         public void CreateSite_MakesTheSubSiteFromThePackageAndTheCallersDetails()
         {
-            string folder = Path.Combine(Path.GetTempPath(), "h11_" + Guid.NewGuid().ToString("N")) + Path.DirectorySeparatorChar;
-            Directory.CreateDirectory(folder);
+            string folder = ProgramRunner.NewFolder() + Path.DirectorySeparatorChar;
             try
             {
                 var constructor = typeof(FilePathData).GetConstructors().Single();
