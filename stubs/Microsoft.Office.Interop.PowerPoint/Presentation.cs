@@ -1,8 +1,43 @@
-// Stand-in for Microsoft.Office.Interop.PowerPoint.Presentation (PowerPoint interop, not served here).
+// Stand-in for Microsoft.Office.Interop.PowerPoint.Presentation / _Presentation, Slides, Designs and Master
+// (PowerPoint interop, not served here).
+using Microsoft.Office.Core;
+
 namespace Microsoft.Office.Interop.PowerPoint
 {
-    public interface Presentation
+    public interface _Presentation
     {
+        string Name { get; }
         string FullName { get; }
+        MsoTriState Saved { get; set; }
+        MsoTriState ReadOnly { get; }
+        object BuiltInDocumentProperties { get; }
+        object CustomDocumentProperties { get; }
+        CustomXMLParts CustomXMLParts { get; }
+        Slides Slides { get; }
+        Designs Designs { get; }
+        Master NotesMaster { get; }
+        Master HandoutMaster { get; }
+        bool CanCheckIn();
+        void Save();
+        void SaveAs(string FileName, PpSaveAsFileType FileFormat);
+        void CheckInWithVersion(bool Saved, object Comments, object MakePublic, object VersionType);
+        void Close();
+        void LockServerFile();
+    }
+
+    public interface Presentation : _Presentation
+    {
+    }
+
+    public interface Slides
+    {
+    }
+
+    public interface Designs
+    {
+    }
+
+    public interface Master
+    {
     }
 }

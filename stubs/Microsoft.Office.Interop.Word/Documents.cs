@@ -5,6 +5,10 @@ namespace Microsoft.Office.Interop.Word
 {
     public interface Documents : IEnumerable
     {
+        Document this[object Index] { get; }
+        int Count { get; }
         Document Open(object FileName, object ConfirmConversions = null, object ReadOnly = null);
+        bool CanCheckOut(string FileName);
+        void CheckOut(string FileName);
     }
 }

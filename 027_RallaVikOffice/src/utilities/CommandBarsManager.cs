@@ -17,6 +17,7 @@ namespace rallavik.office.utilities
         public CommandBars ActiveCommandBars
         {
             get { return this._activeCommandBars; }
+            protected set { this._activeCommandBars = value; }
         }
 
         /// <summary>

@@ -3,7 +3,6 @@ using System.Diagnostics;
 using System.Reflection;
 using System.Runtime.InteropServices;
 using System.Threading;
-using rallavik.common;
 using Microsoft.Office.Core;
 using Microsoft.Office.Interop.Excel;
 using log4net;
@@ -40,11 +39,11 @@ namespace rallavik.office.utilities
         /// </summary>
         public new Application Application => base.Application;
 
-        Workbook IExcelApplication.ActiveFile => ActiveFile;
+        Workbook IExcelApplication.ActiveFile => (Workbook)ActiveFile;
 
-        Workbook IExcelApplication.GetFile(string name) => GetFile(name);
+        Workbook IExcelApplication.GetFile(string name) => (Workbook)GetFile(name);
 
-        Workbook IExcelApplication.OpenFile(string name) => OpenFile(name);
+        Workbook IExcelApplication.OpenFile(string name) => (Workbook)OpenFile(name);
 
         /// <summary>
         /// Create a new instance of the ExcelApplication class.

@@ -7,6 +7,12 @@ namespace rallavik.office.utilities
     {
         readonly Excel.Application _application;
         
+        public ExcelCommandBarsManager(Excel.Application application)
+        {
+            _application = application;
+            _application.WindowActivate += WindowActivate;
+        }
+
         /// <summary>
         /// Handles workbook window activation by taking the command bars from the Excel
         /// application.

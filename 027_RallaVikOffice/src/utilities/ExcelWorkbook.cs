@@ -3,8 +3,6 @@ using System.IO;
 using System.Reflection;
 using System.Runtime.InteropServices;
 using System.Threading;
-using rallavik.common;
-using rallavik.common.xml;
 using Microsoft.Office.Core;
 using Microsoft.Office.Interop.Excel;
 
@@ -166,6 +164,27 @@ namespace rallavik.office.utilities
         public override void CheckIn(string comments, OfficeUtils.MsoCheckInVersionType type)
         {
             CheckIn(comments, type, true);
+        }
+
+        /// <summary>
+        /// Excel closes a workbook it checks in; unless closeDocument is set, that close is cancelled and the
+        /// workbook stays open.
+        /// </summary>
+        public override void CheckIn(string comments, OfficeUtils.MsoCheckInVersionType type, bool closeDocument)
+        {
+            try
+            {
+                SuspendCustomLogic = true;
+                preventClose = !closeDocument;
+                Application.WorkbookBeforeClose += CheckIn_WorkbookBeforeClose;
+                File.CheckInWithVersion(true, comments, Missing.Value, (int)type);
+            }
+            finally
+            {
+                Application.WorkbookBeforeClose -= CheckIn_WorkbookBeforeClose;
+                preventClose = false;
+                SuspendCustomLogic = false;
+            }
         }
 
         /// <summary>

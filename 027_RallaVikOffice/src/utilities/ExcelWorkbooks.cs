@@ -19,6 +19,16 @@ namespace rallavik.office.utilities
         }
 
         /// <summary>
+        /// Tracks the web workbooks Excel opens from now on.
+        /// </summary>
+        public ExcelWorkbooks(OfficeApplication officeApplication, bool raiseEventsWhenEditModeChanges)
+            : base(officeApplication, raiseEventsWhenEditModeChanges)
+        {
+            Application.WorkbookOpen += WorkbookOpen;
+            Application.WorkbookActivate += WorkbookActivate;
+        }
+
+        /// <summary>
         /// Only a file newly added to the collection gets edit-mode monitoring; an existing entry
         /// returns false and is left as it is.
         /// </summary>

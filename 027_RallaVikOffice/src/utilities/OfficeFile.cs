@@ -47,7 +47,7 @@ namespace rallavik.office.utilities
         /// <summary>
         /// Gets the native office file object (Workbook,Document,MailItem,Presentation). 
         /// </summary>
-        public object File
+        public dynamic File
         {
             get { return _File; }
             set

@@ -20,6 +20,15 @@ namespace rallavik.office.utilities
             get { return (ppt.Application)this.OfficeApplication.Application; }
         }
 
+        /// <summary>
+        /// Tracks the web presentations PowerPoint opens from now on.
+        /// </summary>
+        public PowerPointPresentations(OfficeApplication officeApplication, bool raiseEventsWhenEditModeChanges)
+            : base(officeApplication, raiseEventsWhenEditModeChanges)
+        {
+            this.Application.PresentationOpen += this.PresentationOpen;
+        }
+
         #endregion Properties
 
         #region Overrides Methods

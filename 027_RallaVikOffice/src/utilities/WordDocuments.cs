@@ -20,6 +20,16 @@ namespace rallavik.office.utilities
             get { return (word.Application)this.OfficeApplication.Application; }
         }
 
+        /// <summary>
+        /// Tracks the web documents Word opens from now on; each leaves the collection when it closes.
+        /// </summary>
+        public WordDocuments(OfficeApplication officeApplication, bool raiseEventsWhenEditModeChanges)
+            : base(officeApplication, raiseEventsWhenEditModeChanges)
+        {
+            this.Application.DocumentOpen += this.DocumentOpen;
+            this.Application.DocumentChange += this.DocumentChange;
+        }
+
         #endregion Properties
 
         #region Overrides Methods

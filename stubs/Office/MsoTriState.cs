@@ -1,0 +1,10 @@
+// Stand-in for Microsoft.Office.Core.MsoTriState (Office interop, not served here).
+namespace Microsoft.Office.Core
+{
+    public enum MsoTriState
+    {
+        msoTrue = -1,
+        msoFalse = 0,
+        msoCTrue = 1
+    }
+}
