@@ -12,6 +12,7 @@ namespace RallaVik.DMF.Interop
     using Image = System.Windows.Controls.Image;
     using TreeView = RallaVik.DMF.WPFExtensions.TreeView.TreeView;
     using TreeViewItem = RallaVik.DMF.Interop.Types.TreeViewItem;
+    using TreeMode = RallaVik.DMF.Interop.Types.TreeMode;
 
     /// <summary>
     /// Hidden from COM; callers use it from .NET only.
@@ -161,7 +162,7 @@ namespace RallaVik.DMF.Interop
         {
             TreeItemVM sourceModel = null;
             // Uses the right-clicked item, not the selected one; returns null when there is none.
-            if (!sourcetree.TryGetRightClickItem(ref sourceModel))
+            if (!sourcetree.TryGetRightClickItem(out sourceModel))
             {
                 return null;
             }

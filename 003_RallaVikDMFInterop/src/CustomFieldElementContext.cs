@@ -21,6 +21,8 @@ namespace RallaVik.DMF.Interop
 
         private PropertyDiscovery _ContextPropertyDiscovery;
 
+        private RallaVik.SharePoint.Types.FieldValue _ContextFieldValue;
+
         /// <summary>
         /// Occurs when the field value is being validated.
         /// </summary>

@@ -1,6 +1,6 @@
 using System;
 
-using DMFFileInfoRetriever2 = RallaVik.DMF.DMFUtilities.DMFFileInfoRetriever;
+using DMFFileInfoRetriever2 = DMFUtilities.DMFFileInfoRetriever;
 
 using RallaVik.DMF.Interop.Types;
 

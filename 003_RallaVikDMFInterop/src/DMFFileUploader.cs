@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.ComponentModel;
 using System.IO;
 using System.Threading.Tasks;
-using RallaVik.DMF.DMFUtilities;
+using DMFUtilities;
 using RallaVik.DMF.FileOperations;
 using RallaVik.DMF.Interop.Types;
 

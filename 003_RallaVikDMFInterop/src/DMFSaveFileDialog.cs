@@ -4,6 +4,7 @@ using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.WPFExtensions.Windows;
 
 using RallaVik.DMF.Interop.Types;
+using miveRenFileLocation = RallaVik.DMF.Interop.Types.miveRenFileLocation;
 using System.Windows;
 using RallaVik.DMF.Interop.Internal;
 

@@ -37,7 +37,7 @@ namespace RallaVik.DMF.Interop
 
             // The update is sent before the publish, so the publish announces the stored
             // favourites. These are two separate channel calls.
-            LocalServiceClient.LocalServiceNoCallback.RunOnChannel(proxy => proxy.UpdateFavorites((FavouriteRootVM)favoritesRoot));
+            LocalServiceClient.LocalServiceNoCallback.RunOnChannel(proxy => proxy.UpdateFavorites((FavouriteRootVM)favoritesRoot, true));
             LocalServiceClient.LocalServiceNoCallback.RunOnChannel(proxy => proxy.OnPublishFavouriteUpdates());
         }
 

@@ -59,14 +59,14 @@ namespace RallaVik.DMF.Interop
         {
             // The same parentUrl is passed as both the parent and the folder URL, and no folder
             // name is given.
-            var prompter = await FolderMetadataPrompter.CreateAsync(null, parentUrl, parentUrl, listIdOrTitle, mode, DMFUtilities.ServerCollection.Current[new Uri(parentUrl).GetLeftPart(UriPartial.Authority)]);
+            var prompter = await FolderMetadataPrompter.CreateAsync(null, parentUrl, parentUrl, listIdOrTitle, (FolderViewModel.Mode)Enum.Parse(typeof(FolderViewModel.Mode), mode.ToString()), DMFUtilities.ServerCollection.Current[new Uri(parentUrl).GetLeftPart(UriPartial.Authority)]);
             return new FolderDialog(new FolderWindow(prompter.FolderViewModel, null));
         }
 
         public static async Task<FolderDialog> CreateAsync(string folderName, string parentUrl, string listIdOrTitle, FolderViewMode mode)
         {
             // Only this overload supplies an initial folder name; the rest pass null.
-            var prompter = await FolderMetadataPrompter.CreateAsync(folderName, parentUrl, parentUrl, listIdOrTitle, mode, DMFUtilities.ServerCollection.Current[new Uri(parentUrl).GetLeftPart(UriPartial.Authority)]);
+            var prompter = await FolderMetadataPrompter.CreateAsync(folderName, parentUrl, parentUrl, listIdOrTitle, (FolderViewModel.Mode)Enum.Parse(typeof(FolderViewModel.Mode), mode.ToString()), DMFUtilities.ServerCollection.Current[new Uri(parentUrl).GetLeftPart(UriPartial.Authority)]);
             return new FolderDialog(new FolderWindow(prompter.FolderViewModel, null));
         }
 

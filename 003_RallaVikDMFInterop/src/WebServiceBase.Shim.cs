@@ -133,6 +133,12 @@ namespace RallaVik.DMF.Interop
 
         private ImvSpWebServiceProxy CreateServiceProxy(Type serviceType)
         {
+            // Private virtual methods with explicit overrides implement the interface without
+            // adding public members that could clash with the service class.
+            const MethodAttributes privateVirtualMethod = MethodAttributes.Private | MethodAttributes.Virtual;
+            const MethodAttributes propertyModifiers = MethodAttributes.FamANDAssem | MethodAttributes.Family |
+                                                       MethodAttributes.Virtual | MethodAttributes.HideBySig |
+                                                       MethodAttributes.SpecialName;
             // The emitted overrides call Url, Credentials and CookieContainer on the service type,
             // so it must derive from SoapHttpClientProtocol.
             if (!typeof(SoapHttpClientProtocol).IsAssignableFrom(serviceType))
@@ -160,13 +166,6 @@ namespace RallaVik.DMF.Interop
             // the base class's SOAP properties.
             Type BuildProxyType(Type serviceType)
             {
-                // Private virtual methods with explicit overrides implement the interface without
-                // adding public members that could clash with the service class.
-                const MethodAttributes privateVirtualMethod = MethodAttributes.Private | MethodAttributes.Virtual;
-                const MethodAttributes propertyModifiers = MethodAttributes.FamANDAssem | MethodAttributes.Family |
-                                                           MethodAttributes.Virtual | MethodAttributes.HideBySig |
-                                                           MethodAttributes.SpecialName;
-
                 // The generated type takes the service type's name, so the interface members below
                 // are its only additions.
                 var typeBuilder = DynamicTypeBuilder.CreatePublicClass($"{serviceType.Name}", serviceType);

@@ -24,22 +24,22 @@ namespace RallaVik.DMF.Interop
         /// </summary>
         public static ClientContext Create(string webFullUrl)
         {
-            return new miveRenClientContext(webFullUrl, false);
+            return new RallaVik.SharePoint.WebServices.Core.miveRenClientContext(webFullUrl, false);
         }
 
         public static ClientContext Create(Uri webFullUrl)
         {
-            return new miveRenClientContext(webFullUrl, false);
+            return new RallaVik.SharePoint.WebServices.Core.miveRenClientContext(webFullUrl, false);
         }
 
         public static ClientContext Create(string webFullUrl, bool formDigestHandlingEnabled)
         {
-            return new miveRenClientContext(webFullUrl, formDigestHandlingEnabled);
+            return new RallaVik.SharePoint.WebServices.Core.miveRenClientContext(webFullUrl, formDigestHandlingEnabled);
         }
 
         public static ClientContext Create(Uri webFullUrl, bool formDigestHandlingEnabled)
         {
-            return new miveRenClientContext(webFullUrl, formDigestHandlingEnabled);
+            return new RallaVik.SharePoint.WebServices.Core.miveRenClientContext(webFullUrl, formDigestHandlingEnabled);
         }
     }
 }

@@ -7,5 +7,8 @@ namespace RallaVik.DMF.ServiceTypes
         /// </summary>
         TrackingTag = 1,
         UserDefinedTag = 2,
+        Keywords_Extracted_Profile_Properties_Dates = 3,
+        Keywords_Groups = 4,
+        DatabaseOnly = 5,
     }
 }

@@ -10,5 +10,10 @@ namespace RallaVik.DMF.ServiceTypes
         PromptSaveAttachmentsDialog = 3,
         SaveCompleteMessageAndAttachmentsSeparately = 4,
         SaveAttachmentsOnly = 5,
+        Never = 6,
+        Ask = 7,
+        Auto = 8,
+        AskForce = 9,
+        AutoForce = 10,
     }
 }

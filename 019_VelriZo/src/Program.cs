@@ -15,6 +15,7 @@ namespace VelriZo
 	{
 		static async Task Main(string[] args)
 		{
+			OpenFileHelper.Current = new LorneLor.OpenFileHelper();
 			try
 			{
 				// With no arguments this throws inside the try, so the run ends with exit code 1.

@@ -56,6 +56,16 @@ namespace RallaVik.DMF.ServiceProxy
             return pipe;
         }
 
+        /// <summary>
+        /// Under Mono, lets the endpoint's Task-returning operations work (see MonoTaskOperationBehavior);
+        /// hosts call it on each endpoint they add, clients on their channel factory's endpoint.
+        /// </summary>
+        public static void SupportTaskOperations(System.ServiceModel.Description.ServiceEndpoint endpoint)
+        {
+            if (UseTcp)
+                MonoTaskOperationBehavior.Apply(endpoint.Contract);
+        }
+
         private static void SetMaxQuotas(System.Xml.XmlDictionaryReaderQuotas quotas)
         {
             quotas.MaxBytesPerRead = int.MaxValue;

@@ -38,6 +38,15 @@ namespace RallaVik.DMF.ServiceProxy
             RunOnChannel(operation, 1.0);
         }
 
+        /// <summary>
+        /// The same call with the channel typed as TResult, the contract T or one derived from it; callers name the
+        /// contract explicitly (RunOnChannel&lt;IContract&gt;(proxy => ...)).
+        /// </summary>
+        public void RunOnChannel<TResult>(Action<TResult> operation) where TResult : T
+        {
+            RunOnChannel(proxy => operation((TResult)(object)proxy), 1.0);
+        }
+
         private void RunOnChannel(Action<T> operation, double operationTimeoutFactor)
         {
             // At most 10 attempts. FaultException is never retried because the service processed

@@ -57,6 +57,7 @@ namespace RallaVik.DMF.ServiceProxy
             var binding = LocalServiceChannel.CreateBinding(BindingNamespace);
 
             var channelFactory = CreateChannelFactory(binding, new EndpointAddress(_address));
+            LocalServiceChannel.SupportTaskOperations(channelFactory.Endpoint);
 
             // MaxItemsInObjectGraph is a per-operation serializer behaviour, so it has to be
             // raised on every operation, not on the binding.

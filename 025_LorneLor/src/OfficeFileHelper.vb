@@ -1793,7 +1793,7 @@ Public Class OfficeFileHelper
                     Return Nothing
                 End If
 
-                Dim presentationReadOnlyRecommended As Boolean = PresentationReadOnlyRecommended(presentation)
+                Dim presentationReadOnlyRecommended As Boolean = OfficeFileHelper.PowerPoint.PresentationReadOnlyRecommended(presentation)
                 ' The effective read-only state also counts ReadOnlyRecommended. A recommended
                 ' presentation opened for editing is therefore treated as a mismatch and handled
                 ' below.

@@ -35,7 +35,7 @@ Public Class OpenFileHelper
         Return DMFXMLTaskWorker.OpenFile(url, True, False)
     End Function
 
-    Public Async Function OpenAsync(item As SPFileItem, openAsReadonly As Boolean) As Task
+    Public Async Function OpenAsync(item As SPFileItem, openAsReadonly As Boolean) As Task Implements WPFExtensions.Utilities.IOpenFileHelper.OpenAsync
 
         Try
             ' A folder throws, and the Catch below logs it and rethrows, so callers see the

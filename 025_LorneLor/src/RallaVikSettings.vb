@@ -22,6 +22,10 @@ Public Class RallaVikSettings
     Public ActionXML As Xml.XmlDocument
     Public sDefaultSaveLocation As String
     Public Const ActionCancelled As String = "<cancel />"
+    ''' <summary>
+    ''' The host window that the open dialog (DMFPipe.SingleOpenGetLocation) is centred on.
+    ''' </summary>
+    Public Property ParentWindowHandle As IntPtr
 
     Private sValidLicenceCodesForFunctionality As String
 

@@ -22,9 +22,9 @@ Public Class ReflectionHelper
             result = AppDomain.CurrentDomain.BaseDirectory
         Else
             Dim location = System.Reflection.Assembly.GetExecutingAssembly().Location
-            ' Finds the last backslash ordinally. The folder comes back without a trailing
+            ' Finds the last directory separator. The folder comes back without a trailing
             ' separator, while BaseDirectory ends in one.
-            result = location.Substring(0, location.LastIndexOf("\", StringComparison.Ordinal))
+            result = location.Substring(0, location.LastIndexOf(Path.DirectorySeparatorChar))
         End If
 
         Return result

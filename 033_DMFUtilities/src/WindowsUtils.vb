@@ -41,4 +41,14 @@ Public Class WindowsUtils
     Public Shared Function StoreLocation() As String
         Return EnsurePath(String.Format("{0}\Store", RallaVikRoamingAppDataRoot))
     End Function
+
+    ''' <summary>
+    ''' Makes the window with the given handle the owner of the WPF window, which then opens
+    ''' centred on it. A handle that is no window makes ShowDialog throw a Win32Exception.
+    ''' </summary>
+    Public Shared Sub SetCentering(window As System.Windows.Window, ownerHandle As IntPtr)
+        Dim helper As New System.Windows.Interop.WindowInteropHelper(window)
+        helper.Owner = ownerHandle
+        window.WindowStartupLocation = System.Windows.WindowStartupLocation.CenterOwner
+    End Sub
 End Class

@@ -7,7 +7,7 @@ using Aspose.Words.Properties;
 
 namespace Aspose.Words
 {
-    public class Document
+    public partial class Document
     {
         public Document(string fileName)
         {

@@ -26,6 +26,9 @@ namespace Microsoft.Office.Interop.Excel
         COMAddIns COMAddIns { get; }
         object Run(object Macro, object Arg1 = null, object Arg2 = null, object Arg3 = null);
         void Quit();
+        object Selection { get; }
+        object Columns { get; }
+        RecentFiles RecentFiles { get; }
         event AppEvents_WorkbookOpenEventHandler WorkbookOpen;
         event AppEvents_WorkbookActivateEventHandler WorkbookActivate;
         event AppEvents_WorkbookBeforeCloseEventHandler WorkbookBeforeClose;

@@ -42,6 +42,11 @@ namespace Microsoft.Office.Interop.Excel
         public CommandBars CommandBars => _commandBars;
         public COMAddIns COMAddIns { get; } = new COMAddInsClass();
 
+        /// <summary>The stand-in holds no cells and keeps no recent-file list.</summary>
+        public object Selection => null;
+        public object Columns => null;
+        public RecentFiles RecentFiles => null;
+
         public bool Interactive
         {
             get => _interactive;
@@ -145,6 +150,9 @@ namespace Microsoft.Office.Interop.Excel
                 object Origin = null, object Delimiter = null, object Editable = null, object Notify = null,
                 object Converter = null, object AddToMru = null, object Local = null, object CorruptLoad = null) => _app.Open(Filename);
 
+            /// <summary>A new workbook from the template, held in memory under the template's name.</summary>
+            public Workbook Add(object Template = null) => _app.Open(Convert.ToString(Template));
+
             public bool CanCheckOut(string Filename)
             {
                 _app.ThrowIfBusy();
@@ -177,6 +185,8 @@ namespace Microsoft.Office.Interop.Excel
         /// <summary>The stand-in holds no sheets.</summary>
         public Sheets Sheets => null;
         public Sheets Worksheets => null;
+        public object ActiveSheet => null;
+        public bool ReadOnlyRecommended => false;
 
         bool Workbook.CanCheckIn()
         {
@@ -200,11 +210,13 @@ namespace Microsoft.Office.Interop.Excel
             _app.Close(this);
         }
 
-        public void Close(object SaveChanges, object Filename, object RouteWorkbook)
+        public void Close(object SaveChanges = null, object Filename = null, object RouteWorkbook = null)
         {
             if (SaveChanges is bool save && save)
                 Save();
             _app.Close(this);
         }
+
+        public void RemoveDocumentInformation(XlRemoveDocInfoType RemoveDocInfoType) => RemoveDocumentInformation();
     }
 }

@@ -1,4 +1,4 @@
-// Stand-in for Microsoft.Office.Interop.Excel.Workbook, Sheets and XlSaveAsAccessMode (Excel interop, not served here).
+// Stand-in for Microsoft.Office.Interop.Excel.Workbook, Sheets, XlSaveAsAccessMode and XlRemoveDocInfoType (Excel interop, not served here).
 using Microsoft.Office.Core;
 
 namespace Microsoft.Office.Interop.Excel
@@ -11,6 +11,8 @@ namespace Microsoft.Office.Interop.Excel
         XlFileFormat FileFormat { get; }
         bool Saved { get; set; }
         bool ReadOnly { get; }
+        bool ReadOnlyRecommended { get; }
+        object ActiveSheet { get; }
         object BuiltinDocumentProperties { get; }
         object CustomDocumentProperties { get; }
         CustomXMLParts CustomXMLParts { get; }
@@ -22,12 +24,23 @@ namespace Microsoft.Office.Interop.Excel
             object CreateBackup, XlSaveAsAccessMode AccessMode, object ConflictResolution, object AddToMru, object TextCodepage,
             object TextVisualLayout, object Local);
         void CheckInWithVersion(object SaveChanges, object Comments, object MakePublic, object VersionType);
-        void Close(object SaveChanges, object Filename, object RouteWorkbook);
+        void Close(object SaveChanges = null, object Filename = null, object RouteWorkbook = null);
         void LockServerFile();
+        void RemoveDocumentInformation(XlRemoveDocInfoType RemoveDocInfoType);
+    }
+
+    public enum XlRemoveDocInfoType
+    {
+        xlRDIAll = 99
     }
 
     public interface Sheets
     {
+    }
+
+    public interface _Worksheet
+    {
+        void Activate();
     }
 
     public enum XlSaveAsAccessMode

@@ -11,6 +11,7 @@ namespace Microsoft.Office.Interop.Excel
             object Password = null, object WriteResPassword = null, object IgnoreReadOnlyRecommended = null,
             object Origin = null, object Delimiter = null, object Editable = null, object Notify = null,
             object Converter = null, object AddToMru = null, object Local = null, object CorruptLoad = null);
+        Workbook Add(object Template = null);
         bool CanCheckOut(string Filename);
         void CheckOut(string Filename);
     }

@@ -3,5 +3,6 @@ namespace Microsoft.Office.Interop.Outlook
 {
     public interface Application
     {
+        object CreateItem(OlItemType ItemType);
     }
 }

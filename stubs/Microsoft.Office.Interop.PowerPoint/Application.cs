@@ -7,6 +7,21 @@ namespace Microsoft.Office.Interop.PowerPoint
     {
         Presentations Presentations { get; }
         DocumentWindow ActiveWindow { get; }
+        Microsoft.Office.Core.COMAddIns COMAddIns { get; }
+        int HWND { get; }
+        Microsoft.Office.Core.MsoTriState Visible { get; set; }
+        PpWindowState WindowState { get; set; }
+        Presentation ActivePresentation { get; }
+        string Version { get; }
+        void Activate();
+        void Quit();
         event EApplication_PresentationOpenEventHandler PresentationOpen;
+    }
+
+    public enum PpWindowState
+    {
+        ppWindowNormal = 1,
+        ppWindowMinimized = 2,
+        ppWindowMaximized = 3
     }
 }

@@ -6,6 +6,8 @@ namespace Microsoft.Office.Interop.PowerPoint
 {
     public interface _Presentation
     {
+        Application Application { get; }
+        DocumentWindows Windows { get; }
         string Name { get; }
         string FullName { get; }
         MsoTriState Saved { get; set; }
@@ -23,6 +25,12 @@ namespace Microsoft.Office.Interop.PowerPoint
         void CheckInWithVersion(bool Saved, object Comments, object MakePublic, object VersionType);
         void Close();
         void LockServerFile();
+        void RemoveDocumentInformation(PpRemoveDocInfoType Type);
+    }
+
+    public enum PpRemoveDocInfoType
+    {
+        ppRDIAll = 99
     }
 
     public interface Presentation : _Presentation

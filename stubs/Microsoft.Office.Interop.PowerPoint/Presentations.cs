@@ -5,6 +5,7 @@ namespace Microsoft.Office.Interop.PowerPoint
 {
     public interface Presentations : IEnumerable
     {
+        int Count { get; }
         Presentation Open(string FileName, object ReadOnly = null, object Untitled = null, object WithWindow = null);
     }
 }

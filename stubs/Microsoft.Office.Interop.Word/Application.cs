@@ -13,6 +13,7 @@ namespace Microsoft.Office.Interop.Word
         Documents Documents { get; }
         Window ActiveWindow { get; }
         Document ActiveDocument { get; }
+        Selection Selection { get; }
         string Version { get; }
         string Caption { get; }
         string StatusBar { set; }
@@ -23,6 +24,8 @@ namespace Microsoft.Office.Interop.Word
         COMAddIns COMAddIns { get; }
         object Run(string MacroName, object varg1 = null, object varg2 = null, object varg3 = null);
         void Quit(object SaveChanges = null, object OriginalFormat = null, object RouteDocument = null);
+        void Activate();
+        RecentFiles RecentFiles { get; }
         event ApplicationEvents4_DocumentOpenEventHandler DocumentOpen;
         event ApplicationEvents4_DocumentChangeEventHandler DocumentChange;
         event ApplicationEvents4_DocumentBeforeCloseEventHandler DocumentBeforeClose;

@@ -1,4 +1,4 @@
-// Stand-in for Microsoft.Office.Interop.Word.Document, WdSaveFormat and WdSaveOptions (Word interop, not served here).
+// Stand-in for Microsoft.Office.Interop.Word.Document, WdSaveFormat, WdSaveOptions, WdProtectionType and WdRemoveDocInfoType (Word interop, not served here).
 using Microsoft.Office.Core;
 
 namespace Microsoft.Office.Interop.Word
@@ -9,6 +9,7 @@ namespace Microsoft.Office.Interop.Word
         Window ActiveWindow { get; }
         string Name { get; }
         string FullName { get; }
+        string Path { get; }
         int SaveFormat { get; }
         bool Saved { get; set; }
         bool ReadOnly { get; }
@@ -23,6 +24,23 @@ namespace Microsoft.Office.Interop.Word
         void CheckInWithVersion(bool SaveChanges, object Comments = null, object MakePublic = null, object VersionType = null);
         void Close(object SaveChanges = null, object OriginalFormat = null, object RouteDocument = null);
         void LockServerFile();
+        Hyperlinks Hyperlinks { get; }
+        WdProtectionType ProtectionType { get; }
+        void RemoveDocumentInformation(WdRemoveDocInfoType RemoveDocInfoType);
+    }
+
+    public enum WdProtectionType
+    {
+        wdNoProtection = -1,
+        wdAllowOnlyRevisions = 0,
+        wdAllowOnlyComments = 1,
+        wdAllowOnlyFormFields = 2,
+        wdAllowOnlyReading = 3
+    }
+
+    public enum WdRemoveDocInfoType
+    {
+        wdRDIAll = 99
     }
 
     public enum WdSaveFormat

@@ -4,5 +4,15 @@ namespace Microsoft.Office.Interop.Word
     public interface Window
     {
         string Caption { get; }
+        int Hwnd { get; }
+        WdWindowState WindowState { get; set; }
+        void SetFocus();
+    }
+
+    public enum WdWindowState
+    {
+        wdWindowStateNormal = 0,
+        wdWindowStateMaximize = 1,
+        wdWindowStateMinimize = 2
     }
 }

@@ -5,6 +5,8 @@ namespace Microsoft.SharePoint.Client
     {
         public string ViewXml { get; set; }
 
+        public ListItemCollectionPosition ListItemCollectionPosition { get; set; }
+
         public static CamlQuery CreateAllItemsQuery() => new CamlQuery { ViewXml = "<View Scope=\"RecursiveAll\" />" };
     }
 }

@@ -28,6 +28,9 @@ namespace Microsoft.SharePoint.Client
             ServerObjectIsNull = Missing;
         }
 
+        /// <summary>The stand-in's objects hold every property.</summary>
+        public bool IsPropertyAvailable(string propertyName) => true;
+
         public void RefreshLoad()
         {
         }

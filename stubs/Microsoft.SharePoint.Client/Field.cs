@@ -47,6 +47,32 @@ namespace Microsoft.SharePoint.Client
 
         public string DefaultValue { get; set; }
 
+        // Further field properties the parts load; the stand-in holds them without behaviour.
+        public bool AutoIndexed { get; internal set; }
+        public bool CanToggleHidden { get; internal set; } = true;
+        public string CustomFormatter { get; set; }
+        public string Description { get; set; }
+        public string Direction { get; set; } = "none";
+        public bool EnforceUniqueValues { get; set; }
+        public string EntityPropertyName => InternalName;
+        public bool Filterable { get; internal set; } = true;
+        public bool FromBaseType { get; internal set; }
+        public bool IsModern { get; internal set; }
+        public string JsLink { get; set; }
+        public bool NoCrawl { get; set; }
+        public string ODataEntitySet { get; internal set; }
+        public string ODataTypeName => "SP.Field";
+        public bool PinnedToFiltersPane { get; set; }
+        public string Scope { get; internal set; }
+        public bool Sealed { get; set; }
+        public bool Sortable { get; internal set; } = true;
+        public string Type => TypeAsString;
+        public string TypeDisplayName => TypeAsString;
+        public string TypeShortDescription => TypeAsString;
+        public int Version { get; internal set; } = 1;
+        public string ValidationFormula { get; set; }
+        public string ValidationMessage { get; set; }
+
         public string SchemaXml
         {
             get => _schemaXml ?? $"<Field ID=\"{Id:B}\" Name=\"{InternalName}\" StaticName=\"{InternalName}\" DisplayName=\"{System.Security.SecurityElement.Escape(Title)}\" Type=\"{TypeAsString}\" />";

@@ -34,7 +34,7 @@ namespace Microsoft.SharePoint.Client
                 {
                     memory.Write(parameters.Content, 0, parameters.Content.Length);
                 }
-                File file = existing ?? AddItem(new File(Context) { Name = name, ServerRelativeUrl = _folder.ServerRelativeUrl + "/" + name });
+                File file = existing ?? AddItem(new File(Context) { Name = name, ServerRelativeUrl = _folder.ServerRelativeUrl + "/" + name, ParentFolder = _folder });
                 file.Content = memory.ToArray();
                 return file;
             }

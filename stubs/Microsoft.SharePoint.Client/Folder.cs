@@ -34,6 +34,7 @@ namespace Microsoft.SharePoint.Client
                 if (_listItemAllFields == null && ParentList != null && !Missing)
                 {
                     _listItemAllFields = ParentList.AddItem(new ListItemCreationInformation());
+                    _listItemAllFields.Folder = this;
                     _listItemAllFields.ContentType = ParentList.ContentTypes.FirstOrDefault(ct => ct.StringId.StartsWith("0x0120")) ?? FolderContentType();
                 }
                 return _listItemAllFields ?? new ListItem(Context) { Missing = true };

@@ -35,7 +35,15 @@ namespace Microsoft.SharePoint.Client
 
         public bool EnableVersioning { get; set; }
 
+        public bool EnableMinorVersions { get; set; }
+
+        public bool EnableModeration { get; set; }
+
+        public bool ForceCheckout { get; set; }
+
         public string ParentWebUrl => ParentWeb?.ServerRelativeUrl;
+
+        public BasePermissions EffectiveBasePermissions => ParentWeb?.EffectiveBasePermissions ?? InMemoryFarm.CurrentUserPermissions;
 
         public string SchemaXml => $"<List ID=\"{Id:B}\" Title=\"{System.Security.SecurityElement.Escape(Title)}\" ServerTemplate=\"{BaseTemplate}\" />";
 

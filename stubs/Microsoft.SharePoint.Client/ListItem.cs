@@ -9,11 +9,17 @@ namespace Microsoft.SharePoint.Client
         {
         }
 
-        internal List ParentList { get; set; }
+        public List ParentList { get; internal set; }
 
         public int Id { get; internal set; }
 
         public ContentType ContentType { get; internal set; }
+
+        public File File { get; internal set; }
+
+        public Folder Folder { get; internal set; }
+
+        public BasePermissions EffectiveBasePermissions => ParentList?.EffectiveBasePermissions ?? InMemoryFarm.CurrentUserPermissions;
 
         public Dictionary<string, object> FieldValues { get; } = new Dictionary<string, object>();
 

@@ -42,6 +42,18 @@ namespace Microsoft.SharePoint.Client
 
         public ViewScope Scope { get; set; }
 
+        public bool PersonalView { get; internal set; }
+
+        public string ViewType { get; internal set; } = "HTML";
+
+        public string BaseViewId { get; internal set; } = "1";
+
+        public string ViewData { get; set; }
+
+        public string ViewType2 { get; set; }
+
+        public string AssociatedContentTypeId { get; set; }
+
         public ViewFieldCollection ViewFields { get; }
 
         public void Update()

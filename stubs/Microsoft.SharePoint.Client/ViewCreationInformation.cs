@@ -18,5 +18,13 @@ namespace Microsoft.SharePoint.Client
         public string[] ViewFields { get; set; }
 
         public ViewType ViewTypeKind { get; set; }
+
+        public int baseViewId { get; set; }
+
+        public string ViewData { get; set; }
+
+        public string ViewType2 { get; set; }
+
+        public string AssociatedContentTypeId { get; set; }
     }
 }

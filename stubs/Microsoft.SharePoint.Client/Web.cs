@@ -161,6 +161,22 @@ namespace Microsoft.SharePoint.Client
             return folder;
         }
 
+        public Folder GetFolderByServerRelativePath(ResourcePath serverRelativePath) => GetFolderByServerRelativeUrl(serverRelativePath.DecodedUrl);
+
+        public File GetFileByServerRelativePath(ResourcePath serverRelativePath) => GetFileByServerRelativeUrl(serverRelativePath.DecodedUrl);
+
+        public File GetFileByServerRelativeUrl(string serverRelativeUrl)
+        {
+            string wanted = serverRelativeUrl.StartsWith("/") ? serverRelativeUrl : ServerRelativeUrl.TrimEnd('/') + "/" + serverRelativeUrl;
+            File file = Lists.SelectMany(l => l.RootFolder.AllFolders()).SelectMany(f => f.Files).FirstOrDefault(f => f.ServerRelativeUrl.Equals(wanted, StringComparison.OrdinalIgnoreCase));
+            if (file == null)
+            {
+                InMemoryFarm.Fail("File Not Found.", "System.IO.FileNotFoundException");
+                return new File(Context) { Missing = true, Name = wanted.Substring(wanted.LastIndexOf('/') + 1), ServerRelativeUrl = wanted };
+            }
+            return file;
+        }
+
         public WebTemplateCollection GetAvailableWebTemplates(uint lcid, bool doIncludeCrossLanguage)
         {
             WebTemplateCollection templates = new WebTemplateCollection(Context);

@@ -20,6 +20,8 @@ namespace Microsoft.SharePoint.Client
 
         public string RequestContentType { get => WebRequest.ContentType; set => WebRequest.ContentType = value; }
 
+        public WebHeaderCollection RequestHeaders => WebRequest.Headers;
+
         public HttpStatusCode StatusCode => _response.StatusCode;
 
         /// <summary>Sends the body and reads the response; a server that does not answer throws WebException as in CSOM.</summary>

@@ -53,6 +53,8 @@ namespace Microsoft.Office.Core
 
         internal void Remove(CustomXMLPartClass part) => _parts.Remove(part);
 
+        internal void Clear() => _parts.Clear();
+
         public IEnumerator GetEnumerator() => _parts.GetEnumerator();
     }
 

@@ -56,6 +56,8 @@ namespace Microsoft.Office.Core
 
         internal void Remove(DocumentPropertyClass property) => _items.Remove(property);
 
+        internal void Clear() => _items.Clear();
+
         public IEnumerator GetEnumerator() => _items.GetEnumerator();
     }
 

@@ -58,6 +58,14 @@ namespace Microsoft.Office.Core
             }
         }
 
+        /// <summary>What the stand-in holds of it: the custom properties and the custom XML parts (server properties).</summary>
+        protected void RemoveDocumentInformation()
+        {
+            CustomProperties.Clear();
+            CustomXMLParts.Clear();
+            Saved = false;
+        }
+
         /// <summary>No lock beyond the check-out is kept here.</summary>
         public void LockServerFile()
         {

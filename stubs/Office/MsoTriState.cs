@@ -1,4 +1,4 @@
-// Stand-in for Microsoft.Office.Core.MsoTriState (Office interop, not served here).
+// Stand-in for Microsoft.Office.Core.MsoTriState and MsoTextOrientation (Office interop, not served here).
 namespace Microsoft.Office.Core
 {
     public enum MsoTriState
@@ -6,5 +6,10 @@ namespace Microsoft.Office.Core
         msoTrue = -1,
         msoFalse = 0,
         msoCTrue = 1
+    }
+
+    public enum MsoTextOrientation
+    {
+        msoTextOrientationHorizontal = 1
     }
 }

@@ -7,6 +7,8 @@ namespace RallaVik.DMF.Interop.Controls
 {
   public partial class ServerDiscoveryControl : UserControl, IServerDiscovery
   {
+    private readonly ServerDiscoveryView _serverDiscoveryView;
+
     /// <summary>
     /// Wraps ServerDiscoveryView. Every property below reads or writes straight through to that
     /// view.

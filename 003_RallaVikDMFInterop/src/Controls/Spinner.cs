@@ -1,6 +1,5 @@
 using System.Windows.Controls;
 using System.Windows.Data;
-using RallaVik.DMF.WPFExtensions.Style;
 
 namespace RallaVik.DMF.Interop.Controls
 {

@@ -4,7 +4,7 @@ using System.Linq;
 using DMFUtilities;
 using RallaVik.DMF.Extensibility;
 using RallaVik.DMF.Extensibility.PushFavorites;
-using RallaVik.DMF.ServiceProxy.LocalServiceClient;
+using static RallaVik.DMF.ServiceProxy.LocalServiceClient;
 using RallaVik.DMF.ServiceTypes.ServiceContracts;
 using RallaVik.DMF.WPFExtensions.Models;
 using RallaVik.DMF.WPFExtensions.Utilities;

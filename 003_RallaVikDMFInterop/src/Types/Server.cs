@@ -140,9 +140,8 @@ namespace RallaVik.DMF.Interop.Types
         {
             get
             {
-                // Casting through object compiles for any type but fails at run time unless the
-                // wrapped value implements IServerType.
-                return (IServerType)(object)Object.ServerType;
+                // Wrapped like the server itself: ServiceTypes.ServerType does not implement IServerType.
+                return WrapObject<ServerType>(Object.ServerType);
             }
         }
         public bool Subscriptions 

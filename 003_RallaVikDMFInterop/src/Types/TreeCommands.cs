@@ -37,6 +37,7 @@ namespace RallaVik.DMF.Interop.Types
         ShowSearchMask,
         TaskAllOffline,
         ClearFilter,
-        HighlightUrl
+        HighlightUrl,
+        xCmdInvokeNewDocLibFromTemplates
     }
 }

@@ -1,4 +1,4 @@
-namespace RallaVik.DMF.Interop.Utilities
+namespace RallaVik.DMF.Interop
 {
     /// <summary>
     /// Starts at 1, so default(ThemeBaseColor), which is 0, matches neither member.

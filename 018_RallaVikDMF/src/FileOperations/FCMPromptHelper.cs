@@ -1,12 +1,10 @@
 using RallaVik.DMF.Extensibility;
 using RallaVik.DMF.ServiceProxy;
 using RallaVik.DMF.ServiceProxy.Cache;
-using RallaVik.DMF.ServiceProxy.Outlook;
 using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.SharePointArtifacts;
 using RallaVik.DMF.Utilities;
 using RallaVik.DMF.WPFExtensions.Windows;
-using RallaVik.Office.Utilities;
 using RallaVik.SharePoint.Types;
 using RallaVik.SharePoint.WebServices.DMF;
 using Microsoft.Win32;
@@ -17,7 +15,11 @@ using System.Linq;
 using System.Threading.Tasks;
 using System.Windows;
 using System.Xml.Linq;
-using static RallaVik.DMF.ServiceTypes.Extensions;
+using RallaVik.DMF.WPFExtensions;
+using RallaVik.DMF.WPFExtensions.Workers;
+using DMFUtilities;
+using miveRenFolder = RallaVik.SharePoint.Types.miveRenFolder;
+using miveRenList = RallaVik.SharePoint.Types.miveRenList;
 
 namespace RallaVik.DMF.FileOperations
 {
@@ -548,7 +550,7 @@ namespace RallaVik.DMF.FileOperations
         {
             ListsServiceClient lsc = new ListsServiceClient(fmi.sourceFolder.ListUrl, SourceServer);
             string contentTypeId = fmi.sourceItem.ContentTypeId;
-            miveRenContentType sourceCT = new miveRenContentType(lsc.GetListContentType(fmi.sourceFolder.Title, contentTypeId, fmi.sourceFolder.ParentWebURL), null);
+            miveRenContentType sourceCT = new miveRenContentType(lsc.GetListContentType(fmi.sourceFolder.Title, contentTypeId, fmi.sourceFolder.ParentWebURL), (RallaVik.SharePoint.Types.miveRenSite)null);
             foreach (Field f in sourceCT.Fields)
             {
                 if (!fmi.sourceItem.Values.ContainsKey(f.InternalNameReformatted))

@@ -12,10 +12,9 @@ namespace RallaVik.DMF.ServiceProxy
         /// </summary>
         static LocalServiceClient()
         {
-            int sessionId = Process.GetCurrentProcess().SessionId;
             // Same DMF{session}/PipeDMFCache address as LocalServiceEvents, but on a contract
             // without callbacks.
-            LocalServiceNoCallback = new ServiceProxy<ILocalDMFServiceNoCallBack>($"net.pipe://localhost/DMF{sessionId}/PipeDMFCache", proxy => proxy.CheckReady());
+            LocalServiceNoCallback = new ServiceProxy<ILocalDMFServiceNoCallBack>(LocalServiceChannel.GetAddress("PipeDMFCache"), proxy => proxy.CheckReady());
         }
     }
 }

@@ -1,8 +1,6 @@
 using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.ServiceTypes.ServiceContracts;
 using RallaVik.DMF.Types;
-using RallaVik.DMF.Utilities;
-using RallaVik.DMF.Utilities.Licence;
 using RallaVik.DMF.WPFExtensions;
 using RallaVik.DMF.WPFExtensions.Commands;
 using RallaVik.DMF.WPFExtensions.Models;
@@ -60,7 +58,7 @@ namespace RallaVik.DMF.ServiceProxy
         /// calls CheckReady on the proxy, the second Subscribe.
         /// </summary>
         private LocalServiceEvents() : base(
-            $"net.pipe://localhost/DMF{ServiceEventsBase.SessionId}/PipeDMFCache",
+            LocalServiceChannel.GetAddress("PipeDMFCache"),
             proxy => proxy.CheckReady(),
             proxy => proxy.Subscribe())
         {
@@ -113,6 +111,22 @@ namespace RallaVik.DMF.ServiceProxy
         void IMessageCallbacks.PublishFavoriteUpdates()
         {
             FavoritesUpdated?.Invoke(this, EventArgs.Empty);
+        }
+
+        /// <summary>
+        /// The service sends the saved favourites; subscribers reload them as on PublishFavoriteUpdates.
+        /// </summary>
+        void IMessageCallbacks.PublishFavourites(FavouriteRootVM favourites, bool forceSave)
+        {
+            FavoritesUpdated?.Invoke(this, EventArgs.Empty);
+        }
+
+        /// <summary>
+        /// A recent search added again or moved to the top; reported like a new one, with its own access time.
+        /// </summary>
+        void IMessageCallbacks.PublishSearchUpdated(SearchVM recentSearchVM)
+        {
+            RecentSearchAdded?.Invoke(this, recentSearchVM, recentSearchVM.LastAccessed);
         }
 
         void IMessageCallbacks.PublishLicenceChanged(RallaVikLicence licence)

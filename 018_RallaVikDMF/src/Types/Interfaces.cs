@@ -1,5 +1,4 @@
 using RallaVik.DMF.WPFExtensions;
-using RallaVik.DMF.WPFExtensions.FilterLvt;
 using RallaVik.DMF.WPFExtensions.Models;
 using RallaVik.SharePoint.Types;
 using System;
@@ -28,7 +27,7 @@ namespace RallaVik.DMF.Types
     /// </summary>
     public enum FileOperation { MoveNext, MovePrevious, None, RefreshOnly, RefreshWithoutCache, RefreshByGroupBy, RefreshByGroupByWithoutCache, GroupByMoveNext, GroupByMovePrevious};
 
-    public enum AccessTypes { Opened, Saved, OpenedAndSaved, Unknown, Removed };
+    public enum AccessTypes { Opened, Saved, OpenedAndSaved, Unknown, Removed, RecentlyEdited, ViewAccess, DocumentLibrary, Available, favourite, recent, both };
 
     /// <summary>
     /// This is a flags enum, so new members must be powers of two to combine without overlap. None

@@ -1,8 +1,6 @@
 using System;
 using System.Windows;
 using System.Windows.Data;
-using RallaVik.DMF.Sharepoint;
-using RallaVik.DMF.UserManagement;
 
 namespace RallaVik.DMF.WPFExtensions
 {

@@ -1,5 +1,3 @@
-using RallaVik.DMF.Sharepoint;
-using RallaVik.DMF.UserManagement;
 using System;
 using System.Windows;
 

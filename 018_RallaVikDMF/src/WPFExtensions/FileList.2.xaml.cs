@@ -11,15 +11,15 @@ namespace RallaVik.DMF.WPFExtensions
     using System.Windows.Media;
     using System.Windows.Media.Media3D;
     using FileOperations;
+    using RallaVik.DMF.FileOperations;
     using Extensibility;
     using Extensibility.Commands;
-    using GenericServices;
     using RallaVik.DMF.WPFExtensions.Utilities;
     using Outlook;
-    using TaskDialogInterop;
     using Types;
     using Utilities;
     using Windows;
+    using Workers;
     using Forms = System.Windows.Forms;
     using System.ComponentModel.Composition;
     using System.Reflection;
@@ -559,7 +559,7 @@ namespace RallaVik.DMF.WPFExtensions
                     return;
                 }
 
-                if (cmd.Command.RequiredPermissions != RequiredPermissions.none)
+                if (cmd.Command.RequiredPermissions != BasePermissions.EmptyMask)
                 {
                     foreach (var item in FilesListView.SelectedItems.OfType<FileListItem>().ToList())
                     {

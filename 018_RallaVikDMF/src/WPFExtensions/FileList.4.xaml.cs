@@ -12,18 +12,13 @@ using System.Windows.Input;
 using System.Threading.Tasks;
 using RallaVik.DMF.ServiceProxy;
 using RallaVik.DMF.Types;
-using RallaVik.DMF.Utils;
-using RallaVik.SharePoint.Eventing;
 using RallaVik.DMF.WPFExtensions.FileOperations;
+using FileOperation = RallaVik.DMF.Types.FileOperation;
 using RallaVik.DMF.FileOperations;
-using RallaVik.DMF.Office;
 using RallaVik.DMF.Outlook;
-using RallaVik.DMF.WPFWizards;
 using RallaVik.DMF.WPFExtensions.Controls;
 using RallaVik.DMF.Extensibility;
 using RallaVik.SharePoint.Types;
-using UpdateEventHandler = RallaVik.DMF.Types.UpdateEventHandler;
-using RallaVik.DMF.WPFExtensions.Workflow;
 using System.Linq.Expressions;
 
 namespace RallaVik.DMF.WPFExtensions
@@ -48,8 +43,8 @@ namespace RallaVik.DMF.WPFExtensions
                 // values that TryParseISO8601String accepted.
                 var sortedItemsWithoutNull = (
                     from p in ItemData.Items.ItemsCollection
-                    where Utilities.DateTimeUtility.TryParseISO8601String(p.Fields[keyToSortOn]?.Value, out _)
-                    orderby Utilities.DateTimeUtility.ParseISO8601String(p.Fields[keyToSortOn].Value)
+                    where RallaVik.SharePoint.Types.Utilities.DateTimeUtility.TryParseISO8601String(p.Fields[keyToSortOn]?.Value, out _)
+                    orderby RallaVik.SharePoint.Types.Utilities.DateTimeUtility.ParseISO8601String(p.Fields[keyToSortOn].Value)
                     select p);
 
                 // The query is deferred and is only evaluated by the ToList calls here.
@@ -98,8 +93,8 @@ namespace RallaVik.DMF.WPFExtensions
             {
                 returnValue = (
                     from p in ItemData.Items.ItemsCollection
-                    where Utilities.DateTimeUtility.TryParseISO8601String(p.Fields[keyToSortOn]?.Value, out _)
-                    orderby Utilities.DateTimeUtility.ParseISO8601String(p.Fields[keyToSortOn].Value)
+                    where RallaVik.SharePoint.Types.Utilities.DateTimeUtility.TryParseISO8601String(p.Fields[keyToSortOn]?.Value, out _)
+                    orderby RallaVik.SharePoint.Types.Utilities.DateTimeUtility.ParseISO8601String(p.Fields[keyToSortOn].Value)
                     descending
                     select p).ToList();
                 returnValue.AddRange(sortedItemsWithNull.ToList());

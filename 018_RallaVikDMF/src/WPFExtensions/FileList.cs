@@ -1,22 +1,17 @@
 #region Imported Types
 
 using RallaVik.DMF.Cache;
-using RallaVik.DMF.DmfEntities;
-using RallaVik.DMF.Enumerations;
 using RallaVik.DMF.Extensibility;
 using RallaVik.DMF.ServiceProxy;
 using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.ServiceTypes.ServiceContracts;
-using RallaVik.DMF.Shared;
 using RallaVik.DMF.Types;
+using RallaVik.SharePoint.Types;
 using RallaVik.DMF.Utilities;
 using RallaVik.DMF.WPFExtensions.CellControls;
 using RallaVik.DMF.WPFExtensions.Commands;
-using RallaVik.DMF.WPFExtensions.Enumerations;
 using RallaVik.DMF.WPFExtensions.Events;
 using RallaVik.DMF.WPFExtensions.Interfaces;
-using RallaVik.DMF.WPFExtensions.Resources.Strings;
-using RallaVik.DMF.WPFExtensions.Serialization.JSON;
 using RallaVik.DMF.WPFExtensions.Utilities;
 using Microsoft.SharePoint.Client.Taxonomy;
 using Microsoft.VisualStudio.Threading;
@@ -85,7 +80,7 @@ namespace RallaVik.DMF.WPFExtensions
             );
         }
 
-        private static DataTemplate CreateGridCellTextBlockDataTemplate(Binding binding, HorizontalAlignment alignment)
+        private static DataTemplate CreateGridCellTextBlockDataTemplate(Binding binding, HorizontalAlignment alignment = HorizontalAlignment.Left)
         {
             DataTemplate template = new()
             {

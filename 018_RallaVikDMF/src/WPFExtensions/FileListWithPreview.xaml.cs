@@ -492,7 +492,7 @@ namespace RallaVik.DMF.WPFExtensions
             // Applies to the root element found from this control, so the whole tree under that
             // root takes the new scale.
             VisualTreeHelper.SetRootDpi(
-                container: VisualHelper.GetRootElement(this),
+                visual: VisualHelper.GetRootElement(this),
                 dpiInfo: new DpiScale(
                     dpiScaleX: dpiScale,
                     dpiScaleY: dpiScale

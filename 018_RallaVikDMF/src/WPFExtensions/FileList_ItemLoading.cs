@@ -23,19 +23,11 @@ using Newtonsoft.Json;
 using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.ServiceProxy;
 using RallaVik.DMF.ServiceTypes.ServiceContracts;
-using RallaVik.SharePoint.Client;
 using RallaVik.DMF.Utilities;
 using System.Reactive.Subjects;
 using RallaVik.DMF.WPFExtensions.Interfaces;
-using static RallaVik.DMF.WPFExtensions.DMFTabControl;
-using RallaVik.DMF.WPFExtensions.Search.Config;
-using fSim = RallaVik.DMF.WPFExtensions.Search.Config.Field;
 using Microsoft.VisualStudio.Threading;
-using RallaVik.DMF.ServiceTypes.WebService.DocManagement;
 using RallaVik.DMF.Cache;
-using RallaVik.DMF.WPFExtensions.Converters.FileList;
-using RallaVik.Office.Utilities;
-using RallaVik.DMF.WPFExtensions.EditProperties;
 using Microsoft.Web.WebView2.Core;
 
 namespace RallaVik.DMF.WPFExtensions

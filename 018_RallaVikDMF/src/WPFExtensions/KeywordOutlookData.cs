@@ -11,7 +11,6 @@ using System.Windows;
 using System.Diagnostics;
 using System.Collections;
 using RallaVik.DMF.ServiceTypes.ServiceContracts;
-using DMFUtilities = RallaVik.DMF.WPFExtensions.Utilities;
 using System.Web;
 namespace RallaVik.DMF.WPFExtensions
 {

@@ -7,7 +7,6 @@ using System.Windows.Controls.Primitives;
 using System.Windows.Data;
 using RallaVik.SharePoint.Types;
 using System.ComponentModel;
-using RallaVik.SharePoint.Types.Field.LookupInfo;
 using System.Runtime.CompilerServices;
 using DMFUtilities;
 using System.Windows.Media;

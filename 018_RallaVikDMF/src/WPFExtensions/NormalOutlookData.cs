@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Reflection;
 using RallaVik.DMF.Extensibility.PEF;
-using DMFUtilities = RallaVik.DMF.WPFExtensions.Utilities;
 
 namespace RallaVik.DMF.WPFExtensions
 {

@@ -156,7 +156,7 @@ namespace RallaVik.DMF.WPFExtensions
         {
             IWorkflowRule newRule = new OutgoingWorkflowRule();
             newRule.RuleEnabled = true;
-            Window child = new RuleEditDialog(newRule, true);
+            Window child = new SaveOnSendRuleEditWindow((OutgoingWorkflowRule)newRule, true);
             WindowHelper.SetDialogOwner(this, child);
             child.ShowDialog();
             bool? result = child.DialogResult;
@@ -234,7 +234,7 @@ namespace RallaVik.DMF.WPFExtensions
                 DMFMessageBox.ShowMessage(DMFLanguageCentre._ValidatePleaseSelectARule());
                 return;
             }
-            Window child = new RuleEditDialog(selectedRule, false);
+            Window child = new SaveOnSendRuleEditWindow((OutgoingWorkflowRule)selectedRule, false);
             WindowHelper.SetDialogOwner(this, child);
             child.ShowDialog();
             bool? result = child.DialogResult;

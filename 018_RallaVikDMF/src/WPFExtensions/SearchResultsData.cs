@@ -6,10 +6,10 @@ using RallaVik.DMF.WPFExtensions.Search;
 using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.Types;
 using RallaVik.DMF.Utilities;
-using RallaVik.DMF.WPFComponents;
 using RallaVik.DMF.WPFExtensions.FileOperations;
+using FileOperation = RallaVik.DMF.Types.FileOperation;
 using RallaVik.DMF.WPFExtensions.Utilities;
-using RallaVik.SharePoint.Types.DataContracts;
+using RallaVik.DMF.WPFExtensions.Properties;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
@@ -20,7 +20,6 @@ using System.Threading;
 using System.Threading.Tasks;
 using System.Windows;
 using System.Xml.Linq;
-using TaskDialogInterop;
 
 namespace RallaVik.DMF.WPFExtensions
 {
@@ -40,6 +39,12 @@ namespace RallaVik.DMF.WPFExtensions
         public override event CollectionChanged CollectionChangedEvent;
         public override event ParentCollectionChanged ParentCollectionChangedEvent;
         internal long SearchTotalCount { get; set; }
+
+        /// <summary>
+        /// All results the search found (not only this page), and whether the server counted them exactly.
+        /// </summary>
+        internal long TotalItemCount { get; set; }
+        internal bool ItemCountExact { get; set; }
 
         /// <summary>
         /// IsBusy is cleared under completeLock before listeners are told.

@@ -13,9 +13,7 @@ namespace RallaVik.DMF.WPFExtensions
     using RallaVik.DMF.ServiceProxy;
     using RallaVik.DMF.Types;
     using RallaVik.DMF.WPFExtensions.Utilities;
-    using RallaVik.Outlook.DMF.Collections;
     using RallaVik.SharePoint.Types;
-    using RallaVik.SharePoint.Types.Field;
     using RallaVik.SharePoint.Types.Utilities;
 
     using ServiceContracts = RallaVik.DMF.ServiceTypes.ServiceContracts;

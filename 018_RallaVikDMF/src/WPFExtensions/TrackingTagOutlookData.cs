@@ -1,5 +1,5 @@
 using RallaVik.DMF.Extensibility.PEF;
-using RallaVik.DMF.ServiceProxy.ServiceClient;
+using RallaVik.DMF.ServiceProxy;
 using RallaVik.DMF.ServiceTypes.ServiceContracts;
 using RallaVik.DMF.Utilities;
 using System;

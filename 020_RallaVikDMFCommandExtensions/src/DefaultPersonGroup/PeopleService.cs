@@ -21,7 +21,7 @@ namespace RallaVik.DMF.CommandExtensions.DefaultPersonGroup
         /// </summary>
         internal IEnumerable<PrincipalInfo> ResolveUser(string accountName)
         {
-            return InvokeWebMethod(() => Service.ResolvePrincipals(new[] { accountName }, SPPrincipalType.User, true).AsEnumerable());
+            return (IEnumerable<PrincipalInfo>)InvokeWebMethod(() => Service.ResolvePrincipals(new[] { accountName }, SPPrincipalType.User, true).AsEnumerable());
         }
     }
 }

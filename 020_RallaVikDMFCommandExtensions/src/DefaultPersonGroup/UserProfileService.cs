@@ -22,7 +22,7 @@ namespace RallaVik.DMF.CommandExtensions.DefaultPersonGroup
         /// </summary>
         internal IEnumerable<PropertyData> GetUserProfileByName(string accountName)
         {
-            return InvokeWebMethod(() => ServiceObject.GetUserProfileByName(accountName).AsEnumerable());
+            return (IEnumerable<PropertyData>)InvokeWebMethod(() => ServiceObject.GetUserProfileByName(accountName).AsEnumerable());
         }
     }
 }

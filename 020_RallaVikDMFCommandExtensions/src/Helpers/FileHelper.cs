@@ -2,6 +2,7 @@ using Aspose.Pdf.Facades;
 using Aspose.Pdf.Text;
 using RallaVik.DMF.CommandExtensions.Models;
 using RallaVik.DMF.Interop;
+using AuthenticationManager = RallaVik.DMF.Interop.AuthenticationManager;
 using RallaVik.DMF.Interop.Utilities;
 using Microsoft.SharePoint.Client;
 using System;

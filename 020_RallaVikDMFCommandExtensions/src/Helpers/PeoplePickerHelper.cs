@@ -1,6 +1,5 @@
 using RallaVik.DMF.Interop;
 using RallaVik.DMF.Interop.Controls;
-using RallaVik.DMF.Interop.Taxonomy;
 using System;
 using System.Linq;
 using System.Xml.Linq;

@@ -26,7 +26,7 @@ namespace RallaVik.DMF.CommandExtensions.Internal
             }
         }
 
-        internal static ListItem GetFolderListItemByUrl(string docSetUrl, ClientContext context)
+        internal static ListItem GetFolderListItemByUrl(this string docSetUrl, ClientContext context)
         {
             var docSetUrlWithWeb = DMFUrlUtility.GetServerRelativeUrl(docSetUrl);
             // Uses the path-based API when special characters are supported, so names containing

@@ -1,7 +1,6 @@
 using RallaVik.DMF.CommandExtensions.Configurations;
 using RallaVik.DMF.CommandExtensions.Helpers;
 using RallaVik.DMF.CommandExtensions.NewLibrary.Web;
-using RallaVik.DMF.Core.Moss;
 using RallaVik.DMF.Extensibility.Profiling;
 using RallaVik.DMF.Interop;
 using Microsoft.SharePoint.Client;

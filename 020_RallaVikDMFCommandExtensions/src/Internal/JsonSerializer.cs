@@ -1,9 +1,9 @@
 using Microsoft.SharePoint.Client;
-using RallaVik.DMF.Core.Moss;
 using RallaVik.DMF.Interop;
 using Newtonsoft.Json;
 using System;
 using System.IO;
+using File = System.IO.File;
 
 namespace RallaVik.DMF.CommandExtensions.Internal
 {

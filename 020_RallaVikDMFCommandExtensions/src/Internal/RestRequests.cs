@@ -11,6 +11,7 @@ using RallaVik.DMF.CommandExtensions.Models;
 using RallaVik.DMF.CommandExtensions.NewSiteCollection.Configurations;
 using RallaVik.DMF.CommandExtensions.NewSiteCollection.Rest;
 using RallaVik.DMF.Interop;
+using AuthenticationManager = RallaVik.DMF.Interop.AuthenticationManager;
 using RallaVik.DMF.Interop.Utilities;
 
 namespace RallaVik.DMF.CommandExtensions.Internal
@@ -19,7 +20,7 @@ namespace RallaVik.DMF.CommandExtensions.Internal
     /// Thin REST probes against SharePoint. The Check* methods treat 403 as "exists" and only 404
     /// as "absent"; any other status or exception yields false.
     /// </summary>
-    internal static class RestRequests
+    internal static partial class RestRequests
     {
         /// <summary>
         /// Returns only the hub sites the REST call reports; on any failure or non-OK status the

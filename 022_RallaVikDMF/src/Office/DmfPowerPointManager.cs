@@ -24,7 +24,6 @@ namespace RallaVik.DMF.Office
     using RallaVik.DMF.WPFExtensions.Utilities;
     using RallaVik.DMF.WPFExtensions.Windows;
     using RallaVik.SharePoint.Types;
-    using LorneLor.OfficeFileHelper;
 
     /// <summary>
     /// Manages opening, saving and inserting library files for one PowerPoint application instance;

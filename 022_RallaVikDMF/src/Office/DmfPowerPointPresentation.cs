@@ -11,7 +11,7 @@ namespace RallaVik.DMF.Office
 	/// <summary>
 	/// PowerPoint side of IDmfOfficeFile, matching the Word wrapper member for member.
 	/// </summary>
-	internal class DmfPowerPointPresentation : PowerPointPresentation, IDmfOfficeFile
+	internal partial class DmfPowerPointPresentation : PowerPointPresentation, IDmfOfficeFile
     {
         #region IDmfOfficeFile Members
 
@@ -29,7 +29,7 @@ namespace RallaVik.DMF.Office
 
         public bool IsUdnEnabled()
         {
-            return UdnAutomationClient.ServiceExists(Application);
+            return UdnAutomationClient.ServiceExists(File.Application);
         }
 
         public void RemoveDocumentInformation()

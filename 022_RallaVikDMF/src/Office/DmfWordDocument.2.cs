@@ -7,7 +7,7 @@ namespace RallaVik.DMF.Office
     /// <summary>
     /// Summary description for DmfWordDocument.
     /// </summary>
-    public class DmfWordDocument : WordDocument, IDmfOfficeFile
+    public partial class DmfWordDocument : WordDocument, IDmfOfficeFile
     {
   
   #region IDmfOfficeFile Members

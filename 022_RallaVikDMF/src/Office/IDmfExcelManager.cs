@@ -3,7 +3,6 @@ using System.Collections;
 using System.Runtime.InteropServices;
 using System.Threading.Tasks;
 using RallaVik.DMF.WPFExtensions;
-using RallaVik.DMF.WPFExtensions.profiling;
 using Microsoft.Win32;
 using Microsoft.Office.Interop.Excel;
 using Application = Microsoft.Office.Interop.Excel.Application;

@@ -9,7 +9,7 @@ namespace RallaVik.DMF.Office
 	/// <summary>
 	/// Combines the COM-visible IDMFOfficeFile with members used only internally.
 	/// </summary>
-	public interface IDmfOfficeFile : IDisposable, IDMFOfficeFile
+	public interface IDmfOfficeFile : IDisposable, IDMFOfficeFile, rallavik.office.utilities.IOfficeFile
 	{
 		void SetFocus();
 

@@ -34,6 +34,7 @@ namespace RallaVik.DMF.SharePointArtifacts
         /// Zero means no rights; HasFlag(EmptyMask) is true for every value.
         /// </summary>
         EmptyMask = 0,
+        None = 0,
         EnumeratePermissions = 0x4000000000000000,
         /// <summary>
         /// Equals FullMask with bit 48 cleared (0x7FFF... minus 0x0001000000000000), so FullControl

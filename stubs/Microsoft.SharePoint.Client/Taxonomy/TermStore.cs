@@ -25,6 +25,13 @@ namespace Microsoft.SharePoint.Client.Taxonomy
         }
 
         /// <summary>The site collection's own term group; it is made when asked for and missing.</summary>
+        /// <summary>The term with the id in any term set of the store; a term that stands for nothing when none has it.</summary>
+        public Term GetTerm(Guid termId)
+        {
+            return Groups.SelectMany(g => g.TermSets).SelectMany(s => s.Terms).FirstOrDefault(t => t.Id == termId)
+                ?? new Term(Context) { Id = termId, Missing = true };
+        }
+
         public TermGroup GetSiteCollectionGroup(Site currentSite, bool createIfMissing)
         {
             string name = "Site Collection - " + new Uri(currentSite.Url).Host + new Uri(currentSite.Url).AbsolutePath.Replace('/', '-').TrimEnd('-');

@@ -56,6 +56,10 @@ namespace RallaVik.SharePoint.Types
             // SharePoint shows a field in the edit form unless the schema says otherwise.
             ShowInEditForm = !"FALSE".Equals(GetProperty("ShowInEditForm"), StringComparison.OrdinalIgnoreCase);
             LCID = int.TryParse(GetProperty("LCID"), out var lcid) ? lcid : contentType?.site?.LocaleID ?? 0;
+            // The custom field pack's lookups (ActiveLookup, CascadingLookup, FilteredLookup and their
+            // Multi forms) are edited as plain lookups.
+            if (IsCustomFieldPackType)
+                BaseType = Type.EndsWith("Multi") ? "LookupMulti" : "Lookup";
 
             DefaultValue = Children(element, "Default").FirstOrDefault()?.Value;
             foreach (var choice in Children(element, "CHOICES").SelectMany(c => Children(c, "CHOICE")))
@@ -142,6 +146,65 @@ namespace RallaVik.SharePoint.Types
         public bool IsLookupMultiBaseType => BaseType == "LookupMulti";
         public bool IsCalculated => Type == "Calculated";
 
+        /// <summary>The UDN add-in's document number column (field type "UDN"), which only that add-in writes.</summary>
+        public bool IsUDN => Type == "UDN";
+
+        /// <summary>
+        /// The lookup's source (List, WebId, ShowField attributes) and its choices; for the custom
+        /// field pack's lookups also their settings.
+        /// </summary>
+        public LookupInfo Lookup => new LookupInfo
+        {
+            List = GetProperty("List"),
+            WebId = GetProperty("WebId"),
+            ShowField = GetProperty("ShowField"),
+            Choices = Choices,
+            CustomFieldPack = !IsCustomFieldPackType ? null : new CustomFieldPackInfo
+            {
+                IsActiveLookup = Type.StartsWith("ActiveLookup"),
+                IsCascadingLookup = Type.StartsWith("CascadingLookup"),
+                LookupListHasActiveField = "TRUE".Equals(GetCustomizedProperty("LookupListHasActiveField"), StringComparison.OrdinalIgnoreCase),
+                CascadeParentField = GetCustomizedProperty("CascadeParentField"),
+                CascadeFilterField = GetCustomizedProperty("CascadeFilterField")
+            }
+        };
+
+        private bool IsCustomFieldPackType => Type != null && Type != "Lookup" && Type != "LookupMulti" &&
+                                              (Type.EndsWith("Lookup") || Type.EndsWith("LookupMulti"));
+
+        private string GetCustomizedProperty(string name)
+        {
+            return CustomizedProperties.TryGetValue(name, out var value) ? value : string.Empty;
+        }
+
+        /// <summary>
+        /// DMF's own columns, named with its "mv" prefix (mvOriginal_x0020_FileName, mvAuthor, ...).
+        /// </summary>
+        public static bool IsDMFCustomField(string internalName)
+        {
+            return internalName != null && internalName.StartsWith("mv", StringComparison.Ordinal);
+        }
+
+        private static readonly HashSet<string> s_dmfReservedFields = new HashSet<string>
+        {
+            "Attach_x0020_Count", "Attachment_x0020_Names", "BCC", "CC", "SentOn", "ConversationTopic", "Importance",
+            "MessageID", "ReceivedTime", "From", "Sensitivity", "To", "Original_x0020_Created", "Original_x0020_Modified",
+            "Original_x0020_FileName"
+        };
+
+        /// <summary>
+        /// The columns DMF fills from an e-mail's properties when it is filed.
+        /// </summary>
+        public static bool IsDMFReservedField(string internalName)
+        {
+            return internalName != null && s_dmfReservedFields.Contains(internalName);
+        }
+
+        /// <summary>
+        /// True for the columns DMF fills itself, which are never prompted for.
+        /// </summary>
+        public bool IsDmfReservedProperty => IsDMFCustomField(InternalName) || IsDMFReservedField(InternalName);
+
         public ChoiceInfo ChoiceInfo1 => new ChoiceInfo { FillInChoice = IsTrue("FillInChoice") };
         public Number Number1 => new Number { IsPercentage = IsTrue("Percentage") };
 
@@ -208,7 +271,13 @@ namespace RallaVik.SharePoint.Types
             [DataMember] public string Id { get; private set; }
             [DataMember] public string DisplayName { get; private set; }
 
-            public Choice Clone() => new Choice(Id, DisplayName);
+            /// <summary>
+            /// For a lookup choice the other columns of its item by internal name, which the custom
+            /// field pack filters on.
+            /// </summary>
+            [DataMember] public Dictionary<string, string> Values { get; private set; } = new Dictionary<string, string>();
+
+            public Choice Clone() => new Choice(Id, DisplayName) { Values = new Dictionary<string, string>(Values ?? new Dictionary<string, string>()) };
 
             public override bool Equals(object obj)
             {
@@ -219,6 +288,25 @@ namespace RallaVik.SharePoint.Types
             public override int GetHashCode() => (DisplayName ?? string.Empty).GetHashCode();
 
             public override string ToString() => DisplayName;
+        }
+
+        public class LookupInfo
+        {
+            public string List { get; set; }
+            public string WebId { get; set; }
+            public string ShowField { get; set; }
+            public List<Choice> Choices { get; set; }
+            public bool IsCustomFieldPackLookup => CustomFieldPack != null;
+            public CustomFieldPackInfo CustomFieldPack { get; set; }
+        }
+
+        public class CustomFieldPackInfo
+        {
+            public bool IsActiveLookup { get; set; }
+            public bool IsCascadingLookup { get; set; }
+            public bool LookupListHasActiveField { get; set; }
+            public string CascadeParentField { get; set; }
+            public string CascadeFilterField { get; set; }
         }
 
         public class ChoiceInfo

@@ -781,6 +781,40 @@ namespace RallaVik.DMF.ServiceTypes.ServiceContracts
 
         [OperationContract]
         bool DiscardCheckout(string webUrl, string fileUrl);
+
+        // Operations the Outlook parts (016, 017, 024) call; their shapes are those the callers use.
+        [OperationContract]
+        void ApplyServerDetails();
+
+        [OperationContract]
+        XmlDocument CheckPefLicense();
+
+        [OperationContract]
+        string GetClientExactFileName();
+
+        [OperationContract]
+        string GetCorporateEmailFilingConfig();
+
+        [OperationContract]
+        string GetFilename(string fullUrl);
+
+        [OperationContract]
+        string GetNewEmailIdentifier();
+
+        [OperationContract]
+        XmlDocument GetPEFLicenseDetails();
+
+        [OperationContract]
+        string GetPredictedFilingRuleFilePath(string machineName);
+
+        [OperationContract]
+        XmlDocument GetShellCacheItem(string key);
+
+        [OperationContract]
+        bool? GetUserHasFilingPermissions(string listUrl);
+
+        [OperationContract]
+        void ShowNotification(string message);
     }
     #endregion
 }

@@ -36,13 +36,19 @@ namespace RallaVik.DMF.ServiceTypes.ServiceContracts
         void PublishNewRecentFiles(List<RecentFileItem> newRecentFiles);
 
         [OperationContract(IsOneWay = true)]
-        void PublishNewRecentFileTaskbar(RecentFileItem newRecentFile, int index);
+        void PublishNewRecentFileTaskbar(RecentFileItem newRecentFile, int index = 0);
 
         [OperationContract(IsOneWay = true)]
         void PublishNewRecentLocation(TreeItemVM recentLocation);
 
         [OperationContract(IsOneWay = true)]
         void PublishDeleteRecentSearch(SearchVM recentSearchVM);
+
+        [OperationContract(IsOneWay = true)]
+        void PublishSearchUpdated(SearchVM recentSearchVM);
+
+        [OperationContract(IsOneWay = true)]
+        void PublishFavourites(FavouriteRootVM favourites, bool forceSave);
 
         [OperationContract(IsOneWay = true)]
         void PublishDeleteRecentFile(RecentFileItem recentFile);

@@ -4,7 +4,7 @@ using System.Windows;
 using System.Windows.Controls;
 using RallaVik.DMF.ServiceProxy;
 using RallaVik.DMF.Types;
-using RallaVik.DMF.WPFExtensions.Commands.ListItemCommands;
+using static RallaVik.DMF.WPFExtensions.Commands.ListItemCommands;
 using RallaVik.DMF.WPFExtensions.Utilities;
 using RallaVik.DMF.WPFExtensions.Windows.Dialogs;
 using RallaVik.SharePoint.Types;
@@ -119,7 +119,7 @@ namespace RallaVik.DMF.WPFExtensions.Compliance
         /// </summary>
         private void Exempt_Click(object sender, RoutedEventArgs e)
         {
-            DMFServiceClient proxy = new DMFServiceClient(serverUrl: ListPath, url: ServerCollection.Current[Item.WebAppURL]);
+            DMFServiceClient proxy = new DMFServiceClient(ListPath, ServerCollection.Current[Item.WebAppURL]);
 
             // The action is chosen from the data read at the last load, not from a fresh query. A
             // non-empty returned string is an error message; empty or null means success.
@@ -180,11 +180,11 @@ namespace RallaVik.DMF.WPFExtensions.Compliance
             {
                 // The lambda writes into the captured errors variable, which is read after
                 // RunOnChannel returns.
-                ServiceClient.LocalServiceProxy.RunOnChannel(action: proxy => { errors = proxy.DeclareRecord(Item.SitePath, Item.FullFilePath); });
+                ServiceClient.LocalServiceProxy.RunOnChannel(proxy => { errors = proxy.DeclareRecord(Item.SitePath, Item.FullFilePath); });
             }
             else
             {
-                ServiceClient.LocalServiceProxy.RunOnChannel(action: proxy => { errors = proxy.UnDeclareRecord(Item.SitePath, Item.FullFilePath); });
+                ServiceClient.LocalServiceProxy.RunOnChannel(proxy => { errors = proxy.UnDeclareRecord(Item.SitePath, Item.FullFilePath); });
             }
 
             if (!string.IsNullOrEmpty(errors))
@@ -239,12 +239,12 @@ namespace RallaVik.DMF.WPFExtensions.Compliance
         /// </summary>
         private void SetHoldButtonStyle()
         {
-            DMFServiceClient proxy = new DMFServiceClient(serverUrl: ListPath, url: ServerCollection.Current[Item.WebAppURL]);
+            DMFServiceClient proxy = new DMFServiceClient(ListPath, ServerCollection.Current[Item.WebAppURL]);
 
             // This queries the server on every reload. Hold is offered only when the item allows
             // it, the service returns a non-null hold list, and the hold command is not disabled
             // in the registry.
-            if (Item.CanHold && proxy.GetAvailableHolds(FilePath) != null && !DMFRegistryInterface.IsFunctionDisabled(functionName: HoldCommand.Name))
+            if (Item.CanHold && proxy.GetAvailableHolds(FilePath) != null && !DMFRegistryInterface.IsFunctionDisabled(HoldCommand.Name))
             {
                 btnHold.Content = DMFLanguageCentre._ComplianceHoldButton();
                 btnHold.Style = (Style)FindResource("LinkButton");
@@ -264,7 +264,7 @@ namespace RallaVik.DMF.WPFExtensions.Compliance
             // In place record that can be undeclared
             if (Item.IsInPlaceRecord
                 && _complianceData.ComplianceDetails.complianceDetails.canUndeclare
-                && !DMFRegistryInterface.IsFunctionDisabled(functionName: UnDeclareRecordCommand.Name))
+                && !DMFRegistryInterface.IsFunctionDisabled(UnDeclareRecordCommand.Name))
             {
                 btnDeclare.Content = DMFLanguageCentre._ComplianceUnRecordButton();
                 btnDeclare.Style = (Style)FindResource("LinkButton");
@@ -272,7 +272,7 @@ namespace RallaVik.DMF.WPFExtensions.Compliance
             }
 
             //Can declare an in place record
-            if (Item.CanDeclare && !DMFRegistryInterface.IsFunctionDisabled(functionName: DeclareRecordCommand.Name))
+            if (Item.CanDeclare && !DMFRegistryInterface.IsFunctionDisabled(DeclareRecordCommand.Name))
             {
                 btnDeclare.Content = DMFLanguageCentre._ComplianceRecordButton();
                 btnDeclare.Style = (Style)FindResource("LinkButton");

@@ -429,7 +429,7 @@ namespace RallaVik.DMF.WPFExtensions.Controls
             }
             catch (Exception e)
             {
-                RallaVik.DMF.DMFUtilities.Trace.WriteError(e);
+                DMFUtilities.Trace.WriteError(e);
             }
         }
         #endregion
@@ -545,7 +545,7 @@ namespace RallaVik.DMF.WPFExtensions.Controls
             }
             catch (Exception ex)
             {
-                RallaVik.DMF.DMFUtilities.Trace.WriteError(ex);
+                DMFUtilities.Trace.WriteError(ex);
             }
         }
 

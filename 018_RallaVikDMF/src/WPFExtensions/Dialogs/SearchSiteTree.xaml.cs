@@ -13,7 +13,6 @@ using System.Windows;
 using System.Windows.Input;
 using ServiceProxy = RallaVik.DMF.ServiceProxy;
 using ServiceTypes = RallaVik.DMF.ServiceTypes;
-using RallaVik.DMF.Library;
 using System.Collections.ObjectModel;
 using XmlSerializer = System.Xml.Serialization.XmlSerializer;
 using System.Xml.Linq;
@@ -22,7 +21,6 @@ using System.Windows.Controls;
 using System.Windows.Controls.Primitives;
 using System.Diagnostics;
 using RallaVik.DMF.ServiceTypes.ServiceContracts;
-using DMFUtilities = RallaVik.DMF.Library.Utilities;
 using FormCommands = RallaVik.DMF.WPFExtensions.Commands.FormCommands;
 using SearchSiteTreeCommands = RallaVik.DMF.WPFExtensions.Commands.SearchSiteTreeCommands;
 using RallaVik.DMF.ServiceProxy;
@@ -1176,7 +1174,7 @@ namespace RallaVik.DMF.WPFExtensions.Dialogs
 
         private void SaveColumnWidthsToRegistry()
         {
-            IDictionary<string, string> settings = new Dictionary<string, string>();
+            var settings = new Dictionary<string, string>();
             foreach (GridViewColumn column in gvSearchResults.Columns)
             {
                 string columnName = column?.Header.ToString();

@@ -9,7 +9,6 @@ using RallaVik.DMF.WPFExtensions.Windows.Dialogs;
 using RallaVik.SharePoint.WebServices.DMF;
 using RallaVik.SharePoint.WebServices.DMF.EDLS;
 using RallaVik.SharePoint.Types;
-using RallaVik.SharePoint.WebServices.DMF.SPEvents;
 
 namespace RallaVik.DMF.WPFExtensions.FileOperations
 {
@@ -52,6 +51,8 @@ namespace RallaVik.DMF.WPFExtensions.FileOperations
         XmlNode updateXml { get; set; }
 
         Dictionary<string,string> values { get; set; }
+
+        List<FieldValue> fieldValues { get; set; }
 
         miveRenListItem listItem { get; set; }
 

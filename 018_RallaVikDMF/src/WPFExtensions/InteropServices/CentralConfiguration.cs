@@ -1,7 +1,6 @@
 using RallaVik.DMF.Extensibility;
 using RallaVik.DMF.Extensibility.Office;
 using RallaVik.DMF.WPFExtensions.Utilities;
-using RallaVik.DMF.WPFExtensions.Utilities.Central;
 using System;
 
 namespace RallaVik.DMF.WPFExtensions.InteropServices

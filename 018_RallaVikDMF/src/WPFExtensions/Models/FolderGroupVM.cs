@@ -125,7 +125,7 @@ namespace RallaVik.DMF.WPFExtensions.Models
                 if (this._list != null)
                 {
                     this.WebUrl = this._list.WebUrl;
-                    this.WebAppUrl = this._list.WebUrl.GetServerUrlFromUrl();
+                    this.WebAppUrl = UrlUtility.GetServerUrlFromUrl(this._list.WebUrl);
                     this.Path = this._list.FullPathString;
                     this.ID = this._list.ID;
                 }

@@ -1,7 +1,6 @@
 using System;
 
 using RallaVik.DMF.Extensibility;
-using RallaVik.DMF.Extensibility.WPF.Controls;
 using System.Windows;
 using RallaVik.SharePoint.WebServices;
 using RallaVik.SharePoint.Types;

@@ -27,7 +27,7 @@ namespace RallaVik.DMF.WPFExtensions.Models
         /// </summary>
         public override ItemFilter CreateFilter() => new RecentFilesItemFilter
         {
-            PageSize = Utilities.DMFUtilities.DMFSettings.Current.FileListReturnRows.Value,
+            PageSize = DMFUtilities.DMFSettings.Current.FileListReturnRows.Value,
             CorrelationId = ItemFilter.NewCorrelationId()
         };
 

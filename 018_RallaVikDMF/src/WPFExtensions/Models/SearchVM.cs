@@ -4,7 +4,6 @@ using RallaVik.DMF.WPFExtensions.Utilities;
 
 namespace RallaVik.DMF.WPFExtensions.Models
 {
-    using RallaVik.DMF.Utilities;
     using RallaVik.DMF.ServiceProxy;
     using RallaVik.DMF.ServiceTypes.ServiceContracts;
 

@@ -6,7 +6,6 @@ using System.Runtime.Serialization;
 using System.Threading.Tasks;
 using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.SharePointArtifacts;
-using RallaVik.DMF.Utilities;
 using RallaVik.DMF.WPFExtensions.Utilities;
 
 namespace RallaVik.DMF.WPFExtensions.Models
@@ -33,7 +32,7 @@ namespace RallaVik.DMF.WPFExtensions.Models
                 return;
             }
             WebApps = new ObservableCollection<WebAppVM>();
-            foreach (var svr in DMFUtilities.ServerCollection.Current)
+            foreach (Server svr in DMFUtilities.ServerCollection.Current)
             {
                 // A server that fails is logged and skipped, so the remaining servers still load.
                 try

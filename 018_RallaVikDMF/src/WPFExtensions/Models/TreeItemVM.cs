@@ -1,5 +1,4 @@
 using DMFUtilities;
-using RallaVik.DMF.Exceptions;
 using RallaVik.DMF.Extensibility;
 using RallaVik.DMF.ServiceProxy;
 using RallaVik.DMF.ServiceProxy.Cache;

@@ -4,7 +4,6 @@ using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.ServiceTypes.ServiceContracts;
 using RallaVik.DMF.SharePointArtifacts;
 using RallaVik.DMF.Types;
-using RallaVik.DMF.Utilities;
 using RallaVik.DMF.WPFExtensions.Controls;
 using RallaVik.DMF.WPFExtensions.Events;
 using RallaVik.DMF.WPFExtensions.Windows;
@@ -342,7 +341,7 @@ namespace RallaVik.DMF.WPFExtensions.Models
         /// target node and the inserted nodes in path order. This site itself is never in that
         /// list.
         /// </summary>
-        internal override (TreeItemVM treeItemVM, IList<TreeItemVM> children) CreateRestrictedLocationVm(
+        internal override (TreeItemVM restrictedLocationParentDisplayItem, IList<TreeItemVM> restrictedLocationPath) CreateRestrictedLocationVm(
             RestrictedLocationInfo locationInfo)
         {
             var webVm = this;

@@ -13,7 +13,7 @@ namespace RallaVik.DMF.WPFExtensions.SaveOnSendConfiguration
 
             try
             {
-                var configuration = LoadConfigurationFromSettings(Path.Combine(RegistryUtils.GetStoreFolder(), "Config", "saveOnSendConfiguration.json.config"), out isConfigurationFileApplied);
+                var configuration = LoadConfigurationFromSettings(Path.Combine(DMFUtilities.RegistryUtils.GetStoreFolder(), "Config", "saveOnSendConfiguration.json.config"), out isConfigurationFileApplied);
 
                 var list = configuration?.SaveOnSendConfiguration;
                 if (list == null || !list.Any())

@@ -1,6 +1,5 @@
 using RallaVik.DMF.WPFExtensions.Interfaces;
 using RallaVik.DMF.WPFExtensions.Models;
-using RallaVik.DMF.WPFExtensions.organisationAD;
 using System;
 using System.Collections;
 using System.Linq;
@@ -13,9 +12,7 @@ using System.Windows.Input;
 using RallaVik.DMF.WPFExtensions.Utilities;
 using RallaVik.DMF.ServiceProxy;
 using RallaVik.DMF.ServiceTypes.ServiceContracts;
-using DMFUtilities = RallaVik.DMF.Utilities.DMFUtilities;
 using System.Windows.Data;
-using RallaVik.DMF.Utilities;
 using System.Windows.Media;
 using System.ServiceModel;
 using System.Windows.Threading;
@@ -27,7 +24,6 @@ using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.Types;
 using System.Threading.Tasks;
 using Microsoft.VisualStudio.Threading;
-using RallaVik.DMF.Utilities.Constants;
 
 namespace RallaVik.DMF.WPFExtensions.TreeView
 {

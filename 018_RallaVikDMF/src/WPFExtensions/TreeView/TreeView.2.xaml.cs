@@ -7,21 +7,13 @@ using System.Windows.Controls;
 using System.Windows.Controls.Primitives;
 using System.Windows.Input;
 using RallaVik.DMF.Extensibility;
-using RallaVik.DMF.Outlook;
 using RallaVik.DMF.WPFExtensions.Commands;
 using RallaVik.DMF.WPFExtensions.Controls;
 using RallaVik.DMF.WPFExtensions.Converters;
-using RallaVik.DMF.WPFExtensions.Data;
-using RallaVik.DMF.WPFExtensions.Data.Private;
 using RallaVik.DMF.ServiceTypes;
-using RallaVik.DMF.WPFExtensions.RallaVikServices;
 using RallaVik.DMF.WPFExtensions.Models;
-using RallaVik.DMF.WPFExtensions.UploadDialog;
 using RallaVik.DMF.WPFExtensions.Utilities;
-using OutlookUtilitiesModule;
 using RallaVik.DMF.SharePointArtifacts;
-using DMFOffice = RallaVik.DMF.Office;
-using DMFDragDrop = RallaVik.DMF.Office.DragDrop;
 using Microsoft.VisualStudio.Threading;
 using RallaVik.DMF.WPFExtensions.Controls.InPlaceSearch;
 
@@ -185,7 +177,7 @@ namespace RallaVik.DMF.WPFExtensions.TreeView
        /// Only miveRenTreeCommand and miveRenItemCommand are tracked; other commands, and blank names,
        /// send nothing.
        /// </summary>
-       private static void TrackRightClickCommand(ExecutedRoutedEventArgs e)
+       private void TrackRightClickCommand(ExecutedRoutedEventArgs e)
     {
         string commandAsString = null;
 

@@ -1,5 +1,5 @@
 using RallaVik.DMF.ServiceProxy;
-using RallaVik.DMF.ServiceProxy.LocalServiceClient;
+using static RallaVik.DMF.ServiceProxy.LocalServiceClient;
 using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.SharePointArtifacts;
 using RallaVik.DMF.Types;
@@ -14,6 +14,7 @@ using RallaVik.DMF.WPFExtensions.TreeView;
 using RallaVik.SharePoint.Types;
 using System.Web.UI;
 using DMF = RallaVik.DMF;
+using miveRenFolder = RallaVik.DMF.SharePointArtifacts.miveRenFolder;
 
 namespace RallaVik.DMF.WPFExtensions.Utilities
 {

@@ -9,7 +9,6 @@ using ControlzEx.Theming;
 using Fluent;
 using RallaVik.DMF.WPFExtensions.EasterEggs;
 using RallaVik.DMF.WPFExtensions.Interfaces;
-using RallaVik.DMF.WPFExtensions.ModalHelpers;
 using RallaVik.DMF.WPFExtensions.Utilities;
 
 namespace RallaVik.DMF.WPFExtensions.Windows

@@ -1,3 +1,5 @@
+using Microsoft.SharePoint.Client;
+
 namespace RallaVik.DMF.CommandExtensions.ContentApproval.Internal
 {
     /// <summary>

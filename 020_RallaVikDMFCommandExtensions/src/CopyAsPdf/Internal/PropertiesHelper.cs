@@ -9,6 +9,7 @@ using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Threading.Tasks;
+using Field = Microsoft.SharePoint.Client.Field;
 
 namespace RallaVik.DMF.CommandExtensions.CopyAsPdf.Internal
 {

@@ -37,7 +37,7 @@ namespace RallaVik.DMF.CommandExtensions.CreateDocumentSet.CreateDocSet
                     // rather than retrying on every access.
                     s_xmlDoc = new XmlDocument();
 
-                    if (File.Exists(FilePaths.StoreDocSetWithFoldersConfigFile))
+                    if (System.IO.File.Exists(FilePaths.StoreDocSetWithFoldersConfigFile))
                     {
                         s_xmlDoc.Load(FilePaths.StoreDocSetWithFoldersConfigFile);
                     }

@@ -12,7 +12,6 @@ using System.Windows.Controls;
 using System.Windows.Input;
 
 using RallaVik.DMF.Interop.Cache;
-using Properties = RallaVik.DMF.CommandExtensions.MergeFiles.Properties;
 
 namespace RallaVik.DMF.CommandExtensions.MergeFiles.FileListCommands
 {

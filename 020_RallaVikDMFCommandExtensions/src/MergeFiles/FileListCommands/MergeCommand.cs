@@ -7,7 +7,6 @@ using System.Collections.Generic;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Input;
-using Properties = RallaVik.DMF.CommandExtensions.MergeFiles.Properties;
 
 namespace RallaVik.DMF.CommandExtensions.MergeFiles.FileListCommands
 {

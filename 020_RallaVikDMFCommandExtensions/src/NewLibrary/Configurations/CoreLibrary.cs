@@ -31,7 +31,7 @@ namespace RallaVik.DMF.CommandExtensions.NewLibrary.Configurations
     [XmlAnyElement(Name = "ListInstance")] 
     public XmlNode[] XmlNodes { get; set; }
 
-    public ListInstance GetListInstance() => Serializer.DeserialiseXmlNode<ListInstance>(XmlNodes[0], true);
+    public ListInstance GetListInstance() => Serializer.DeserialiseXmlNode<ListInstance>(XmlNodes[0], true, nameof(ListInstance));
 
     [XmlArray(ElementName = "ContentTypes")]
     [XmlArrayItem(ElementName = "ContentType")]

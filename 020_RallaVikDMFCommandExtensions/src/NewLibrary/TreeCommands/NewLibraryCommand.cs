@@ -13,7 +13,6 @@ using System.Windows.Controls;
 using System.Windows.Forms;
 using System.Windows.Input;
 using Application = System.Windows.Application;
-using UserInterface = RallaVik.DMF.Interop.UserInterface;
 using View = RallaVik.DMF.CommandExtensions.NewLibrary.View;
 
 using RallaVik.DMF.CommandExtensions.NewLibrary.Utilities;
@@ -221,7 +220,7 @@ namespace RallaVik.DMF.CommandExtensions.NewLibrary.TreeCommands
 
             // Runs after every property is set, because initialisation reads the options, labels
             // and numbering list values.
-            newLibraryView.nlvm.UpdateViewModel(initialise: true);
+            newLibraryView.nlvm.UpdateViewModel(readyForInitialisation: true);
 
             // AutoExecute is read only after initialisation, so it reflects the final view model
             // state.

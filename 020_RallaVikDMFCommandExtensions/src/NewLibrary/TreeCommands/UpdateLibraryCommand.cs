@@ -16,7 +16,7 @@ using System.Windows.Controls;
 using System.Windows.Forms;
 using System.Windows.Input;
 using Application = System.Windows.Application;
-using UserInterface = RallaVik.DMF.Interop.UserInterface;
+using FilePaths = RallaVik.DMF.CommandExtensions.NewLibrary.Utilities.FilePaths;
 
 namespace RallaVik.DMF.CommandExtensions.NewLibrary.TreeCommands
 {

@@ -272,8 +272,8 @@ namespace RallaVik.DMF.CommandExtensions.NewLibrary.ViewModel
                 // LibraryViewOptions.ToList() hands the worker a snapshot, so the background
                 // update never enumerates the bound observable collection.
                 var execute = await Task.Run(() => updateLibrary.Execute(SelectedLibraryOption.Name, SelectedLibraryDefinition, LibraryViewOptions.ToList(), progress));
-                var completed = execute.completed;
-                var message = execute.message;
+                var completed = execute.OperationSuccessful;
+                var message = execute.CurrentAction;
                 
                 if (completed)
                 {

@@ -1,8 +1,6 @@
 using RallaVik.DMF.CommandExtensions.Configurations;
 using RallaVik.DMF.CommandExtensions.NewLibrary.Configurations;
-using RallaVik.DMF.CommandExtensions.NewLibrary.Constants;
 using RallaVik.DMF.CommandExtensions.NewLibrary.ViewModel;
-using RallaVik.DMF.Interop.Constants;
 using RallaVik.DMF.Interop.Utilities;
 using Microsoft.SharePoint.Client;
 using System;
@@ -596,7 +594,7 @@ namespace RallaVik.DMF.CommandExtensions.NewLibrary.Web
             ListInstanceView viewDefinition,
             Microsoft.SharePoint.Client.Web web,
             List list,
-            View createdView,
+            Microsoft.SharePoint.Client.View createdView,
             ListInstance listInstance)
         {
             // An id of "0x" is treated the same as no id, and the view gets no content type.

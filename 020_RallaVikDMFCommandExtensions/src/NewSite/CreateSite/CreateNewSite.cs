@@ -13,7 +13,7 @@ using WebCreationInformation = Microsoft.SharePoint.Client.WebCreationInformatio
 
 namespace RallaVik.DMF.CommandExtensions.NewSite.CreateSite
 {
-	internal class CreateNewSite : CreateNewBase
+	internal partial class CreateNewSite : CreateNewBase
 	{
 		/// <summary>
 		/// Missing list column names and leaf prefix fall back to fixed defaults.
@@ -154,7 +154,7 @@ namespace RallaVik.DMF.CommandExtensions.NewSite.CreateSite
 			try
 			{
 				// Shared navigation is set only when the parent permits page customisation.
-				if (_siteCollectionUrl.SupportsSpecialCharactersInPath() && parentWeb.EffectiveBasePermissions.Has(PermissionKind.AddAndCustomizePages))
+				if (DMFUrlUtility.SupportsSpecialCharactersInPath(_siteCollectionUrl) && parentWeb.EffectiveBasePermissions.Has(PermissionKind.AddAndCustomizePages))
 				{
 					web.Navigation.UseShared = true;
 					web.Update();

@@ -154,7 +154,7 @@ namespace RallaVik.DMF.CommandExtensions.SendAsPdf.FileListCommands
 
             string parentFolderUrl = UrlUtility.GetParentUrl(itemUrl);
 
-            Tuple<string, string> result = await CommonCommandUtility.GetContextUrlsAsync(parentFolderUrl);
+            var result = await CommonCommandUtility.GetContextUrlsAsync(parentFolderUrl);
 
             return result.Item1;
         }
@@ -251,7 +251,7 @@ namespace RallaVik.DMF.CommandExtensions.SendAsPdf.FileListCommands
             await Task.Run(() =>
             {
                 var outlook = OutlookApplicationHelper.GetApplication();
-                Outlook.MailItem mailItem = (Outlook.MailItem)outlook.CreateItem(Outlook.OlItemType.olMailItem);
+                Microsoft.Office.Interop.Outlook.MailItem mailItem = (Microsoft.Office.Interop.Outlook.MailItem)outlook.CreateItem(Microsoft.Office.Interop.Outlook.OlItemType.olMailItem);
                 mailItem.Subject = string.Empty;
 
                 foreach (var filePath in filesToEmail)
@@ -270,7 +270,7 @@ namespace RallaVik.DMF.CommandExtensions.SendAsPdf.FileListCommands
 
                         // olByValue embeds a copy of the file, so the directory can be deleted
                         // right after attaching.
-                        mailItem.Attachments.Add(filePath, Outlook.OlAttachmentType.olByValue, Type.Missing, Type.Missing);
+                        mailItem.Attachments.Add(filePath, Microsoft.Office.Interop.Outlook.OlAttachmentType.olByValue, Type.Missing, Type.Missing);
 
                         FileHelper.DeleteDirectory(parentDir);
                     }

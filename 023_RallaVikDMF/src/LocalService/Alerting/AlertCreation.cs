@@ -1,14 +1,14 @@
+using UrlUtility = DMFUtilities.UrlUtility;
+using Trace = DMFUtilities.Trace;
 using System;
 using System.Linq;
 using System.Threading.Tasks;
 using System.Xml.Linq;
 using RallaVik.DMF.LocalService.Utilities;
 using RallaVik.DMF.ServiceTypes;
-using RallaVik.DMFUtilities;
 using RallaVik.SharePoint.WebServices.Core;
 using Microsoft.SharePoint.Client;
 using User = Microsoft.SharePoint.Client.User;
-using AlertFrequency = Microsoft.SharePoint.Client.AlertFrequency;
 
 namespace RallaVik.DMF.LocalService.Alerting
 {

@@ -1,3 +1,5 @@
+using ServerUtils = DMFUtilities.ServerUtils;
+using UrlUtility = DMFUtilities.UrlUtility;
 using System;
 using System.Collections.Generic;
 using System.IO;

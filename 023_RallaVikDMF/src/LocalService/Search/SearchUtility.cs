@@ -7,7 +7,6 @@ using System.Text;
 using System.Globalization;
 using System.Xml.Linq;
 using System.Threading;
-using RallaVik.DMF.FolderExplorer;
 using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.Types;
 using RallaVik.DMF.WPFExtensions;

@@ -29,14 +29,12 @@ using System.Xml.Linq;
 using System.ServiceModel;
 using System.Runtime.Serialization;
 using System.Text;
-using Microsoft.SharePoint.Client.RecordsRepository;
 using System.Web;
 using Microsoft.SharePoint.Client.Taxonomy;
 using RallaVik.SharePoint.Types;
 using System.Reflection;
 using log4net;
 using RallaVik.DMF.WPFExtensions;
-using Microsoft.SharePoint.Client.DocumentManagement;
 using Aspose.Email;
 using Rest = RallaVik.DMF.ServiceTypes.Rest;
 
@@ -2105,6 +2103,23 @@ namespace RallaVik.DMF.LocalService.Service
             LocalServiceCache.Default.Set(key, xRetVal, DateTimeOffset.UtcNow.AddMinutes(10));
 
             return xRetVal;
+        }
+
+        public XmlElement GetListNameFromURL(string Url)
+        {
+            return (XmlElement)dmfService(Url).GetListNameFromURL(Url);
+        }
+
+        /// <summary>The list details (GetListDetailsFromURL) as Unicode XML, gzip-compressed (the client's ListCache inflates them).</summary>
+        public byte[] GetListCompressedFromLocation(string listurl, string weburl, string listid)
+        {
+            var bytes = new System.Text.UnicodeEncoding().GetBytes(GetListDetailsFromURL(listurl, true).OuterXml);
+            using (var ms = new MemoryStream())
+            {
+                using (var gzip = new System.IO.Compression.GZipStream(ms, System.IO.Compression.CompressionMode.Compress))
+                    gzip.Write(bytes, 0, bytes.Length);
+                return ms.ToArray();
+            }
         }
 
         public XmlElement GetListDetailsFromFileName(string url, string sFileName)

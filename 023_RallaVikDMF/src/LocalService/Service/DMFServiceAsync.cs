@@ -1,3 +1,4 @@
+using UrlUtility = DMFUtilities.UrlUtility;
 using RallaVik.DMF.LocalService.FileTransfer;
 using RallaVik.DMF.LocalService.Licensing;
 using RallaVik.DMF.LocalService.Utilities;
@@ -22,7 +23,6 @@ using System.Xml.Linq;
 using System.Net;
 using System.ComponentModel;
 using RallaVik.DMF.LocalService.ViewOperations;
-using RallaVik.DMF.LocalService.Utilities.Permissions;
 using RallaVik.DMF.ServiceTypes.Rest;
 using Microsoft.SharePoint.Client;
 using RallaVik.DMF.LocalService.Standardization;
@@ -510,7 +510,7 @@ namespace RallaVik.DMF.LocalService.Service
                 {
                     try
                     {
-                        var proxy = new RallaVik.DMF.LocalService.DMFServiceWrapper(url, server, 1);
+                        var proxy = new RallaVik.DMF.LocalService.Service.DMFServiceWrapper(url, server, 1);
                         dmfServiceVersion = proxy.Version();
                     }
                     catch (Exception exce)

@@ -1,19 +1,11 @@
 using System;
 using System.ServiceModel;
 using DMFUtilities;
-using DMF_Utility;
-using Microsoft.SharePoint.Client.Search.Query;
-using Microsoft.SharePoint.Client.Search.Portable.Microsoft.Office.Server.Search.REST;
-using SPServices_Test.Hierarchy;
-using BulkRecords;
-using SPServices_Test;
-using RallaVik.SharePoint.Official;
-using RallaVik.SharePoint.WebServices.DMF.Batching;
 using RallaVik.SharePoint.WebServices.DMF;
 
 namespace RallaVik.DMF.LocalService.Service
 {
-    public class DMFServiceWrapper : DMFService
+    public class DMFServiceWrapper : RallaVik.SharePoint.WebServices.DMF.DMFService
     {
         public DMFServiceWrapper(string path, RallaVik.DMF.ServiceTypes.Server server, int timeoutmultiplier = 1) : base(path)
         {

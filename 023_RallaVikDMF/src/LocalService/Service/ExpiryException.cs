@@ -1,5 +1,5 @@
 using RallaVik.DMF.ServiceTypes;
-using RallaVik.DMF.ServiceTypes.RallaVikLicence;
+using static RallaVik.DMF.ServiceTypes.RallaVikLicence;
 
 namespace RallaVik.DMF.LocalService.Service
 {

@@ -10,7 +10,7 @@ using DMFUtilities;
 using RallaVik.DMF.Extensibility;
 using RallaVik.DMF.LocalService.Licensing;
 using RallaVik.DMF.ServiceTypes;
-using RallaVik.DMF.ServiceTypes.RallaVikLicence;
+using static RallaVik.DMF.ServiceTypes.RallaVikLicence;
 using RallaVik.DMF.WPFExtensions;
 
 namespace RallaVik.DMF.LocalService.Service

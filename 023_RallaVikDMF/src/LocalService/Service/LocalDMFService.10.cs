@@ -1,26 +1,20 @@
 namespace RallaVik.DMF.LocalService.Service
 {
     using Hangfire;
-    using Hangfire.SQLite;
 
     using log4net;
 
     using RallaVik.DMF.Cache;
-    using RallaVik.DMF.Core;
     using RallaVik.DMF.LocalService.Utilities;
     using RallaVik.DMF.Outlook.Rules;
-    using RallaVik.DMF.ServiceTypes.Callbacks;
-    using RallaVik.DMF.ServiceTypes.DelegateTypes;
     using RallaVik.DMF.ServiceTypes.ServiceContracts;
     using RallaVik.DMF.SharePointArtifacts;
     using RallaVik.DMF.Utilities;
-    using RallaVik.DMF.Utilities.Extensions;
     using RallaVik.DMF.WPFExtensions.Commands;
     using RallaVik.SharePoint.Types;
     using RallaVik.SharePoint.WebServices;
     using RallaVik.SharePoint.WebServices.Core;
     using RallaVik.SharePoint.WebServices.DMF;
-    using RallaVik.SharePoint.WebServices.Windows;
 
     using Microsoft.SharePoint.Client;
 
@@ -34,7 +28,6 @@ namespace RallaVik.DMF.LocalService.Service
     using System.Threading.Tasks;
     using System.Xml.Linq;
 
-    using Log = RallaVik.SharePoint.WebServices.Log;
 
     using RequestHelper = RallaVik.DMF.LocalService.Utilities.RequestHelper;
 

@@ -1,3 +1,5 @@
+using miveRenFolder = RallaVik.DMF.SharePointArtifacts.miveRenFolder;
+using TaxonomyTerm = RallaVik.DMF.ServiceTypes.Rest.TaxonomyTerm;
 using Hangfire;
 using log4net;
 using RallaVik.DMF;
@@ -6,7 +8,6 @@ using RallaVik.DMF.LocalService;
 using RallaVik.DMF.LocalService.Utilities;
 using RallaVik.DMF.ServiceProxy;
 using RallaVik.DMF.ServiceTypes;
-using RallaVik.DMF.ServiceTypes.Metadata;
 using RallaVik.DMF.ServiceTypes.OneDrive;
 using RallaVik.DMF.ServiceTypes.Rest;
 using RallaVik.DMF.ServiceTypes.ServiceContracts;

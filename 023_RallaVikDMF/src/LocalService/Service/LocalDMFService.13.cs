@@ -1,3 +1,4 @@
+using TaxonomyTerm = RallaVik.DMF.ServiceTypes.Rest.TaxonomyTerm;
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -15,22 +16,16 @@ using System.Windows.Threading;
 using System.Xml.Linq;
 using log4net;
 using RallaVik.DMF.Cache;
-using RallaVik.DMF.LocalService.Adaptors;
-using RallaVik.DMF.LocalService.Extensions;
 using RallaVik.DMF.LocalService.Jobs;
 using RallaVik.DMF.LocalService.Utilities;
-using RallaVik.DMF.LocalService.Windows;
 using RallaVik.DMF.ServiceProxy;
 using RallaVik.DMF.ServiceTypes;
-using RallaVik.DMF.ServiceTypes.Microsoft.SharePoint.Client;
-using RallaVik.DMF.ServiceTypes.Office.Client.Policy;
 using RallaVik.DMF.ServiceTypes.Rest;
 using RallaVik.DMF.ServiceTypes.ServiceContracts;
 using RallaVik.DMF.SharePointArtifacts;
 using RallaVik.DMF.Types;
 using RallaVik.DMF.Utilities;
 using RallaVik.DMF.WPFExtensions.Models;
-using RallaVik.SharePoint.Types.Graph;
 using RallaVik.SharePoint.WebServices.Core;
 using RallaVik.SharePoint.WebServices.DMF;
 using Newtonsoft.Json;
@@ -38,7 +33,6 @@ using Owin;
 using ContentType = RallaVik.DMF.ServiceTypes.Rest.ContentType;
 using File = System.IO.File;
 using Path = System.IO.Path;
-using PropertyInfo = RallaVik.DMF.ServiceTypes.Rest.PropertyInfo;
 
 namespace RallaVik.DMF.LocalService.Service
 {
@@ -555,14 +549,6 @@ namespace RallaVik.DMF.LocalService.Service
             }
 
             return !IsFileCheckedOut(webUrl, serverRelativeFileUrl, requestId);
-        }
-
-        private struct FilterChoiceType
-        {
-            public bool IsMultiChoice { get; set; }
-            public bool IsDateTime { get; set; }
-            public bool IsLookup { get; set; }
-            public bool IsValid { get; set; }
         }
 
         private void OnDeleteRecentFile(RecentFileItem item)

@@ -8,19 +8,16 @@ using System.Threading.Tasks;
 using System.Web;
 using System.Xml;
 using System.Xml.Linq;
-using RallaVik.DMF.LocalService.DMFWeb;
 using RallaVik.DMF.LocalService.Utilities;
 using RallaVik.DMF.ServiceTypes;
-using RallaVik.DMF.ServiceTypes.Converters;
 using RallaVik.DMF.ServiceTypes.DataContracts;
 using RallaVik.DMF.ServiceTypes.Rest;
 using RallaVik.DMF.ServiceTypes.Rest.Search;
-using RallaVik.DMF.ServiceTypes.Rest.Webs;
 using RallaVik.DMF.ServiceTypes.ServiceContracts;
 using RallaVik.DMF.SharePointArtifacts;
 using DMFUtilities;
 using RallaVik.SharePoint.WebServices.DMF;
-using static RallaVik.SharePoint.WebServices.DMF.DMF;
+using RallaVik.SharePoint.WebServices.DMF.DMF;
 
 namespace RallaVik.DMF.LocalService.Service
 {

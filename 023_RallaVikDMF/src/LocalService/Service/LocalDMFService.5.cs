@@ -1,3 +1,4 @@
+using ServerUtils = DMFUtilities.ServerUtils;
 using System;
 using System.Collections.Generic;
 using System.Linq;

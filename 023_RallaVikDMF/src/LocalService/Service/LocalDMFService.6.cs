@@ -1,3 +1,5 @@
+using UrlUtility = DMFUtilities.UrlUtility;
+using miveRenSite = RallaVik.DMF.SharePointArtifacts.miveRenSite;
 using DMFUtilities;
 using RallaVik.DMF.LocalService.Licensing;
 using RallaVik.DMF.LocalService.Search;
@@ -357,7 +359,7 @@ namespace RallaVik.DMF.LocalService.Service
                 }
                 else
                 {
-                    var wrapper = new RallaVik.DMF.LocalService.DMFServiceWrapper(siteURL, RallaVik.DMF.LocalService.Utilities.ServiceUtils.GetServerFromUrl(siteURL));
+                    var wrapper = new RallaVik.DMF.LocalService.Service.DMFServiceWrapper(siteURL, RallaVik.DMF.LocalService.Utilities.ServiceUtils.GetServerFromUrl(siteURL));
                     // Field-name mappings from the search mask are added before the results are
                     // processed, on this path only. The lite path above does not add them.
                     XmlNode rawResults = wrapper.searchSharePoint2(siteURL, sql, trimDuplicates, enableStemming);
@@ -406,7 +408,7 @@ namespace RallaVik.DMF.LocalService.Service
                 }
                 else
                 {
-                    var wrapper = new RallaVik.DMF.LocalService.DMFServiceWrapper(siteURL, RallaVik.DMF.LocalService.Utilities.ServiceUtils.GetServerFromUrl(siteURL));
+                    var wrapper = new RallaVik.DMF.LocalService.Service.DMFServiceWrapper(siteURL, RallaVik.DMF.LocalService.Utilities.ServiceUtils.GetServerFromUrl(siteURL));
                     XmlNode rawResults = wrapper.searchSharePointWithRefiners(siteURL, sql, trimDuplicates, enableStemming, start, count, refiners, refinertoken);
                     IEnumerable<XElement> resultsoriginal = XDocument.Parse(rawResults.OuterXml).Descendants("SearchData").Select(p => { return p; });
                     SearchUtility.AddFieldNameMappingsFromSearchMaskFields(currentFilter, collection);
@@ -452,7 +454,7 @@ namespace RallaVik.DMF.LocalService.Service
                 }
                 else
                 {   
-                    var wrapper = new RallaVik.DMF.LocalService.DMFServiceWrapper(siteURL, RallaVik.DMF.LocalService.Utilities.ServiceUtils.GetServerFromUrl(siteURL));
+                    var wrapper = new RallaVik.DMF.LocalService.Service.DMFServiceWrapper(siteURL, RallaVik.DMF.LocalService.Utilities.ServiceUtils.GetServerFromUrl(siteURL));
                     XmlNode rawResults = wrapper.searchSharePoint2paged(siteURL, sql, trimDuplicates, enableStemming, start, count);
                     IEnumerable<XElement> resultsoriginal = XDocument.Parse(rawResults.OuterXml).Descendants("SearchData").Select(p => { return p; });
                     SearchUtility.AddFieldNameMappingsFromSearchMaskFields(currentFilter, collection);
@@ -499,7 +501,7 @@ namespace RallaVik.DMF.LocalService.Service
                 }
                 else
                 {
-                    var wrapper = new RallaVik.DMF.LocalService.DMFServiceWrapper(siteURL, RallaVik.DMF.LocalService.Utilities.ServiceUtils.GetServerFromUrl(siteURL));
+                    var wrapper = new RallaVik.DMF.LocalService.Service.DMFServiceWrapper(siteURL, RallaVik.DMF.LocalService.Utilities.ServiceUtils.GetServerFromUrl(siteURL));
                     XmlNode rawResults = wrapper.searchWithSortLocation(siteURL, sql, trimDuplicates, enableStemming, start, count, sort, location);
                     IEnumerable<XElement> resultsoriginal = XDocument.Parse(rawResults.OuterXml).Descendants("SearchData").Select(p => { return p; });
                     SearchUtility.AddFieldNameMappingsFromSearchMaskFields(currentFilter, collection);

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using RallaVik.DMF.LocalService.AutoSave;
 using RallaVik.DMF.ServiceTypes.ServiceContracts;
 using RallaVik.DMF.WPFExtensions.Windows.Dialogs;
 using RallaVik.SharePoint.WebServices.Core;

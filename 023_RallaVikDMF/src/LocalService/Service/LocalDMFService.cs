@@ -14,9 +14,7 @@ using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.ServiceTypes.ServiceContracts;
 using RallaVik.DMF.SharePointArtifacts;
 using RallaVik.DMF.ServiceTypes.Exceptions;
-using DMFA = RallaVik.DMF.Artifacts;
 
-using WindowsController = RallaVik.DMF.LocalService.Utilities.WindowsController;
 using System.Runtime.Caching;
 using System.Collections.Concurrent;
 using System.Windows;
@@ -29,11 +27,9 @@ using RallaVik.SharePoint.WebServices.DMF;
 using RallaVik.DMF.WPFExtensions.Models;
 using RallaVik.DMF.WPFExtensions.Utilities;
 using RallaVik.DMF.WPFExtensions.Windows.Dialogs;
-using RallaVik.DMFUtilities;
 using RallaVik.DMF.Outlook.Rules;
 using System.ServiceModel.Channels;
 
-using RallaVik.DMF.WPFExtensions.Managers.CommsManager;
 using System.Net.Http.Headers;
 
 namespace RallaVik.DMF.LocalService.Service

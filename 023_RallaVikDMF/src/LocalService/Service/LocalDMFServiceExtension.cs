@@ -1,3 +1,4 @@
+using UrlUtility = DMFUtilities.UrlUtility;
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -26,7 +27,6 @@ using List = RallaVik.DMF.ServiceTypes.Rest.List;
 using Web = Microsoft.SharePoint.Client.Web;
 using ListItem = Microsoft.SharePoint.Client.ListItem;
 using ResourcePath = Microsoft.SharePoint.Client.ResourcePath;
-using FieldUserValue = Microsoft.SharePoint.Client.FieldUserValue;
 
 
 namespace RallaVik.DMF.LocalService.Service

@@ -2,18 +2,8 @@ using System;
 using System.Globalization;
 using System.Web;
 using DMFUtilities;
-using DMF_Utility;
-using Microsoft.SharePoint.Client.Search.Query;
-using Microsoft.SharePoint.Client.Search.Portable.Microsoft.Office.Server.Search.REST;
-using SPServices_Test.Hierarchy;
-using BulkRecords;
-using SPServices_Test;
-using RallaVik.SharePoint.WebServices.DMF.Batching;
 using RallaVik.SharePoint.WebServices.DMF;
-using RallaVik.SharePoint.Official;
 using RallaVik.DMF.LocalService.Service;
-using RallaVik.DMF.LocalService.Utilities.FileShareProtocol;
-using RallaVik.DMF.LocalService.SharePoint;
 using RallaVik.DMF.ServiceTypes;
 
 namespace RallaVik.DMF.LocalService.Service

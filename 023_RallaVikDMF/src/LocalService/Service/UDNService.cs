@@ -7,35 +7,21 @@ using System.ServiceModel;
 using RallaVik.DMF.ServiceTypes.ServiceContracts;
 using RallaVik.SharePoint.WebServices.DMF;
 using RallaVik.SharePoint.WebServices.Core;
-using RallaVik.SharePoint.WebServices.DMF.Authenticated;
-using RallaVik.DMF.LocalService.Library.Repositories;
-using RallaVik.DMF.LocalService.Library.Services;
-using RallaVik.DMF.LocalService.Models;
-using RallaVik.DMF.ServiceTypes.DataTypes;
-using RallaVik.DMF.ServiceTypes.UDNofficeFormsServer;
 using RallaVik.DMF.WPFExtensions;
 using Hangfire.Common;
 using Hangfire.Processing;
 using Microsoft.VisualStudio.Threading;
-using static RallaVik.DMF.LocalService.Utilities.CSOPIConstants;
 using System.Collections.Concurrent;
 using Hangfire;
-using RallaVik.DMF.WPFExtensions.ViewModels;
 using Microsoft.SharePoint.Client.Taxonomy;
 using RallaVik.DMF.Utilities;
-using static RallaVik.DMF.LocalService.Utilities.SOAPServicesDiscoveryConstants;
 using Hangfire.Server;
 using RallaVik.DMF.LocalService.Utilities;
-using RallaVik.DMF.LocalService.Service.Utilities;
 using System.Data.SqlClient;
 using System.Security.Cryptography;
-using RallaVik.DMF.ServiceTypes.UDNofficeFormsServer.Extensions;
 using FileAttributes = System.IO.FileAttributes;
 using System.Text.Json;
-using RallaVik.DMF.LocalService.Service.Library;
 using System.Security.Claims;
-using RallaVik.DMF.LocalService.Service.Library.Repositories;
-using RallaVik.DMF.LocalService.Service.Library.Helpers;
 
 namespace RallaVik.DMF.LocalService.Service
 {

@@ -1,6 +1,5 @@
 using DMFUtilities;
 using RallaVik.DMF.LocalService.Utilities;
-using RallaVik.DMF.ServiceTypes.DataTypes;
 using RallaVik.DMF.ServiceTypes.ServiceContracts;
 using System;
 using System.Linq;

@@ -10,7 +10,6 @@ using RallaVik.DMF.ServiceTypes.ServiceContracts;
 using RallaVik.DMF.LocalService.Utilities;
 using System.Xml.Linq;
 using RallaVik.SharePoint.WebServices.Core;
-using RallaVik.DMF.LocalService.Service.Library.Repositories;
 
 namespace RallaVik.DMF.LocalService.Service
 {

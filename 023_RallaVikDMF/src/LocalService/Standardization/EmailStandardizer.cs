@@ -1,3 +1,4 @@
+using UrlUtility = DMFUtilities.UrlUtility;
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -8,7 +9,6 @@ using Aspose.Email;
 using Aspose.Email.Mapi;
 using DMFUtilities;
 using RallaVik.DMF.ServiceTypes;
-using RallaVik.DMF.WPFExtensions.EmailMetadataProperties;
 using RallaVik.DMF.WPFExtensions.Outlook;
 using RallaVik.SharePoint.WebServices.Core;
 using RallaVik.SharePoint.WebServices.DMF;

@@ -4,7 +4,6 @@ using System.IO;
 using System.Linq;
 using System.Diagnostics;
 using System.Threading.Tasks;
-using DMFUtilities = RallaVik.DMF.Utilities;
 using DMFSPAReference = RallaVik.DMF.SharePointArtifacts;
 using RallaVik.DMF.LocalService.Service;
 using RallaVik.DMF.LocalService.Utilities;
@@ -17,7 +16,6 @@ using RallaVik.SharePoint.WebServices.DMF;
 using RallaVik.SharePoint.Types.Utilities;
 using Newtonsoft.Json;
 using System.Security;
-using RallaVik.SharePoint.WebServices.Windows;
 
 namespace RallaVik.DMF.LocalService.Sync
 {

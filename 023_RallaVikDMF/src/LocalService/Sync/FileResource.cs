@@ -1,3 +1,4 @@
+using UrlUtility = DMFUtilities.UrlUtility;
 using System;
 using System.IO;
 using System.Net;

@@ -1,4 +1,4 @@
-using RallaVik.DMF.DMFUtilities;
+using Trace = DMFUtilities.Trace;
 using RallaVik.DMF.WPFExtensions.TreeView;
 using RallaVik.SharePoint.WebServices.Core;
 using Microsoft.SharePoint.Client;

@@ -9,6 +9,7 @@ using System.Threading.Tasks;
 
 namespace RallaVik.DMF.LocalService.Utilities
 {
+    using Identity = RallaVik.DMF.ServiceTypes.OneDrive.Identity;
     internal static class GraphApiClient
     {
         private const string GraphRoot = "https://graph.microsoft.com";

@@ -1,3 +1,4 @@
+using UrlUtility = DMFUtilities.UrlUtility;
 #region Using Directives
 
 using RallaVik.DMF.ServiceTypes.Rest;
@@ -7,8 +8,6 @@ using RallaVik.DMF.WPFExtensions;
 using RallaVik.DMF.WPFExtensions.Models;
 using RallaVik.SharePoint.Types;
 using RallaVik.SharePoint.WebServices.Core;
-using RallaVik.SharePoint.WebServices.Windows;
-using SharePoint.Utils.Types;
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
@@ -17,7 +16,6 @@ using System.ServiceModel;
 using System.Web;
 using System.Xml.Linq;
 using DMFUtilities;
-using IsolationLevel = RallaVik.DMF.Extensibility.IsolationLevel;
 using ServiceTypes = RallaVik.DMF.ServiceTypes;
 
 #endregion

@@ -1,3 +1,4 @@
+using List = Microsoft.SharePoint.Client.List;
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
@@ -7,18 +8,15 @@ using System.Reflection;
 using System.Threading.Tasks;
 using System.Xml.Linq;
 
-using RallaVik.DMF.ServiceTypes.OData;
 using RallaVik.DMF.ServiceTypes.Rest;
 using RallaVik.SharePoint.Types;
 using RallaVik.SharePoint.Types.Utilities;
 using RallaVik.SharePoint.WebServices.Core;
 using Microsoft.SharePoint.Client;
 using Microsoft.SharePoint.Client.Taxonomy;
-using Microsoft.SharePoint.Client.Utilities;
 using TaxonomyField = RallaVik.DMF.ServiceTypes.Rest.TaxonomyField;
 using ListItem = Microsoft.SharePoint.Client.ListItem;
 
-using DMFUtilities=RallaVik.DMF.Utilities.mvUtilities;
 
 namespace RallaVik.DMF.LocalService.Utilities
 {

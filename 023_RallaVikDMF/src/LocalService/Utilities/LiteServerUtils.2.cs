@@ -3,7 +3,6 @@ using RallaVik.DMF.ServiceTypes.Rest;
 using RallaVik.DMF.ServiceTypes.Rest.Rldas;
 using RallaVik.DMF.SharePointArtifacts;
 using RallaVik.DMF.Types;
-using RallaVik.SharePoint.ServiceTypes.LocalService.LiteSpList;
 using RallaVik.SharePoint.WebServices.Core;
 using Microsoft.SharePoint.Client;
 using Newtonsoft.Json;

@@ -1,8 +1,5 @@
-using RallaVik.DMF.LocalService.Parsers;
-using RallaVik.DMF.LocalService.ServiceCall.WebServices.ListData;
-using RallaVik.DMF.LocalService.ServiceCall.WebServices.MSSearch;
+using List = Microsoft.SharePoint.Client.List;
 using RallaVik.DMF.LocalService.Service;
-using RallaVik.DMF.SearchRules;
 using RallaVik.DMF.SharePointArtifacts;
 using RallaVik.DMF.Utilities;
 using System;
@@ -14,21 +11,14 @@ using System.Linq;
 using System.Net.Http;
 using System.Net.Http.Headers;
 using System.Web;
-using System.Web.Services;
 using System.Xml;
-using LocalServiceData = RallaVik.DMF.LocalService.ServiceCall.WebServices.ListData;
-using LocalServiceResults = RallaVik.DMF.LocalService.ServiceCall.WebServices.MSSearch;
 using Microsoft.SharePoint.Client;
-using Microsoft.SharePoint.Client.Utilities;
-using Microsoft.SharePoint.ApplicationPages.ClientPickerQuery;
 using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.ServiceTypes.Json;
 using RallaVik.DMF.ServiceTypes.Rest;
 using RallaVik.DMF.ServiceTypes.Rest.Rldas;
 using RallaVik.DMF.ServiceTypes.Rest.Search;
 using Newtonsoft.Json;
-using RallaVik.DMF.SharePointArtifacts.Csom;
-using RallaVik.DMF.LocalService.BusinessRule;
 using RallaVik.SharePoint.WebServices.Core;
 
 namespace RallaVik.DMF.LocalService.Utilities

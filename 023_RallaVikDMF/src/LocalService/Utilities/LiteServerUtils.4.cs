@@ -1,8 +1,7 @@
-using Aspose.Email.Tools.Search;
+using Web = Microsoft.SharePoint.Client.Web;
+using List = Microsoft.SharePoint.Client.List;
 using RallaVik.DMF.LocalService.Service;
 using RallaVik.DMF.ServiceTypes;
-using RallaVik.DMF.ServiceTypes.Compliance;
-using RallaVik.DMF.ServiceTypes.DFCServices;
 using RallaVik.DMF.ServiceTypes.Exceptions;
 using RallaVik.DMF.ServiceTypes.Rest;
 using RallaVik.DMF.Types;
@@ -25,11 +24,8 @@ using System.Web.UI;
 using System.Windows;
 using System.Xml;
 using System.Xml.Linq;
-using Task = Microsoft.SharePoint.Client.Task;
-using WebProxy = RallaVik.SharePoint.WebServices.Windows.WebProxy;
 using RallaVik.DMF.Cache;
 using RallaVik.SharePoint.WebServices.Core;
-using RallaVik.SharePoint.WebServices.Helpers;
 
 namespace RallaVik.DMF.LocalService.Utilities
 {
@@ -127,7 +123,7 @@ namespace RallaVik.DMF.LocalService.Utilities
             }
             catch (Exception ex)
             {
-                RallaVik.DMF.Utilities.DMFUtilities.Trace.WriteError(
+                DMFUtilities.Trace.WriteError(
                     "Error getting Recycle Bin Items for " + webUrl + Environment.NewLine + ex.ToString());
                 return string.Empty;
             }
@@ -162,7 +158,7 @@ namespace RallaVik.DMF.LocalService.Utilities
         {
             try
             {
-                string serverRelativeUrl = RallaVik.DMF.Utilities.DMFUtilities.UrlUtility.GetServerRelativeUrlFromUrl(url);
+                string serverRelativeUrl = DMFUtilities.UrlUtility.GetServerRelativeUrlFromUrl(url);
 
                 List list = web.GetList(serverRelativeUrl);
                 context.Load(list);
@@ -180,7 +176,7 @@ namespace RallaVik.DMF.LocalService.Utilities
             }
             catch (Exception ex)
             {
-                RallaVik.DMF.Utilities.DMFUtilities.Trace.WriteWarning("Error in GetLiteListFromPath. " + ex.Message + ". " + ex.ToString());
+                DMFUtilities.Trace.WriteWarning("Error in GetLiteListFromPath. " + ex.Message + ". " + ex.ToString());
                 // If the list cannot be resolved from the URL as a list path, the lookup is
                 // retried treating it as a file path.
                 return GetLiteListFromFilePath(context, web, webUrl, url);
@@ -217,7 +213,7 @@ namespace RallaVik.DMF.LocalService.Utilities
                         string description = string.Empty;
                         if (bool.Parse(xLink.Descendants(d + "IsCurrentVersion").FirstOrDefault().Value))
                         {
-                            description = xLink.Descendants(d + "VersionLabel").FirstOrDefault().Value + " " + xLink.Descendants(d + "Title").FirstOrDefault().Value + " " + versiondt + " (" + RallaVik.DMF.Utilities.DMFUtilities.DMFLanguageCentre._Current() + ")";
+                            description = xLink.Descendants(d + "VersionLabel").FirstOrDefault().Value + " " + xLink.Descendants(d + "Title").FirstOrDefault().Value + " " + versiondt + " (" + DMFUtilities.DMFLanguageCentre._Current() + ")";
                         }
                         else
                         {
@@ -231,7 +227,7 @@ namespace RallaVik.DMF.LocalService.Utilities
                         // throws on a duplicate label; the exception is caught below, after the
                         // description for that version was already added.
                         item.VersionHistoryURL.Add(xLink.Descendants(d + "VersionLabel").FirstOrDefault().Value,
-                           new miveRenFileVersion(xLink.Descendants(d + "VersionLabel").FirstOrDefault().Value, RallaVik.DMF.Utilities.DMFUtilities.DMFStringProcessing.GetPathAuthority(webUrl.TrimEnd('/')) + versionData.Descendants(d + "ServerRelativeUrl").FirstOrDefault().Value, xLink.Descendants(d + "Created").FirstOrDefault().Value,
+                           new miveRenFileVersion(xLink.Descendants(d + "VersionLabel").FirstOrDefault().Value, DMFUtilities.DMFStringProcessing.GetPathAuthority(webUrl.TrimEnd('/')) + versionData.Descendants(d + "ServerRelativeUrl").FirstOrDefault().Value, xLink.Descendants(d + "Created").FirstOrDefault().Value,
                            xLink.Descendants(d + "Created").FirstOrDefault().Value, xLink.Descendants(d + "Title").FirstOrDefault().Value, xLink.Descendants(d + "LoginName").FirstOrDefault().Value, checkincomments, xLink.Descendants(d + "Size").FirstOrDefault().Value,
                            bool.Parse(xLink.Descendants(d + "IsCurrentVersion").FirstOrDefault().Value)));
                     }
@@ -255,13 +251,13 @@ namespace RallaVik.DMF.LocalService.Utilities
                         }
 
                         string description = string.Empty;
-                        description = versionData.Descendants(d + "UIVersionLabel").FirstOrDefault().Value + " " + modifiedbyvalue + " " + versiondt + " (" + RallaVik.DMF.Utilities.DMFUtilities.DMFLanguageCentre._Current() + ")";
+                        description = versionData.Descendants(d + "UIVersionLabel").FirstOrDefault().Value + " " + modifiedbyvalue + " " + versiondt + " (" + DMFUtilities.DMFLanguageCentre._Current() + ")";
 
                         item.DetailedVersionDescriptions.Add(description);
                         string checkincomments = versionData.Descendants(d + "CheckInComment").FirstOrDefault() != null ? versionData.Descendants(d + "CheckInComment").FirstOrDefault().Value : string.Empty;
 
                         item.VersionHistoryURL.Add(versionData.Descendants(d + "UIVersionLabel").FirstOrDefault().Value,
-                          new miveRenFileVersion(versionData.Descendants(d + "UIVersionLabel").FirstOrDefault().Value, RallaVik.DMF.Utilities.DMFUtilities.DMFStringProcessing.GetPathAuthority(webUrl.TrimEnd('/')) + versionData.Descendants(d + "ServerRelativeUrl").FirstOrDefault().Value, versionData.Descendants(d + "TimeCreated").FirstOrDefault().Value,
+                          new miveRenFileVersion(versionData.Descendants(d + "UIVersionLabel").FirstOrDefault().Value, DMFUtilities.DMFStringProcessing.GetPathAuthority(webUrl.TrimEnd('/')) + versionData.Descendants(d + "ServerRelativeUrl").FirstOrDefault().Value, versionData.Descendants(d + "TimeCreated").FirstOrDefault().Value,
                           versionData.Descendants(d + "TimeCreated").FirstOrDefault().Value, modifiedbyvalue, modifiedbyemailvalue, checkincomments, versionData.Descendants(d + "Length").FirstOrDefault().Value,
                           true));
                     }
@@ -269,7 +265,7 @@ namespace RallaVik.DMF.LocalService.Utilities
                 }
                 catch (Exception ex)
                 {
-                    RallaVik.DMF.Utilities.DMFUtilities.Trace.WriteError( "Error getting version details. " + ex.ToString() );
+                    DMFUtilities.Trace.WriteError( "Error getting version details. " + ex.ToString() );
                 }
 
             }
@@ -335,7 +331,7 @@ namespace RallaVik.DMF.LocalService.Utilities
             }
             catch (Exception ex)
             {
-                RallaVik.DMF.Utilities.DMFUtilities.Trace.WriteWarning(
+                DMFUtilities.Trace.WriteWarning(
                     $"Falling back to current UI culture due to exception while trying to get regional settings data from server {server?.path}: {ex}");
                 // On any failure only LocaleId is set, to the UI culture's LCID; Time24,
                 // TimeZoneName and FollowWeb keep their defaults, and nothing is cached, so the
@@ -424,7 +420,7 @@ namespace RallaVik.DMF.LocalService.Utilities
             catch (Exception ex)
             {
                 // Count as failed.
-                RallaVik.DMF.Utilities.DMFUtilities.Trace.WriteWarning(
+                DMFUtilities.Trace.WriteWarning(
                     $"Exception occurred while trying to get personal settings from SharePoint PeopleManager. RequestId:{requestId} Web:{webUrl} Exception Message:{ex.Message}");
                 failed = true;
             }
@@ -492,7 +488,7 @@ namespace RallaVik.DMF.LocalService.Utilities
             }
             catch (Exception ex)
             {
-                RallaVik.DMF.Utilities.DMFUtilities.Trace.WriteWarning(
+                DMFUtilities.Trace.WriteWarning(
                     $"Exception occurred while trying to get personal settings from SharePoint On-Premises server {webUrl}: {ex}");
                 personalRegionalSettings.LocaleId = 0;
                 return personalRegionalSettings;
@@ -530,7 +526,7 @@ namespace RallaVik.DMF.LocalService.Utilities
             }
             catch (Exception ex)
             {
-                RallaVik.DMF.Utilities.DMFUtilities.Trace.WriteWarning(
+                DMFUtilities.Trace.WriteWarning(
                     $"An Exception occured while trying to get current user for web \"{webUrl}\" RequestId:{requestId} Exception Message:{ex.Message}");
                 return null;
             }

@@ -1,7 +1,6 @@
 using RallaVik.DMF.LocalService.Service;
 using RallaVik.DMF.LocalService.Utilities;
 using RallaVik.DMF.ServiceTypes;
-using RallaVik.DMF.ServiceTypes.Soap;
 using RallaVik.DMF;
 using RallaVik.DMF.SharePointArtifacts;
 using RallaVik.DMF.Types;

@@ -11,8 +11,6 @@ using RallaVik.SharePoint.Types.Utilities;
 using RallaVik.SharePoint.WebServices.Core;
 using RallaVik.SharePoint.WebServices.DMF;
 using Microsoft.SharePoint.Client;
-using Microsoft.SharePoint.Client.Utilities;
-using Microsoft.SharePoint.Client.WebParts;
 using Newtonsoft.Json.Linq;
 using System;
 using System.Collections;

@@ -1,3 +1,4 @@
+using UrlUtility = DMFUtilities.UrlUtility;
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -15,16 +16,9 @@ using RallaVik.DMF.SharePointArtifacts;
 using RallaVik.DMF.Utilities;
 using RallaVik.SharePoint.WebServices.Core;
 using Microsoft.SharePoint.Client;
-using Microsoft.SharePoint.Client.Search.Query;
-using mvLocalService.Utilities;
 using File = Microsoft.SharePoint.Client.File;
-using Taxonomy = RallaVik.DMF.SharePointArtifacts.Taxonomy;
 using TaxonomyField = Microsoft.SharePoint.Client.Taxonomy.TaxonomyField;
-using TaxonomyItem = Microsoft.SharePoint.Client.Taxonomy.TaxonomyItem;
 using TaxonomySession = Microsoft.SharePoint.Client.Taxonomy.TaxonomySession;
-using TermGroup = RallaVik.DMF.SharePointArtifacts.TermGroup;
-using TermSet = RallaVik.DMF.SharePointArtifacts.TermSet;
-using TermStore = RallaVik.DMF.SharePointArtifacts.TermStore;
 using User = Microsoft.SharePoint.Client.User;
 
 namespace RallaVik.DMF.LocalService.Utilities

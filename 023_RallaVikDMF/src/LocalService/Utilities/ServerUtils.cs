@@ -6,7 +6,6 @@ using RallaVik.DMF.WPFExtensions.Models;
 using DMFUtilities;
 using RallaVik.DMF.ServiceTypes;
 using System.Globalization;
-using RallaVik.DMF.LocalService.Utilities.Cache;
 
 namespace RallaVik.DMF.LocalService.Utilities
 {

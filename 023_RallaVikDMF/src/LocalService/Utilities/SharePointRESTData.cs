@@ -1,3 +1,4 @@
+using Field = RallaVik.DMF.ServiceTypes.Rest.Field;
 using RallaVik.DMF.ServiceTypes.Rest;
 using RallaVik.SharePoint.Types;
 using System;

@@ -71,7 +71,7 @@ namespace RallaVik.DMF.WPFExtensions.Controls.ModeSelector
         /// When this file can be read, its settings take precedence over the user's saved settings;
         /// see LoadModeOptionsFromSettings.
         /// </summary>
-        private readonly string _localConfigurationFilePath = Path.Combine(RegistryUtils.GetStoreFolder(), "Config", "outlookModeOptions.json.config");
+        private readonly string _localConfigurationFilePath = Path.Combine(DMFUtilities.RegistryUtils.GetStoreFolder(), "Config", "outlookModeOptions.json.config");
 
         public ModeSelector()
         {

@@ -150,4 +150,13 @@ namespace RallaVik.DMF.Office.Extensibility.PowerPoint
         /// </summary>
         event DmfPresentationAutomationCompletedEventHandler PresentationAfterDmfSave;
     }
+    /// <summary>
+    /// The coclass interface of DmfPresentationAutomationServiceClass: its default interface and its events.
+    /// </summary>
+    [ComImport]
+    [Guid("76A71798-20DB-4DAF-83AA-6B5497CE4434")]
+    [CoClass(typeof(DmfPresentationAutomationServiceClass))]
+    public interface DmfPresentationAutomationService : IDmfPresentationAutomationService, IDmfPresentationAutomationService_Events
+    {
+    }
 }

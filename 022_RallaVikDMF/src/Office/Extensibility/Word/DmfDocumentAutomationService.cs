@@ -161,4 +161,13 @@ namespace RallaVik.DMF.Office.Extensibility.Word
         /// </summary>
         event DmfDocumentAutomationCompletedEventHandler DocumentAfterDmfSave;
     }
+    /// <summary>
+    /// The coclass interface of DmfDocumentAutomationServiceClass: its default interface and its events.
+    /// </summary>
+    [ComImport]
+    [Guid("F1F46AB7-99AE-41CC-8375-882BD764401C")]
+    [CoClass(typeof(DmfDocumentAutomationServiceClass))]
+    public interface DmfDocumentAutomationService : IDmfDocumentAutomationService, IDmfDocumentAutomationService_Events
+    {
+    }
 }

@@ -1,4 +1,3 @@
-using RallaVik.DMF.WPFExtensions.Common;
 using System.Collections;
 using System.Threading.Tasks;
 

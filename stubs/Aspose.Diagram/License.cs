@@ -1,0 +1,14 @@
+// Stand-in for Aspose.Diagram.License (Aspose.Diagram is not to be used). SetLicense only reads the stream it
+// is given (none is shipped, so it is often null); it validates nothing and licenses nothing.
+using System.IO;
+
+namespace Aspose.Diagram
+{
+    public class License
+    {
+        public void SetLicense(Stream licenseStream)
+        {
+            licenseStream?.CopyTo(Stream.Null);
+        }
+    }
+}

@@ -1,0 +1,14 @@
+// Stand-in for Aspose.Email.License (Aspose.Email is not to be used). SetLicense only reads the stream it
+// is given (none is shipped, so it is often null); it validates nothing and licenses nothing.
+using System.IO;
+
+namespace Aspose.Email
+{
+    public class License
+    {
+        public void SetLicense(Stream licenseStream)
+        {
+            licenseStream?.CopyTo(Stream.Null);
+        }
+    }
+}
