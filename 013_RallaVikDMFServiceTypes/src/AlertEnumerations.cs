@@ -11,13 +11,20 @@ namespace RallaVik.DMF.ServiceTypes
         ChangeDocumentCreatedByMe,
         ChangeDocumentModifiedByMe,
         ViewFilter,
+        // the names the local service (023) uses, by SharePoint's filter index
+        SomeoneElseChangedDocument = Anything,
+        DocumentCreatedByMe = ChangeDocument,
+        DocumentCreatedByMeModifiedByOtherPeople = ChangeDocumentCreatedByMe,
+        DocumentModifiedByMe = ChangeDocumentModifiedByMe,
+        ViewChanges = ViewFilter,
     }
 
     public enum AlertFrequency
     {
         Immediate = 0,
         Daily,
-        Weekly
+        Weekly,
+        Immediately = Immediate
     }
 
     public enum AlertItem
@@ -25,6 +32,8 @@ namespace RallaVik.DMF.ServiceTypes
         File = 0,
         Folder,
         Library,
+        // an alert on one item (the explorer sets it on a folder)
+        Item = Folder,
     }
 
     public enum AlertTrigger
@@ -34,5 +43,11 @@ namespace RallaVik.DMF.ServiceTypes
         ModifyObject,
         DeleteObject,
         Discussion,
+        // the names the local service (023) uses
+        WhenAnythingChanges = All,
+        WhenNewItemsAreAdded = AddObject,
+        WhenExistingItemsAreEdited = ModifyObject,
+        WhenItemsAreDeleted = DeleteObject,
+        WhenDiscussionsAreUpdated = Discussion,
     }
 }

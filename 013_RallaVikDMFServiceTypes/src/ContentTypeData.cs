@@ -10,5 +10,7 @@ namespace RallaVik.DMF.ServiceTypes
         public string Name { get; set; }
         public string Id { get; set; }
         public List<string> ColumnNames { get; set; }
+        public string Description { get; set; }
+        public bool Hidden { get; set; }
     }
 }

@@ -11,6 +11,9 @@ namespace RallaVik.DMF.ServiceTypes
         [EnumMember]
         Upload = 0,
         [EnumMember]
-        Download
+        Download,
+        // the names the local service (023) uses
+        Put = Upload,
+        FileDownload = Download
     }
 }

@@ -8,5 +8,9 @@ namespace RallaVik.DMF.ServiceTypes
         FullyAutomatic = 1,
         SemiAutomatic = 2,
         Manual = 3,
+        /// <summary>Suggested locations only: an item's tagged location is used without the save dialog (Outlook core).</summary>
+        LocationSuggestion = 4,
+        /// <summary>Predictive filing turned off for the user.</summary>
+        DisablePEF = 5,
     }
 }

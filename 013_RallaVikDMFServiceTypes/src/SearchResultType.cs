@@ -13,5 +13,13 @@ namespace RallaVik.DMF.ServiceTypes
         DocumentSet = 5,
         TeamSite = 6,
         PersonalSite = 7,
+        // the kinds the local service's tree search (023 TreeSearch) tells apart
+        File = 8,
+        DocumentSetFolder = 9,
+        Email = 10,
+        List = 11,
+        Channel = 12,
+        MySiteFolder = 13,
+        Site = 14,
     }
 }

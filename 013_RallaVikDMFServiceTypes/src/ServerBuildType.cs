@@ -38,6 +38,22 @@ namespace RallaVik.DMF.ServiceTypes
         /// <summary>
         /// A server of type SharePoint 2019
         /// </summary>
-        SP2019 = 6
+        SP2019 = 6,
+
+        // The names the local service (023) uses: aliases of the values above, and five build names of another
+        // version that no server lookup yields.
+        Uninit = None,
+        Unknown = None,
+        SharePointOnline = SPOnline,
+        WSS = SP2007,
+        SharePoint2013 = SP2013,
+        SharePoint2013_Server = SP2013,
+        SharePoint2016 = SP2016,
+        SPO2019 = SP2019,
+        Classic = 7,
+        BigSingle = 8,
+        OXWorks = 9,
+        UNIFIED = 10,
+        UNIFIED_MODERN = 11
     }
 }

@@ -32,7 +32,7 @@ Public Class DMFAdvancedOutlookProcessing
 
     Dim bDeleteAttachment As Boolean
     ' Read once, so every item in this run gets the same delete choice.
-    bDeleteAttachment = (DMFSettings.Current.DeleteOnSave)
+    bDeleteAttachment = (DMFSettings.Current.DeleteOnSave.Value)
 
     Dim oFolderTarget As [Object]
     ' Without a staging folder nothing is copied, tagged or deleted.

@@ -501,7 +501,7 @@ Public Class FavoritesSynchronizer
                 Return False
             End If
             ' Once it has a description, the folder named "<" + platform label + ">" is kept.
-            If s = "<" & Windows.Application.Current.Resources("_DMF_PlatformLabel").ToString & ">" Then
+            If s = "<" & System.Windows.Application.Current.Resources("_DMF_PlatformLabel").ToString & ">" Then
                 Return False
             End If
             Dim folderGuid As Guid = getGuid(Folder)

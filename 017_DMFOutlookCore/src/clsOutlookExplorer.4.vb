@@ -29,7 +29,7 @@ Partial Public Class clsOutlookExplorer
             predictiveEmailFilingServer = String.Empty
             ' The closure writes the server name back. If the service returns empty, no PEF tags
             ' are collected.
-            LocalServiceClient.LocalServiceNoCallback.RunOnChannel(Sub(locSrv As ILocalDMFServiceNoCallBack) predictiveEmailFilingServer = locSrv.GetPredictiveEmailFilingServer())
+            LocalServiceClient.LocalServiceNoCallback.RunOnChannel(Sub(locSrv As ILocalDMFServiceNoCallBack) predictiveEmailFilingServer = locSrv.GetPEFServerUrl())
             'check if for all lfu items Outlook item have been deleted
             If e.Lfu.OfflineUploadMode AndAlso TypeOf e.Args Is IOutlookItems AndAlso
                 Not IsNothing(CType(e.Args, IOutlookItems).AutoDupCancelEntryIDs) Then
@@ -159,7 +159,7 @@ Partial Public Class clsOutlookExplorer
             DMFUtilities.Trace.WriteInformation(String.Format("Upload processing complete. Destination: '{0}'", lfu.DestinationPath))
             Dim xdoc As System.Xml.XmlDocument = Nothing
             predictiveEmailFilingServer = String.Empty
-            LocalServiceClient.LocalServiceNoCallback.RunOnChannel(Sub(locSrv As ILocalDMFServiceNoCallBack) predictiveEmailFilingServer = locSrv.GetPredictiveEmailFilingServer())
+            LocalServiceClient.LocalServiceNoCallback.RunOnChannel(Sub(locSrv As ILocalDMFServiceNoCallBack) predictiveEmailFilingServer = locSrv.GetPEFServerUrl())
             ' xdoc stays Nothing when no predictive filing server is set. That is only safe
             ' because AddItemToPEFEmailTagContainer tests the server string with AndAlso before it
             ' reads pefLicenceDetails. Keep that order.

@@ -10,11 +10,11 @@ namespace RallaVik.Solutions.Provisioning
     [MetadataAttribute, AttributeUsage(AttributeTargets.Class, AllowMultiple = false)]
     public class DMFExtensionAttribute : ExportAttribute, DMF.Extensibility.IDMFExtension
     {
-        public DMFExtensionAttribute(Type contractType, Type extensionType) : base(contractType)
+        public DMFExtensionAttribute(Type extends, Type uniqueName) : base(extends)
         {
             // Version comes from the extension type's assembly, not this attribute's, so each
             // extension reports its own build.
-            this.Version = extensionType.Assembly.GetName().Version.ToString();
+            this.Version = uniqueName.Assembly.GetName().Version.ToString();
         }
 
         public string Author { get; set; }
@@ -28,5 +28,7 @@ namespace RallaVik.Solutions.Provisioning
         public bool RequiresLicence { get; set; }
 
         public string[] ConfigurationFiles { get; set; }
+
+        public bool ExcludesEvaluationLicence { get; set; }
     }
 }

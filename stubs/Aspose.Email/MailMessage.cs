@@ -22,6 +22,8 @@ namespace Aspose.Email
         public MailAddressCollection To { get; } = new MailAddressCollection();
         public MailAddressCollection CC { get; } = new MailAddressCollection();
         public AttachmentCollection Attachments { get; } = new AttachmentCollection();
+        public string MessageId { get; set; }
+        public MailSensitivity Sensitivity { get; set; }
 
         public void Save(Stream stream, SaveOptions options) => throw NotAvailable();
 
@@ -59,6 +61,16 @@ namespace Aspose.Email
     public class Attachment : AttachmentBase
     {
         public string Name { get; set; }
+        public Stream ContentStream { get; set; } = Stream.Null;
+    }
+
+    public enum MailSensitivity
+    {
+        None = 0,
+        Normal = 1,
+        Personal = 2,
+        Private = 3,
+        CompanyConfidential = 4
     }
 
     public class AttachmentCollection : List<Attachment>

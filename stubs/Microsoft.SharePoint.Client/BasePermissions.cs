@@ -20,6 +20,8 @@ namespace Microsoft.SharePoint.Client
 
         public void ClearAll() => _kinds.Clear();
 
+        internal bool HasAll(BasePermissions mask) => System.Linq.Enumerable.All(mask._kinds, Has);
+
         public bool Has(PermissionKind perm) => perm == PermissionKind.EmptyMask || _kinds.Contains(PermissionKind.FullMask) || _kinds.Contains(perm);
     }
 }

@@ -28,8 +28,13 @@ namespace Microsoft.SharePoint.Client
             ServerObjectIsNull = Missing;
         }
 
+        /// <summary>Called by Load with the properties asked for.</summary>
+        internal virtual void Loaded(System.Linq.Expressions.LambdaExpression[] retrievals) => Loaded();
+
         /// <summary>The stand-in's objects hold every property.</summary>
         public bool IsPropertyAvailable(string propertyName) => true;
+
+        public bool IsObjectPropertyInstantiated(string propertyName) => true;
 
         public void RefreshLoad()
         {

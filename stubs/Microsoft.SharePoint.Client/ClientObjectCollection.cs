@@ -24,6 +24,11 @@ namespace Microsoft.SharePoint.Client
             return Items.AsQueryable();
         }
 
+        public IQueryable<T> IncludeWithDefaultProperties(params Expression<Func<T, object>>[] retrievals)
+        {
+            return Items.AsQueryable();
+        }
+
         internal T AddItem(T item)
         {
             item.Parent = Items;

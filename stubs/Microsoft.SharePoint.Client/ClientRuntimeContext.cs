@@ -30,8 +30,15 @@ namespace Microsoft.SharePoint.Client
 
         public virtual void ExecuteQuery()
         {
-            ExecuteRequest("_vti_bin/client.svc/ProcessQuery", "text/xml", "<Request xmlns=\"http://schemas.microsoft.com/sharepoint/clientquery/2009\"><Actions /></Request>", "[");
+            string response = ExecuteRequest("_vti_bin/client.svc/ProcessQuery", "text/xml", "<Request xmlns=\"http://schemas.microsoft.com/sharepoint/clientquery/2009\"><Actions /></Request>", "[");
+            System.Text.RegularExpressions.Match version = System.Text.RegularExpressions.Regex.Match(response, "\"LibraryVersion\"\\s*:\\s*\"([0-9.]+)\"");
+            _serverVersion = version.Success ? new Version(version.Groups[1].Value) : _serverVersion;
         }
+
+        private Version _serverVersion;
+
+        /// <summary>The server's version, known after a query (the in-memory farm's at once).</summary>
+        public Version ServerVersion => ServerLibraryVersion ?? _serverVersion;
 
         /// <summary>The server's CSOM version; the in-memory farm reports its own.</summary>
         public Version ServerLibraryVersion => InMemoryFarm.Holds(Url) ? InMemoryFarm.ServerLibraryVersion : null;
@@ -39,7 +46,7 @@ namespace Microsoft.SharePoint.Client
         /// <summary>Marks the object as loaded; the in-memory model's objects always hold their values.</summary>
         public void Load<T>(T clientObject, params System.Linq.Expressions.Expression<Func<T, object>>[] retrievals) where T : ClientObject
         {
-            clientObject.Loaded();
+            clientObject.Loaded(retrievals);
         }
 
         public System.Collections.Generic.IEnumerable<T> LoadQuery<T>(System.Linq.IQueryable<T> clientObjects) where T : ClientObject

@@ -6,3 +6,26 @@ namespace Microsoft.SharePoint.Client
     {
     }
 }
+
+namespace Microsoft.SharePoint.Client
+{
+    public enum MigrationNameConflictBehavior
+    {
+        Fail = 0,
+        Replace = 1,
+        KeepBoth = 2
+    }
+
+    public class CopyMigrationOptions
+    {
+        public bool IsMoveMode { get; set; }
+
+        public bool AllowSchemaMismatch { get; set; }
+
+        public bool AllowSmallerVersionLimitOnDestination { get; set; }
+
+        public bool IgnoreVersionHistory { get; set; }
+
+        public MigrationNameConflictBehavior NameConflictBehavior { get; set; }
+    }
+}

@@ -30,4 +30,10 @@ namespace Microsoft.SharePoint.Client
         Error = 24,
         ContentTypeId = 25
     }
+
+    public enum DateTimeFieldFormatType
+    {
+        DateOnly = 0,
+        DateTime = 1
+    }
 }

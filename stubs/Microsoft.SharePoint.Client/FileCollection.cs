@@ -35,9 +35,14 @@ namespace Microsoft.SharePoint.Client
                     memory.Write(parameters.Content, 0, parameters.Content.Length);
                 }
                 File file = existing ?? AddItem(new File(Context) { Name = name, ServerRelativeUrl = _folder.ServerRelativeUrl + "/" + name, ParentFolder = _folder });
-                file.Content = memory.ToArray();
+                file.SetContent(memory.ToArray());
                 return file;
             }
+        }
+
+        public File AddUsingPath(ResourcePath path, FileCollectionAddParameters parameters, Stream contentStream)
+        {
+            return Add(new FileCreationInformation { Url = path.DecodedUrl, Overwrite = parameters.Overwrite, ContentStream = contentStream });
         }
     }
 }

@@ -1,4 +1,5 @@
 // Stand-in for Microsoft.SharePoint.Client.Folder (SharePoint CSOM, not served here).
+using System;
 using System.Collections.Generic;
 using System.Linq;
 
@@ -19,9 +20,16 @@ namespace Microsoft.SharePoint.Client
 
         public string Name { get; internal set; }
 
+        /// <summary>The folder that holds this one (null for a list's root folder).</summary>
+        public Folder ParentFolder { get; internal set; }
+
         public string ServerRelativeUrl { get; internal set; }
 
         public PropertyValues Properties { get; }
+
+        public Guid UniqueId { get; internal set; } = Guid.NewGuid();
+
+        public bool Exists => !Missing;
 
         public FolderCollection Folders { get; }
 
@@ -43,7 +51,7 @@ namespace Microsoft.SharePoint.Client
         }
 
         /// <summary>The list content types offered on the new button, in order (folder types excepted).</summary>
-        public IList<ContentTypeId> ContentTypeOrder => ParentList?.ContentTypes.Where(ct => !ct.Hidden && !ct.StringId.StartsWith("0x0120", System.StringComparison.OrdinalIgnoreCase)).Select(ct => ct.Id).ToList() ?? new List<ContentTypeId>();
+        public IList<ContentTypeId> ContentTypeOrder => ParentList?.ContentTypes.Where(ct => !ct.Hidden && !ct.StringId.StartsWith("0x0120", StringComparison.OrdinalIgnoreCase)).Select(ct => ct.Id).ToList() ?? new List<ContentTypeId>();
 
         /// <summary>Sets the new-button order; the first content type becomes the list's default.</summary>
         public IList<ContentTypeId> UniqueContentTypeOrder
@@ -62,6 +70,39 @@ namespace Microsoft.SharePoint.Client
 
         public void Update()
         {
+        }
+
+        /// <summary>Moves (or renames) the folder with all it holds to the server-relative URL.</summary>
+        public void MoveTo(string newUrl)
+        {
+            newUrl = newUrl.TrimEnd('/');
+            string name = newUrl.Substring(newUrl.LastIndexOf('/') + 1);
+            Folder target = Missing ? null : InMemoryFarm.FindSite(Context.Url)?.FolderAt(newUrl.Substring(0, newUrl.LastIndexOf('/')));
+            if (target == null || target.Folders.Any(f => f != this && f.Name.Equals(name, StringComparison.OrdinalIgnoreCase)))
+            {
+                InMemoryFarm.Fail(target == null ? "File Not Found." : $"A file or folder with the name {newUrl} already exists.", "System.IO.IOException");
+                return;
+            }
+            RemoveFromParent();
+            Name = name;
+            ParentFolder = target;
+            target.Folders.AddItem(this);
+            Relocate(newUrl);
+        }
+
+        public void MoveToUsingPath(ResourcePath newPath) => MoveTo(newPath.DecodedUrl);
+
+        private void Relocate(string url)
+        {
+            ServerRelativeUrl = url;
+            foreach (File file in Files)
+            {
+                file.ServerRelativeUrl = url + "/" + file.Name;
+            }
+            foreach (Folder folder in Folders)
+            {
+                folder.Relocate(url + "/" + folder.Name);
+            }
         }
 
         public void DeleteObject()

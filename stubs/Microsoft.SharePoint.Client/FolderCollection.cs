@@ -17,7 +17,7 @@ namespace Microsoft.SharePoint.Client
         {
             string name = url.Trim('/');
             Folder existing = Items.FirstOrDefault(f => f.Name.Equals(name, StringComparison.OrdinalIgnoreCase));
-            return existing ?? AddItem(new Folder(Context) { Name = name, ServerRelativeUrl = _parent.ServerRelativeUrl + "/" + name, ParentList = _parent.ParentList });
+            return existing ?? AddItem(new Folder(Context) { Name = name, ServerRelativeUrl = _parent.ServerRelativeUrl + "/" + name, ParentList = _parent.ParentList, ParentFolder = _parent });
         }
 
         public Folder GetByUrl(string url)

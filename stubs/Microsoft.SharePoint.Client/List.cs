@@ -1,5 +1,6 @@
 // Stand-in for Microsoft.SharePoint.Client.List (SharePoint CSOM, not served here): a list of the in-memory farm.
 using System;
+using System.Linq;
 
 namespace Microsoft.SharePoint.Client
 {
@@ -13,7 +14,7 @@ namespace Microsoft.SharePoint.Client
             Items = new ListItemCollection(context);
         }
 
-        internal Web ParentWeb { get; set; }
+        public Web ParentWeb { get; internal set; }
 
         public Guid Id { get; internal set; }
 
@@ -68,6 +69,21 @@ namespace Microsoft.SharePoint.Client
             }
             return Items.AddItem(item);
         }
+
+        public ListItem GetItemById(int id)
+        {
+            ListItem item = Items.FirstOrDefault(i => i.Id == id);
+            if (item == null)
+            {
+                InMemoryFarm.Fail("Item does not exist. It may have been deleted by another user.");
+            }
+            return item ?? new ListItem(Context) { Missing = true, Id = id, ParentList = this };
+        }
+
+        public ChangeToken CurrentChangeToken => ChangeToken.Now(3, Id);
+
+        /// <summary>The farm keeps no change log: no changes.</summary>
+        public ChangeCollection GetChanges(ChangeQuery query) => query.NoChanges(Context);
 
         public ListItemCollection GetItems(CamlQuery query)
         {

@@ -10,5 +10,16 @@ namespace Microsoft.SharePoint.Client
         public string Description { get; set; }
 
         public int TemplateType { get; set; }
+
+        public System.Guid TemplateFeatureId { get; set; }
+
+        public QuickLaunchOptions QuickLaunchOption { get; set; }
+    }
+
+    public enum QuickLaunchOptions
+    {
+        Off = 0,
+        On = 1,
+        DefaultValue = 2
     }
 }

@@ -1,4 +1,5 @@
 // Stand-in for Microsoft.SharePoint.Client.ListItem (SharePoint CSOM, not served here).
+using System;
 using System.Collections.Generic;
 
 namespace Microsoft.SharePoint.Client
@@ -19,9 +20,29 @@ namespace Microsoft.SharePoint.Client
 
         public Folder Folder { get; internal set; }
 
+        public bool HasUniqueRoleAssignments { get; internal set; }
+
         public BasePermissions EffectiveBasePermissions => ParentList?.EffectiveBasePermissions ?? InMemoryFarm.CurrentUserPermissions;
 
         public Dictionary<string, object> FieldValues { get; } = new Dictionary<string, object>();
+
+        public FileSystemObjectType FileSystemObjectType => Missing ? throw new ServerObjectNullReferenceException() : Folder != null ? FileSystemObjectType.Folder : File != null ? FileSystemObjectType.File : FileSystemObjectType.Invalid;
+
+        public string DisplayName => File?.Name ?? Folder?.Name ?? this["Title"]?.ToString();
+
+        /// <summary>The item's values in their text form.</summary>
+        public FieldStringValues FieldValuesAsText
+        {
+            get
+            {
+                FieldStringValues values = new FieldStringValues(Context);
+                foreach (KeyValuePair<string, object> value in FieldValues)
+                {
+                    values.FieldValues[value.Key] = value.Value is FieldLookupValue lookup ? lookup.LookupValue : value.Value is FieldUrlValue url ? url.Url : Convert.ToString(value.Value);
+                }
+                return values;
+            }
+        }
 
         public object this[string fieldName]
         {
@@ -37,5 +58,24 @@ namespace Microsoft.SharePoint.Client
         {
             RemoveFromParent();
         }
+    }
+
+    public enum FileSystemObjectType
+    {
+        Invalid = -1,
+        File = 0,
+        Folder = 1,
+        Web = 2
+    }
+
+    public class FieldStringValues : ClientObject
+    {
+        public FieldStringValues(ClientRuntimeContext context) : base(context)
+        {
+        }
+
+        public Dictionary<string, string> FieldValues { get; } = new Dictionary<string, string>();
+
+        public string this[string fieldName] => FieldValues.TryGetValue(fieldName, out string value) ? value : null;
     }
 }

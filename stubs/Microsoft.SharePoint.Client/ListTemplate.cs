@@ -16,5 +16,9 @@ namespace Microsoft.SharePoint.Client
         public Guid FeatureId { get; set; }
 
         public int ListTemplateTypeKind { get; set; }
+
+        public BaseType BaseType { get; set; }
+
+        public bool Hidden { get; set; }
     }
 }

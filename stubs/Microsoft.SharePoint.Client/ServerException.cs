@@ -13,3 +13,20 @@ namespace Microsoft.SharePoint.Client
         public string ServerErrorTypeName { get; }
     }
 }
+
+namespace Microsoft.SharePoint.Client
+{
+    public class ServerObjectNullReferenceException : Exception
+    {
+        public ServerObjectNullReferenceException() : base("The object specified does not belong to a list.")
+        {
+        }
+    }
+
+    public class InvalidQueryExpressionException : Exception
+    {
+        public InvalidQueryExpressionException(string message) : base(message)
+        {
+        }
+    }
+}

@@ -1,6 +1,7 @@
 // Stand-in for Microsoft.SharePoint.Client.Site (SharePoint CSOM, not served here): a site collection of the in-memory farm.
 using System;
 using System.Collections.Generic;
+using System.Linq;
 
 namespace Microsoft.SharePoint.Client
 {
@@ -10,6 +11,7 @@ namespace Microsoft.SharePoint.Client
         {
             Features = new FeatureCollection(context);
             CustomListTemplates = new ListTemplateCollection(context);
+            RecycleBin = new RecycleBinItemCollection(context);
         }
 
         public Guid Id { get; internal set; }
@@ -29,6 +31,30 @@ namespace Microsoft.SharePoint.Client
         {
             return CustomListTemplates;
         }
+
+        public RecycleBinItemCollection RecycleBin { get; }
+
+        public Web OpenWebById(Guid gWebId)
+        {
+            Web web = AllWebs().FirstOrDefault(w => w.Id == gWebId);
+            if (web == null)
+            {
+                InMemoryFarm.Fail("The web does not exist.", "System.IO.FileNotFoundException");
+            }
+            return web ?? new Web(Context) { Missing = true };
+        }
+
+        /// <summary>The farm keeps no change log: no changes.</summary>
+        public ChangeCollection GetChanges(ChangeQuery query) => query.NoChanges(Context);
+
+        /// <summary>The farm runs no copy jobs: none is created.</summary>
+        public IList<CopyMigrationInfo> CreateCopyJobs(string[] exportObjectUris, string destinationUri, CopyMigrationOptions options) => new List<CopyMigrationInfo>();
+
+        public ClientResult<CopyJobProgress> GetCopyJobProgress(CopyMigrationInfo copyJobInfo) => new ClientResult<CopyJobProgress>(new CopyJobProgress());
+
+        /// <summary>The folder of any list of the site collection at the server-relative URL, or null.</summary>
+        internal Folder FolderAt(string serverRelativeUrl) => AllWebs().SelectMany(w => w.Lists).SelectMany(l => l.RootFolder.AllFolders())
+            .FirstOrDefault(f => f.ServerRelativeUrl.Equals(serverRelativeUrl.TrimEnd('/'), StringComparison.OrdinalIgnoreCase));
 
         internal IEnumerable<Web> AllWebs() => RootWeb?.AllWebs() ?? new Web[0];
     }

@@ -16,5 +16,13 @@ namespace Microsoft.SharePoint.Client
         public string Email { get; set; }
 
         public bool IsSiteAdmin { get; set; }
+
+        private AlertCollection _alerts;
+
+        public AlertCollection Alerts => _alerts ?? (_alerts = new AlertCollection(Context));
+
+        public void Update()
+        {
+        }
     }
 }

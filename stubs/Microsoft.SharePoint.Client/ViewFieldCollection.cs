@@ -14,6 +14,8 @@ namespace Microsoft.SharePoint.Client
 
         public int Count => _names.Count;
 
+        public string SchemaXml => string.Concat(_names.ConvertAll(name => "<FieldRef Name=\"" + name + "\" />"));
+
         public void Add(string strField)
         {
             if (!_names.Contains(strField))

@@ -168,13 +168,50 @@ namespace Microsoft.SharePoint.Client
         public File GetFileByServerRelativeUrl(string serverRelativeUrl)
         {
             string wanted = serverRelativeUrl.StartsWith("/") ? serverRelativeUrl : ServerRelativeUrl.TrimEnd('/') + "/" + serverRelativeUrl;
-            File file = Lists.SelectMany(l => l.RootFolder.AllFolders()).SelectMany(f => f.Files).FirstOrDefault(f => f.ServerRelativeUrl.Equals(wanted, StringComparison.OrdinalIgnoreCase));
-            if (file == null)
+            // A missing file fails when it is loaded or used (File.Loaded), so that its Exists can be asked.
+            return AllFiles().FirstOrDefault(f => f.ServerRelativeUrl.Equals(wanted, StringComparison.OrdinalIgnoreCase))
+                ?? new File(Context) { Missing = true, Name = wanted.Substring(wanted.LastIndexOf('/') + 1), ServerRelativeUrl = wanted };
+        }
+
+        public File GetFileById(Guid uniqueId) => AllFiles().FirstOrDefault(f => f.UniqueId == uniqueId) ?? new File(Context) { Missing = true, ServerRelativeUrl = string.Empty };
+
+        /// <summary>The file at an absolute or server-relative URL.</summary>
+        public File GetFileByUrl(string fileUrl) => GetFileByServerRelativeUrl(Uri.TryCreate(fileUrl, UriKind.Absolute, out Uri uri) ? Uri.UnescapeDataString(uri.AbsolutePath) : fileUrl);
+
+        /// <summary>The list whose root folder holds the (absolute or server-relative) URL.</summary>
+        public List GetList(string strUrl)
+        {
+            string url = Uri.TryCreate(strUrl, UriKind.Absolute, out Uri uri) ? Uri.UnescapeDataString(uri.AbsolutePath) : strUrl;
+            List list = Lists.FirstOrDefault(l => (url.TrimEnd('/') + "/").StartsWith(l.RootFolder.ServerRelativeUrl + "/", StringComparison.OrdinalIgnoreCase));
+            if (list == null)
             {
-                InMemoryFarm.Fail("File Not Found.", "System.IO.FileNotFoundException");
-                return new File(Context) { Missing = true, Name = wanted.Substring(wanted.LastIndexOf('/') + 1), ServerRelativeUrl = wanted };
+                InMemoryFarm.Fail("List does not exist.", "System.IO.FileNotFoundException");
             }
-            return file;
+            return list ?? new List(Context) { Missing = true };
+        }
+
+        public bool RecycleBinEnabled { get; set; } = true;
+
+        public ClientResult<bool> DoesUserHavePermissions(BasePermissions permissionMask) => new ClientResult<bool>(EffectiveBasePermissions.HasAll(permissionMask));
+
+        /// <summary>The farm holds no SharePoint groups.</summary>
+        public GroupCollection SiteGroups => new GroupCollection(Context);
+
+        /// <summary>The farm keeps no change log: no changes.</summary>
+        public ChangeCollection GetChanges(ChangeQuery query) => query.NoChanges(Context);
+
+        internal IEnumerable<File> AllFiles() => Lists.SelectMany(l => l.RootFolder.AllFolders()).SelectMany(f => f.Files);
+
+        /// <summary>The list templates the farm's lists are made from (ListCollection.Add).</summary>
+        public ListTemplateCollection ListTemplates
+        {
+            get
+            {
+                ListTemplateCollection templates = new ListTemplateCollection(Context);
+                templates.AddItem(new ListTemplate(Context) { Name = "Document Library", InternalName = "doclib", ListTemplateTypeKind = 101, BaseType = BaseType.DocumentLibrary, FeatureId = new Guid("00bfea71-e717-4e80-aa17-d0c71b360101") });
+                templates.AddItem(new ListTemplate(Context) { Name = "Custom List", InternalName = "custlist", ListTemplateTypeKind = 100, BaseType = BaseType.GenericList, FeatureId = new Guid("00bfea71-de22-43b2-a848-c05709900100") });
+                return templates;
+            }
         }
 
         public WebTemplateCollection GetAvailableWebTemplates(uint lcid, bool doIncludeCrossLanguage)

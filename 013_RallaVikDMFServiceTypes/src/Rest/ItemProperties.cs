@@ -107,6 +107,25 @@ namespace RallaVik.DMF.ServiceTypes.Rest
             set => _p[key] = value;
         }
 
+        /// <summary>
+        /// The value at a '/'-separated path into nested objects ("ParentList/Id"), or null when a step is missing.
+        /// </summary>
+        public object TryGetSPPropertyValue(string path)
+        {
+            object value = this;
+            foreach (var name in path.Split('/'))
+            {
+                if (value is IDictionary<string, object> properties) value = properties.TryGetValue(name, out var v) ? v : null;
+                else if (value is JObject json) value = json.GetValue(name, StringComparison.OrdinalIgnoreCase);
+                else return null;
+                if (value == null) return null;
+            }
+            return value is JValue jValue ? jValue.Value : value;
+        }
+
+        /// <summary>The item's unique id (its UniqueId field), empty when it has none.</summary>
+        public Guid Id => Guid.TryParse(TryGetSPPropertyValue("UniqueId")?.ToString(), out var id) ? id : Guid.Empty;
+
         public ICollection<string> Keys => _p.Keys;
 
         public ICollection<object> Values => _p.Values;

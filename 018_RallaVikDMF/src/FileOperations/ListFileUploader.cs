@@ -33,10 +33,16 @@ namespace RallaVik.DMF.FileOperations
 
         protected string listPath;
         protected string listTitle;
-        protected object args;
+        public object args;
         protected readonly ManualResetEvent confirmDlgWait = new ManualResetEvent(false);
         protected string currentLocalFileName;
         protected int remainingFilesMetadataPrompt;
+        protected int remainingFilesVersionPrompt;
+        protected int remainingFilesDuplicatePrompt;
+        /// <summary>Set by a prompt's "cancel the remaining files"; derived uploaders reset it per upload.</summary>
+        protected bool cancelRemaining;
+        /// <summary>The content type names e-mails are filed with by default (derived uploaders; empty for none).</summary>
+        protected string DefaultEmailContentTypeNames = string.Empty;
         /// <summary>The destination's existing items, for the duplicate checks of derived uploaders.</summary>
         protected readonly ListItemCache listItemCache = new ListItemCache();
         private bool _deleteLocalFiles;
@@ -76,6 +82,12 @@ namespace RallaVik.DMF.FileOperations
         public bool OfflineUploadMode { get; set; }
         public bool NewFoldersCreated { get; protected set; }
         public int TotalCount { get; set; }
+        /// <summary>Ctrl held when the items were dropped (the drop copies instead of moving).</summary>
+        public bool IsCtrlKeyPressedOnDrop { get; set; }
+        /// <summary>The error that stopped the whole upload, if any.</summary>
+        public Exception Error { get; protected set; }
+        /// <summary>The folder where files are prepared before they are sent.</summary>
+        protected string TempFilePath => WindowsUtils.TempLocation();
         public string DestinationTitle => listTitle;
         public string DestinationPath => listPath;
         public string OperationType { get; set; }
@@ -188,6 +200,76 @@ namespace RallaVik.DMF.FileOperations
             TotalCount = UploadFileInfos.Count;
             await SendFilesAsync(true);
             return true;
+        }
+
+        /// <summary>
+        /// Uploads prepared files: those in filesToCreateUploadInfoFor get an upload entry here (the others already have one
+        /// from the caller); an empty batch is no upload. A failure is kept in Error.
+        /// </summary>
+        public async Task UploadOutlookFilesAsync(List<FileWithProperties> filesWithPropertiesToUpload, List<FileWithProperties> filesToCreateUploadInfoFor)
+        {
+            try
+            {
+                foreach (var file in filesToCreateUploadInfoFor ?? new List<FileWithProperties>())
+                    UploadFileInfos.Add(new UploadFileInfo(file) { ListPath = listPath });
+                if (UploadFileInfos.Count == 0 && (filesWithPropertiesToUpload == null || filesWithPropertiesToUpload.Count == 0))
+                    return;
+                TotalCount = UploadFileInfos.Count;
+                await SendFilesAsync(true);
+            }
+            catch (Exception ex)
+            {
+                Trace.WriteError(ex);
+                Error = ex;
+            }
+        }
+
+        /// <summary>The files that can go (no error, not cancelled), by destination path, with their local paths.</summary>
+        protected Dictionary<string, string> ValidateUpload(Server server)
+        {
+            var valid = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+            foreach (var info in UploadFileInfos.OfType<UploadFileInfo>().Where(i => i.Error == null && !i.cancelled))
+            {
+                info.ListPath = info.ListPath ?? listPath;
+                if (!valid.ContainsKey(info.destinationFilePath))
+                    valid.Add(info.destinationFilePath, info.localFile?.FullName);
+            }
+            return valid;
+        }
+
+        /// <summary>
+        /// Asks for the check-in type and comment of a file that already exists in the destination; a cancel stops the
+        /// prompts (cancelled).
+        /// </summary>
+        protected void PromptVersionDialog(UploadFileInfo uploadInfo, ref bool cancelled)
+        {
+            if (uploadInfo.FileExists != true)
+                return;
+            var dialog = new WPFExtensions.Windows.Dialogs.CheckInDialog(uploadInfo.fileName);
+            dialog.ShowDialog();
+            if ((int)dialog.Result.checkInType == -1)
+                cancelled = true;
+            else
+                uploadInfo.checkInDialogResult = dialog.Result;
+        }
+
+        /// <summary>
+        /// Adds each property under the destination's other name for it (display name ↔ internal name of the list's
+        /// fields), so it is set whichever name the caller used; with overwrite an existing value is replaced.
+        /// </summary>
+        protected void AddAlternateNamedProperties(List<IUploadFileInfo> infos, bool overwrite)
+        {
+            var fields = ContentTypes.SelectMany(ct => ct.Fields).ToList();
+            foreach (var info in infos.OfType<UploadFileInfo>().Where(i => i.values != null))
+                foreach (var value in info.values.ToList())
+                {
+                    string name = value.Key.StartsWith("ows_", StringComparison.OrdinalIgnoreCase) ? value.Key.Substring(4) : value.Key;
+                    var field = fields.FirstOrDefault(f => string.Equals(f.DisplayName, name, StringComparison.OrdinalIgnoreCase));
+                    if (field == null || string.Equals(field.InternalName, name, StringComparison.OrdinalIgnoreCase))
+                        continue;
+                    if (overwrite || !info.values.ContainsKey("ows_" + field.InternalName))
+                        info.values["ows_" + field.InternalName] = value.Value;
+                }
         }
 
         protected async Task SendFilesAsync(bool showUploadDialog)
@@ -334,6 +416,19 @@ namespace RallaVik.DMF.FileOperations
             public Server Server { get; }
             public Dictionary<string, string> Values { get; }
             public DuplicateCheckValues DuplicateCheckValues { get; set; } = new DuplicateCheckValues();
+            /// <summary>What the caller maps the file back to (an Outlook item's entry ID).</summary>
+            public object Arg { get; set; }
+            /// <summary>An error the file's upload entry starts with, so the file is reported and not sent.</summary>
+            public Exception ForcedError { get; private set; }
+
+            public void ForceError(Exception error) => ForcedError = error;
+
+            /// <summary>Sets the file's tracking-tag column as OutlookItemsUtils.SetMvTrackingTagColumn does for e-mail properties.</summary>
+            public void SetMvTrackingTagColumn(string trackingServer, string predictiveFilingType, string mvTag)
+            {
+                if (!string.IsNullOrEmpty(trackingServer) && (predictiveFilingType == PredictiveFilingType.Keywords_Groups.ToString() || predictiveFilingType == "1"))
+                    Values["ows_mvTrackingTag"] = mvTag;
+            }
         }
 
         /// <summary>One file of an upload: where it comes from, where it goes, its properties and its outcome.</summary>
@@ -345,12 +440,15 @@ namespace RallaVik.DMF.FileOperations
                 fileName = file.File.Name;
                 values = file.Values;
                 duplicateCheckValues = file.DuplicateCheckValues;
+                arg = file.Arg;
+                Error = file.ForcedError;
             }
 
             public static List<IUploadFileInfo> GetWpfList(IEnumerable<IUploadFileInfo> infos) => infos.ToList();
 
             public bool? FileExists { get; set; }
             public object arg { get; set; }
+            public OutlookFileType OutlookFileType { get; set; } = OutlookFileType.File;
             public CancelReasons CancelReason { get; set; }
             public CheckInDialogResult checkInDialogResult { get; set; } = new CheckInDialogResult { checkInType = CheckInDialogResult.CheckInTypeEnum.MajorType };
             public string ListPath { get; set; }

@@ -2,10 +2,12 @@ using System;
 using System.Collections.Generic;
 using System.Diagnostics;
 using System.Linq;
+using System.Runtime.CompilerServices;
 using System.Threading;
 using System.Windows;
 using System.Windows.Interop;
 using System.Windows.Threading;
+using System.Xml.Linq;
 using DMFUtilities;
 using Microsoft.VisualStudio.Threading;
 using RallaVik.DMF.Extensibility.Email;
@@ -32,7 +34,7 @@ namespace RallaVik.DMF.WPFExtensions
         private static bool s_uiThreadFactory;
 
         private readonly Lazy<ResourceDictionary> _strings = new Lazy<ResourceDictionary>(
-            () => (ResourceDictionary)Application.LoadComponent(new Uri(StringsUri, UriKind.Relative)));
+            () => Type.GetType("Mono.Runtime") != null ? ReadStrings() : LoadStrings());
         private readonly Lazy<CentralConfiguration> _centralConfiguration = new Lazy<CentralConfiguration>(() => new CentralConfiguration());
         private IDmfOutlookAddIn _outlookAddIn;
         private Func<IntPtr> _getMainWindowHandle;
@@ -62,20 +64,53 @@ namespace RallaVik.DMF.WPFExtensions
             current._outlookAddIn = outlookAddIn ?? current._outlookAddIn;
             current._getMainWindowHandle = getMainWindowHandle ?? current._getMainWindowHandle;
 
-            var application = Application.Current ?? new Application { ShutdownMode = ShutdownMode.OnExplicitShutdown };
-            if (!application.Resources.MergedDictionaries.Contains(current._strings.Value))
-            {
-                application.Resources.MergedDictionaries.Add(current._strings.Value);
-            }
-
-            DMFLanguageCentre.SetTranslationsDictionary(current._strings.Value);
-
+            var application = InitialiseStrings();
             current.EnsureSynchronizationContext();
             if (!s_uiThreadFactory)
             {
                 s_joinableTaskFactory = new JoinableTaskContext(application.Dispatcher.Thread, new DispatcherSynchronizationContext(application.Dispatcher)).Factory;
                 s_uiThreadFactory = true;
             }
+        }
+
+        /// <summary>
+        /// The strings part of Initialise, alone for a process without WPF windows (the local service): the _DMF_* strings
+        /// in the application resources and in DMFLanguageCentre.
+        /// </summary>
+        public static Application InitialiseStrings()
+        {
+            var strings = Current._strings.Value;
+            var application = Application.Current ?? new Application { ShutdownMode = ShutdownMode.OnExplicitShutdown };
+            if (!application.Resources.MergedDictionaries.Contains(strings))
+            {
+                application.Resources.MergedDictionaries.Add(strings);
+            }
+
+            DMFLanguageCentre.SetTranslationsDictionary(strings);
+            return application;
+        }
+
+        /// <summary>Apart (never inlined) so that Mono, which lacks LoadComponent, can compile the caller.</summary>
+        [MethodImpl(MethodImplOptions.NoInlining)]
+        private static ResourceDictionary LoadStrings() => (ResourceDictionary)Application.LoadComponent(new Uri(StringsUri, UriKind.Relative));
+
+        /// <summary>
+        /// Mono has no WPF to load the compiled dictionary: DMFStrings.xaml is also embedded as it stands, and each
+        /// x:Key and its text (every entry is a string) go into a dictionary.
+        /// </summary>
+        private static ResourceDictionary ReadStrings()
+        {
+            XNamespace x = "http://schemas.microsoft.com/winfx/2006/xaml";
+            var strings = new ResourceDictionary();
+            using (var xaml = typeof(DMFApplication).Assembly.GetManifestResourceStream("RallaVik.DMF.WPFExtensions.Resources.DMFStrings.xaml"))
+            {
+                foreach (var entry in XDocument.Load(xaml).Root.Elements())
+                {
+                    strings[(string)entry.Attribute(x + "Key")] = entry.Value;
+                }
+            }
+
+            return strings;
         }
 
         public IntPtr MainWindowHandle

@@ -18,6 +18,9 @@ namespace WordAddInHost
     {
         private static int Main()
         {
+            // The user options come from a folder of their own, as in the local service, which this example does not start.
+            DMFUtilities.DMFSettings.Current = new RallaVik.DMF.ServiceTypes.UserOptions(System.IO.Path.Combine(System.IO.Path.GetTempPath(), "WordAddInHost"));
+
             var word = new ApplicationClass();
             word.Documents.Open("http://sharepoint.example/Shared Documents/Report.docx");
 

@@ -305,7 +305,7 @@ Namespace Outlook
                 End If
             Else
 
-                Dim dlg = New EmailFilingRulesWindow(DMFSettings.Current)
+                Dim dlg = New SaveOnSendRulesWindow(DMFSettings.Current)
                 dlg.ShowDialog()
             End If
         End Sub

@@ -1,5 +1,3 @@
-Imports DMFUtilities = RallaVik.DMF.Utilities
-Imports DMFOutlookCore = RallaVik.DMF.OutlookCore
 Imports RallaVik.DMF.WPFExtensions
 Imports RallaVik.DMF.Types
 Imports System.IO

@@ -1,6 +1,5 @@
 #Region "Imports"
 
-Imports AddinExpress.MSO
 Imports Microsoft.Office.Core
 Imports AddinExpress.OL
 Imports System.IO

@@ -19,7 +19,6 @@ Imports Microsoft.Office.Core
 Imports RallaVik.DMF.Extensibility
 Imports DMFOutlookCore
 Imports Microsoft.Office.Interop.Outlook
-Imports Action = System.Action
 Imports System.ComponentModel.Composition.Hosting
 
 Imports RallaVik.DMF.OutlookShared

@@ -4,12 +4,8 @@ using System.ComponentModel.Composition;
 using System.Linq;
 using RallaVik.DMF.Extensibility;
 using RallaVik.DMF.Extensibility.Commands;
-using RallaVik.DMF.PnpCore.Constants;
 using RallaVik.DMF.PnpCore.Helpers;
-using RallaVik.Solutions.Provisioning.Extensibility.EventArgs;
 using RallaVik.Solutions.Provisioning.Internal;
-using RallaVik.Solutions.Provisioning.Properties;
-using RallaVik.Solutions.Provisioning.Sdk.Constants;
 using RallaVik.Solutions.Provisioning.Shared;
 
 namespace RallaVik.Solutions.Provisioning.Domain

@@ -21,13 +21,21 @@ namespace RallaVik.Solutions.Provisioning.Helpers
             return new Image {Source = image};
         }
 
+        /// <summary>
+        /// SharePoint Online needs TLS 1.2, which older framework defaults leave out.
+        /// </summary>
+        internal static void SetSecurityProtocol()
+        {
+            System.Net.ServicePointManager.SecurityProtocol |= System.Net.SecurityProtocolType.Tls12;
+        }
+
         internal static bool ValidateCanExecuteArgs(RoutedEventArgs args, out IDMFTreeView treeView)
         {
             // A hub site is accepted even without a Path. Any other item needs a Path, and Unknown
             // items are always rejected.
             if (!(args.Source is IDMFTreeView eventTreeView) || eventTreeView.SelectedItem == null ||
                 (eventTreeView.SelectedItem.BaseItemType != TreeItemTypes.HubSite && eventTreeView.SelectedItem.Path == null) ||
-                eventTreeView.SelectedItem.BaseItemType == TreeItemTypes.Unknown)
+                eventTreeView.SelectedItem.BaseItemType == TreeItemTypes.None)
             {
                 treeView = null;
                 return false;

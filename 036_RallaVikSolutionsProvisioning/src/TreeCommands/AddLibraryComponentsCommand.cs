@@ -8,6 +8,7 @@ using RallaVik.DMF.Extensibility.Commands;
 using RallaVik.DMF.Extensions.Commands;
 using RallaVik.DMF.Interop.Cache;
 using Microsoft.SharePoint.Client;
+using BasePermissions = RallaVik.DMF.Extensibility.BasePermissions;
 using RallaVik.DMF.PnpCore.Domain.SP;
 using RallaVik.DMF.PnpCore.Domain.UI;
 using RallaVik.Solutions.Provisioning.Internal;

@@ -48,18 +48,18 @@ namespace RallaVik.Solutions.Provisioning.TreeCommands
         /// Gets the name of the policy setting.
         /// </summary>
         /// <returns></returns>
-        public string Get_PolicySetting_Name()
+        public string GetPolicySettingName()
         {
             // The policy setting name comes from the shared menu context, so every instance
             // reports the same name.
-            return MenuContext.PolicySetting_Name;
+            return MenuContext.PolicySettingName;
         }
 
         /// <summary>
         /// Initializes a new instance of the <see cref="AddWebApplicationFeatures"/> class.
         /// </summary>
         public AddWebApplicationFeatures() : base(
-            BusinessProcessor.Get_MenuResponse(MenuContext).Get_Title(),
+            BusinessProcessor.GetMenuResponse(MenuContext).GetTitle(),
             "AddWebApplicationFeatures",
             typeof(AddWebApplicationFeatures))
         {

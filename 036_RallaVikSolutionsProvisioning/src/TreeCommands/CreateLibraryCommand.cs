@@ -18,6 +18,7 @@ using RallaVik.Solutions.Provisioning.Helpers;
 using RallaVik.Solutions.Provisioning.Internal;
 using RallaVik.Solutions.Provisioning.View;
 using Microsoft.SharePoint.Client;
+using BasePermissions = RallaVik.DMF.Extensibility.BasePermissions;
 
 namespace RallaVik.Solutions.Provisioning.TreeCommands
 {

@@ -17,6 +17,7 @@ using RallaVik.DMF.PnpCore.Helpers;
 using RallaVik.Solutions.Provisioning.Helpers;
 using RallaVik.Solutions.Provisioning.Internal;
 using Microsoft.SharePoint.Client;
+using BasePermissions = RallaVik.DMF.Extensibility.BasePermissions;
 
 namespace RallaVik.Solutions.Provisioning.TreeCommands
 {

@@ -16,6 +16,7 @@ using RallaVik.DMF.PnpCore.Domain.SP;
 using RallaVik.DMF.PnpCore.Domain.UI;
 using RallaVik.DMF.PnpCore.Helpers;
 using RallaVik.Solutions.Provisioning.Helpers;
+using AsyncHelper = RallaVik.Solutions.Provisioning.Helpers.AsyncHelper;
 using RallaVik.Solutions.Provisioning.Internal;
 using RallaVik.Solutions.Provisioning.View;
 using RallaVik.Solutions.Provisioning.ViewModel;

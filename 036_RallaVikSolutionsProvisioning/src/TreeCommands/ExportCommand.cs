@@ -7,6 +7,7 @@ using RallaVik.DMF.Extensibility.Commands;
 using RallaVik.DMF.Extensions.Commands;
 using RallaVik.DMF.Interop.Cache;
 using Microsoft.SharePoint.Client;
+using BasePermissions = RallaVik.DMF.Extensibility.BasePermissions;
 using RallaVik.Solutions.Provisioning.Internal;
 using RallaVik.Solutions.Provisioning.View;
 using System.Windows.Controls;

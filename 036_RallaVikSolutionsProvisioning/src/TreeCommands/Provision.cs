@@ -7,7 +7,6 @@ using RallaVik.Solutions.Provisioning.Internal;
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using DMF = RallaVik.DMF.PnpCore.Domain.Settings;
 using DMF_PnpCore = RallaVik.DMF.PnpCore;
 using Paths = RallaVik.Solutions.Provisioning.Shared.Domain.Paths;
 using System.Windows.Input;
@@ -16,6 +15,9 @@ using SPO_Data = RallaVik.Solutions.Provisioning.Shared.Domain.Data;
 
 namespace RallaVik.Solutions.Provisioning.TreeCommands
 {
+    // inside the namespace, so that the namespace RallaVik.DMF does not hide it
+    using DMF = RallaVik.DMF.PnpCore.Domain.Settings;
+
     [DMFExtension(
         extends: typeof(RallaVik.DMF.Extensibility.Commands.IExternalTreeCommandDefinition),
         uniqueName: typeof(Provision),
@@ -134,7 +136,7 @@ namespace RallaVik.Solutions.Provisioning.TreeCommands
                     new CreateTeamCommand()
                 };
 
-                DMF.PolicySettings support_Xml_PolicySettings = DMF_PnpCore.Helpers.XmlDataHelper.Load_Support_PolicySettings(Paths.FilePaths.Support_Functions_FilePath(SPO_Data.DataType.Command));
+                DMF.PolicySettings support_Xml_PolicySettings = DMF_PnpCore.Helpers.XmlDataHelper.Load_Support_PolicySettings(Paths.FilePaths.Support_Functions_FilePath);
                 // Keys are upper-cased so a command's policy name matches regardless of case.
                 // ToDictionary throws on two settings whose names differ only by case; the catch
                 // then logs and leaves children partly or wholly empty.
@@ -148,7 +150,7 @@ namespace RallaVik.Solutions.Provisioning.TreeCommands
                 {
                     foreach (IMenuCommand menuCommand in menuCommands)
                     {
-                        string policySetting_Name = menuCommand.Get_PolicySetting_Name();
+                        string policySetting_Name = menuCommand.GetPolicySettingName();
                         string policySetting_Name_Upper = policySetting_Name.ToUpper();
 
                         // A support XML entry wins outright: when it exists and is disabled, the
@@ -183,7 +185,7 @@ namespace RallaVik.Solutions.Provisioning.TreeCommands
         {
             try
             {
-                DMF.PolicySettings policySettings = DMF_PnpCore.Helpers.XmlDataHelper.LoadPolicySettings(Paths.FilePaths.Functions_FilePath(SPO_Data.DataType.Template, false), Paths.FilePaths.Functions_FilePath(SPO_Data.DataType.Invitation, false));
+                DMF.PolicySettings policySettings = DMF_PnpCore.Helpers.XmlDataHelper.LoadPolicySettings(Paths.FilePaths.FunctionsFilePath(SPO_Data.DataType.Template, false), Paths.FilePaths.FunctionsFilePath(SPO_Data.DataType.Invitation, false));
                 // Same upper-case keying as the support settings, with the same duplicate-name
                 // hazard.
                 Dictionary<string, DMF.PolicySetting> xml_PolicySettings_HashByName = policySettings.IsPopulated ?
@@ -192,7 +194,7 @@ namespace RallaVik.Solutions.Provisioning.TreeCommands
 
                 foreach (IMenuCommand menuCommand in menuCommands)
                 {
-                    string policySetting_Name = menuCommand.Get_PolicySetting_Name();
+                    string policySetting_Name = menuCommand.GetPolicySettingName();
                     string policySetting_Name_Upper = policySetting_Name.ToUpper();
 
                     if (support_Xml_PolicySettings_HashByName.ContainsKey(policySetting_Name_Upper))

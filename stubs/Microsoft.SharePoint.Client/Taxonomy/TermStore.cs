@@ -19,6 +19,14 @@ namespace Microsoft.SharePoint.Client.Taxonomy
 
         public TermGroupCollection Groups { get; }
 
+        private TermSet _keywordsTermSet;
+
+        /// <summary>The store holds terms in its default language only.</summary>
+        public System.Collections.Generic.IEnumerable<int> Languages => new[] { DefaultLanguage };
+
+        /// <summary>The term set of the enterprise keywords, made on first use.</summary>
+        public TermSet KeywordsTermSet => _keywordsTermSet ?? (_keywordsTermSet = new TermSet(Context) { Id = Guid.NewGuid(), Name = "Keywords", IsOpenForTermCreation = true });
+
         public TermSet GetTermSet(Guid termSetId)
         {
             return Groups.SelectMany(g => g.TermSets).FirstOrDefault(ts => ts.Id == termSetId) ?? new TermSet(Context) { Missing = true, Id = termSetId };

@@ -11,6 +11,8 @@ namespace Microsoft.SharePoint.Client.UserProfiles
         }
 
         /// <summary>A profile exists for every user known to a web of the farm.</summary>
+        public PersonProperties GetMyProperties() => GetPropertiesFor(InMemoryFarm.CurrentUserLoginName);
+
         public PersonProperties GetPropertiesFor(string accountName)
         {
             bool known = InMemoryFarm.Sites.Any(s => s.RootWeb.SiteUsers.Any(u => u.LoginName.Equals(accountName, StringComparison.OrdinalIgnoreCase)))

@@ -36,6 +36,10 @@ namespace DMF.Tests
         {
             var updated = new TaskCompletionSource<bool>();
             RegistryServiceEvents.Current.ServersUpdated += (s, e) => updated.TrySetResult(true);
+            // Other test classes may have created the singleton (through DMFSettings) while no registry service
+            // was listening; it subscribes once, so it is asked to subscribe again to this stand-in.
+            typeof(RegistryServiceEvents).BaseType.GetMethod("Subscribe", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic)
+                .Invoke(RegistryServiceEvents.Current, null);
 
             Assert.Same(_service.Subscriber.Task, await Task.WhenAny(_service.Subscriber.Task, Task.Delay(60000)));
             (await _service.Subscriber.Task).ServersUpdated();

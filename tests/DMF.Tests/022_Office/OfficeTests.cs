@@ -44,15 +44,17 @@ namespace DMF.Tests
             DMFUtilities.DMFSettings.Current = new UserOptions(ProgramRunner.NewFolder());
         }
 
-        private static FieldValue Column(string type, string name, string value, string extra = "", string children = "") =>
-            new FieldValue(new Field($"<Field ID='{{{Guid.NewGuid()}}}' Type='{type}' Name='{name}' DisplayName='{name}' SourceID='{{{SourceId}}}' {extra}>{children}</Field>"), value);
+        private static string FieldXml(string type, string name, string extra = "", string children = "") =>
+            $"<Field ID='{{{Guid.NewGuid()}}}' Type='{type}' Name='{name}' DisplayName='{name}' SourceID='{{{SourceId}}}' {extra}>{children}</Field>";
+
+        private static FieldValue Column(string type, string name, string value) => new FieldValue(new Field(FieldXml(type, name)), value);
 
         /// <summary>SharePointProperties.Apply (internal) as the save calls it.</summary>
-        private static void Apply(IDmfOfficeFile file, List<FieldValue> values, CultureInfo culture)
+        private static void Apply(IDmfOfficeFile file, List<FieldValue> values, CultureInfo culture, miveRenContentType contentType = null)
         {
             var apply = typeof(DmfWordDocument).Assembly.GetType("RallaVik.DMF.Office.SharePointProperties")
                 .GetMethod("Apply", BindingFlags.Static | BindingFlags.NonPublic);
-            apply.Invoke(null, new object[] { file, ".docx", ".docx", values, "https://sp.example/sites/legal/Contracts", null, null, "https://sp.example/sites/legal", culture });
+            apply.Invoke(null, new object[] { file, ".docx", ".docx", values, "https://sp.example/sites/legal/Contracts", contentType, null, "https://sp.example/sites/legal", culture });
         }
 
         [Fact]
@@ -60,18 +62,16 @@ namespace DMF.Tests
         {
             var word = new Word.ApplicationClass();
             var document = (Word.DocumentClass)word.Documents.Open($"https://sp.example/sites/legal/Contracts/{Guid.NewGuid():N}.docx");
-            var values = new List<FieldValue>
-            {
-                Column("Text", "Client", "Contoso & Co"),
-                Column("Boolean", "Signed", "yes"),
-                Column("Number", "Amount", "1.234,5"),
-                Column("DateTime", "Due", "2024-03-01T10:00:00Z"),
-                Column("MultiChoice", "Region", ";#North;#South;#", children: "<CHOICES><CHOICE>North</CHOICE><CHOICE>South</CHOICE><CHOICE>West</CHOICE></CHOICES>"),
-                Column("Lookup", "Matter", "7;#Merger", "List='{0F6D5E4C-0000-4000-8000-000000000001}' ShowField='Title'"),
-            };
+            var contentType = new miveRenContentType("<ContentType ID='0x010100AB' Name='Contract' Version='3'><Fields>" +
+                FieldXml("Text", "Client") + FieldXml("Boolean", "Signed") + FieldXml("Number", "Amount") + FieldXml("DateTime", "Due") +
+                FieldXml("MultiChoice", "Region", children: "<CHOICES><CHOICE>North</CHOICE><CHOICE>South</CHOICE><CHOICE>West</CHOICE></CHOICES>") +
+                FieldXml("Lookup", "Matter", "List='{0F6D5E4C-0000-4000-8000-000000000001}' ShowField='Title'") +
+                "</Fields></ContentType>", (miveRenSite)null);
+            var typed = new[] { "Contoso & Co", "yes", "1.234,5", "2024-03-01T10:00:00Z", ";#North;#South;#", "7;#Merger" };
+            var values = contentType.Fields.Select((field, i) => new FieldValue(field, typed[i])).ToList();
 
             using (var file = new DmfWordDocument(document))
-                Apply(file, values, new CultureInfo("de-DE"));
+                Apply(file, values, new CultureInfo("de-DE"), contentType);
 
             string Custom(string name) => Convert.ToString(document.CustomProperties[name].Value);
             Assert.Equal("Contoso & Co", Custom("Client"));
@@ -80,7 +80,12 @@ namespace DMF.Tests
             Assert.Equal("2024-03-01T10:00:00Z", Custom("Due"));
             Assert.Equal("7", Custom("Matter"));
 
-            var part = Assert.Single(document.CustomXMLParts.Cast<CustomXMLPart>());
+            // The content type's schema part comes with the properties part; it lists the columns it promotes.
+            Assert.Equal(2, document.CustomXMLParts.Count);
+            var schema = XElement.Parse(Assert.Single(document.CustomXMLParts.SelectByNamespace("http://schemas.microsoft.com/office/2006/metadata/contentType").Cast<CustomXMLPart>()).DocumentElement.XML);
+            Assert.Equal("Contract", (string)schema.Attribute(XName.Get("contentTypeName", "http://schemas.microsoft.com/office/2006/metadata/properties/metaAttributes")));
+            Assert.Contains(schema.Descendants(), e => (string)e.Attribute("name") == "Amount");
+            var part = Assert.Single(document.CustomXMLParts.SelectByNamespace(PropertiesNs).Cast<CustomXMLPart>());
             var properties = XElement.Parse(part.DocumentElement.XML);
             Assert.Equal(XName.Get("properties", PropertiesNs), properties.Name);
             XNamespace ns = SourceId;

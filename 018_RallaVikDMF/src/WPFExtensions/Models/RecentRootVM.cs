@@ -50,6 +50,18 @@ namespace RallaVik.DMF.WPFExtensions.Models
             }
         }
 
+        /// <summary>The recent searches (the RecentSearchesVM child's), as the local service reads and replaces them.</summary>
+        public SearchVM[] RecentSearches
+        {
+            get => Recents.OfType<RecentSearchesVM>().FirstOrDefault()?.RecentSearches?.ToArray();
+            set
+            {
+                var searches = GetRecentSearchesVM().RecentSearches;
+                searches.Clear();
+                foreach (var search in value ?? new SearchVM[0]) searches.Add(search);
+            }
+        }
+
         public RecentFilesVM GetRecentFilesVM()
         {
             return GetRecentTypeT(NewRecentFilesVM, EnsureRecentFilesVmChildCollection);

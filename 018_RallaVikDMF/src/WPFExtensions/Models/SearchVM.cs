@@ -32,6 +32,12 @@ namespace RallaVik.DMF.WPFExtensions.Models
 
         public SearchMask Mask { get; set; }
 
+        /// <summary>How the local service tells recent searches apart: the search's own ID, and the list and folder
+        /// it was scoped to (empty when it was not).</summary>
+        public Guid MaskId => ID;
+        public Guid ListId { get; set; }
+        public Guid FolderId { get; set; }
+
         /// <summary>
         /// Defaults to the time the object was created.
         /// </summary>

@@ -34,6 +34,9 @@ namespace RallaVik.DMF.WPFExtensions.Models
 
         public miveRenTermSet ParentTermSet { get; set; }
 
+        /// <summary>The term's label with its path ("Term [A:B]"), as the term filters of the local service read it.</summary>
+        public string TermAndPath => Term?.TermAndPath;
+
         /// <summary>Whether the filter includes items tagged with terms below this one.</summary>
         public bool FilterDescendents
         {

@@ -63,6 +63,9 @@ namespace RallaVik.DMF.WPFExtensions.Utilities
             else tcs.SetResult(result());
         }
 
+        /// <summary>Waits for the work from synchronous code (AsyncUtility.RunSync).</summary>
+        public static void RunSync(Func<Task> work) => AsyncUtility.RunSync(work);
+
         /// <summary>Runs the work and reports its end to tcs (if any); the returned task ends with it.</summary>
         public static async Task RunAsync(Func<Task> work, IRemoteTaskCompletionSource tcs = null)
         {

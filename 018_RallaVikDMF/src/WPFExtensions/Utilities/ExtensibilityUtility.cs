@@ -72,7 +72,9 @@ namespace RallaVik.DMF.WPFExtensions.Utilities
             {
                 try
                 {
-                    return t.IsClass && !t.IsAbstract && t.IsDefined(typeof(ExportAttribute), true);
+                    // GetMembers loads the base types, as MEF will: a type whose base cannot load here (a WPF command
+                    // where there is no WPF) is left out instead of breaking the whole catalog.
+                    return t.IsClass && !t.IsAbstract && t.IsDefined(typeof(ExportAttribute), true) && t.GetMembers().Length > 0;
                 }
                 catch (Exception)
                 {

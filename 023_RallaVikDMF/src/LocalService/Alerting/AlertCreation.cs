@@ -9,6 +9,7 @@ using RallaVik.DMF.ServiceTypes;
 using RallaVik.SharePoint.WebServices.Core;
 using Microsoft.SharePoint.Client;
 using User = Microsoft.SharePoint.Client.User;
+using AlertFrequency = Microsoft.SharePoint.Client.AlertFrequency;
 
 namespace RallaVik.DMF.LocalService.Alerting
 {
@@ -122,7 +123,7 @@ namespace RallaVik.DMF.LocalService.Alerting
             var urlFilter = GetFolderUrlFilter(serverRelativeUrl);
             // The user name is XML-escaped because it is placed inside the filter markup; a null
             // or empty name is passed through unchanged.
-            userName = string.IsNullOrEmpty(userName) ? userName : StringUtils.EscapeToXmlSafe(userName);
+            userName = string.IsNullOrEmpty(userName) ? userName : DMFUtilities.StringUtils.EscapeToXmlSafe(userName);
 
             switch (alertData.FilterIndex)
             {
@@ -167,7 +168,7 @@ namespace RallaVik.DMF.LocalService.Alerting
 
         private static string GetFolderUrlFilter(string serverRelativeUrl)
         {
-            var escapedServerRelativeUrl = StringUtils.EscapeToXmlSafe(serverRelativeUrl);
+            var escapedServerRelativeUrl = DMFUtilities.StringUtils.EscapeToXmlSafe(serverRelativeUrl);
             // Matches the path itself or anything under it, for example "Docs/A" matches "Docs/A"
             // and "Docs/A/x.docx", but not "Docs/AB".
             return $"<Or><Eq><FieldRef Name=\"ItemFullUrl\"/><Value type=\"string\">{escapedServerRelativeUrl}</Value></Eq><BeginsWith><FieldRef Name=\"ItemFullUrl\"/><Value type=\"string\">{escapedServerRelativeUrl}/</Value></BeginsWith></Or>";

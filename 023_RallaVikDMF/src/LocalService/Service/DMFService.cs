@@ -22,6 +22,7 @@ using RallaVik.SharePoint.WebServices.Core;
 using RallaVik.SharePoint.WebServices.DMF;
 using RallaVik.SharePoint.WebServices.DMF.DMF;
 using Microsoft.SharePoint.Client.UserProfiles;
+using Microsoft.SharePoint.Client.RecordsRepository;
 using System.Collections;
 using System.IO;
 using System.IO.Packaging;
@@ -37,6 +38,7 @@ using log4net;
 using RallaVik.DMF.WPFExtensions;
 using Aspose.Email;
 using Rest = RallaVik.DMF.ServiceTypes.Rest;
+using FileVersion = Microsoft.SharePoint.Client.FileVersion;
 
 namespace RallaVik.DMF.LocalService.Service
 {
@@ -1182,9 +1184,9 @@ namespace RallaVik.DMF.LocalService.Service
                 using (FileInformation fileInfo = Microsoft.SharePoint.Client.File.OpenBinaryDirect(context, file.ServerRelativeUrl))
                 {
                     // Destination file direct access. 
-                    var destinationDocLib = web.Lists.GetByTitle(destinationLibTitle);
+                    var destinationDocLibList = web.Lists.GetByTitle(destinationLibTitle);
 
-                    destContext.Load(destinationDocLib, l => l.RootFolder);
+                    destContext.Load(destinationDocLibList, l => l.RootFolder);
                     destContext.ExecuteQuery();
 
                     // Overwrites whatever is at the destination (last argument true).

@@ -7,7 +7,11 @@ namespace RallaVik.DMF.LocalService.Service
 {
     public class DMFServiceWrapper : RallaVik.SharePoint.WebServices.DMF.DMFService
     {
-        public DMFServiceWrapper(string path, RallaVik.DMF.ServiceTypes.Server server, int timeoutmultiplier = 1) : base(path)
+        /// <summary>A bearer token for the SharePoint host (the server's AAD sign-in, silently); null when not signed in.</summary>
+        internal static string GetAccessToken(string webUrl, string host) =>
+            Identity.AadAuthenticationManager.AcquireTokenSilentAsync(webUrl, new[] { $"https://{host}/.default" }).GetAwaiter().GetResult()?.AccessToken;
+
+        public DMFServiceWrapper(string path, RallaVik.DMF.ServiceTypes.Server server = null, int timeoutmultiplier = 1) : base(path)
         {
             try
             {

@@ -17,6 +17,7 @@ namespace RallaVik.DMF.LocalService.Service
     using RallaVik.SharePoint.WebServices.DMF;
 
     using Microsoft.SharePoint.Client;
+    using Field = Microsoft.SharePoint.Client.Field;
 
     using Owin;
 

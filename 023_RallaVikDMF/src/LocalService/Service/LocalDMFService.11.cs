@@ -59,7 +59,7 @@ namespace RallaVik.DMF.LocalService.Service
 
                     // Only EffectiveBasePermissions is selected from the folder's list item,
                     // keeping the response small.
-                    var rest = RequestHelper.GetJsonRequestData<ServiceTypes.Rest.ListItemRootObject>(SharePointRESTData.GetFolderPropertyByServerRelativeUrlEndpoint(webUrl, serverRelativeUrl, EntityPropertyName.ListItemAllFields) + "&$select=EffectiveBasePermissions", webUrl, false, requestId);
+                    var rest = RequestHelper.GetJsonRequestData<ServiceTypes.Rest.ListItemRootObject>(SharePointRESTData.GetFolderPropertyByServerRelativeUrlEndpoint(webUrl, serverRelativeUrl, "ListItemAllFields") + "&$select=EffectiveBasePermissions", webUrl, false, requestId);
                     EffectiveBasePermissions = rest.EffectiveBasePermissions;
                 }
                 else if (itemVM is ListVM)
@@ -84,7 +84,7 @@ namespace RallaVik.DMF.LocalService.Service
                 }
                 // The REST response splits the 64-bit permission mask into High and Low halves,
                 // which are recombined here.
-                return ServiceUtils.GetPermissionsFromMask(EffectiveBasePermissions.High, EffectiveBasePermissions.Low);
+                return (ulong)ServiceUtils.GetPermissionsFromMask(EffectiveBasePermissions.High, EffectiveBasePermissions.Low);
             }
             catch (Exception ex)
             {

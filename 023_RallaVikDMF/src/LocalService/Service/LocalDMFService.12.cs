@@ -186,7 +186,7 @@ namespace RallaVik.DMF.LocalService.Service
 			string folderServerRelativeUrl, miveRenField field, FilterChoiceType choiceType, Guid requestId)
 		{
 			SortedDictionary<string, string> choices = new SortedDictionary<string, string>();
-			ListItems listItems = LiteServerUtils.GetListData(webUrl, listServerRelativeUrl, viewXml,
+			var listItems = LiteServerUtils.GetListData(webUrl, listServerRelativeUrl, viewXml,
 				folderServerRelativeUrl, String.Empty, requestId).ListData;
 			foreach (ListItem listItem in listItems.Row)
 			{

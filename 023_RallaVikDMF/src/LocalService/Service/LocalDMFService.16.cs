@@ -734,7 +734,7 @@ namespace RallaVik.DMF.LocalService.Service
                 DMFUtilities.Trace.WriteWarning(string.Format("Failed to get version data for file '{0}'. Trying without user fields - {1}", serverRelativeFileUrl, err));
                 // A failed version request is logged as a warning, and the call falls back to the
                 // five-argument overload.
-                return GetFileWithoutUserFields(uniqueId, webUrl, listid, server, serverRelativeFileUrl);
+                return GetFileWithoutUserFields(serverRelativeFileUrl, webUrl);
             }
         }
 

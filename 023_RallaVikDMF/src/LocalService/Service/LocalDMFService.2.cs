@@ -308,7 +308,7 @@ namespace RallaVik.DMF.LocalService.Service
                 }
                 catch (FaultException<ListViewThresholdFault> lvEx)
                 {
-                    items.LoadMessages = LoadMessages.ListViewThreshold;
+                    items.LoadMessages = LoadMessages.ViewModifiedForLvt;
                     // After a threshold fault while building groups, the request falls back to a
                     // flat, non-grouped query. The flag below forces that query and the page size.
                     groupByViewException = true;
@@ -341,7 +341,7 @@ namespace RallaVik.DMF.LocalService.Service
                 // page size. A second threshold fault here is not caught in this method.
                 viewQuery = ViewQueryHelper.CreateViewQuery(view, filter, list.Fields.ToList(), filter.PageSize, true, false);
                 results = LiteServerUtils.GetListData(webUrl, listServerRelativeUrl, viewQuery, baseUrl, renderListDataQuery, requestId);
-                items.LoadMessages = LoadMessages.ListViewThreshold;
+                items.LoadMessages = LoadMessages.ViewModifiedForLvt;
             }
 
             items.ContentTypeTemplates = GetTemplatesFromAvailableContentTypes(results);

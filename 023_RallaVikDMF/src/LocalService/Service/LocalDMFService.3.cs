@@ -31,6 +31,9 @@ using System.Runtime.InteropServices;
 using File = Microsoft.SharePoint.Client.File;
 using List = Microsoft.SharePoint.Client.List;
 using ListItem = Microsoft.SharePoint.Client.ListItem;
+using Web = Microsoft.SharePoint.Client.Web;
+using Folder = Microsoft.SharePoint.Client.Folder;
+using ViewScope = Microsoft.SharePoint.Client.ViewScope;
 using RestView = RallaVik.DMF.ServiceTypes.Rest.View;
 using ServiceUtils = RallaVik.DMF.LocalService.Utilities.ServiceUtils;
 
@@ -81,7 +84,7 @@ namespace RallaVik.DMF.LocalService.Service
             return observableCollection;
         }
 
-        private static ObservableCollection<FileListItem> GetNonFileItemsFromRenderListData(ListData listData, miveRenLiteList list, IDictionary<string, FileItemField> availableFieldsMapping, SPLiteUser currentUser, Guid requestId)
+        private static ObservableCollection<FileListItem> GetNonFileItemsFromRenderListData(ListData listData, miveRenLiteList list, ObservableDictionary<string, FileItemField> availableFieldsMapping, SPLiteUser currentUser, Guid requestId)
         {
             ObservableCollection<FileListItem> obsColl = new ObservableCollection<FileListItem>();
             foreach (var row in listData.Row)

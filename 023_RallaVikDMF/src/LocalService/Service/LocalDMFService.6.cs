@@ -102,7 +102,7 @@ namespace RallaVik.DMF.LocalService.Service
         {
             // The lite-or-not decision is taken here from the web's full path, so the private
             // overload never works it out again.
-            return GetWebChildren(parentWeb, ignoreNodesToTrigger, getWebs, getLists, ServerUtils.IsLite(parentWeb.FullPathString));
+            return GetWebChildren(parentWeb, ignoreNodesToTrigger, getWebs, getLists, DMFUtilities.ServerUtils.IsLite(parentWeb.FullPathString));
         }
 
 
@@ -303,7 +303,7 @@ namespace RallaVik.DMF.LocalService.Service
                 ctx.ExecuteQuery();
                 foreach (var contenttype in clientlist.ContentTypes)
                 {
-                    var _tmp = new miveRenContentType(contenttype.SchemaXml, list, site);
+                    var _tmp = new miveRenContentType(contenttype.SchemaXml, list, site?.FullPath == null ? null : new RallaVik.SharePoint.Types.miveRenSite(site.FullPath));
                     // Content types are keyed by the Id that miveRenContentType reads from the schema
                     // XML. If two share an Id, only the first is kept, so Add never throws for a
                     // duplicate key.
@@ -558,7 +558,7 @@ namespace RallaVik.DMF.LocalService.Service
 
                 // Serialising the full query result is costly, so it is done only at debug trace
                 // level.
-                if (Trace.Level == TraceLevel.Debug)
+                if (Trace.Level == TraceLevel.Diagnostic)
                 {
                     Trace.WriteInformation(string.Format("SearchClientOnly \rElapsedTime:{0} PrimaryQueryResult: {1} \tSecondaryQueryResults:{2}",
                         results.query.ElapsedTime, JsonConvert.SerializeObject(results.query.PrimaryQueryResult),

@@ -14,6 +14,7 @@ using RallaVik.SharePoint.Types;
 using RallaVik.SharePoint.WebServices.Core;
 using RallaVik.SharePoint.WebServices.DMF;
 using Microsoft.SharePoint.Client;
+using Microsoft.SharePoint.Client.Search.Query;
 using Microsoft.SharePoint.Client.Taxonomy;
 using Microsoft.SharePoint.Client.UserProfiles;
 using Newtonsoft.Json;
@@ -162,7 +163,7 @@ namespace RallaVik.DMF.LocalService.Service
 
         private static async Task<XDocument> GetCheckedOutFilesXML(RallaVik.SharePoint.WebServices.Core.mvWebRequest clientRequest, string webUrl)
         {
-            var nextLink = (clientRequest.AbsoluteUri as string).Replace("&$top=100", "");
+            var nextLink = clientRequest.Url.AbsoluteUri.Replace("&$top=100", "");
             var webrequest = WebRequest.Create(nextLink) as HttpWebRequest;
             webrequest.Headers.Add("X-Requested-With", "");
             string AccessToken = DMFServiceWrapper.GetAccessToken(webUrl, DMFUtilities.DMFStringProcessing.GetPathHostPort(webUrl).Trim('/'));

@@ -269,11 +269,39 @@ namespace RallaVik.DMF.LocalService.Service
         public XmlElement GetLiteListItemFromFolderPath(string url, string sFolderUrl, string folderName, string listId) =>
             LiteServerUtils.GetMetadataNavigationNodesFromURL(sFolderUrl.TrimEnd('/') + "/" + folderName, listId);
 
+        /// <summary>The list's navigation hierarchy fields; their term sets, choices and content types are not read yet (empty lists).</summary>
         public MetadataNavigationFields GetMetadataNavigationFields(ImvSPList list) =>
-            new MetadataNavigationFields(LiteServerUtils.GetMetadataNavigationNodesFromURL(list.FullPathString, list.ID.ToString()));
+            new MetadataNavigationFields(new List<miveRenTermSet>(), new List<miveRenChoice>(), new List<RallaVik.SharePoint.Types.miveRenContentType>());
 
+        /// <summary>Null when the list has no metadata navigation settings.</summary>
         public TreeViewMetadataNavigationSettings LiteListHasMetadataNavigation(ImvSPList list) =>
-            new TreeViewMetadataNavigationSettings(LiteServerUtils.GetMetadataNavigationNodesFromURL(list.FullPathString, list.ID.ToString()));
+            LiteServerUtils.GetMetadataNavigationNodesFromURL(list.FullPathString, list.ID.ToString()) == null ? null : new TreeViewMetadataNavigationSettings();
+
+        /// <summary>Reads the recycle bin again and publishes the items to the subscribers, in the background.</summary>
+        private System.Threading.Tasks.Task PublishRecycleBinItemsAsync(RecycledItemFilter filter, List<Guid> itemsToUpdate) =>
+            System.Threading.Tasks.Task.Run(() => GetRecycleBinItems(filter, itemsToUpdate));
+
+        /// <summary>The site's current change token, as a "changes" element with a changetoken attribute; null when not read.</summary>
+        private static XElement GetWebChanges(string webUrl, Guid siteId, Guid webId)
+        {
+            var token = RequestHelper.GetJsonRequestData<ServiceTypes.Rest.ItemProperties>(
+                $"{webUrl.TrimEnd('/')}/_api/site?$select=CurrentChangeToken", webUrl, true, Guid.NewGuid())?.TryGetSPPropertyValue("CurrentChangeToken/StringValue") as string;
+            return token == null ? null : new XElement("changes", new XAttribute("changetoken", token));
+        }
+
+        /// <summary>Marks the items of the view query that have their own permissions.</summary>
+        private static void SetHasUniqueRoleAssignments(string webUrl, Guid listId, string viewQuery, string baseUrl, IList<FileListItem> items)
+        {
+            using (var context = new RallaVik.SharePoint.WebServices.Core.miveRenClientContext(webUrl, false))
+            {
+                var listItems = context.Web.Lists.GetById(listId).GetItems(new Microsoft.SharePoint.Client.CamlQuery { ViewXml = viewQuery });
+                context.Load(listItems, c => c.Include(i => i.Id, i => i.HasUniqueRoleAssignments));
+                context.ExecuteQuery();
+                foreach (var item in items.OfType<SPFileItem>())
+                    if (listItems.Any(l => l.HasUniqueRoleAssignments && l.Id.ToString(System.Globalization.CultureInfo.InvariantCulture) == item.ItemID))
+                        item.HasUniquePermissions = true;
+            }
+        }
 
         public List<TaxonomyTerm> GetExistingTerms(string listpath, string listid, int itemid, string fieldname) =>
             LiteServerUtils.GetExistingTerms(listpath, listid, itemid, fieldname);

@@ -68,7 +68,7 @@ namespace RallaVik.DMF.LocalService.Service
 					{
 						'/'
 					}));
-						parent = new SiteVM(new miveRenSite(new Uri(webURL), web.Attributes["Title"].Value, 1L, 0), webAppVM);
+						parent = new SiteVM(new miveRenSite(new Uri(webURL), web.Attributes["Title"].Value, 1L, 0, null, null, Convert.ToBoolean(currentServer.IsLite)), webAppVM);
 					}
 					catch (Exception ex)
 					{
@@ -228,7 +228,7 @@ namespace RallaVik.DMF.LocalService.Service
 						string Title = data.Descendants(d + "Title").FirstOrDefault().Value;
 						string webId = data.Descendants(d + "Id").FirstOrDefault().Value;
 						string description = data.Descendants(d + "Description").FirstOrDefault().Value;
-						string fullPath = UrlUtility.GetUriString(new Uri(data.Descendants(d + "Url").FirstOrDefault().Value));
+						string fullPath = new Uri(data.Descendants(d + "Url").FirstOrDefault().Value).AbsoluteUri;
 						DMFUtilities.DMFStringProcessing.GetPathAuthority(data.Descendants(d + "Url").FirstOrDefault().Value);
 						miveRenWeb liteWeb = new miveRenWeb();
 						liteWeb.ID = new Guid(webId);
@@ -284,7 +284,7 @@ namespace RallaVik.DMF.LocalService.Service
 						miveRenWeb serverWeb = new miveRenWeb();
 						serverWeb.ID = new Guid(webDetailsFromURL.Attributes.GetNamedItem("webid").Value);
 						serverWeb.SiteID = new Guid(webDetailsFromURL.Attributes.GetNamedItem("externalsiteid").Value);
-						serverWeb.FullPathString = UrlUtility.GetUriString(new Uri(siteSearchResult.URL));
+						serverWeb.FullPathString = new Uri(siteSearchResult.URL).AbsoluteUri;
 						serverWeb.DisplayText = webDetailsFromURL.Attributes.GetNamedItem("nicesitename").Value;
 						serverWeb.Description = description;
 						serverWeb.Children = children;
@@ -325,7 +325,7 @@ namespace RallaVik.DMF.LocalService.Service
 			bool isSubFolder = result.isSubFolder;
 			string firstLevelFolderName = result.firstLevelFolderName;
 			string firstLevelFolderUrl = result.firstLevelFolderUrl;
-			string leafName = UrlUtility.GetLeafName(fullUrl);
+			string leafName = DMFUtilities.UrlUtility.GetLeafName(fullUrl);
 			// Default label is "<list title> - <leaf>", for example "Documents - Q3".
 			string recentLocationName = listTitle + " - " + leafName;
 			// The first-level folder name only replaces the list title when that folder is a

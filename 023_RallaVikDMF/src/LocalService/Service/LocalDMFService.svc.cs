@@ -82,7 +82,7 @@ namespace RallaVik.DMF.LocalService.Service
 				miveRenWebApp.FullPathString = currentServer.path.ToString();
 				WebAppVM webApp = new WebAppVM(miveRenWebApp);
 				string text = new RallaVik.SharePoint.WebServices.DMF.WebsService(list.WebUrl).GetWeb(siteUrl).Attributes["Title"].Value;
-				siteVM = new SiteVM(new miveRenSite(new Uri(siteUrl), text), webApp);
+				siteVM = new SiteVM(new miveRenSite(siteUrl, text), webApp);
 				siteVM.Name = text;
 			}
 			catch (Exception value)
@@ -305,9 +305,9 @@ namespace RallaVik.DMF.LocalService.Service
 			Task.Run(delegate
 			{
 				DateTime? dateTime = null;
-				if (DMFUtilities.RegistrySettings(DMFUtilities.DMFLocalServiceRegistryKey).OpenSubKey("Favourites") != null)
+				if (Microsoft.Win32.Registry.CurrentUser.OpenSubKey(DMFUtilities.RegistryLocations.softwareRoot)?.OpenSubKey("Favourites") != null)
 				{
-					dateTime = DMFUtilities.RegistrySettings(DMFUtilities.DMFLocalServiceRegistryKey).OpenSubKey("Favourites").GetValue("LastAccessed") as DateTime?;
+					dateTime = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(DMFUtilities.RegistryLocations.softwareRoot).OpenSubKey("Favourites").GetValue("LastAccessed") as DateTime?;
 				}
 				// Favourites are reloaded when a save is forced, no data was passed, no saved time
 				// exists, or the registry copy is newer than the data supplied.
@@ -315,7 +315,7 @@ namespace RallaVik.DMF.LocalService.Service
 				{
 					favData = GetFavourites();
 				}
-				foreach (TreeItemVM childNode in favData.FavouritesVM.ChildNodes)
+				foreach (TreeItemVM childNode in favData.Children)
 				{
 					if (childNode is FavouriteGroupVM)
 					{

@@ -26,6 +26,7 @@ using Field = RallaVik.DMF.ServiceTypes.Rest.Field;
 using List = RallaVik.DMF.ServiceTypes.Rest.List;
 using Web = Microsoft.SharePoint.Client.Web;
 using ListItem = Microsoft.SharePoint.Client.ListItem;
+using FieldUserValue = Microsoft.SharePoint.Client.FieldUserValue;
 using ResourcePath = Microsoft.SharePoint.Client.ResourcePath;
 
 
@@ -565,7 +566,7 @@ namespace RallaVik.DMF.LocalService.Service
                         // GetFileWithoutUserFields, and that result is later handed to AddVersions
                         // as if it were version data. A null result skips the version step
                         // entirely.
-                        return GetFileWithoutUserFields(uniqueId, webUrl, listid, server, serverRelativeFileUrl);
+                        return GetFileWithoutUserFields(serverRelativeFileUrl, webUrl);
                     }
                 });
                 tasks.Add(getFileVersionsTask);

@@ -426,7 +426,7 @@ namespace RallaVik.DMF.LocalService.Service
 
                 // Clients are notified and the lists are saved only after the list was updated
                 // without an exception.
-                LocalDMFService.ProcessCallbacks<RallaVik.DMF.ServiceTypes.ServiceContracts.IMessageCallbacks>(LocalServiceCallbackSubscribers, callback => callback.PublishNewRecentFileTaskbar(actualItem));
+                LocalDMFService.ProcessCallbacks<RallaVik.DMF.ServiceTypes.ServiceContracts.IMessageCallbacks>(LocalServiceCallbackSubscribers, callback => callback.PublishNewRecentFileTaskbar(recentFilesVM.RecentFiles.FirstOrDefault(uniqueIdFilter)));
                 LocalDMFService.SaveRecents(recentRootVM);
             }
 

@@ -159,7 +159,7 @@ namespace RallaVik.DMF.LocalService.Service
             configuration.ConnectionString = ConfigurationConnectionString;
             var sendTelemetry = DMFSettings.Current.SendTelemetry.Value;
             configuration.DisableTelemetry = !sendTelemetry;
-            var serverTelemetryChannel = new ServerTelemetryChannel();
+            var serverTelemetryChannel = new Microsoft.ApplicationInsights.WindowsServer.TelemetryChannel.ServerTelemetryChannel();
             serverTelemetryChannel.Initialize(configuration);
             _telemetryClient = new TelemetryClient(configuration);
         }

@@ -42,9 +42,9 @@ namespace RallaVik.DMF.LocalService.Service
                 // Only the lite-server path encodes the name, so callers pass the raw file name in
                 // both cases.
                 var filename = DMFUtilities.UrlUtility.EncodeUrlComponents(fileName);
-                return sv.DeleteAllVersions(filename);
+                return (XmlElement)sv.DeleteAllVersions(filename);
             }
-            return new SPVersions(url).DeleteAllVersions(fileName);
+            return (XmlElement)new SPVersions(url).DeleteAllVersions(fileName);
         }
         public XmlElement DeleteVersion(string url, string fileName, string fileVersion)
         {
@@ -52,9 +52,9 @@ namespace RallaVik.DMF.LocalService.Service
             {
                 var sv = new SPVersions(LiteServerUtils.GetWebUrlFromUrl(url), true);
                 var filename = DMFUtilities.UrlUtility.EncodeUrlComponents(fileName);
-                return sv.DeleteVersion(filename, fileVersion);
+                return (XmlElement)sv.DeleteVersion(filename, fileVersion);
             }
-            return new SPVersions(url).DeleteVersion(fileName, fileVersion);
+            return (XmlElement)new SPVersions(url).DeleteVersion(fileName, fileVersion);
         }
 
         /// <summary>
@@ -197,16 +197,16 @@ namespace RallaVik.DMF.LocalService.Service
                             // Any REST or parse failure on 365 falls back to the SOAP versions
                             // call, so callers get a result in the same shape either way.
                             Trace.WriteWarning("Failed to get version data using REST call, falling back to versions service." + ex.ToString());
-                            versionsElement = slq.GetVersions(fileName);
+                            versionsElement = (XmlElement)slq.GetVersions(fileName);
                         }
                     }
                     else
                     {
-                        versionsElement = slq.GetVersions(fileName);
+                        versionsElement = (XmlElement)slq.GetVersions(fileName);
                     }
                     return versionsElement;
                 }
-                return new SPVersions(url).GetVersions(fileName);
+                return (XmlElement)new SPVersions(url).GetVersions(fileName);
             }
             catch(Exception ex)
             {
@@ -222,9 +222,9 @@ namespace RallaVik.DMF.LocalService.Service
                 {
                     var sv = new SPVersions(LiteServerUtils.GetWebUrlFromUrl(url), true);
                     var filename = DMFUtilities.UrlUtility.EncodeUrlComponents(fileName);
-                    return sv.RestoreVersion(filename, fileVersion);
+                    return (XmlElement)sv.RestoreVersion(filename, fileVersion);
                 }
-                return new SPVersions(url).RestoreVersion(fileName, fileVersion);
+                return (XmlElement)new SPVersions(url).RestoreVersion(fileName, fileVersion);
             }
             catch (System.Web.Services.Protocols.SoapException sex)
             {

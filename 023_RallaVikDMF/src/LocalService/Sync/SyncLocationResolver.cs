@@ -19,7 +19,7 @@ namespace RallaVik.DMF.LocalService.Sync
                 var folderProperties = new Dictionary<string, object>
                 {
                     ["name"] = FolderName,
-                    ["folder"] = new Folder(),
+                    ["folder"] = new ServiceTypes.OneDrive.Folder(),
                     ["@microsoft.graph.conflictBehavior"] = "fail"
                 };
 

@@ -317,7 +317,7 @@ namespace RallaVik.DMF.LocalService.Utilities
 
         private static bool IsRefreshIndicatorEnabled()
         {
-            return DMFSettings.Current.ShowRefreshIndicatorForSharePointOnline.Value;
+            return DMFUtilities.DMFSettings.Current.ShowRefreshIndicatorForSharePointOnline.Value;
         }
 
         private static bool IsChangeCollectionEmpty(ChangeCollection changeCollection)

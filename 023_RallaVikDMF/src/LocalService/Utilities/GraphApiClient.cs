@@ -126,8 +126,8 @@ namespace RallaVik.DMF.LocalService.Utilities
 
         private static bool IsGlobalCloud(AzureCloudInstance cloudInstance)
         {
-            return cloudInstance != AzureCloudInstance.AzureChina101730
-                && cloudInstance != AzureCloudInstance.AzureUsGovernment;
+            return cloudInstance != AzureCloudInstance.China
+                && cloudInstance != AzureCloudInstance.USGovernment;
         }
     }
 }

@@ -182,7 +182,7 @@ namespace RallaVik.DMF.LocalService.Utilities
                 webUrl = webUrl.TrimEnd('/');
                 var selects = string.Join(",", selectQueryParameter);
                 var siteGroupingOptions = DMFUtilities.ServerCollection.Current[webUrl].SiteGroupingOptions;
-                var searchTitlesOnly = siteGroupingOptions.HasFlag(ServerCollection.SiteGroupingOption.SearchTitlesOnly);
+                var searchTitlesOnly = siteGroupingOptions.HasFlag(ServiceTypes.SiteGrouping.UseServerSideFiltering);
                 var requestUrl = $"{webUrl}/_api/HubSites?$select={selects}&$filter=ParentHubSiteId eq guid'{parentHubSiteId}'";
                 var titleFilters = DMFUtilities.StringUtils.GetPipeSeparatedTrimmedSplitCollection(filter);
                 // Title filtering goes to the server only when SearchTitlesOnly is set; otherwise
@@ -337,7 +337,7 @@ namespace RallaVik.DMF.LocalService.Utilities
         private static IEnumerable<HubSite> FilterHubSiteResults(string webUrl, IList<string> titleFilters, HubSites hubSites, bool clearCache)
         {
             var server = DMFUtilities.ServerCollection.Current[webUrl];
-            if (server != null && server.SiteGroupingOptions.HasFlag(ServerCollection.SiteGroupingOption.UseSearch))
+            if (server != null && server.SiteGroupingOptions.HasFlag(ServiceTypes.SiteGrouping.FilterGroupsUsingSearch))
             {
                 return FilterHubSiteResultsUsingSearch(webUrl, titleFilters, hubSites, clearCache);
             }

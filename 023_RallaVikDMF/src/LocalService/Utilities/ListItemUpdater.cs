@@ -13,6 +13,7 @@ using RallaVik.SharePoint.Types;
 using RallaVik.SharePoint.Types.Utilities;
 using RallaVik.SharePoint.WebServices.Core;
 using Microsoft.SharePoint.Client;
+using Microsoft.SharePoint.Client.Utilities;
 using Microsoft.SharePoint.Client.Taxonomy;
 using TaxonomyField = RallaVik.DMF.ServiceTypes.Rest.TaxonomyField;
 using ListItem = Microsoft.SharePoint.Client.ListItem;

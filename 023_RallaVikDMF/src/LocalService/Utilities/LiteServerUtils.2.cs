@@ -17,6 +17,7 @@ using BasePermissions = Microsoft.SharePoint.Client.BasePermissions;
 using Folder = RallaVik.DMF.ServiceTypes.Rest.Folder;
 using List = Microsoft.SharePoint.Client.List;
 using ListItem = Microsoft.SharePoint.Client.ListItem;
+using View = Microsoft.SharePoint.Client.View;
 using RestListItem = RallaVik.DMF.ServiceTypes.Rest.ListItem;
 
 

@@ -13,6 +13,8 @@ using System.Net.Http.Headers;
 using System.Web;
 using System.Xml;
 using Microsoft.SharePoint.Client;
+using Microsoft.SharePoint.Client.Utilities;
+using Microsoft.SharePoint.ApplicationPages.ClientPickerQuery;
 using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.ServiceTypes.Json;
 using RallaVik.DMF.ServiceTypes.Rest;

@@ -9,6 +9,7 @@ using RallaVik.SharePoint.Types;
 using RallaVik.SharePoint.Types.Utilities;
 using Microsoft.SharePoint.Client;
 using Microsoft.SharePoint.Client.UserProfiles;
+using PersonProperties = Microsoft.SharePoint.Client.UserProfiles.PersonProperties;
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;

@@ -190,7 +190,7 @@ namespace RallaVik.DMF.LocalService.Utilities
                 // A next-link marker or a full page means there are more lists than the limit. The
                 // fault thrown here is caught below and thrown again with the limit and the URL
                 // filled in.
-                if (!string.IsNullOrWhiteSpace(lists.__nextLinkMarker) || lists.results.Count >= maxRestTop)
+                if (!string.IsNullOrWhiteSpace(lists.__next) || lists.results.Count >= maxRestTop)
                 {
                     throw new FaultException<WebTimeOutFault>(new WebTimeOutFault(string.Empty, string.Empty));
                 }
@@ -285,7 +285,7 @@ namespace RallaVik.DMF.LocalService.Utilities
                 // same way as for lists.
                 var webs = RequestHelper.GetJsonRequestData<Webs>($"{webUrl}/_api/web/WebInfos?$select=Description,Id,Title,ServerRelativeUrl&$top={maxRestTop}", webUrl, false, requestId);
 
-                if (!string.IsNullOrWhiteSpace(webs.__nextLinkMarker) || webs.results.Count >= maxRestTop)
+                if (!string.IsNullOrWhiteSpace(webs.__next) || webs.results.Count >= maxRestTop)
                 {
                     throw new FaultException<WebTimeOutFault>(new WebTimeOutFault(string.Empty, string.Empty));
                 }

@@ -11,6 +11,7 @@ using RallaVik.SharePoint.Types.Utilities;
 using RallaVik.SharePoint.WebServices.Core;
 using RallaVik.SharePoint.WebServices.DMF;
 using Microsoft.SharePoint.Client;
+using Microsoft.SharePoint.Client.Utilities;
 using Newtonsoft.Json.Linq;
 using System;
 using System.Collections;
@@ -505,7 +506,7 @@ namespace RallaVik.DMF.LocalService.Utilities
         {
             var siteTask = RequestHelper.GetJsonRequestDataAsync<ItemProperties>($"{webUrl}/_api/Site?$select=Id", webUrl);
             var webTask = RequestHelper.GetJsonRequestDataAsync<ItemProperties>($"{webUrl}/_api/Web?$select=Id", webUrl);
-            var listItemTask = RequestHelper.GetJsonRequestDataAsync<ItemProperties>($"{webUrl}/_api/Web/GetFileByServerRelativeUrl('{serverRelativeFileUrl}')/{WebRequestConstants.LISTITEMALLFIELDSSELECTACTIVITYFOLLOWING})", webUrl);
+            var listItemTask = RequestHelper.GetJsonRequestDataAsync<ItemProperties>($"{webUrl}/_api/Web/GetFileByServerRelativeUrl('{serverRelativeFileUrl}')/{WebRequestConstants.LISTITEMALLFIELDSSELECTACTIVITYFOLLOWING}", webUrl);
             var currentUserTask = RequestHelper.GetJsonRequestDataAsync<ItemProperties>($"{webUrl}/_api/Web/currentuser?$select=Id", webUrl);
 
             // The four lookups are independent and run concurrently; a failure in any of them
@@ -635,7 +636,7 @@ namespace RallaVik.DMF.LocalService.Utilities
             var endpoint = SharePointRESTData.GetRenderListDataAsStreamEndpoint(webUrl, listServerRelativeUrl, queryString);
             var requestBody = new ServiceTypes.Rest.Rldas.RequestBody(new ServiceTypes.Rest.Rldas.RenderParameters
             {
-                RenderOptions = RenderOption.ContextInfo | RenderOption.ListData | RenderOption.ListAvailableContentTypes | RenderOption.FolderContentTypeOrder,
+                RenderOptions = RenderOption.ContextInfo | RenderOption.ListData | RenderOption.AvailableContentTypes | RenderOption.FolderContentTypeOrder,
                 FolderServerRelativeUrl = folderServerRelativeUrl,
                 ViewXml = string.IsNullOrWhiteSpace(viewXml) ? null : viewXml
             });

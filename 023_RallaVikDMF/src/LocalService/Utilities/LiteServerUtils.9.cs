@@ -40,7 +40,7 @@ namespace RallaVik.DMF.LocalService.Utilities
         {
             (queryString, viewXml) = SanitizeQueryStringAndViewXmlForRenderListData(folderServerRelativeUrl, queryString, viewXml);
 
-            if (ServerUtils.IsBuildTypeNoneOr2013(webUrl))
+            if (DMFUtilities.ServerUtils.IsBuildTypeNoneOr2013(webUrl))
             {
                 // On these builds, a query that carries both FilterField1 and FilterField2 has all
                 // drill-down and filter parameters removed together, so no partial filter pair is

@@ -247,7 +247,7 @@ namespace RallaVik.DMF.LocalService.Utilities
         /// <param name="stream">XML document data.</param>
         /// <param name="url">Request URL.</param>
         /// <returns>XDocument.</returns>
-        internal static XDocument LoadResponseXDocument(Stream stream, string url = null)
+        internal static XDocument LoadResponseXDocument(this Stream stream, string url = null)
         {
             // CheckCharacters is off so that illegal characters do not abort the load. They are
             // stripped from the text nodes afterwards. A DTD in the reply makes the reader throw.
@@ -346,14 +346,14 @@ namespace RallaVik.DMF.LocalService.Utilities
         /// <remarks>
         /// EVERY request made is made with the "application/json;odata=verbose" headers.
         /// </remarks>
-        public static Task<T> GetJsonRequestDataAsync<T>(string requestUrl, string webUrl, bool silentExceptions, Guid requestId)
+        public static Task<T> GetJsonRequestDataAsync<T>(string requestUrl, string webUrl, bool silentExceptions = false, Guid requestId = default)
         {
             // This runs the synchronous call on a thread-pool thread. The silentExceptions
             // handling is unchanged.
             return Task.Run(() => GetJsonRequestData<T>(requestUrl, webUrl, silentExceptions, requestId));
         }
 
-        public static T GetJsonRequestData<T>(string requestUrl, string webUrl, bool silentExceptions, Guid requestId)
+        public static T GetJsonRequestData<T>(string requestUrl, string webUrl, bool silentExceptions = false, Guid requestId = default)
         {
             try
             {
@@ -401,7 +401,7 @@ namespace RallaVik.DMF.LocalService.Utilities
             return GetJsonRequestData<T>(requestUrl, webUrl, true, requestId);
         }
 
-        public static T GetJsonPostRequestData<T>(string requestUrl, string webUrl, string content, bool silentExceptions, Guid requestId)
+        public static T GetJsonPostRequestData<T>(string requestUrl, string webUrl, string content, bool silentExceptions = false, Guid requestId = default)
         {
             var digest = GetDigest(webUrl, requestId);
             // The regular JSON POST never sends MERGE.

@@ -224,7 +224,7 @@ namespace RallaVik.DMF.LocalService.Utilities
             var defaultIs365 = server.ServerType.Is365 ? "1" : "0";
             // A URL that ServerUtils.Is365 accepts forces both IsLite and Is365 on, whatever the
             // registry says.
-            bool isLiteUrl = ServerUtils.Is365(server.path.OriginalString);
+            bool isLiteUrl = DMFUtilities.ServerUtils.Is365(server.path.OriginalString);
 
             server.isMOSS = Convert.ToString(serverKey.GetValue("IsMoss", defaultIsMoss)) == "1";
             server.isFoundation2010 = Convert.ToString(serverKey.GetValue("IsFoundation2010", defaultIsFoundation2010)) == "1";

@@ -1,4 +1,5 @@
 using Field = RallaVik.DMF.ServiceTypes.Rest.Field;
+using DateTimeFieldFormatType = Microsoft.SharePoint.Client.DateTimeFieldFormatType;
 using RallaVik.DMF.ServiceTypes.Rest;
 using RallaVik.SharePoint.Types;
 using System;
@@ -7,6 +8,7 @@ using System.Globalization;
 using System.Linq;
 using System.Net;
 using System.Text;
+using System.Xml.Linq;
 
 namespace RallaVik.DMF.LocalService.Utilities
 {
@@ -16,7 +18,7 @@ namespace RallaVik.DMF.LocalService.Utilities
         /// Returns Guid.Empty on any failure. Successful lookups are cached by trimmed web URL, so
         /// the trailing slash doesn't affect the key.
         /// </summary>
-        internal static Guid GetSiteId(string webUrl)
+        internal static Guid GetSiteId(this string webUrl)
         {
             var requestId = Guid.NewGuid();
             try
@@ -178,7 +180,7 @@ namespace RallaVik.DMF.LocalService.Utilities
             return spArtifacts;
         }
 
-        internal static SharePointArtifacts.miveRenLiteList GetListArtifactFromRestList(List list, Guid siteGuid)
+        internal static SharePointArtifacts.miveRenLiteList GetListArtifactFromRestList(this List list, Guid siteGuid)
         {
             try
             {
@@ -911,7 +913,7 @@ namespace RallaVik.DMF.LocalService.Utilities
             return GetFolderPropertyByServerRelativeUrlEndpoint(webUrl, serverRelativeUrl, "ListItemAllFields") + queryString;
         }
 
-        internal static string GetFolderPropertyByServerRelativeUrlEndpoint(string webUrl, string serverRelativeUrl, string propertyName)
+        internal static string GetFolderPropertyByServerRelativeUrlEndpoint(this string webUrl, string serverRelativeUrl, string propertyName)
         {
             webUrl = webUrl.TrimEnd('/');
             string propertyQueryString = string.IsNullOrWhiteSpace(propertyName) ? "" : "/" + propertyName.TrimStart('/');
@@ -958,7 +960,7 @@ namespace RallaVik.DMF.LocalService.Utilities
             return GetFileListItemWithQueryStringParameter(webUrl, serverRelativeFileUrl, "");
         }
 
-        internal static string GetFileByServerRelativeUrlVersionsWithTimeCreated(string webUrl, string serverRelativeFileUrl)
+        internal static string GetFileByServerRelativeUrlVersionsWithTimeCreated(this string webUrl, string serverRelativeFileUrl)
         {
             var queryStringForVersions = "&$expand=Versions,Versions/CreatedBy,ModifiedBy" +
                                          "&$select=TimeCreated,ModifiedBy/Title,ModifiedBy/LoginName,UIVersionLabel,CheckInComment,ServerRelativeUrl,Length,Versions/CreatedBy/LoginName,Versions/CreatedBy/Title,Versions/VersionLabel,Versions/Created,Versions/IsCurrentVersion,Versions/CheckInComment,Versions/Size,Versions/Url";
@@ -966,7 +968,7 @@ namespace RallaVik.DMF.LocalService.Utilities
             return GetFileByServerRelativeUrlWithQueryStringParameter(webUrl, serverRelativeFileUrl, queryStringForVersions);
         }
 
-        internal static string GetFileByServerRelativeUrlVersionsModifiedByExpanded(string webUrl, string serverRelativeFileUrl)
+        internal static string GetFileByServerRelativeUrlVersionsModifiedByExpanded(this string webUrl, string serverRelativeFileUrl)
         {
             return GetFileByServerRelativeUrlWithQueryStringParameter(webUrl, serverRelativeFileUrl, "&$expand=ModifiedBy");
         }

@@ -81,7 +81,7 @@ namespace RallaVik.DMF.LocalService.Utilities
                     EnsureSafeOrderByFieldForLvtSituations(viewQueryDocument, fields, filter, viewScope, is365);
                 }
                 else if (
-                    DMFUtilities.DMFSettings.Current.DisplayFoldersInFileList.Value == DisplayFoldersInFileListOption.No &&
+                    DMFUtilities.DMFSettings.Current.DisplayFoldersInFileList.Value == ServiceTypes.DisplayFoldersInFileListOption.No &&
                     viewScope != ViewScope.Recursive)
                 {
                     // Hiding folders keeps only items whose ContentTypeId begins with this value.
@@ -766,7 +766,7 @@ namespace RallaVik.DMF.LocalService.Utilities
             AddFileTypesFilterToQueryXml(filter, viewQryRoot);
             AddContentTypeFilterToQueryXml(filter, viewQryRoot);
             AddFilterOrderToQueryXml(filter, fields, viewQryRoot);
-            if (DMFUtilities.DMFSettings.Current.DisplayFoldersInFileList.Value == DisplayFoldersInFileListOption.Yes)
+            if (DMFUtilities.DMFSettings.Current.DisplayFoldersInFileList.Value == ServiceTypes.DisplayFoldersInFileListOption.Yes)
             {
                 // This runs while folders are shown. With no filter yet, items are limited to
                 // content types beginning 0x01. With existing filters, the "Or" with 0x0120 keeps
@@ -1427,7 +1427,7 @@ namespace RallaVik.DMF.LocalService.Utilities
             {
                 // Negated lookup ids become an And of Neq tests. Positive ids from all conditions
                 // are merged into one In.
-                var negated = condition.MatchType == ColumnFilterMatchType.NotEqualTo;
+                var negated = condition.MatchType == ColumnFilterMatchType.NotEqual;
 
                 if (isLookup)
                 {

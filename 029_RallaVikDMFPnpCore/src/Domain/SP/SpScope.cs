@@ -13,6 +13,8 @@ namespace RallaVik.DMF.PnpCore.Domain.SP
         DocumentSet = 6,
         Folder = 7,
         File = 8,
-        SubSite = 9
+        SubSite = 9,
+        // the names the tree commands of 036 give their menu contexts (UIMenuContext); the menu itself comes from UI.xml by key
+        Web, List, Library, SCOPE_LIBRARY, SCOPE_SITECOLLECTION
     }
 }

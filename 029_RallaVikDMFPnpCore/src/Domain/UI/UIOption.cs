@@ -8,7 +8,9 @@ namespace RallaVik.DMF.PnpCore.Domain.UI
         /// </summary>
         Add = 1, 
         Create = 2,
-        Export = 3
+        Export = 3,
+        // the names the tree commands of 036 give their menu contexts (UIMenuContext); the menu itself comes from UI.xml by key
+        Provision, Command, Simple, uiBtn
     }
 
     // ReSharper disable once InconsistentNaming

@@ -6,7 +6,7 @@ using Microsoft.SharePoint.Client.Taxonomy;
 
 namespace RallaVik.DMF.PushFavorites.Internal
 {
-    public static class ClientContextExtensions
+    public static partial class ClientContextExtensions
     {
         /// <summary>
         /// Loads the subscriber's own rows, then the own rows of every user they follow; each list

@@ -4,7 +4,6 @@ using System.Windows.Data;
 using System.Globalization;
 using System.Windows.Controls;
 using RallaVik.DMF.PushFavorites.Management.Model;
-using Microsoft.SharePoint.Client.WebParts;
 
 namespace RallaVik.DMF.PushFavorites.Management
 {

@@ -12,6 +12,7 @@ using RallaVik.SharePoint.Types;
 using RallaVik.DMF.WPFExtensions.Utilities;
 using RallaVik.DMF.Extensibility;
 using RallaVik.DMF.PushFavorites.Management.Model;
+using Field = RallaVik.DMF.PushFavorites.Management.Model.Field;
 
 namespace RallaVik.DMF.PushFavorites.Management
 {

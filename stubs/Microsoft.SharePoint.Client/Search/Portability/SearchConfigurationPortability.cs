@@ -10,7 +10,15 @@ namespace Microsoft.SharePoint.Client.Search.Portability
         {
         }
 
+        private static readonly System.Collections.Generic.Dictionary<string, string> s_imported = new System.Collections.Generic.Dictionary<string, string>();
+
         public string ImportWarnings { get; private set; }
+
+        /// <summary>The configuration last imported for the owner (null when none was).</summary>
+        public ClientResult<string> ExportSearchConfiguration(SearchObjectOwner owner)
+        {
+            return new ClientResult<string>(s_imported.TryGetValue(owner.Context.Url + "|" + owner.Level, out string configuration) ? configuration : null);
+        }
 
         /// <summary>Checks and takes the configuration; the farm has no search service that would use it.</summary>
         public void ImportSearchConfiguration(SearchObjectOwner owner, string searchConfiguration)
@@ -19,6 +27,7 @@ namespace Microsoft.SharePoint.Client.Search.Portability
             {
                 XDocument.Parse(searchConfiguration);
                 ImportWarnings = string.Empty;
+                s_imported[owner.Context.Url + "|" + owner.Level] = searchConfiguration;
             }
             catch (System.Xml.XmlException ex)
             {

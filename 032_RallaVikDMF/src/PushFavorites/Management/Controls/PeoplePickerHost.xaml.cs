@@ -1,6 +1,7 @@
 using RallaVik.DMF.Extensibility;
 using RallaVik.DMF.WPFExtensions.Controls.LookAhead.PersonOrGroup;
 using RallaVik.DMF.PushFavorites.Management.Model;
+using Field = RallaVik.DMF.PushFavorites.Management.Model.Field;
 using RallaVik.SharePoint.Types;
 using System.Collections.Generic;
 using System.Linq;
@@ -80,7 +81,7 @@ namespace RallaVik.DMF.PushFavorites.Management.Controls
             if (old == null) old = new List<miveRenPersonOrGroup>();
             foreach (miveRenPersonOrGroup p in old)
             {
-                filterViewModel.SelectedUsers.Add(p);
+                filterViewModel.AddToSelectedItems(p);
             }
 
             filterViewModel.SelectedItemsChanged += this.SelectedItems_Changed;

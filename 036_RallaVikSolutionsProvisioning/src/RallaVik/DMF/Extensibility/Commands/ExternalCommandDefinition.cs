@@ -7,6 +7,7 @@ using RallaVik.DMF.Extensibility;
 using RallaVik.Solutions.Provisioning.Domain;
 using RallaVik.Solutions.Provisioning.Interfaces;
 
+#if CONTRACT_COPIES // built once: IExternalTreeCommandDefinition in 018's Extensibility, the factories in 037
 namespace RallaVik.DMF.Extensibility.Commands
 {
     [ComVisible(true), Guid("DE853B0A-DD0B-448C-B699-F94BC10D6996")]
@@ -31,6 +32,7 @@ namespace RallaVik.DMF.Extensibility.Commands
     }
 
 }
+#endif
 
 namespace RallaVik.Solutions.Provisioning.Domain
 {
@@ -71,6 +73,7 @@ namespace RallaVik.Solutions.Provisioning.Domain
 
 }
 
+#if CONTRACT_COPIES
 namespace RallaVik.Solutions.Provisioning.Interfaces
 {
     [ComVisible(true), Guid("9339648D-154C-4493-8A0F-BCD31BF5C02C")]
@@ -94,3 +97,4 @@ namespace RallaVik.Solutions.Provisioning.Interfaces
         System.Net.Http.HttpClient CreateSharePointClient(String url);
     }
 }
+#endif

@@ -1,0 +1,48 @@
+// Stand-in for Microsoft.SharePoint.Client.FileVersion(Collection) (SharePoint CSOM, not served here): the earlier
+// versions of a file of the in-memory farm, kept when the file is checked in or its content replaced.
+using System;
+using System.Linq;
+
+namespace Microsoft.SharePoint.Client
+{
+    public class FileVersion : ClientObject
+    {
+        public FileVersion(ClientRuntimeContext context) : base(context)
+        {
+        }
+
+        public int ID { get; internal set; }
+
+        public string VersionLabel { get; internal set; }
+
+        /// <summary>The version's URL relative to the web: _vti_history/{ID}/{file path in the web}.</summary>
+        public string Url { get; internal set; }
+
+        public DateTime Created { get; internal set; }
+
+        public User CreatedBy { get; internal set; }
+
+        public string CheckInComment { get; internal set; }
+
+        public bool IsCurrentVersion { get; internal set; }
+
+        public int Size => Content?.Length ?? 0;
+
+        internal byte[] Content { get; set; }
+
+        public ClientResult<System.IO.Stream> OpenBinaryStream() => new ClientResult<System.IO.Stream>(new System.IO.MemoryStream(Content ?? new byte[0], false));
+    }
+
+    public class FileVersionCollection : ClientObjectCollection<FileVersion>
+    {
+        public FileVersionCollection(ClientRuntimeContext context) : base(context)
+        {
+        }
+
+        public FileVersion GetById(int versionid) => Items.FirstOrDefault(v => v.ID == versionid) ?? new FileVersion(Context) { Missing = true };
+
+        public void DeleteByID(int vid) => Items.RemoveAll(v => v.ID == vid);
+
+        public void DeleteAll() => Items.Clear();
+    }
+}

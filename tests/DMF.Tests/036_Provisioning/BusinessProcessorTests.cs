@@ -1,0 +1,142 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Net.Http;
+using System.Threading;
+using System.Threading.Tasks;
+using Microsoft.SharePoint.Client;
+using RallaVik.DMF.PnpCore;
+using RallaVik.DMF.PnpCore.Domain.Data;
+using RallaVik.DMF.PnpCore.Domain.SP;
+using RallaVik.DMF.PnpCore.Domain.UI;
+using RallaVik.Solutions.Provisioning;
+using RallaVik.Solutions.Provisioning.Interfaces;
+using Xunit;
+using IHttpClientFactory = RallaVik.Solutions.Provisioning.Interfaces.IHttpClientFactory;
+
+namespace DMF.Tests.Provisioning
+{
+    /// <summary>
+    /// The plug-in's façade to the engine (036 → 029) on the in-memory farm, with signed master files.
+    /// </summary>
+    public class BusinessProcessorTests : IDisposable
+    {
+        private class Factories : IClientContextFactory, IHttpClientFactory
+        {
+            public ClientContext CreateClient(string url) => new ClientContext(url);
+            public HttpClient CreateSharePointClient(string url) => new HttpClient(new RootWebAnswer());
+            public HttpClient CreateGraphClient(string url) => throw new NotSupportedException();
+        }
+
+        /// <summary>Of SharePoint REST only the root web lookup is answered, from the farm.</summary>
+        private class RootWebAnswer : HttpMessageHandler
+        {
+            protected override Task<HttpResponseMessage> SendAsync(HttpRequestMessage request, CancellationToken cancellationToken)
+            {
+                string webUrl = request.RequestUri.AbsoluteUri.Replace("/_api/site/RootWeb/Url", string.Empty);
+                Site site = InMemoryFarm.Sites.Where(s => webUrl.StartsWith(s.Url, StringComparison.OrdinalIgnoreCase)).OrderByDescending(s => s.Url.Length).First();
+                return Task.FromResult(new HttpResponseMessage(HttpStatusCode.OK) { Content = new StringContent("{\"d\":{\"Url\":\"" + site.Url + "\"}}") });
+            }
+        }
+
+        private const string Menus =
+            "<Menus>" +
+            "<Menu Key=\"ADD_SITE_FEATURES\" Title=\"Add Site Components\" OptionType=\"Add\" SpScope=\"Site\">" +
+            "<Option Key=\"NEWS\" PackageKey=\"TEST\" Title=\"News\" IsFiltered=\"false\"><Description>News pages</Description></Option>" +
+            "<Option Key=\"ARCHIVE\" PackageKey=\"TEST\" Title=\"Archive\" Enabled=\"false\" IsFiltered=\"false\" />" +
+            "</Menu>" +
+            "<Menu Key=\"ADD_LIBRARY_FEATURES\" Title=\"Add Library Components\" OptionType=\"Add\" SpScope=\"SiteList\">" +
+            "<Option Key=\"COLUMNS\" PackageKey=\"TEST\" Title=\"Project columns\" IsFiltered=\"false\" />" +
+            "<Option Key=\"CLASSIC\" PackageKey=\"TEST\" Title=\"Classic team site only\" SiteTemplate=\"STS#0\" IsFiltered=\"false\" />" +
+            "</Menu>" +
+            "</Menus>";
+
+        private static string MasterFile(string parameterName)
+        {
+            switch (parameterName.Replace("_FilePath", string.Empty))
+            {
+                case "packages":
+                    return "<Catalogue><Package Key=\"TEST\">" + string.Concat(new[] { "NEWS", "ARCHIVE", "COLUMNS", "CLASSIC" }.Select(key => $"<Option Key=\"{key}\"><Component Key=\"TEST_SITES\" /></Option>")) + "</Package></Catalogue>";
+                case "sites": return "<RallaVik><Component Key=\"TEST_SITES\"><Site Title=\"Projects\" UrlSegment=\"work\" BaseSiteTemplate=\"STS#3\" /></Component></RallaVik>";
+                case "siteColumns": case "siteContentTypes": case "siteCollectionFeatures": case "siteLists": case "termSets":
+                    return "<pnp:Provisioning xmlns:pnp=\"http://schemas.dev.office.com/PnP/2018/05/ProvisioningSchema\" />";
+                case "searchConfigurations": return "<Search />";
+                case "ui": return Menus;
+                default: return "<RallaVik />";
+            }
+        }
+
+        private readonly string _folder = ProgramRunner.NewFolder() + Path.DirectorySeparatorChar;
+        private readonly Site _department;
+
+        public BusinessProcessorTests()
+        {
+            var constructor = typeof(FilePathData).GetConstructors().Single();
+            var builtIn = (FilePathData)constructor.Invoke(constructor.GetParameters().Select(p =>
+            {
+                string file = _folder + p.Name + ".xml";
+                System.IO.File.WriteAllText(file, ProvisioningTestKey.Sign(MasterFile(p.Name)));
+                return (object)file;
+            }).ToArray());
+            var custom = (FilePathData)constructor.Invoke(constructor.GetParameters().Select(p => (object)(_folder + "custom_" + p.Name + ".xml")).ToArray());
+
+            InMemoryFarm.Clear();
+            InMemoryFarm.AddSite("http://sp.test", "Home", "STS#0");
+            _department = InMemoryFarm.AddSite("http://sp.test/sites/dept", "Department", "STS#3");
+            _department.RootWeb.Lists.Add(new ListCreationInformation { Title = "Documents", Url = "Shared Documents", TemplateType = 101 });
+
+            Directory.CreateDirectory(_folder + "licence");
+            var factories = new Factories();
+            BusinessProcessor.Initialise(new PackageProcessor(false, null, "Tests", "1.0", null, null, null, builtIn, custom, "3.19.2003.0", null,
+                _folder + "export", _folder + "output", _folder + "licence", _folder, _folder + "payload", _folder + "destination", _folder + "configuration",
+                factories, factories), factories, factories);
+        }
+
+        public void Dispose()
+        {
+            InMemoryFarm.Clear();
+            Directory.Delete(_folder, true);
+        }
+
+        [Fact]
+        public void MenuResponse_OffersTheEnabledOptionsForASite_AndTheMatchingTemplateOnesForALibrary()
+        {
+            var site = new SpItem(SpScope.Site, _department.Url, _department.Url, "http://sp.test");
+            var library = new SpItem(SpScope.SiteList, _department.Url + "/Shared Documents", _department.Url, "http://sp.test");
+
+            var siteResponse = BusinessProcessor.GetMenuResponse(new UIMenuContext(MenuKeys.AddSiteFeatures, UIOptionType.Provision, SpScope.Site, "Add Site Components", "AddSite"), site);
+            var libraryResponse = BusinessProcessor.GetMenuResponse(new UIMenuContext(MenuKeys.AddLibraryFeatures, UIOptionType.Provision, SpScope.List, "Add Library Components", "AddLibrary"), library);
+
+            Assert.True(siteResponse.Successful, siteResponse.ErrorMessage);
+            Assert.Equal(new[] { "NEWS" }, siteResponse.MenuItem.Options.Select(option => option.Key));
+            Assert.True(libraryResponse.Successful, libraryResponse.ErrorMessage);
+            Assert.Equal(new[] { "COLUMNS" }, libraryResponse.MenuItem.Options.Select(option => option.Key));
+            Assert.Equal("Add Library Components", libraryResponse.GetTitle());
+        }
+
+        [Fact]
+        public void MenuResponse_ForAKeyUIXmlLacks_IsAnErrorWithTheFallbackTitle()
+        {
+            var response = BusinessProcessor.GetMenuResponse(new UIMenuContext(MenuKeys.CreateTeam, UIOptionType.Command, SpScope.WebApplication, "New Team", "NewTeam"));
+
+            Assert.False(response.Successful);
+            Assert.Contains(MenuKeys.CreateTeam, response.ErrorMessage);
+            Assert.Equal("New Team", response.GetTitle());
+        }
+
+        [Fact]
+        public void ExportOfALibrary_WritesTheZipAndLog_NamingThePartsThatFailed()
+        {
+            var library = new SpItem(SpScope.SiteList, _department.Url + "/Shared Documents", _department.Url, "http://sp.test");
+
+            BusinessProcessor.Execute_Export_Async(library, 1).GetAwaiter().GetResult();
+
+            string log = System.IO.File.ReadAllText(Directory.GetFiles(_folder + "export", "Export_*_Log.txt").Single());
+            Assert.Single(Directory.GetFiles(_folder + "export", "Export_*.zip"));
+            Assert.Contains("Site Url: " + _department.Url, log);
+            Assert.Contains("PnP Get Template Export failed", log);
+            Assert.Contains("Unsupported SpItem.ItemSpScope of 'SiteList'", log);
+        }
+    }
+}
