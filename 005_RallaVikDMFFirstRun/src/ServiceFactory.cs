@@ -1,39 +1,25 @@
 using System;
 using System.Diagnostics;
 using System.ServiceModel;
-using System.ServiceModel.Channels;
-using DMFRegistry = RallaVik.DMF.FirstRun.DMFRegistry;
+using RallaVik.DMF.ServiceProxy;
+using RallaVik.DMF.ServiceTypes.ServiceContracts;
 
 namespace RallaVik.DMF.FirstRun
 {
     /// <summary>
-    /// Builds a WCF client for the DMF registry service over a named pipe on this machine.
+    /// Builds a WCF client for the DMF registry service of the local service on this machine.
     /// </summary>
     internal static class ServiceFactory
     {
-        internal static DMFRegistry::RegistryServicesNoCallBackClient CreateRegistryServicesNoCallBackClient()
+        internal static ChannelFactory<IRegistryServicesNoCallBack> CreateRegistryServicesNoCallBackClient()
         {
-            // Quotas and receive timeout are at their maximums, so large messages are not rejected
-            // and idle channels are not closed.
-            var binding = new NetNamedPipeBinding
-            {
-                Namespace = "http://vendor.example/localservices",
-                MaxReceivedMessageSize = int.MaxValue,
-                ReaderQuotas =
-                {
-                    MaxBytesPerRead = int.MaxValue,
-                    MaxArrayLength = int.MaxValue,
-                    MaxDepth = int.MaxValue,
-                    MaxNameTableCharCount = int.MaxValue,
-                    MaxStringContentLength = int.MaxValue
-                },
-                ReceiveTimeout = TimeSpan.MaxValue
-            };
-
-            var endpointAddress = new EndpointAddress("net.pipe://localhost/DMF" + Process.GetCurrentProcess().SessionId + "/PipeDMFRegistry");
-
-            var client = new DMFRegistry::RegistryServicesNoCallBackClient(binding, endpointAddress);
-            return client;
+            // Binding (quotas and receive timeout at their maximums) and address come from the local service's
+            // channel: a named pipe on Windows, net.tcp on the loopback address under Mono.
+            var factory = new ChannelFactory<IRegistryServicesNoCallBack>(
+                LocalServiceChannel.CreateBinding("http://vendor.example/localservices"),
+                new EndpointAddress(LocalServiceChannel.GetAddress("PipeDMFRegistry")));
+            LocalServiceChannel.SupportTaskOperations(factory.Endpoint);
+            return factory;
         }
     }
 

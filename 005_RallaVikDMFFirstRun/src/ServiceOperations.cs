@@ -3,7 +3,7 @@ namespace RallaVik.DMF.FirstRun
     using System;
     using System.Collections.Generic;
     using Microsoft.Identity.Client;
-    using Microsoft.Identity.Client.Desktop;
+    using Microsoft.Identity.Client.Broker;
     using Microsoft.Identity.Client.Extensions.Msal;
     using Microsoft.SharePoint.Client;
     using System.IO;

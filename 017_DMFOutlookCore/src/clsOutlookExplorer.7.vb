@@ -35,7 +35,7 @@ Partial Public Class clsOutlookExplorer
         Dim destinationName As String = CStr(xDoc.Descendants("list").First.Attribute("name"))
 
         'Move documents
-        Dim lfu As RallaVik.DMF.FileOperations.ListFileUploader = New EmailListFileUploader(listTitle, defaultTitleField, destinationName, DMFUtilities.ServerCollection.Current(filter.WebAppUrl))
+        Dim lfu As RallaVik.DMF.FileOperations.ListFileUploader = New EmailListFileUploader(CStr(listTitle), defaultTitleField, destinationName, DMFUtilities.ServerCollection.Current(filter.WebAppUrl))
 
         Dim attachmentToSave As New List(Of String) From {"msg"}
 

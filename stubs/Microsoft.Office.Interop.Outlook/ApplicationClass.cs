@@ -115,9 +115,40 @@ namespace Microsoft.Office.Interop.Outlook
         public NameSpace Session => Application.Session;
         public SelectionClass SelectionObject { get; }
         public Selection Selection => SelectionObject;
-        public MAPIFolder CurrentFolder { get; set; }
         public object ActiveInlineResponse { get; set; }
         public string Caption => CurrentFolder?.Name + " - Outlook";
+
+        private MAPIFolder _currentFolder;
+
+        /// <summary>Switching folder raises BeforeFolderSwitch (which may cancel), then FolderSwitch.</summary>
+        public MAPIFolder CurrentFolder
+        {
+            get => _currentFolder;
+            set
+            {
+                bool cancel = false;
+                if (_currentFolder != null) BeforeFolderSwitch?.Invoke(value, ref cancel);
+                if (cancel) return;
+                _currentFolder = value;
+                if (value != null) FolderSwitch?.Invoke();
+            }
+        }
+
+        public event ExplorerEvents_10_CloseEventHandler Close;
+        public event ExplorerEvents_10_BeforeFolderSwitchEventHandler BeforeFolderSwitch;
+        public event ExplorerEvents_10_FolderSwitchEventHandler FolderSwitch;
+        public event ExplorerEvents_10_SelectionChangeEventHandler SelectionChange;
+
+        /// <summary>The user selects items in the explorer.</summary>
+        public void Select(params object[] items)
+        {
+            SelectionObject.List.Clear();
+            SelectionObject.List.AddRange(items);
+            SelectionChange?.Invoke();
+        }
+
+        /// <summary>The user closes the explorer window.</summary>
+        public void CloseExplorer() => Close?.Invoke();
     }
 
     public class SelectionClass : ListCollection<object>, Selection
@@ -139,6 +170,7 @@ namespace Microsoft.Office.Interop.Outlook
         public object WordEditor => null;
         public bool IsWordMail() => false;
         public void Activate() { }
+        public void Display(object Modal = null) { }
         public void Close(OlInspectorClose SaveMode) { }
     }
 

@@ -67,7 +67,7 @@ namespace Microsoft.Office.Interop.Outlook
         string Caption { get; }
     }
 
-    public interface Explorer : _Explorer
+    public interface Explorer : _Explorer, ExplorerEvents_10_Event
     {
     }
 
@@ -87,6 +87,7 @@ namespace Microsoft.Office.Interop.Outlook
         object WordEditor { get; }
         bool IsWordMail();
         void Activate();
+        void Display(object Modal = null);
         void Close(OlInspectorClose SaveMode);
     }
 
@@ -208,28 +209,46 @@ namespace Microsoft.Office.Interop.Outlook
     {
     }
 
+    public interface ContactItem : _ContactItem { }
+
     public interface _ContactItem
     {
+        object Parent { get; }
+        string Subject { get; set; }
+        string EntryID { get; }
         string FullName { get; }
         string Email1Address { get; }
     }
 
+    public interface AppointmentItem : _AppointmentItem { }
+
     public interface _AppointmentItem
     {
+        object Parent { get; }
+        string EntryID { get; }
         string Subject { get; }
         DateTime Start { get; }
     }
 
-    public interface Recipient
+    public interface _Recipient
     {
         string Name { get; }
         string Address { get; }
         AddressEntry AddressEntry { get; }
-        OlMailRecipientType Type { get; set; }
+        int Type { get; set; }
+        PropertyAccessor PropertyAccessor { get; }
         bool Resolve();
     }
 
-    public interface Recipients : IEnumerable
+    public interface Recipient : _Recipient
+    {
+    }
+
+    public interface Recipients : _Recipients
+    {
+    }
+
+    public interface _Recipients : IEnumerable
     {
         int Count { get; }
         [System.Runtime.CompilerServices.IndexerName("_Default")]
@@ -239,7 +258,11 @@ namespace Microsoft.Office.Interop.Outlook
         bool ResolveAll();
     }
 
-    public interface AddressEntry
+    public interface AddressEntry : _AddressEntry
+    {
+    }
+
+    public interface _AddressEntry
     {
         string Name { get; }
         string Address { get; }
@@ -254,19 +277,37 @@ namespace Microsoft.Office.Interop.Outlook
         string PrimarySmtpAddress { get; }
     }
 
-    public interface _NoteItem { }
-    public interface _PostItem { }
-    public interface _MeetingItem { }
+    public interface Actions { }
+    public interface Conflicts { }
+    public interface FormDescription { }
+    public interface ItemProperties { }
+    public interface Links { }
+    public enum OlDownloadState { olHeaderOnly = 0, olFullItem = 1 }
+    public enum OlFlagIcon { olNoFlagIcon = 0, olPurpleFlagIcon = 1, olOrangeFlagIcon = 2, olGreenFlagIcon = 3, olYellowFlagIcon = 4, olBlueFlagIcon = 5, olRedFlagIcon = 6 }
+    public enum OlFlagStatus { olNoFlag = 0, olFlagComplete = 1, olFlagMarked = 2 }
+    public enum OlPermission { olUnrestricted = 0, olDoNotForward = 1, olPermissionTemplate = 2 }
+    public enum OlPermissionService { olUnknown = 0, olWindows = 1, olPassport = 2 }
+    public enum OlRemoteStatus { olRemoteStatusNone = 0, olUnMarked = 1, olMarkedForDownload = 2, olMarkedForCopy = 3, olMarkedForDelete = 4 }
+    public interface _NoteItem { object Parent { get; } string Subject { get; set; } string EntryID { get; } }
+    public interface NoteItem : _NoteItem { }
+    public interface _PostItem { object Parent { get; } string Subject { get; set; } string EntryID { get; } DateTime SentOn { get; } }
+    public interface PostItem : _PostItem { }
+    public interface _MeetingItem { object Parent { get; } string Subject { get; set; } string EntryID { get; } bool Sent { get; } }
     public interface MeetingItem : _MeetingItem { }
-    public interface _TaskItem { }
-    public interface _TaskRequestItem { }
-    public interface _TaskRequestAcceptItem { }
-    public interface _TaskRequestDeclineItem { }
-    public interface _TaskRequestUpdateItem { }
-    public interface _ReportItem { }
+    public interface _TaskItem { object Parent { get; } string Subject { get; set; } string EntryID { get; } }
+    public interface TaskItem : _TaskItem { }
+    public interface _TaskRequestItem { object Parent { get; } string Subject { get; set; } string EntryID { get; } }
+    public interface TaskRequestItem : _TaskRequestItem { }
+    public interface _TaskRequestAcceptItem { object Parent { get; } string Subject { get; set; } string EntryID { get; } }
+    public interface TaskRequestAcceptItem : _TaskRequestAcceptItem { }
+    public interface _TaskRequestDeclineItem { object Parent { get; } string Subject { get; set; } string EntryID { get; } }
+    public interface TaskRequestDeclineItem : _TaskRequestDeclineItem { }
+    public interface _TaskRequestUpdateItem { object Parent { get; } string Subject { get; set; } string EntryID { get; } }
+    public interface TaskRequestUpdateItem : _TaskRequestUpdateItem { }
+    public interface _ReportItem { object Parent { get; } string Subject { get; set; } string EntryID { get; } }
     public interface ReportItem : _ReportItem { }
-    public interface _DocumentItem { }
-    public interface _SharingItem { }
+    public interface _DocumentItem { object Parent { get; } string Subject { get; set; } string EntryID { get; } }
+    public interface _SharingItem { object Parent { get; } string Subject { get; set; } string EntryID { get; } }
 
     public interface Attachments : IEnumerable
     {
@@ -331,6 +372,7 @@ namespace Microsoft.Office.Interop.Outlook
     {
         object GetProperty(string SchemaName);
         void SetProperty(string SchemaName, object Value);
+        string BinaryToString(object Value);
         void DeleteProperty(string SchemaName);
     }
 

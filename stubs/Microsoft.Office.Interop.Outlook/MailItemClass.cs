@@ -90,8 +90,8 @@ namespace Microsoft.Office.Interop.Outlook
             {
                 foreach (RecipientClass r in RecipientsObject)
                 {
-                    if (r.Type == OlMailRecipientType.olCC) email.Recipients.AddCc(r.Address, r.Name);
-                    else if (r.Type == OlMailRecipientType.olBCC) email.Recipients.AddBcc(r.Address, r.Name);
+                    if (r.Type == (int)OlMailRecipientType.olCC) email.Recipients.AddCc(r.Address, r.Name);
+                    else if (r.Type == (int)OlMailRecipientType.olBCC) email.Recipients.AddBcc(r.Address, r.Name);
                     else email.Recipients.AddTo(r.Address, r.Name);
                 }
                 email.BodyText = Body;
@@ -146,13 +146,13 @@ namespace Microsoft.Office.Interop.Outlook
         }
 
         private string Join(OlMailRecipientType type) =>
-            string.Join("; ", RecipientsObject.List.Where(r => r.Type == type).Select(r => r.Name));
+            string.Join("; ", RecipientsObject.List.Where(r => r.Type == (int)type).Select(r => r.Name));
 
         private void SetRecipients(string value, OlMailRecipientType type)
         {
-            RecipientsObject.List.RemoveAll(r => r.Type == type);
+            RecipientsObject.List.RemoveAll(r => r.Type == (int)type);
             foreach (var name in (value ?? "").Split(new[] { ';' }, StringSplitOptions.RemoveEmptyEntries))
-                RecipientsObject.List.Add(new RecipientClass(name.Trim(), name.Trim()) { Type = type });
+                RecipientsObject.List.Add(new RecipientClass(name.Trim(), name.Trim()) { Type = (int)type });
         }
     }
 
@@ -168,7 +168,8 @@ namespace Microsoft.Office.Interop.Outlook
         public string Name { get; }
         public string Address { get; }
         public AddressEntry AddressEntry { get; }
-        public OlMailRecipientType Type { get; set; } = OlMailRecipientType.olTo;
+        public int Type { get; set; } = (int)OlMailRecipientType.olTo;
+        public PropertyAccessor PropertyAccessor { get; } = new PropertyAccessorClass();
         public bool Resolve() => Address.Contains("@");
     }
 
@@ -192,8 +193,8 @@ namespace Microsoft.Office.Interop.Outlook
     public class RecipientsClass : ListCollection<RecipientClass>, Recipients
     {
         public RecipientsClass() : base(new List<RecipientClass>()) { }
-        Recipient Recipients.this[object Index] => (Recipient)Item(Index);
-        Recipient Recipients.Item(object Index) => (Recipient)Item(Index);
+        Recipient _Recipients.this[object Index] => (Recipient)Item(Index);
+        Recipient _Recipients.Item(object Index) => (Recipient)Item(Index);
 
         public Recipient Add(string Name)
         {
@@ -327,5 +328,6 @@ namespace Microsoft.Office.Interop.Outlook
 
         public void SetProperty(string SchemaName, object Value) => _values[SchemaName] = Value;
         public void DeleteProperty(string SchemaName) => _values.Remove(SchemaName);
+        public string BinaryToString(object Value) => Value is byte[] bytes ? BitConverter.ToString(bytes).Replace("-", "") : Convert.ToString(Value);
     }
 }

@@ -81,8 +81,6 @@ namespace Microsoft.SharePoint.Client
         public Guid ID { get; internal set; }
 
         public AlertCreationInformation Information { get; internal set; }
-
-        public string Title => Information.Title;
     }
 
     public class AlertCollection : ClientObjectCollection<Alert>

@@ -43,8 +43,6 @@ namespace Microsoft.SharePoint.Client
 
         public ChangeToken ChangeTokenStart { get; set; }
 
-        public ChangeToken ChangeTokenEnd { get; set; }
-
         /// <summary>The farm's answer: no changes since the start token.</summary>
         internal ChangeCollection NoChanges(ClientRuntimeContext context) => new ChangeCollection(context) { LastChangeToken = ChangeTokenStart };
     }
@@ -54,10 +52,6 @@ namespace Microsoft.SharePoint.Client
         public Change(ClientRuntimeContext context) : base(context)
         {
         }
-
-        public ChangeToken ChangeToken { get; internal set; }
-
-        public DateTime Time { get; internal set; }
     }
 
     public class ChangeItem : Change

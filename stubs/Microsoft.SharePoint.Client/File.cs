@@ -74,6 +74,10 @@ namespace Microsoft.SharePoint.Client
                     _listItemAllFields["FileLeafRef"] = Name;
                     _listItemAllFields["FileRef"] = ServerRelativeUrl;
                 }
+                if (_listItemAllFields == null)
+                {
+                    Found("read the item of");
+                }
                 return _listItemAllFields ?? new ListItem(Context) { Missing = true };
             }
         }
@@ -227,8 +231,7 @@ namespace Microsoft.SharePoint.Client
                 return new FileInformation(request.GetResponse().GetResponseStream());
             }
             string url = Uri.UnescapeDataString(serverRelativeUrl);
-            File file = InMemoryFarm.FindSite(context.Url).AllWebs().SelectMany(w => w.Lists).SelectMany(l => l.RootFolder.AllFolders()).SelectMany(f => f.Files)
-                .FirstOrDefault(f => f.ServerRelativeUrl.Equals(url, StringComparison.OrdinalIgnoreCase));
+            File file = InMemoryFarm.FindSite(context.Url)?.AllWebs().SelectMany(w => w.AllFiles()).FirstOrDefault(f => f.ServerRelativeUrl.Equals(url, StringComparison.OrdinalIgnoreCase));
             return file != null ? new FileInformation(file.OpenBinaryStream().Value) : throw new WebException("The remote server returned an error: (404) Not Found.");
         }
 
@@ -248,7 +251,7 @@ namespace Microsoft.SharePoint.Client
                 return;
             }
             string url = Uri.UnescapeDataString(serverRelativeUrl);
-            Folder folder = InMemoryFarm.FindSite(context.Url).FolderAt(url.Substring(0, url.LastIndexOf('/')));
+            Folder folder = InMemoryFarm.FindSite(context.Url)?.FolderAt(url.Substring(0, url.LastIndexOf('/')));
             folder?.Files.Add(new FileCreationInformation { Url = url, ContentStream = stream, Overwrite = overwriteIfExists });
             if (folder == null)
             {
@@ -271,7 +274,7 @@ namespace Microsoft.SharePoint.Client
 
         private void CopyOrMove(string newUrl, bool overwrite, bool move)
         {
-            string url = newUrl.StartsWith("/") ? newUrl : ParentFolder.ServerRelativeUrl + "/" + newUrl;
+            string url = newUrl.StartsWith("/") ? newUrl : ParentFolder?.ParentList?.ParentWeb?.ServerRelativeUrl.TrimEnd('/') + "/" + newUrl;
             string name = url.Substring(url.LastIndexOf('/') + 1);
             Folder folder = Found(move ? "move" : "copy") ? Site()?.FolderAt(url.Substring(0, url.LastIndexOf('/'))) : null;
             File existing = folder?.Files.FirstOrDefault(f => f.Name.Equals(name, StringComparison.OrdinalIgnoreCase));

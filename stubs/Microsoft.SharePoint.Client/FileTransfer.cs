@@ -16,10 +16,7 @@ namespace Microsoft.SharePoint.Client
     public enum MoveOperations
     {
         None = 0,
-        Overwrite = 1,
-        AllowBrokenThickets = 8,
-        BypassApprovePermission = 64,
-        RetainEditorAndModifiedOnMove = 2048
+        Overwrite = 1
     }
 
     /// <summary>The answer of File.OpenBinaryDirect: the file's content as a stream.</summary>

@@ -1,7 +1,6 @@
 // Stand-in for Microsoft.SharePoint.Client.FileVersion(Collection) (SharePoint CSOM, not served here): the earlier
 // versions of a file of the in-memory farm, kept when the file is checked in or its content replaced.
 using System;
-using System.Linq;
 
 namespace Microsoft.SharePoint.Client
 {
@@ -38,11 +37,5 @@ namespace Microsoft.SharePoint.Client
         public FileVersionCollection(ClientRuntimeContext context) : base(context)
         {
         }
-
-        public FileVersion GetById(int versionid) => Items.FirstOrDefault(v => v.ID == versionid) ?? new FileVersion(Context) { Missing = true };
-
-        public void DeleteByID(int vid) => Items.RemoveAll(v => v.ID == vid);
-
-        public void DeleteAll() => Items.Clear();
     }
 }

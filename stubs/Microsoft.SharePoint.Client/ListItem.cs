@@ -1,5 +1,4 @@
 // Stand-in for Microsoft.SharePoint.Client.ListItem (SharePoint CSOM, not served here).
-using System;
 using System.Collections.Generic;
 
 namespace Microsoft.SharePoint.Client
@@ -26,7 +25,7 @@ namespace Microsoft.SharePoint.Client
 
         public Dictionary<string, object> FieldValues { get; } = new Dictionary<string, object>();
 
-        public FileSystemObjectType FileSystemObjectType => Missing ? throw new ServerObjectNullReferenceException() : Folder != null ? FileSystemObjectType.Folder : File != null ? FileSystemObjectType.File : FileSystemObjectType.Invalid;
+        public FileSystemObjectType FileSystemObjectType => Missing ? throw new ServerObjectNullReferenceException() : Folder != null ? FileSystemObjectType.Folder : FileSystemObjectType.File;
 
         public string DisplayName => File?.Name ?? Folder?.Name ?? this["Title"]?.ToString();
 
@@ -38,7 +37,7 @@ namespace Microsoft.SharePoint.Client
                 FieldStringValues values = new FieldStringValues(Context);
                 foreach (KeyValuePair<string, object> value in FieldValues)
                 {
-                    values.FieldValues[value.Key] = value.Value is FieldLookupValue lookup ? lookup.LookupValue : value.Value is FieldUrlValue url ? url.Url : Convert.ToString(value.Value);
+                    values.FieldValues[value.Key] = value.Value is FieldLookupValue lookup ? lookup.LookupValue : value.Value is FieldUrlValue url ? url.Url : System.Convert.ToString(value.Value);
                 }
                 return values;
             }

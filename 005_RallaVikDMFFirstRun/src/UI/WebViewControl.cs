@@ -14,7 +14,7 @@ using System.Windows;
 using System.Windows.Markup;
 namespace RallaVik.DMF.FirstRun.UI
 {
-    public sealed class WebViewControl : UserControl, IDisposable, IComponentConnector
+    public sealed partial class WebViewControl : UserControl, IDisposable
     {
         private const string HtmlBlank = "<html></html>";
         private string _initializeHtml = HtmlBlank;
@@ -27,8 +27,6 @@ namespace RallaVik.DMF.FirstRun.UI
         private bool? _supportsWebView2;
 
         private string _webView2UserDataFolder;
-        internal Grid MainGrid;
-        private bool _contentLoaded;
 
         public WebViewControl()
         {
@@ -343,26 +341,5 @@ namespace RallaVik.DMF.FirstRun.UI
         }
 
         ~WebViewControl() => this.Dispose(false);
-
-        [DebuggerNonUserCode]
-        [GeneratedCode("PresentationBuildTasks", "4.0.0.0")]
-        public void InitializeComponent()
-        {
-            if (this._contentLoaded)
-                return;
-            this._contentLoaded = true;
-            Application.LoadComponent((object)this, new Uri("/RallaVik.DMF.FirstRun;component/ui/webviewcontrol.xaml", UriKind.Relative));
-        }
-
-        [DebuggerNonUserCode]
-        [GeneratedCode("PresentationBuildTasks", "4.0.0.0")]
-        [EditorBrowsable(EditorBrowsableState.Never)]
-        void IComponentConnector.Connect(int connectionId, object target)
-        {
-            if (connectionId == 1)
-                this.MainGrid = (Grid)target;
-            else
-                this._contentLoaded = true;
-        }
     }
 }

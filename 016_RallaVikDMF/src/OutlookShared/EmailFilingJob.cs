@@ -1,7 +1,6 @@
 using DMFOutlookCore;
 using DMFUtilities;
 using RallaVik.DMF.Extensibility.PEF;
-using RallaVik.DMF.OutlookCore;
 using RallaVik.DMF.ServiceProxy;
 using RallaVik.DMF.ServiceTypes;
 using Microsoft.Office.Interop.Outlook;

@@ -15,14 +15,11 @@ using RallaVik.DMF.Outlook.Rules;
 using RallaVik.DMF.Outlook.Rules.Model;
 using RallaVik.DMF.Outlook.Rules.Utility;
 using RallaVik.DMF.WPFExtensions.Models;
-using RallaVik.DMF.WPFExtensions.Windows.Dialogs.EmailFilingRules;
-using RallaVik.CefOutlookClient;
-using DMFUtilities = RallaVik.DMF.WPFExtensions.Utilities;
 using MatchedRule = RallaVik.DMF.Extensibility.Outlook.IMatchedRule;
-using Outlook = Microsoft.Office.Interop.Outlook;
 
 namespace RallaVik.DMF.OutlookShared
 {
+    using Outlook = Microsoft.Office.Interop.Outlook;
     /// <summary>
     /// Applies the corporate email filing (CEF) rules to Outlook items: it inserts or replaces
     /// tracking tags in subjects, keeps the most recently used tag list, and resolves save

@@ -1,6 +1,5 @@
 using System;
 using System.Windows.Forms;
-using Outlook=Microsoft.Office.Interop.Outlook;
 
 
 
@@ -9,10 +8,10 @@ using System.Security.Cryptography;
 using System.Web;
 using IO = System.IO;
 using System.Xml.XPath;
-using RallaVik.DMF.OutlookShared.OutlookAddin.Intl;
 
 namespace RallaVik.DMF.OutlookShared
 {
+    using Outlook = Microsoft.Office.Interop.Outlook;
     /// <summary>
     /// Holds the arguments for moving the selected list items; the mover itself has no other state.
     /// </summary>

@@ -1,8 +1,8 @@
-using Outlook = Microsoft.Office.Interop.Outlook;
 using System.Windows;
 
 namespace RallaVik.DMF.OutlookShared
 {
+    using Outlook = Microsoft.Office.Interop.Outlook;
     public static class FolderHelper
     {
         /// <summary>

@@ -1,7 +1,6 @@
 using System.Collections.Generic;
 using RallaVik.DMF.Extensibility.Outlook;
 using RallaVik.DMF.Extensibility.PEF;
-using RallaVik.DMF.Global;
 using Microsoft.Office.Interop.Outlook;
 using Newtonsoft.Json;
 using RallaVik.DMF.Extensibility;

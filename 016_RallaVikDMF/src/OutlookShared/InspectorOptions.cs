@@ -4,10 +4,10 @@ using System.Collections.Concurrent;
 using System.Linq;
 using System.Runtime.CompilerServices;
 using RallaVik.DMF.OutlookShared.MAPI;
-using Outlook = Microsoft.Office.Interop.Outlook;
 
 namespace RallaVik.DMF.OutlookShared
 {
+    using Outlook = Microsoft.Office.Interop.Outlook;
     public class InspectorOptions
     {
         const string InspectorOptionsHeaderName = "X-RallaVik-InspectorOptions";

@@ -291,7 +291,7 @@ namespace RallaVik.DMF.OutlookShared
                 try
                 {
                     // When the selection is over the bulk filing limit, the save stops here.
-                    if (FileUtils.IsMaximumBulkFileCountExceeded(selection.Count))
+                    if (DMFUtilities.FileUtils.IsMaximumBulkFileCountExceeded(selection.Count))
                     {
                         return;
                     }

@@ -121,7 +121,7 @@ namespace RallaVik.DMF.OutlookShared
         /// Read-only view of the same object as the item property, which can also be replaced
         /// through its public setter.
         /// </summary>
-        public object Item => item;
+        public dynamic Item => item;
 
         public void Save()
         {

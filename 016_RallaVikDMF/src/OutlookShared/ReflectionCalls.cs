@@ -87,7 +87,7 @@ namespace RallaVik.DMF.OutlookShared
                     var emailInfo = DMFOutlook.clsOutlookExplorer.CollectEmailInfo(itemFromId, userName, true, null);
 
                     // Add Addendum to item
-                    DMFOutlook.clsOutlook.AddAddendum(itemFromId, listFileUploader.Location, emailInfo.Values);
+                    DMFOutlook.clsOutlook.AddAddendum(itemFromId, listFileUploader.DestinationPath, emailInfo.Values);
 
                     // Add the Saved Flag to email item
                     DMFOutlook.clsOutlookExplorer.AddSavedToSharePointFlag(

@@ -13,6 +13,7 @@ using RallaVik.DMF.ServiceProxy.Cache;
 using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.WPFExtensions.FileOperations;
 using RallaVik.DMF.WPFExtensions.Models;
+using RallaVik.DMF.WPFExtensions.Utilities;
 using RallaVik.DMF.WPFExtensions.Windows.Dialogs;
 using RallaVik.SharePoint.Types;
 using RallaVik.SharePoint.WebServices.DMF.EDLS;
@@ -86,6 +87,9 @@ namespace RallaVik.DMF.FileOperations
         public bool IsCtrlKeyPressedOnDrop { get; set; }
         /// <summary>The error that stopped the whole upload, if any.</summary>
         public Exception Error { get; protected set; }
+        /// <summary>The plug-ins told about each new upload (IMetadataProvider.OnNewUpload).</summary>
+        protected WPFExtensions.MetadataProviders MetadataProviders => _metadataProviders ?? (_metadataProviders = ExtensibilityUtility.Import<WPFExtensions.MetadataProviders>());
+        private WPFExtensions.MetadataProviders _metadataProviders;
         /// <summary>The folder where files are prepared before they are sent.</summary>
         protected string TempFilePath => WindowsUtils.TempLocation();
         public string DestinationTitle => listTitle;
@@ -203,17 +207,21 @@ namespace RallaVik.DMF.FileOperations
         }
 
         /// <summary>
-        /// Uploads prepared files: those in filesToCreateUploadInfoFor get an upload entry here (the others already have one
-        /// from the caller); an empty batch is no upload. A failure is kept in Error.
+        /// Uploads prepared files, each with the upload entry the caller made for it in uploadInfos (matched by local
+        /// file) or else a plain one; no files, no upload. A failure is kept in Error.
         /// </summary>
-        public async Task UploadOutlookFilesAsync(List<FileWithProperties> filesWithPropertiesToUpload, List<FileWithProperties> filesToCreateUploadInfoFor)
+        public async Task UploadOutlookFilesAsync(List<FileWithProperties> files, List<UploadFileInfo> uploadInfos)
         {
             try
             {
-                foreach (var file in filesToCreateUploadInfoFor ?? new List<FileWithProperties>())
-                    UploadFileInfos.Add(new UploadFileInfo(file) { ListPath = listPath });
-                if (UploadFileInfos.Count == 0 && (filesWithPropertiesToUpload == null || filesWithPropertiesToUpload.Count == 0))
+                if (files == null || files.Count == 0)
                     return;
+                foreach (var file in files)
+                {
+                    var info = uploadInfos?.FirstOrDefault(i => i.localFile?.FullName == file.File.FullName) ?? new UploadFileInfo(file);
+                    info.ListPath = listPath;
+                    UploadFileInfos.Add(info);
+                }
                 TotalCount = UploadFileInfos.Count;
                 await SendFilesAsync(true);
             }

@@ -59,6 +59,8 @@ namespace RallaVik.DMF.LocalService
 
         public LocalServiceTray()
         {
+            // the _DMF_* strings (DMFLanguageCentre) that the menu and the services' messages read
+            RallaVik.DMF.WPFExtensions.DMFApplication.InitialiseStrings();
             ShowInTaskbar = false;
             WindowState = FormWindowState.Minimized;
             Text = Application.ProductName;

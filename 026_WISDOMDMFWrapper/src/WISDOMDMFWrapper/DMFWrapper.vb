@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Runtime.InteropServices
+Imports RallaVik.DMF.WPFExtensions
 
 Namespace WISDOMDMFWrapper
     ''' <summary>
@@ -13,9 +14,16 @@ Namespace WISDOMDMFWrapper
     Public Class DMFWrapper
         Implements WISDOMDMFWrap
 
-        ''' <summary>Opens the DMF explorer's tree (003's DMFUtility, through the local service).</summary>
+        ''' <summary>Shows the DMF tree (003's DMFTreeView) in a modal window.</summary>
         Public Sub ShowTreeView() Implements WISDOMDMFWrap.ShowTreeView
-            RallaVik.DMF.Interop.DMFUtility.ShowTreeView()
+            DMFApplication.Current.EnsureSynchronizationContext()
+            Dim window As New System.Windows.Window With {
+                .Title = ComHelper.GetResource("_DMF_BrandNameLong"),
+                .Width = 400,
+                .Height = 600,
+                .Content = RallaVik.DMF.Interop.Controls.DMFTreeView.Create()
+            }
+            window.ShowDialog()
         End Sub
 
         ''' <summary>Saves the file to SharePoint; the dialog offers the file's own type.</summary>

@@ -23,16 +23,15 @@ namespace RallaVik.Solutions.Provisioning.ViewModel
     /// </summary>
     public abstract class MenuViewModel : ViewModelBase
     {
-        private string _title;
+        private string _menuTitle;
         private bool _inProgress;
         private RelayCommand _okCommand;
-        private RelayCommand _cancelCommand;
 
         protected MenuViewModel(UIMenuContext menuContext, IDMFTreeViewItem item)
         {
             MenuContext = menuContext;
             SpItem = BusinessProcessor.ToSpItem(item);
-            Title = menuContext.FallbackTitle;
+            MenuTitle = menuContext.FallbackTitle;
             Log.DeleteTempLog();
         }
 
@@ -41,7 +40,7 @@ namespace RallaVik.Solutions.Provisioning.ViewModel
         public UIMenuResponse MenuResponse { get; private set; }
         public ObservableCollection<FeatureViewModel> Features { get; } = new ObservableCollection<FeatureViewModel>();
 
-        public string Title { get => _title; set { _title = value; OnPropertyChanged(nameof(Title)); } }
+        public string MenuTitle { get => _menuTitle; set { _menuTitle = value; OnPropertyChanged(nameof(MenuTitle)); } }
 
         public bool InProgress { get => _inProgress; set { _inProgress = value; OnPropertyChanged(nameof(InProgress)); OnPropertyChanged(nameof(CanOK)); } }
 
@@ -67,7 +66,7 @@ namespace RallaVik.Solutions.Provisioning.ViewModel
                 return;
             }
 
-            Title = MenuResponse.GetTitle();
+            MenuTitle = MenuResponse.GetTitle();
             foreach (var feature in ModelReferenceData.ToObservableCollection(MenuResponse.MenuItem))
                 Features.Add(feature);
             if (Features.Count == 1)
@@ -80,8 +79,6 @@ namespace RallaVik.Solutions.Provisioning.ViewModel
         }
 
         public ICommand OKCommand => _okCommand ?? (_okCommand = new RelayCommand(x => OKAsync(Window.GetWindow(x as DependencyObject)).GetAwaiter()));
-
-        public ICommand CancelCommand => _cancelCommand ?? (_cancelCommand = new RelayCommand(x => { var window = Window.GetWindow(x as DependencyObject); window.DialogResult = false; }));
 
         private async Task OKAsync(Window window)
         {
@@ -176,7 +173,7 @@ namespace RallaVik.Solutions.Provisioning.ViewModel
         }
 
         public string WebAppUrl { get; set; }
-        public new string Title { get; set; }
+        public string Title { get; set; }
         public string UrlSegment { get; set; }
         public int TimeZoneId { get; set; }
         public uint LanguageId { get; set; } = 1033;

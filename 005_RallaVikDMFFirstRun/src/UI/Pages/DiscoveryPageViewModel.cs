@@ -91,37 +91,37 @@ namespace RallaVik.DMF.FirstRun.UI.Pages
 
         private async Task AddServersAsync()
         {
-            List<DMFRegistry.Server> serversToAdd = new();
+            List<ServiceTypes.Server> serversToAdd = new();
             if (this.Experience.Model.DiscoveryInfo.RootSiteUri != (Uri)null)
             {
                 // Online tenants are titled by organization name; on-premises servers are titled
                 // by host name, since they may have no organization name.
-                DMFRegistry.Server server1 = this.Experience.Model.DiscoveryInfo.TenantType == TenantType.SharePointOnline ? CreateServer(this.Experience.Model, "SharePoint Online - " + this.Experience.Model.DiscoveryInfo.OrganizationDisplayName, this.Experience.Model.DiscoveryInfo.RootSiteUri) : CreateServer(this.Experience.Model, "SharePoint - " + this.Experience.Model.DiscoveryInfo.RootSiteUri.GetComponents(UriComponents.Host, UriFormat.SafeUnescaped), this.Experience.Model.DiscoveryInfo.RootSiteUri);
+                ServiceTypes.Server server1 = this.Experience.Model.DiscoveryInfo.TenantType == TenantType.SharePointOnline ? CreateServer(this.Experience.Model, "SharePoint Online - " + this.Experience.Model.DiscoveryInfo.OrganizationDisplayName, this.Experience.Model.DiscoveryInfo.RootSiteUri) : CreateServer(this.Experience.Model, "SharePoint - " + this.Experience.Model.DiscoveryInfo.RootSiteUri.GetComponents(UriComponents.Host, UriFormat.SafeUnescaped), this.Experience.Model.DiscoveryInfo.RootSiteUri);
                 serversToAdd.Add(server1);
             }
             if (this.Experience.Model.DiscoveryInfo.MySiteHostUri != (Uri)null)
             {
                 // The OneDrive entry reuses the organization name, which can be empty for
                 // on-premises tenants.
-                DMFRegistry.Server server2 = CreateServer(this.Experience.Model, "OneDrive - " + this.Experience.Model.DiscoveryInfo.OrganizationDisplayName, this.Experience.Model.DiscoveryInfo.MySiteHostUri);
+                ServiceTypes.Server server2 = CreateServer(this.Experience.Model, "OneDrive - " + this.Experience.Model.DiscoveryInfo.OrganizationDisplayName, this.Experience.Model.DiscoveryInfo.MySiteHostUri);
                 serversToAdd.Add(server2);
             }
             // The registry service is contacted only when at least one server was found.
-            if (serversToAdd.Any<DMFRegistry.Server>())
+            if (serversToAdd.Any<ServiceTypes.Server>())
             {
-                using (DMFRegistry.RegistryServicesNoCallBackClient svc = ServiceFactory.CreateRegistryServicesNoCallBackClient())
-                    await svc.SaveServersAsync(serversToAdd);
+                using (var factory = ServiceFactory.CreateRegistryServicesNoCallBackClient())
+                    await factory.CreateChannel().SaveServersAsync(serversToAdd);
             }
         }
 
-        private static DMFRegistry.Server CreateServer(
+        private static ServiceTypes.Server CreateServer(
           ExperienceModel model,
           string title,
           Uri serverPath)
         {
             // Each server is marked new and dirty so the registry treats it as an addition;
             // timeout is in milliseconds, giving 15 seconds.
-            return new DMFRegistry.Server()
+            return new ServiceTypes.Server()
             {
                 FarmId = model.DiscoveryInfo.TenantId,
                 Is365 = new bool?(model.DiscoveryInfo.TenantType == RallaVik.DMF.Extensibility.ServerDiscovery.TenantType.SharePointOnline),
@@ -144,7 +144,7 @@ namespace RallaVik.DMF.FirstRun.UI.Pages
                 Subscriptions = false,
                 EnableTracking = false,
                 AssignPredictiveEmailFilingTags = false,
-                ServerType = new DMFRegistry.ServerType()
+                ServerType = new ServiceTypes.ServerType()
                 {
                     Id = model.DiscoveryInfo.TenantType == RallaVik.DMF.Extensibility.ServerDiscovery.TenantType.SharePointOnline ? 5 : 6,
                     Is365 = model.DiscoveryInfo.TenantType == RallaVik.DMF.Extensibility.ServerDiscovery.TenantType.SharePointOnline,

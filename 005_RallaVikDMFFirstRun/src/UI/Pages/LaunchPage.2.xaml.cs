@@ -10,7 +10,6 @@ namespace RallaVik.DMF.FirstRun.UI.Pages
     using System.Windows.Input;
     using Microsoft.SharePoint.Client;
     using PnP.Framework.Provisioning.ObjectHandlers;
-    using RallaVik.DMF.FirstRun.UI.Windows;
     using RallaVik.DMF.Interop.Utilities;
 
     /// <summary>

@@ -6,7 +6,6 @@ namespace RallaVik.DMF.FirstRun.UI.Pages
     using System.Windows.Controls;
     using System.Windows.Input;
     using System.Windows.Threading;
-    using RallaVik.DMF.FirstRun.UI.Windows;
 
     /// <summary>
     /// Interaction logic for SampleContentPage.xaml

@@ -80,7 +80,7 @@ namespace RallaVik.DMF.FirstRun.UI.Pages
                     // recorded under the new consent.
                     Experience.Model.SendTelemetry = true;
                     // Reloads the user options after the consent change, before any tracking call.
-                    Interop.Utilities.DMFUtility.ReloadUserOptions();
+                    Interop.DMFUtility.ReloadUserOptions();
 
                     Telemetry.Track(Experience, () =>
                        {

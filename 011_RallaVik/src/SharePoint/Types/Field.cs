@@ -20,6 +20,24 @@ namespace RallaVik.SharePoint.Types
         [DataMember] private string _xml;
         [DataMember] private string _baseType;
 
+        /// <summary>SharePoint's own (system) columns that every list holds, by field id (SPBuiltInFieldId).</summary>
+        private static readonly System.Collections.Generic.HashSet<string> s_sharePointInternalFieldIds = new System.Collections.Generic.HashSet<string>(System.StringComparer.OrdinalIgnoreCase)
+        {
+            "1d22ea11-1e32-424e-89ab-9fedbadb6ce1", // ID
+            "8c06beca-0777-48f7-91c7-6da68bc07b69", // Created
+            "28cf69c5-fa48-462a-b5cd-27b6f9d2bd5f", // Modified
+            "1df5e554-ec7e-46a6-901d-d85a3881cb18", // Author
+            "d31655d1-1d5b-4511-95a1-7a09e9b75bf2", // Editor
+            "c042a256-787d-4a6f-8a8a-cf6ab767f12d", // ContentType
+            "8553196d-ec8d-4564-9861-3dbe931050c8", // FileLeafRef
+            "94f89715-e097-4e8b-ba79-ea02aa8b7adb", // FileRef
+            "5cc6dc79-3710-4374-b433-61cb4a686c12", // LinkFilename
+        };
+
+        /// <summary>True for SharePoint's own system columns (created, modified, …), false for the list's user columns.</summary>
+        public static bool IsSharePointInternalField(string fieldId) =>
+            fieldId != null && s_sharePointInternalFieldIds.Contains(fieldId.Trim('{', '}'));
+
         public Field()
         {
         }

@@ -10,6 +10,7 @@ namespace RallaVik.DMF.Extensibility.ServerDiscovery
     public enum TenantType
     {
         SharePointOnline,
-        SharePointServer
+        SharePointServer,
+        Toy
     }
 }

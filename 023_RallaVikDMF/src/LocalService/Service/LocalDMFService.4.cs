@@ -1,4 +1,5 @@
 using System;
+using TaxonomyTerm = RallaVik.DMF.SharePointArtifacts.TaxonomyTerm;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.Globalization;

@@ -303,7 +303,7 @@ namespace RallaVik.DMF.LocalService.Service
                 ctx.ExecuteQuery();
                 foreach (var contenttype in clientlist.ContentTypes)
                 {
-                    var _tmp = new miveRenContentType(contenttype.SchemaXml, list, site?.FullPath == null ? null : new RallaVik.SharePoint.Types.miveRenSite(site.FullPath));
+                    var _tmp = new miveRenContentType(contenttype.SchemaXml, list, string.IsNullOrEmpty(site?.FullPathString) ? null : new RallaVik.SharePoint.Types.miveRenSite(new Uri(site.FullPathString)));
                     // Content types are keyed by the Id that miveRenContentType reads from the schema
                     // XML. If two share an Id, only the first is kept, so Add never throws for a
                     // duplicate key.

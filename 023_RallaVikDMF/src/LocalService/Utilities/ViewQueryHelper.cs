@@ -81,7 +81,7 @@ namespace RallaVik.DMF.LocalService.Utilities
                     EnsureSafeOrderByFieldForLvtSituations(viewQueryDocument, fields, filter, viewScope, is365);
                 }
                 else if (
-                    DMFUtilities.DMFSettings.Current.DisplayFoldersInFileList.Value == ServiceTypes.DisplayFoldersInFileListOption.No &&
+                    DMFUtilities.DMFSettings.Current.DisplayFoldersInFileList.Value == ServiceTypes.DisplayFoldersInFileListOption.Never &&
                     viewScope != ViewScope.Recursive)
                 {
                     // Hiding folders keeps only items whose ContentTypeId begins with this value.
@@ -187,7 +187,7 @@ namespace RallaVik.DMF.LocalService.Utilities
 
             if (!filter.IsFlatView.Value)
             {
-                return ViewScope.Default;
+                return ViewScope.DefaultValue;
             }
 
             return ViewScope.Recursive;
@@ -645,7 +645,7 @@ namespace RallaVik.DMF.LocalService.Utilities
                 case "BaseName":
                     // On a non-365 server these name fields fall through to the final "true", so
                     // they count as risky there.
-                    if (is365) return viewScope != ViewScope.Default;
+                    if (is365) return viewScope != ViewScope.DefaultValue;
                     break;
             }
 
@@ -766,7 +766,7 @@ namespace RallaVik.DMF.LocalService.Utilities
             AddFileTypesFilterToQueryXml(filter, viewQryRoot);
             AddContentTypeFilterToQueryXml(filter, viewQryRoot);
             AddFilterOrderToQueryXml(filter, fields, viewQryRoot);
-            if (DMFUtilities.DMFSettings.Current.DisplayFoldersInFileList.Value == ServiceTypes.DisplayFoldersInFileListOption.Yes)
+            if (DMFUtilities.DMFSettings.Current.DisplayFoldersInFileList.Value == ServiceTypes.DisplayFoldersInFileListOption.Always)
             {
                 // This runs while folders are shown. With no filter yet, items are limited to
                 // content types beginning 0x01. With existing filters, the "Or" with 0x0120 keeps

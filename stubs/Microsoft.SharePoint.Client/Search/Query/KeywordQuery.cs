@@ -39,8 +39,6 @@ namespace Microsoft.SharePoint.Client.Search.Query
 
         public bool BoolVal { get; set; }
 
-        public int IntVal { get; set; }
-
         public int QueryPropertyValueTypeIndex { get; set; }
     }
 
@@ -58,7 +56,7 @@ namespace Microsoft.SharePoint.Client.Search.Query
         public ClientResult<ResultTableCollection> ExecuteQuery(KeywordQuery query)
         {
             ResultTableCollection tables = new ResultTableCollection(Context);
-            tables.AddItem(new ResultTable(Context) { TableType = "RelevantResults" });
+            tables.AddItem(new ResultTable(Context));
             return new ClientResult<ResultTableCollection>(tables);
         }
     }
@@ -69,11 +67,7 @@ namespace Microsoft.SharePoint.Client.Search.Query
         {
         }
 
-        public string TableType { get; internal set; }
-
         public int TotalRows => ResultRows.Count;
-
-        public int RowCount => ResultRows.Count;
 
         public List<IDictionary<string, object>> ResultRows { get; } = new List<IDictionary<string, object>>();
     }

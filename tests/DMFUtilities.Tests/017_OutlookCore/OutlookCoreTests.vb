@@ -1,0 +1,38 @@
+Imports Microsoft.Office.Interop.Outlook
+
+''' <summary>017 on the Outlook stand-in: an item's e-mail properties and file name, as the save pipeline collects them.</summary>
+Public Class OutlookCoreTests
+
+    <Fact>
+    Public Sub GetEmailProperties_ReadsTheItemThroughLateBinding()
+        Dim outlook As New ApplicationClass()
+        Dim mail As MailItemClass = CType(outlook.CreateItem(OlItemType.olMailItem), MailItemClass)
+        mail.Subject = "Budget: Q3 review"
+        mail.SenderName = "Ann Sender"
+        mail.SenderEmailAddress = "ann@example.com"
+        mail.To = "bob@example.com"
+        mail.Sent = True
+        mail.SentOn = New Date(2024, 3, 22, 9, 30, 0)
+        CType(outlook.Session.GetDefaultFolder(OlDefaultFolders.olFolderInbox), FolderClass).ItemsObject.Insert(mail)
+
+        Dim props = DMFOutlookCore.Utils.GetEmailProperties(mail, "Test User")
+
+        Assert.Equal("Budget: Q3 review", props.Values("ows_Title"))
+        Assert.Equal("bob@example.com", props.Values("ows_SMTP_TO"))
+        Assert.Equal("ann@example.com", props.Values("ows_SMTP_FROM"))
+        Assert.Equal(mail.EntryID, props.EmailProp_EntryId)
+        Assert.True(props.IsMessage)
+        Assert.EndsWith(".msg", props.EmailProp_FormattedFilename)
+        Assert.DoesNotContain(":", props.EmailProp_FormattedFilename)
+    End Sub
+
+    <Fact>
+    Public Sub OfflineChecker_WithoutOfflineMails_UploadsNothing()
+        Dim outlook As New ApplicationClass()
+        Dim inbox = outlook.Session.GetDefaultFolder(OlDefaultFolders.olFolderInbox)
+        Dim checker As New DMFOutlookCore.OfflineChecker(New DMFOutlookCore.clsOutlookExplorer(), outlook, inbox, "Test User")
+
+        Assert.Equal(0, checker.synchronizeAsync().Result)
+    End Sub
+
+End Class
