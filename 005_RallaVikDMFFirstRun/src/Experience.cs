@@ -6,6 +6,7 @@ namespace RallaVik.DMF.FirstRun
     using Microsoft.ApplicationInsights.WindowsServer.TelemetryChannel;
     using System.ComponentModel.Composition;
     using System.Threading;
+    using System.Threading.Tasks;
     using System.Windows;
     using System.Windows.Threading;
     using System;
@@ -46,6 +47,26 @@ namespace RallaVik.DMF.FirstRun
         public static TelemetryClient Telemetry { get; } = null;
         public static DispatcherSynchronizationContext DispatcherSyncContext { get; }
 
+        /// <summary>
+        /// The wizard is for the user's first start of the DMF: once it has been shown, it is not shown again.
+        /// </summary>
+        public bool AlwaysRun => false;
+
+        /// <summary>
+        /// Shows the wizard unless it has already run for this user (or a policy says so); returns once it is shown,
+        /// so the host goes on starting while the wizard is open.
+        /// </summary>
+        public Task RunAsync()
+        {
+            if (!AlwaysRun && UserOptions.FirstRunComplete)
+            {
+                return Task.CompletedTask;
+            }
+
+            Show();
+            return Task.CompletedTask;
+        }
+
         public void Show()
         {
             var ui = new ExperienceWindow();
@@ -74,6 +95,7 @@ namespace RallaVik.DMF.FirstRun
         /// </summary>
         private async void Experience_Closed(object sender, EventArgs e)
         {
+            UserOptions.FirstRunComplete = true;
             await Telemetry.FlushAsync(CancellationToken.None);
         }
     }

@@ -62,6 +62,15 @@ namespace RallaVik.DMF.FirstRun
             set { SetValue("SendTelemetry", Convert.ToInt32(value)); }
         }
 
+        /// <summary>
+        /// Gets or sets whether the first-run wizard has run for the user.
+        /// </summary>
+        internal static bool FirstRunComplete
+        {
+            get { return Convert.ToBoolean(GetValue<int>("FirstRunComplete")); }
+            set { SetValue("FirstRunComplete", Convert.ToInt32(value)); }
+        }
+
         #endregion
     }
 }

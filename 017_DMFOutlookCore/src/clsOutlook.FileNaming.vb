@@ -16,15 +16,15 @@ Partial Public Class clsOutlook
         Dim gmt As Date = sentOn.ToUniversalTime()
         sFilename = ReplaceFormats(sFilename, EmailFileNameConstants.GenericSentOnAsGMT, gmt)
         sFilename = ReplaceFormats(sFilename, EmailFileNameConstants.GenericSentOn, sentOn)
-        For Each pair In New Dictionary(Of String, String) From {
-            {EmailFileNameConstants.SentOnAsGMTHex, HexDouble(gmt.ToOADate())},
-            {EmailFileNameConstants.SentOnAsGMTDbl, gmt.ToOADate().ToString(CultureInfo.InvariantCulture)},
-            {EmailFileNameConstants.SentOnAsGMT, gmt.ToString("yyyy-MM-dd HH-mm-ss")},
-            {EmailFileNameConstants.SentOnAsHex, HexDouble(sentOn.ToOADate())},
-            {EmailFileNameConstants.SentOnAsDbl, sentOn.ToOADate().ToString(CultureInfo.InvariantCulture)},
-            {EmailFileNameConstants.SentOnToMillisecond, sentOn.ToString("yyyy-MM-dd HH-mm-ss-fff")},
-            {EmailFileNameConstants.SentOn, sentOn.ToString("yyyy-MM-dd HH-mm-ss")}}
-            If sFilename.Contains(pair.Key) Then sFilename = sFilename.Replace(pair.Key, pair.Value)
+        For Each pair In New Dictionary(Of String, Func(Of String)) From {
+            {EmailFileNameConstants.SentOnAsGMTHex, Function() HexDouble(gmt.ToOADate())},
+            {EmailFileNameConstants.SentOnAsGMTDbl, Function() gmt.ToOADate().ToString(CultureInfo.InvariantCulture)},
+            {EmailFileNameConstants.SentOnAsGMT, Function() gmt.ToString("yyyy-MM-dd HH-mm-ss")},
+            {EmailFileNameConstants.SentOnAsHex, Function() HexDouble(sentOn.ToOADate())},
+            {EmailFileNameConstants.SentOnAsDbl, Function() sentOn.ToOADate().ToString(CultureInfo.InvariantCulture)},
+            {EmailFileNameConstants.SentOnToMillisecond, Function() sentOn.ToString("yyyy-MM-dd HH-mm-ss-fff")},
+            {EmailFileNameConstants.SentOn, Function() sentOn.ToString("yyyy-MM-dd HH-mm-ss")}}
+            If sFilename.Contains(pair.Key) Then sFilename = sFilename.Replace(pair.Key, pair.Value.Invoke())
         Next
         ' [SentOn_YY-MM-DD_NoTime], [SentOnAsGMT_YYYY MM DD_WithTime] ...
         Return Regex.Replace(sFilename, "\[SentOn(AsGMT)?_(YYYY|YY)([- ])MM\3DD_(NoTime|WithTime)\]",
@@ -53,14 +53,14 @@ Partial Public Class clsOutlook
     ''' <summary>Replaces the [CreationTime...] and [Created_...] placeholders; isUtc converts a MAPI time to local time.</summary>
     Private Shared Function ReplaceCreationTimePlaceholder(ByVal sFilename As String, ByVal creationTime As Date, ByVal isUtc As Boolean) As String
         If isUtc Then creationTime = creationTime.ToLocalTime()
-        For Each pair In New Dictionary(Of String, String) From {
-            {EmailFileNameConstants.CreationTimeAsDbl, creationTime.ToOADate().ToString(CultureInfo.InvariantCulture)},
-            {EmailFileNameConstants.CreationTimeAsHex, HexDouble(creationTime.ToOADate())},
-            {EmailFileNameConstants.CreationTimeToMillisecond, creationTime.ToString("yyyy-MM-dd HH-mm-ss-fff")},
-            {EmailFileNameConstants.CreatedddmmmyyyNoTime, creationTime.ToString("ddMMMyy", CultureInfo.InvariantCulture)},
-            {EmailFileNameConstants.CreatedyyyymmddNoTime, creationTime.ToString("yyyyMMdd")},
-            {EmailFileNameConstants.CreationTime, creationTime.ToString("yyyy-MM-dd HH-mm-ss")}}
-            If sFilename.Contains(pair.Key) Then sFilename = sFilename.Replace(pair.Key, pair.Value)
+        For Each pair In New Dictionary(Of String, Func(Of String)) From {
+            {EmailFileNameConstants.CreationTimeAsDbl, Function() creationTime.ToOADate().ToString(CultureInfo.InvariantCulture)},
+            {EmailFileNameConstants.CreationTimeAsHex, Function() HexDouble(creationTime.ToOADate())},
+            {EmailFileNameConstants.CreationTimeToMillisecond, Function() creationTime.ToString("yyyy-MM-dd HH-mm-ss-fff")},
+            {EmailFileNameConstants.CreatedddmmmyyyNoTime, Function() creationTime.ToString("ddMMMyy", CultureInfo.InvariantCulture)},
+            {EmailFileNameConstants.CreatedyyyymmddNoTime, Function() creationTime.ToString("yyyyMMdd")},
+            {EmailFileNameConstants.CreationTime, Function() creationTime.ToString("yyyy-MM-dd HH-mm-ss")}}
+            If sFilename.Contains(pair.Key) Then sFilename = sFilename.Replace(pair.Key, pair.Value.Invoke())
         Next
         Return sFilename
     End Function
@@ -72,12 +72,12 @@ Partial Public Class clsOutlook
                                                      ByVal bIsDraftItem As Boolean, ByVal sentOnBehalfOfName As String) As String
         Dim sender As String = If(bIsDraftItem OrElse String.IsNullOrEmpty(senderName), currentUserName, senderName)
         Dim onBehalfOf As String = If(String.IsNullOrEmpty(sentOnBehalfOfName), sender, sentOnBehalfOfName)
-        For Each pair In New Dictionary(Of String, String) From {
-            {EmailFileNameConstants.SentOnBehalfOfNameAsHex, StringToHex(onBehalfOf)},
-            {EmailFileNameConstants.SentOnBehalfOfName, onBehalfOf},
-            {EmailFileNameConstants.SenderNameAsHex, StringToHex(sender)},
-            {EmailFileNameConstants.SenderName, sender}}
-            If sFilename.Contains(pair.Key) Then sFilename = sFilename.Replace(pair.Key, pair.Value)
+        For Each pair In New Dictionary(Of String, Func(Of String)) From {
+            {EmailFileNameConstants.SentOnBehalfOfNameAsHex, Function() StringToHex(onBehalfOf)},
+            {EmailFileNameConstants.SentOnBehalfOfName, Function() onBehalfOf},
+            {EmailFileNameConstants.SenderNameAsHex, Function() StringToHex(sender)},
+            {EmailFileNameConstants.SenderName, Function() sender}}
+            If sFilename.Contains(pair.Key) Then sFilename = sFilename.Replace(pair.Key, pair.Value.Invoke())
         Next
         Return sFilename
     End Function

@@ -39,6 +39,16 @@ namespace AddinExpress.MSO
         /// <summary>The host's Application object, set when Office connects the module.</summary>
         public object HostApplication { get; private set; }
 
+        /// <summary>The host's major version (16 for "16.0.0.0"), 0 while no host is connected.</summary>
+        public int HostMajorVersion
+        {
+            get
+            {
+                var version = HostApplication?.GetType().GetProperty("Version")?.GetValue(HostApplication) as string;
+                return int.TryParse(version?.Split('.')[0], out int major) ? major : 0;
+            }
+        }
+
         public string AddinName { get; set; }
         public string Namespace { get; set; }
         public ADXOfficeHostApp SupportedApps { get; set; }

@@ -57,7 +57,11 @@ namespace AddinExpress.MSO
     [Flags]
     public enum ADXRibbons : long
     {
-        None = 0
+        None = 0,
+        msrOutlookMailRead = 1L << 12,
+        msrOutlookMailCompose = 1L << 13,
+        msrOutlookMeetingRequestSend = 1L << 17,
+        msrOutlookExplorer = 1L << 24
     }
 
     public enum ADXRibbonXControlSize

@@ -58,7 +58,8 @@ namespace AddinExpress.OL
     {
         None = 0,
         Visible = 1,
-        Active = 2
+        Active = 2,
+        Docked = 4
     }
 
     public class ADXDPIChangedEventArgs : EventArgs
@@ -69,7 +70,8 @@ namespace AddinExpress.OL
 
     public class ADXForm : Form
     {
-        public ADXAddinModule AddinModule { get; internal set; }
+        /// <summary>The add-in module that owns the form (its own class, so the form reaches its members late-bound).</summary>
+        public object AddinModule { get; internal set; }
         public ADXOlFormsManager FormsManager { get; internal set; }
         public bool Active { get; internal set; }
         public IntPtr CurrentOutlookWindowHandle => IntPtr.Zero;
@@ -84,7 +86,7 @@ namespace AddinExpress.OL
 
     public class ADXOlForm : ADXForm
     {
-        public ADXOlFormsCollectionItem Item { get; internal set; }
+        internal ADXOlFormsCollectionItem FormsCollectionItem { get; set; }
     }
 
     public class ADXOlFormsCollection : Collection<ADXOlFormsCollectionItem>
@@ -198,7 +200,7 @@ namespace AddinExpress.OL
             var type = AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType(FormClassName, false)).FirstOrDefault(t => t != null)
                 ?? throw new TypeLoadException("Form class not found: " + FormClassName);
             var form = (ADXOlForm)Activator.CreateInstance(type);
-            form.Item = this;
+            form.FormsCollectionItem = this;
             form.FormsManager = Manager;
             form.AddinModule = Manager?.Owner ?? ADXAddinModule.CurrentInstance;
             _forms.Add(form);

@@ -35,6 +35,7 @@ namespace Microsoft.Office.Interop.Outlook
         public Explorer ActiveExplorer() => ActiveExplorerObject;
         public Inspector ActiveInspector() => ActiveInspectorObject;
         public NameSpace GetNamespace(string Type) => Session;
+        public object ActiveWindow() => (object)ActiveInspectorObject ?? ActiveExplorerObject;
 
         /// <summary>Sends an item as Outlook does: ItemSend first, which may cancel; else the item goes to Sent Items.</summary>
         internal void SendItem(MailItemClass item)
@@ -81,6 +82,8 @@ namespace Microsoft.Office.Interop.Outlook
         public Categories Categories { get; } = new CategoriesClass();
         public Stores Stores => new ListCollection<StoreClass>(new List<StoreClass> { StoreObject });
 
+        public NameSpace Session => this;
+        public OlExchangeConnectionMode ExchangeConnectionMode => OlExchangeConnectionMode.olNoExchange;
         public MAPIFolder GetDefaultFolder(OlDefaultFolders FolderType) => _defaults[FolderType];
 
         public object GetItemFromID(string EntryIDItem, object EntryIDStore = null) =>
@@ -99,6 +102,9 @@ namespace Microsoft.Office.Interop.Outlook
         public string StoreID { get; } = NewId();
         public string DisplayName { get; }
         public MAPIFolder GetRootFolder() => Root;
+        public OlExchangeStoreType ExchangeStoreType => OlExchangeStoreType.olNotExchange;
+        public string FilePath => string.Empty;
+        public MAPIFolder GetDefaultFolder(OlDefaultFolders FolderType) => Root.Session.GetDefaultFolder(FolderType);
         internal static string NewId() => Guid.NewGuid().ToString("N").ToUpperInvariant();
     }
 
@@ -117,6 +123,8 @@ namespace Microsoft.Office.Interop.Outlook
         public Selection Selection => SelectionObject;
         public object ActiveInlineResponse { get; set; }
         public string Caption => CurrentFolder?.Name + " - Outlook";
+        public void Activate() { }
+        public void ShowPane(object Pane, bool Visible) { }
 
         private MAPIFolder _currentFolder;
 
@@ -153,6 +161,7 @@ namespace Microsoft.Office.Interop.Outlook
 
     public class SelectionClass : ListCollection<object>, Selection
     {
+        public OlSelectionLocation Location => OlSelectionLocation.olViewList;
         public SelectionClass(object parent) : base(new List<object>()) => Parent = parent;
         public object Parent { get; }
         public void Select(params object[] items)
@@ -200,6 +209,9 @@ namespace Microsoft.Office.Interop.Outlook
         public Application Application { get; }
         public NameSpace Session => Application.Session;
         public OlItemType DefaultItemType => OlItemType.olMailItem;
+        public string FullFolderPath => FolderPath;
+        public bool WebViewOn { get; set; }
+        public string WebViewURL { get; set; }
 
         public void Delete()
         {

@@ -22,6 +22,7 @@ namespace Microsoft.Office.Interop.Outlook
         Application Application { get; }
         string Name { get; }
         string Version { get; }
+        object ActiveWindow();
     }
 
     public interface ApplicationEvents_11_Event
@@ -46,6 +47,8 @@ namespace Microsoft.Office.Interop.Outlook
         MAPIFolder GetDefaultFolder(OlDefaultFolders FolderType);
         object GetItemFromID(string EntryIDItem, object EntryIDStore = null);
         MAPIFolder GetFolderFromID(string EntryIDFolder, object EntryIDStore = null);
+        NameSpace Session { get; }
+        OlExchangeConnectionMode ExchangeConnectionMode { get; }
     }
 
     public interface NameSpace : _NameSpace
@@ -65,6 +68,8 @@ namespace Microsoft.Office.Interop.Outlook
         MAPIFolder CurrentFolder { get; set; }
         object ActiveInlineResponse { get; }
         string Caption { get; }
+        void Activate();
+        void ShowPane(object Pane, bool Visible);
     }
 
     public interface Explorer : _Explorer, ExplorerEvents_10_Event
@@ -75,6 +80,7 @@ namespace Microsoft.Office.Interop.Outlook
     {
         int Count { get; }
         object Parent { get; }
+        OlSelectionLocation Location { get; }
         [System.Runtime.CompilerServices.IndexerName("_Default")]
         object this[object Index] { get; }
         object Item(object Index);
@@ -105,6 +111,9 @@ namespace Microsoft.Office.Interop.Outlook
         Application Application { get; }
         NameSpace Session { get; }
         OlItemType DefaultItemType { get; }
+        string FullFolderPath { get; }
+        bool WebViewOn { get; set; }
+        string WebViewURL { get; set; }
         void Delete();
     }
 
@@ -127,6 +136,9 @@ namespace Microsoft.Office.Interop.Outlook
         string StoreID { get; }
         string DisplayName { get; }
         MAPIFolder GetRootFolder();
+        OlExchangeStoreType ExchangeStoreType { get; }
+        string FilePath { get; }
+        MAPIFolder GetDefaultFolder(OlDefaultFolders FolderType);
     }
 
     public interface Stores : IEnumerable
@@ -282,6 +294,10 @@ namespace Microsoft.Office.Interop.Outlook
     public interface FormDescription { }
     public interface ItemProperties { }
     public interface Links { }
+    public enum OlExchangeStoreType { olPrimaryExchangeMailbox = 0, olExchangeMailbox = 1, olExchangePublicFolder = 2, olNotExchange = 3, olExchangeNotMailboxStore = 4, olAdditionalExchangeMailbox = 5 }
+    public enum OlExchangeConnectionMode { olNoExchange = 0, olOffline = 100, olCachedOffline = 200, olDisconnected = 300, olCachedDisconnected = 400, olCachedConnectedHeaders = 500, olCachedConnectedDrizzle = 600, olCachedConnectedFull = 700, olOnline = 800 }
+    public enum OlPane { olOutlookBar = 1, olFolderList = 2, olPreview = 3, olNavigationPane = 4, olToDoBar = 5 }
+    public enum OlSelectionLocation { olViewList = 1, olToDoBarTaskList = 2, olToDoBarAppointmentList = 3, olDailyTaskList = 4, olAttachmentWell = 5 }
     public enum OlDownloadState { olHeaderOnly = 0, olFullItem = 1 }
     public enum OlFlagIcon { olNoFlagIcon = 0, olPurpleFlagIcon = 1, olOrangeFlagIcon = 2, olGreenFlagIcon = 3, olYellowFlagIcon = 4, olBlueFlagIcon = 5, olRedFlagIcon = 6 }
     public enum OlFlagStatus { olNoFlag = 0, olFlagComplete = 1, olFlagMarked = 2 }

@@ -12,7 +12,9 @@ Public Class TraceAndResourceTests
         Dim appender As New MemoryAppender()
         log4net.Config.BasicConfigurator.Configure(appender)
 
-        ' The level comes from the user options: Exception (errors only) unless changed.
+        ' The level comes from the user options: Exception (errors only) unless changed. Setting it
+        ' wires the other loggers, as the static constructor does when the options can be read.
+        DMFUtilities.Trace.Level = RallaVik.DMF.ServiceTypes.TraceLevel.Exception
         DMFUtilities.Trace.WriteInformation("info-below-level")
         DMFUtilities.Trace.WriteError("error-from-trace")
         RallaVik.SharePoint.Types.Logger.WriteError("error-from-types")

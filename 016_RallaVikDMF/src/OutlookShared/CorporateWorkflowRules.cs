@@ -1,6 +1,7 @@
 using System.Collections.Generic;
 using System.Linq;
 using System.Runtime.Serialization;
+using System.Text.RegularExpressions;
 using System.Workflow.Activities.Rules;
 using RallaVik.DMF.Extensibility.Outlook;
 using RallaVik.DMF.Outlook.Rules;
@@ -16,8 +17,31 @@ namespace RallaVik.DMF.OutlookShared
     /// </summary>
     [DataContract]
     [KnownType(typeof(CorporateWorkflowRule))]
-    public class CorporateWorkflowRules : IncomingWorkflowRules
+    public class CorporateWorkflowRules : IncomingWorkflowRules, IWorkflowRules
     {
+        /// <summary>
+        /// The rules of the set that match the mail, each with the filing tag its subject expression finds in the
+        /// subject; no match, an empty list.
+        /// </summary>
+        public new IList<IMatchedRule> GetMatchedRuleLocations(RuleSet rs, IMailItem mailItem, RuleScope scope, bool stopRuleEvaluationAfterFirstMatch = true)
+        {
+            var matches = new List<IMatchedRule>();
+            foreach (var rule in rs?.Rules ?? Enumerable.Empty<Rule>())
+            {
+                var single = new RuleSet(rs.Name);
+                single.Rules.Add(rule);
+                var match = base.GetMatchedRuleLocations(single, mailItem, scope).FirstOrDefault();
+                if (string.IsNullOrEmpty(match?.SavePath)) continue;
+                var subjectExpression = Rules.FirstOrDefault(r => r.Name == match.RuleName)?.Expressions?
+                    .FirstOrDefault(e => string.Equals(e.MailProperty?.PropertyName, "Subject", System.StringComparison.OrdinalIgnoreCase));
+                if (subjectExpression != null && mailItem.Subject != null)
+                    match.TrackingTag = Regex.Match(mailItem.Subject, subjectExpression.Keywords).Value;
+                matches.Add(match);
+                if (stopRuleEvaluationAfterFirstMatch) break;
+            }
+            return matches;
+        }
+
         public new IWorkflowRules DeserializeWorkflowRules(string xmlString)
         {
             var rules = base.DeserializeWorkflowRules(xmlString) as IncomingWorkflowRules;

@@ -253,7 +253,7 @@ Namespace Outlook
         Private Sub EmailFilingRulesClicked()
 
             Dim rulesXml As String = DMFSettings.Current.SaveOnSendRules.Value
-            Dim workflowRuleSet As Workflow.Activities.Rules.RuleSet = Nothing
+            Dim workflowRuleSet As System.Workflow.Activities.Rules.RuleSet = Nothing
 
             If System.Windows.Input.Keyboard.IsKeyDown(System.Windows.Input.Key.LeftCtrl) OrElse rulesXml.Contains("<RuleSet") Then
                 Dim outgoingRules As OutgoingWorkflowRules = Nothing
@@ -280,13 +280,13 @@ Namespace Outlook
 
                 End If
 
-                Dim dlg = New Workflow.Activities.Rules.Design.RuleSetDialog(MessageHelper.GetTypeOfMailItem, Nothing, workflowRuleSet)
+                Dim dlg = New System.Workflow.Activities.Rules.Design.RuleSetDialog(MessageHelper.GetTypeOfMailItem, Nothing, workflowRuleSet)
                 dlg.ShowDialog()
                 ' Only a rule set that validates against the mail item type is stored. On any
                 ' validation error, each error is logged, the user is told, and the saved rules
                 ' stay as they were.
                 If dlg.DialogResult = DialogResult.OK Then
-                    Dim validation = New Workflow.Activities.Rules.RuleValidation(MessageHelper.GetTypeOfMailItem, Nothing)
+                    Dim validation = New System.Workflow.Activities.Rules.RuleValidation(MessageHelper.GetTypeOfMailItem, Nothing)
                     dlg.RuleSet.Validate(validation)
 
                     ' Once saved, the setting holds RuleSet XML. Later clicks therefore open the
@@ -297,7 +297,7 @@ Namespace Outlook
                         DMFSettings.Current.SaveOnSendRules.Value = WorkflowHelper.SerializeRuleSet(dlg.RuleSet)
                     Else
                         DMFUtilities.Trace.WriteError("Invalid Rules defined: ")
-                        For Each ve As Workflow.ComponentModel.Compiler.ValidationError In validation.Errors
+                        For Each ve As System.Workflow.ComponentModel.Compiler.ValidationError In validation.Errors
                             DMFUtilities.Trace.WriteError(ve.ErrorText)
                         Next
                         DMFMessageBox.ShowMessage(DMFLanguageCentre._InvalidRules)
@@ -520,7 +520,7 @@ Namespace Outlook
                 ' Can cut to if we can edit properties.  Basic assumption that it's enabled
                 Dim sp = TryCast(item, SPFileItem)
                 If sp IsNot Nothing Then
-                    canPaste = ((sp.EffectiveBasePermissions And SPBasePermissions.UpdateListItems) = SPBasePermissions.UpdateListItems)
+                    canPaste = ((sp.EffectiveBasePermissions And SPBasePermissions.EditListItems) = SPBasePermissions.EditListItems)
                 Else
                     canPaste = False
                 End If

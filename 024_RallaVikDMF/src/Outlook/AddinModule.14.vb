@@ -116,7 +116,7 @@ Partial Public Class AddinModule
         Try
 
             ' Check preference and then set 
-            Await MessageHelper.SaveSelectedAsync(CurrentInstance.HostApplication, control, Nothing, GetOutlookItems(Me), GetClsOutlookExplorer(Me))
+            Await MessageHelper.SaveSelectedAsync(CurrentInstance.HostApplication, control, Nothing, GetOutlookItems(), GetClsOutlookExplorer())
 
         Catch ex As System.Exception
             ' Matches the exact exception text, so an unsupported item type gets an information

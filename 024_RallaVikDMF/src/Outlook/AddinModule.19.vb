@@ -75,15 +75,15 @@ Namespace Outlook
                     DMFUtilities.ServerCollection.Current.GetServers()) AndAlso
                 DMFUtilities.ServerCollection.Current.GetServers().Any(Function(s) s.search)) Then
                 If Not IsNothing(dmfPane) Then
-                    CType(dmfPane, OutlookPane).DMFOutlookTabs.OutlookModeSelector.ShowMode(Windows.ViewMode.Search)
+                    CType(dmfPane, OutlookPane).DMFOutlookTabs.OutlookModeSelector.ShowMode(WPFExtensions.Windows.ViewMode.Search)
                 End If
             Else
                 If Not IsNothing(dmfPane) Then
-                    CType(dmfPane, OutlookPane).DMFOutlookTabs.OutlookModeSelector.HideMode(Windows.ViewMode.Search)
+                    CType(dmfPane, OutlookPane).DMFOutlookTabs.OutlookModeSelector.HideMode(WPFExtensions.Windows.ViewMode.Search)
                     ' When Search mode is hidden while the tree is in it, the pane switches to DMF
                     ' mode so it is not left on a hidden mode.
                     If Not IsNothing(dmfTreeView) AndAlso dmfTreeView.CurrentMode = TreeView.TreeMode.Search Then
-                        CType(dmfPane, OutlookPane).DMFOutlookTabs.SetMode(Windows.ViewMode.DMF, Nothing, False)
+                        CType(dmfPane, OutlookPane).DMFOutlookTabs.SetMode(WPFExtensions.Windows.ViewMode.DMF, Nothing, False)
                     End If
                 End If
 

@@ -61,6 +61,21 @@ Partial Public Class AddinModule
     End Function
 
     ''' <summary>
+    ''' Reloads the SharePoint file list on the UI thread (F5, or after the folder's filter
+    ''' changed); clearItems empties the list first. Without a file list nothing happens.
+    ''' </summary>
+    Public Async Function RefreshFilesAsync(clearItems As Boolean) As Task
+        Await DMFApplication.JoinableTaskFactory.SwitchToMainThreadAsync()
+        Dim fileList = GetDmfFileList()
+        If fileList Is Nothing Then Return
+        If clearItems Then
+            fileList.RefreshFiles(fileList.ItemData?.CurrentItemFilter)
+        Else
+            fileList.RefreshFiles()
+        End If
+    End Function
+
+    ''' <summary>
     ''' Saves the given items of one store to the library or folder at saveLocationUrl, as another
     ''' process asks through the automation service. Returns at once; tcs gets the upload result,
     ''' False when the items cannot be found or are too many, or the exception.

@@ -95,7 +95,7 @@ Partial Public Class AddinModule
 
             Dim olNs As Microsoft.Office.Interop.Outlook.NameSpace = HostApplication.GetNamespace("MAPI")
             Dim inbox = olNs.GetDefaultFolder(OlDefaultFolders.olFolderInbox)
-            Dim settings = getSettings()
+            Dim settings = LorneLor.CommonFunctions.getSettings()
             settings.InitialiseStandardMultiSaveOptions()
 
 
@@ -135,7 +135,7 @@ Partial Public Class AddinModule
 
             Dim olNs As Microsoft.Office.Interop.Outlook.NameSpace = HostApplication.GetNamespace("MAPI")
             Dim inbox = olNs.GetDefaultFolder(OlDefaultFolders.olFolderInbox)
-            Dim settings = getSettings()
+            Dim settings = LorneLor.CommonFunctions.getSettings()
             settings.InitialiseStandardMultiSaveOptions()
 
 

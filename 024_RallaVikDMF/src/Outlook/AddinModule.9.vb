@@ -39,7 +39,7 @@ Partial Public Class AddinModule
 
 
         Try
-            CommonFunctions.getSettings()
+            LorneLor.CommonFunctions.getSettings()
             Trace.WriteInformation("SetupDMFInOutlook" + Environment.NewLine _
                 + Err.Number.ToString & Environment.NewLine _
                 + Err.Description & Environment.NewLine + "START FUNCTION")

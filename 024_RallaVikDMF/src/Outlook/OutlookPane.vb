@@ -34,7 +34,7 @@ Public Class OutlookPane
     ''' </summary>
     Public Async Function MoveToExecuted(sender As Object, e As RoutedEventArgs) As Task
         Try
-            Dim items = AddinModule.Current.GetDmfFileList()?.SelectedItems
+            Dim items = RallaVik.DMF.Outlook.AddinModule.Current.GetDmfFileList()?.SelectedItems
             If items Is Nothing OrElse items.Count = 0 Then Return
 
             Dim source = TryCast(e.OriginalSource, TreeItemVM)

@@ -915,7 +915,7 @@ Partial Public Class SharePointItemView
 
                 Dim local As String = WPFExtensions.TreeView.TreeView.EnsureLocalOfflineLocation(DMFOutlook.AddinModule.Current.GetDmfTreeView().SelectedTreeViewItem)
 
-                Dim op As New FileOperation
+                Dim op As New WPFExtensions.FileOperations.FileOperation
                 op.TotalCount = DirectCast(e.OriginalSource, List(Of FileListItem)).Count
                 op.OperationVerb = Application.Current.Resources("_DMF_P20_Download").ToString
                 op.DestinationPath = local

@@ -457,7 +457,7 @@ Namespace Outlook
 
                 If e.Data.GetDataPresent("DMFListViewItem") Then
                     ' A selection above the bulk file limit ends the drop here.
-                    If Not IsNothing(selectedItems) AndAlso FileUtils.IsMaximumBulkFileCountExceeded(selectedItems.Count) Then
+                    If Not IsNothing(selectedItems) AndAlso DMFUtilities.FileUtils.IsMaximumBulkFileCountExceeded(selectedItems.Count) Then
                         Return
                     End If
                     ' Nothing is moved when there is no FileCopyMover.
@@ -603,7 +603,7 @@ Namespace Outlook
                                 ' Both lengths are checked before the file is written. One name
                                 ' that is too long stops the whole drop, including attachments
                                 ' already written to the temp folder.
-                                If UrlUtility.UrlTooLong(strTargetUrl) OrElse FileUtils.LocalFilePathTooLong(strPath) Then
+                                If UrlUtility.UrlTooLong(strTargetUrl) OrElse DMFUtilities.FileUtils.LocalFilePathTooLong(strPath) Then
                                     DMFMessageBox.ShowError(DMFLanguageCentre._FileNameOrUrlTooLong)
                                     Return
 
@@ -717,7 +717,7 @@ Namespace Outlook
                         Trace.WriteInformation("""Object Descriptor"" is not empty. Assuming dropped item/s are not an attachment drop.")
 
                         'if the number of emails or files is too large,alert and stop
-                        If FileUtils.IsMaximumBulkFileCountExceeded(AddinModule.CurrentInstance.HostApplication.ActiveExplorer().Selection.Count) Then
+                        If DMFUtilities.FileUtils.IsMaximumBulkFileCountExceeded(AddinModule.CurrentInstance.HostApplication.ActiveExplorer().Selection.Count) Then
                             Return
                         End If
 

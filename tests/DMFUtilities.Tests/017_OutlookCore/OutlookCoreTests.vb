@@ -5,6 +5,7 @@ Public Class OutlookCoreTests
 
     <Fact>
     Public Sub GetEmailProperties_ReadsTheItemThroughLateBinding()
+        LocalServiceSetup.Ensure()
         Dim outlook As New ApplicationClass()
         Dim mail As MailItemClass = CType(outlook.CreateItem(OlItemType.olMailItem), MailItemClass)
         mail.Subject = "Budget: Q3 review"
@@ -22,12 +23,15 @@ Public Class OutlookCoreTests
         Assert.Equal("ann@example.com", props.Values("ows_SMTP_FROM"))
         Assert.Equal(mail.EntryID, props.EmailProp_EntryId)
         Assert.True(props.IsMessage)
-        Assert.EndsWith(".msg", props.EmailProp_FormattedFilename)
-        Assert.DoesNotContain(":", props.EmailProp_FormattedFilename)
+        ' The default name format is [SenderName]_[SentOnAsGMT]_[Subject_First20]; ":" is not allowed in a file name.
+        Dim extension As String = If(DMFUtilities.DMFSettings.Current.SaveEmailsAsEml.Value, ".eml", ".msg")
+        Assert.Equal("Ann Sender_" & mail.SentOn.ToUniversalTime().ToString("yyyy-MM-dd HH-mm-ss") & "_Budget Q3 review" & extension,
+                     props.EmailProp_FormattedFilename)
     End Sub
 
     <Fact>
     Public Sub OfflineChecker_WithoutOfflineMails_UploadsNothing()
+        LocalServiceSetup.Ensure()
         Dim outlook As New ApplicationClass()
         Dim inbox = outlook.Session.GetDefaultFolder(OlDefaultFolders.olFolderInbox)
         Dim checker As New DMFOutlookCore.OfflineChecker(New DMFOutlookCore.clsOutlookExplorer(), outlook, inbox, "Test User")

@@ -110,7 +110,23 @@ namespace RallaVik.DMF.WPFExtensions.Utilities
                 return Enumerable.Empty<T>();
             }
 
-            return imports.Where(IsSupported).Select(import => import.Value).ToList();
+            return imports.Where(IsSupported).Select(Create).Where(extension => extension != null).ToList();
+        }
+
+        /// <summary>
+        /// A plug-in that cannot be created here (a WPF one under Mono) is traced and left out, as a file that does not load is.
+        /// </summary>
+        private static T Create<T>(Lazy<T, IDictionary<string, object>> import)
+        {
+            try
+            {
+                return import.Value;
+            }
+            catch (Exception ex)
+            {
+                Trace.WriteWarning($"Extension {(import.Metadata != null && import.Metadata.TryGetValue(nameof(IDMFExtension.Name), out object name) ? name : null)} could not be created: {ex.GetBaseException().Message}");
+                return default;
+            }
         }
 
         /// <summary>
