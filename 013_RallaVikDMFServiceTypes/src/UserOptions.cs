@@ -655,6 +655,34 @@ namespace RallaVik.DMF.ServiceTypes
 				return EnsureOption<bool>(MethodInfo.GetCurrentMethod());
 			}
 		}
+		[UserOption("AutomaticFilingEnabled", false)]
+		public UserOption<bool> AutomaticFilingEnabled
+		{
+			get {
+				return EnsureOption<bool>(MethodInfo.GetCurrentMethod());
+			}
+		}
+		[UserOption("CEFField", "")]
+		public UserOption<string> CEFField
+		{
+			get {
+				return EnsureOption<string>(MethodInfo.GetCurrentMethod());
+			}
+		}
+		[UserOption("OutgoingCEFField", "")]
+		public UserOption<string> OutgoingCEFField
+		{
+			get {
+				return EnsureOption<string>(MethodInfo.GetCurrentMethod());
+			}
+		}
+		[UserOption("OutlookPEFHackEnabled", false)]
+		public UserOption<bool> OutlookPEFHackEnabled
+		{
+			get {
+				return EnsureOption<bool>(MethodInfo.GetCurrentMethod());
+			}
+		}
 		[UserOption("SaveOnSendRules", "")]
 		public UserOption<string> SaveOnSendRules
 		{

@@ -279,7 +279,7 @@ Public Class SPHelper
         Return result
     End Function
 
-    Friend Shared Function getListItemByUniqueID(ByVal svc As DMFServiceClient, ByVal listName As String, ByVal webID As Guid, uniqueID As String) As RallaVik.SharePoint.Types.miveRenListItem
+    Public Shared Function getListItemByUniqueID(ByVal svc As DMFServiceClient, ByVal listName As String, ByVal webID As Guid, uniqueID As String) As RallaVik.SharePoint.Types.miveRenListItem
         Dim xml As New XmlDocument
         Dim result As RallaVik.SharePoint.Types.miveRenListItem
 

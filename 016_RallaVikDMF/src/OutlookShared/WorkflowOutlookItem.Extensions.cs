@@ -30,6 +30,23 @@ namespace RallaVik.DMF.OutlookShared
         }
 
         /// <summary>
+        /// The corporate filing tags in the subject, each with the location its rule files to and its
+        /// name from the recently used tags (Show tag location).
+        /// </summary>
+        public async System.Threading.Tasks.Task<IList<Outlook.Rules.Model.EmailFilingTag>> GetMostRecentTagsWithLocations()
+        {
+            var tags = new List<Outlook.Rules.Model.EmailFilingTag>();
+            foreach (var (rule, location) in await EmailFilingUtilities.MatchCorporateEmailFilingRulesAsync(this, RuleScope.Both))
+            {
+                if (string.IsNullOrEmpty(rule.TrackingTag) || Subject?.Contains(rule.TrackingTag) != true) continue;
+                var name = DMFSettings.Current.RecentTags.Value.Find(t => t.Tag == rule.TrackingTag)?.Name ?? string.Empty;
+                tags.Add(new Outlook.Rules.Model.EmailFilingTag(location.Path, rule.TrackingTag, name));
+            }
+
+            return tags;
+        }
+
+        /// <summary>
         /// Reads the property by reflection on the wrapped item's type; a missing property or a
         /// null value both come back as an empty string, never null.
         /// </summary>

@@ -714,6 +714,25 @@ namespace RallaVik.DMF.WPFExtensions
         }
 
         /// <summary>
+        /// Pastes the items of the InternalClipboard (the Outlook add-in's copy or cut) into the
+        /// location shown, through the clipboard as Paste does.
+        /// </summary>
+        public Task PasteAsync()
+        {
+            var items = DragDropUtilities.GetDragDropCompatibleSelectedItems(InternalClipboard.CopyItems ?? new List<FileListItem>());
+            if (items?.Any() == true)
+            {
+                var data = DragDropUtilities.CreateDragDropData(items);
+                var effect = InternalClipboard.CopyMode == InternalClipboard.copyModeEnum.Move ? DragDropEffects.Move : DragDropEffects.Copy;
+                data.SetData("Preferred DropEffect", new MemoryStream(BitConverter.GetBytes((int)effect)));
+                Clipboard.SetDataObject(data, true);
+            }
+
+            Paste();
+            return Task.CompletedTask;
+        }
+
+        /// <summary>
         /// Copies DMF items from the clipboard into the location shown.
         /// </summary>
         private void Paste()

@@ -7,6 +7,8 @@ namespace RallaVik.DMF.OutlookShared.Monitor
     {
         ReceivedTime = 0,
         SentOn,
-        CreationTime
+        CreationTime,
+        MessageClass,
+        Subject
     }
 }

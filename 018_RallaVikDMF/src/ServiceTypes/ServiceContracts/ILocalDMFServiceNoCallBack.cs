@@ -412,6 +412,10 @@ namespace RallaVik.DMF.ServiceTypes.ServiceContracts
         [OperationContract]
         bool CheckReady();
 
+        /// <summary>The service answers: true whenever the call gets through.</summary>
+        [OperationContract]
+        bool IsServiceRunning();
+
         [OperationContract]
         void Delete(FileListItem itemtodelete);
 

@@ -26,6 +26,8 @@ namespace RallaVik.DMF.WPFExtensions.Commands
         [EnumMember]
         SearchPanel,
         [EnumMember]
-        Tree
+        Tree,
+        /// <summary>The Outlook add-in's (024) name of Tree.</summary>
+        TreeView = Tree
     }
 }

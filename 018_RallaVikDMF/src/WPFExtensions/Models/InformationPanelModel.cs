@@ -1,3 +1,4 @@
+using System;
 using System.Windows.Input;
 
 namespace RallaVik.DMF.WPFExtensions.Controls
@@ -22,6 +23,12 @@ namespace RallaVik.DMF.WPFExtensions.Controls
             CommandParameter = commandParameter;
         }
 
+        /// <summary>The button's command gets the target with the action that retries after it (InformationPanelCommandParameter).</summary>
+        public InformationPanelModel(string title, string message, string buttonText, ICommand command, object target, Action retryDelegate)
+            : this(title, message, buttonText, command, new InformationPanelCommandParameter { Target = target, retryDelegate = retryDelegate })
+        {
+        }
+
         public string Title { get; }
 
         public string Message { get; }
@@ -32,5 +39,13 @@ namespace RallaVik.DMF.WPFExtensions.Controls
 
         public object CommandParameter { get; }
 
+    }
+
+    /// <summary>The parameter of an information bar button: what it acts on, and what to run again after it.</summary>
+    public class InformationPanelCommandParameter
+    {
+        public object Target { get; set; }
+
+        public Action retryDelegate { get; set; }
     }
 }

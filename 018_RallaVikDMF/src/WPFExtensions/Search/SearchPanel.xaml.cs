@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.Linq;
+using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Controls;
 using System.Xml.Linq;
@@ -127,6 +128,40 @@ namespace RallaVik.DMF.WPFExtensions.Search
 
             LocalServiceClient.LocalServiceNoCallback.RunOnChannel(proxy => proxy.AddRecentSearch(search));
         }
+
+        /// <summary>
+        /// Search this site: picks the server of the scope and limits the shown mask to its location.
+        /// </summary>
+        public async Task SetSearchLocationAsync(string locationName, SearchMask scope)
+        {
+            await DMFApplication.JoinableTaskFactory.SwitchToMainThreadAsync();
+            Server server = SearchServers.FirstOrDefault(s =>
+                string.Equals(s.path?.OriginalString.TrimEnd('/'), scope?.ServerLocation?.TrimEnd('/'), StringComparison.OrdinalIgnoreCase));
+            if (server != null && !Equals(ServerComboBox.SelectedItem, server))
+            {
+                ServerComboBox.SelectedItem = server;
+            }
+
+            if (SelectedMask != null && scope != null)
+            {
+                SelectedMask.Location = scope.Location;
+                SelectedMask.HubSiteId = scope.HubSiteId;
+                SelectedMask.DomainFriendlyName = locationName ?? string.Empty;
+            }
+        }
+
+        /// <summary>Searches everywhere again: the location and hub scope of the mask are cleared.</summary>
+        public void ClearRestrictions()
+        {
+            if (SelectedMask != null)
+            {
+                SelectedMask.Location = string.Empty;
+                SelectedMask.HubSiteId = Guid.Empty;
+                SelectedMask.DomainFriendlyName = string.Empty;
+            }
+        }
+
+        public void ExecuteSearch() => Search();
 
         public void SetResultRefiners(List<ClientOnlyRefiner> refiners)
         {

@@ -188,7 +188,7 @@ namespace RallaVik.DMF.WPFExtensions.TreeView
 		/// Returns false without calling the service for non-list targets or when the setting is
 		/// off.
 		/// </summary>
-		internal async Task<bool> BlockTeamsSharedLibraryRootSave(TreeItemVM droppedOnItem)
+		public async Task<bool> BlockTeamsSharedLibraryRootSave(TreeItemVM droppedOnItem)
 		{
 			var libraryVm = droppedOnItem as ListVM;
 			if (libraryVm == null)

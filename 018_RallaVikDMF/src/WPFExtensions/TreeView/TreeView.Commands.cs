@@ -350,12 +350,15 @@ public partial class TreeView
         ExecuteFor(e, item => ShowFavouriteDialog(item, null, FavouriteOperation.Rename));
 
     /// <summary>Removes the favourite (or group) from its group through the local service after a confirmation.</summary>
-    private void DeleteFavouriteBinding_Executed(object sender, ExecutedRoutedEventArgs e) => ExecuteFor(e, async item =>
+    private void DeleteFavouriteBinding_Executed(object sender, ExecutedRoutedEventArgs e) =>
+        ExecuteFor(e, item => RemoveFavoriteWithPromptAsync(item));
+
+    public async Task<bool> RemoveFavoriteWithPromptAsync(TreeItemVM item)
     {
         var (member, group) = FavouriteGroupVM.GetFavoriteAndGroupFromNode(item);
         if (group == null || MessageBox.Show(DMFLanguageCentre._AreYouSureDelete(item.Name), string.Empty, MessageBoxButton.YesNo) != MessageBoxResult.Yes)
         {
-            return;
+            return false;
         }
 
         var removed = false;
@@ -365,7 +368,9 @@ public partial class TreeView
             group.Children.Remove(member);
             RaiseEvent(new RoutedEventArgs(DeleteFavourite, member));
         }
-    });
+
+        return removed;
+    }
 
     /// <summary>The favourite dialog adds, moves or renames a favourite or creates a group; the favourites are then shown again.</summary>
     private void ShowFavouriteDialog(TreeItemVM item, TreeItemVM? parent, FavouriteOperation operation)
@@ -451,6 +456,11 @@ public partial class TreeView
             return;
         }
 
+        TreeAndFiles.OpenInFileExplorer(EnsureLocalOfflineLocation(item));
+    });
+
+    public static string EnsureLocalOfflineLocation(TreeItemVM item)
+    {
         var folder = Path.Combine(GetOfflineFilePath(), string.Concat(item.Name.Split(Path.GetInvalidFileNameChars())));
         Directory.CreateDirectory(folder);
         var marker = Path.Combine(folder, "TreeItemVM.xml");
@@ -461,8 +471,8 @@ public partial class TreeView
 
         File.WriteAllText(marker, Serializer.DataContractSerialize(item.Clone()));
         File.SetAttributes(marker, FileAttributes.Hidden);
-        TreeAndFiles.OpenInFileExplorer(folder);
-    });
+        return folder;
+    }
 
     private void AlertBinding_CanExecute(object sender, CanExecuteRoutedEventArgs e) =>
         CanExecuteFor(e, item => item is ListVM or FolderVM && !item.IsLite);

@@ -49,6 +49,9 @@ namespace RallaVik.DMF.Types
         [DataMember] public string WebAppURL { get; set; }
         [DataMember] public string ItemCulture { get; set; }
         [DataMember] public string ListID { get; set; }
+        // The list item's ID and its list's title (filled for SharePoint items, SPFileItem).
+        [DataMember] public int ID { get; set; }
+        [DataMember] public string ParentListName { get; set; }
         [DataMember] public int ServerLCID { get; set; }
         // The versions of the item by number, filled by the file list when it lists them (not sent by the service).
         public RallaVik.SharePoint.Types.SerializableDictionary<string, RallaVik.SharePoint.Types.miveRenFileVersion> VersionHistoryURL { get; set; }

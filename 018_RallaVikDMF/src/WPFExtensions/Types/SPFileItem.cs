@@ -31,7 +31,6 @@ namespace RallaVik.DMF.Types
             { ".doc", ".docx", ".docm", ".dot", ".dotx", ".dotm", ".xls", ".xlsx", ".xlsm", ".xlsb", ".xlt", ".xltx", ".xltm",
               ".ppt", ".pptx", ".pptm", ".pot", ".potx", ".potm", ".pps", ".ppsx", ".ppsm", ".vsd", ".vsdx", ".mpp" };
 
-        [DataMember] public int ID { get; set; }
         [DataMember] public bool IsFolder { get; set; }
         [DataMember] public bool IsDocSet { get; set; }
         [DataMember] public bool IsOneNoteNotebook { get; set; }
@@ -45,7 +44,6 @@ namespace RallaVik.DMF.Types
         /// </summary>
         [DataMember] public Dictionary<string, string> Values { get; set; }
         [DataMember] public string ListUrl { get; set; }
-        [DataMember] public string ParentListName { get; set; }
         [DataMember] public string ContentTypeId { get; set; }
         [DataMember] public bool HasUniquePermissions { get; set; }
         [DataMember] public bool IsOnHold { get; set; }

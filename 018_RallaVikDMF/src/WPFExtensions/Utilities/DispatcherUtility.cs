@@ -30,11 +30,11 @@ namespace RallaVik.DMF.WPFExtensions.Utilities
         }
 
         /// <summary>Queues the action on the UI thread and returns at once.</summary>
-        public static void BeginInvoke(Action action)
+        /// <summary>Queues the action; the task ends when it has run.</summary>
+        public static Task BeginInvoke(Action action)
         {
             var dispatcher = Dispatcher;
-            if (dispatcher == null) Task.Run(action);
-            else dispatcher.BeginInvoke(action);
+            return dispatcher == null ? Task.Run(action) : dispatcher.InvokeAsync(action).Task;
         }
     }
 

@@ -12,6 +12,11 @@ namespace RallaVik.DMF.WPFExtensions.Windows
         Search,
         File,
         DMF,
-        Recent = Recents
+        Recent = Recents,
+        // the Outlook pane's (024) names
+        OutlookExplorerMode = Browse,
+        FavoritesExplorerMode = Favorites,
+        QuickSearchExplorerMode = Search,
+        LibraryMode = Search
     }
 }

@@ -29,6 +29,8 @@ namespace RallaVik.DMF.LocalService.Service
     {
         private const string PefLicenceDetailsKey = "PEFLicenceDetails";
 
+        public bool IsServiceRunning() => true;
+
         #region Licences and plug-ins
 
         public bool IsExtensionLicensed(string assemblyQualifiedExtensionTypeName) =>
