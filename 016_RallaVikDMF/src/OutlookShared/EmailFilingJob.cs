@@ -100,7 +100,7 @@ namespace RallaVik.DMF.OutlookShared
             // direction is used.
             if (DMFSettings.Current.AutomaticFilingEnabled.Value)
             {
-                (fieldCondition, emailRulesOptions) = SetFieldConditionAndRulesOptions(isIncomingEmail: true, _addIn.OutlookItems);
+                (fieldCondition, emailRulesOptions) = SetFieldConditionAndRulesOptions(isIncomingEmail: true, _addIn.GetOutlookItems());
             }
             else
             {
@@ -114,7 +114,7 @@ namespace RallaVik.DMF.OutlookShared
 
             await ProcessEmailPropertiesAsync(
                 item,
-                _addIn.OutlookItems,
+                _addIn.GetOutlookItems(),
                 listFileUploader,
                 fieldCondition,
                 skipSaveDialogPrompt: false,
@@ -127,7 +127,7 @@ namespace RallaVik.DMF.OutlookShared
             EmailRulesOptions emailRulesOptions;
             if (DMFSettings.Current.AutomaticFilingEnabled.Value)
             {
-                (fieldCondition, emailRulesOptions) = SetFieldConditionAndRulesOptions(isIncomingEmail: false, _addIn.OutlookItems);
+                (fieldCondition, emailRulesOptions) = SetFieldConditionAndRulesOptions(isIncomingEmail: false, _addIn.GetOutlookItems());
             }
             else
             {
@@ -141,7 +141,7 @@ namespace RallaVik.DMF.OutlookShared
 
             await ProcessEmailPropertiesAsync(
                 item,
-                _addIn.OutlookItems,
+                _addIn.GetOutlookItems(),
                 listFileUploader,
                 fieldCondition,
                 skipSaveDialogPrompt: false,
@@ -278,8 +278,8 @@ namespace RallaVik.DMF.OutlookShared
 
                     // Both conditions are set to the current field before the prediction call, so
                     // any later use of OutlookItems sees the field that produced the result.
-                    _addIn.OutlookItems.IncomingFieldCondition = field.ToString();
-                    _addIn.OutlookItems.OutgoingFieldCondition = field.ToString();
+                    _addIn.GetOutlookItems().IncomingFieldCondition = field.ToString();
+                    _addIn.GetOutlookItems().OutgoingFieldCondition = field.ToString();
 
                     PredictraitResult predictions;
 
@@ -289,7 +289,7 @@ namespace RallaVik.DMF.OutlookShared
                     }
                     catch (System.Exception exception)
                     {
-                        Trace.WriteError($"PEF error occurred: {0}", exception);
+                        Trace.WriteError($"PEF error occurred: {exception}");
                         _addIn.BackstageEvents.OnFileSaved(new SaveCompleteEventArgs() { Error = $"PEF Error Occurred: {exception.Message}" });
                         return;
                     }
@@ -394,7 +394,7 @@ namespace RallaVik.DMF.OutlookShared
             {
                 await ProcessEmailPropertiesAsync(
                    new[] { workflowOutlookItem },
-                   _addIn.OutlookItems,
+                   _addIn.GetOutlookItems(),
                    listFileUploader,
                    DMFSettings.Current.CEFField.Value,
                    skipSaveDialogPrompt: true,
@@ -405,7 +405,7 @@ namespace RallaVik.DMF.OutlookShared
             {
                 await ProcessEmailPropertiesAsync(
                   new[] { workflowOutlookItem },
-                  _addIn.OutlookItems,
+                  _addIn.GetOutlookItems(),
                   listFileUploader,
                   DMFSettings.Current.OutgoingCEFField.Value,
                   skipSaveDialogPrompt: true,
@@ -490,7 +490,7 @@ namespace RallaVik.DMF.OutlookShared
                     // The sender address and the email properties are refreshed on every pass, and
                     // always on the first ItemData entry, whichever item is being saved.
                     SetSmtpFromEmailProperty(outlookEntryDataItem);
-                    SetEmailProperties(outlookItems, outlookItems.ItemData);
+                    SetEmailProperties(outlookItems, outlookItems.ItemData.Select(d => d.EmailProperties).ToList());
 
                     // Background thread.  We can't do anything with Outlook objects from here, but we can
                     // use our email objects.
@@ -524,11 +524,11 @@ namespace RallaVik.DMF.OutlookShared
                                     if (emailProperty.Key == "ows_OriginatorEmail")
                                     {
                                         // IsEmailBeingScanned() will likely return false when skipSaveDialogPrompt is true
-                                        _addIn.OutlookItems.SetItemProperty("Cloned_ows_OriginatorEmail", encodedValue);
+                                        _addIn.GetOutlookItems().SetItemProperty("Cloned_ows_OriginatorEmail", encodedValue);
                                     }
                                     else if (emailProperty.Key == "ows_LastModificationTime")
                                     {
-                                        _addIn.OutlookItems.SetItemProperty("Cloned_ows_LastLMGMTM", encodedValue);
+                                        _addIn.GetOutlookItems().SetItemProperty("Cloned_ows_LastLMGMTM", encodedValue);
                                     }
                                 }
                             });
@@ -551,11 +551,11 @@ namespace RallaVik.DMF.OutlookShared
                                     var encodedValue = emailProperty.Value;
                                     if (emailProperty.Key == "ows_OriginatorEmail")
                                     {
-                                        _addIn.OutlookItems.SetItemProperty("Cloned_ows_OriginatorEmail", encodedValue);
+                                        _addIn.GetOutlookItems().SetItemProperty("Cloned_ows_OriginatorEmail", encodedValue);
                                     }
                                     else if (emailProperty.Key == "ows_LastModificationTime")
                                     {
-                                        _addIn.OutlookItems.SetItemProperty("Cloned_ows_LastLMGMTM", encodedValue);
+                                        _addIn.GetOutlookItems().SetItemProperty("Cloned_ows_LastLMGMTM", encodedValue);
                                     }
                                 }
                             });
@@ -622,11 +622,11 @@ namespace RallaVik.DMF.OutlookShared
                 // alongside categories.
                 if (isLegacySaveMode && isAutomaticFiling == false && userData?.CategoriesCustomData != null)
                 {
-                    _addIn.OutlookItems.SetItemProperty(CategoriesDataProvider.OwningApplicationKey, userData.CategoriesCustomData);
+                    _addIn.GetOutlookItems().SetItemProperty(CategoriesDataProvider.OwningApplicationKey, userData.CategoriesCustomData);
 
                     if (userData.RecentsCustomData != null)
                     {
-                        _addIn.OutlookItems.SetItemProperty(EMailFilingForm.RecentlyUsedDataProvider.OwningApplicationKey, userData.RecentsCustomData);
+                        _addIn.GetOutlookItems().SetItemProperty(EMailFilingForm.RecentlyUsedDataProvider.OwningApplicationKey, userData.RecentsCustomData);
                     }
                 }
 

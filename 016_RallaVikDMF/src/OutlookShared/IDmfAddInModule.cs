@@ -18,5 +18,20 @@ namespace RallaVik.DMF.OutlookShared
         IEnumerable<IOutlookItems> OutlookItems { get; }
 
         IEnumerable<IOutlookExplorer> OutlookExplorerObj { get; }
+
+        /// <summary>The backstage saves run for, and the events that report them.</summary>
+        DMFOutlookCore.BackstageContext BackstageContext { get; }
+
+        BackstageEvents BackstageEvents { get; }
+
+        /// <summary>Client the personal rules engine calls (RulesManagerFactory).</summary>
+        object RestClient { get; }
+
+        /// <summary>The DMF web service; PEF predictions go through IDmfWebServicesV2Extended.</summary>
+        object DMFService { get; }
+
+        DMFOutlookCore.clsOutlookExplorer ExplorerCode { get; }
+
+        DMFOutlookCore.EmailRulesOptions EmailRulesOptions { get; }
     }
 }

@@ -7,7 +7,7 @@ namespace RallaVik.DMF.OutlookShared
     /// <summary>
     /// Json serializable class.
     /// </summary>
-    internal class RuleSaveLocation
+    internal partial class RuleSaveLocation
     {
         public string Path { get; set; }
         public string WebApp { get; set; }

@@ -10,7 +10,7 @@ namespace RallaVik.DMF.OutlookShared
 
 	using Extensibility.Outlook;
 
-    public class WorkflowOutlookItem : OutlookItem, IWorkflowRuleItem, IMailItem
+    public partial class WorkflowOutlookItem : OutlookItem, IWorkflowRuleItem, IMailItem
     {
         public string Location { get; set; }
         public string WebAppUrl { get; set; }

@@ -13,6 +13,10 @@ namespace RallaVik.DMF.Extensibility.PEF
     {
         To,
         From,
-        ConversationId
+        ConversationId,
+        /// <summary>Sender and recipients' display names (PEF filing by rules, 016).</summary>
+        DisplayNames,
+        /// <summary>Not a field of its own; skipped when the fields are tried in turn.</summary>
+        Other
     }
 }
