@@ -75,6 +75,8 @@ namespace RallaVik.DMF.ServiceTypes
         [DataMember] public string mattersProvider { get => _mattersProvider; set => Set(ref _mattersProvider, value); }
         [DataMember] public string originalName { get => _originalName; set => Set(ref _originalName, value); }
         [DataMember] public Uri path { get => _path; set => Set(ref _path, value); }
+        /// <summary>The server's address as text (path).</summary>
+        public string URL => path?.OriginalString;
         [DataMember] public bool search { get => _search; set => Set(ref _search, value); }
         [DataMember] public int timeout { get => _timeout; set => Set(ref _timeout, value); }
         [DataMember] public string webServicePath { get => _webServicePath; set => Set(ref _webServicePath, value); }

@@ -45,6 +45,46 @@ Partial Public Class AddinModule
         End Get
     End Property
 
+    Private ReadOnly _backstageEvents As New BackstageEvents()
+
+    ''' <summary>Filing by rules (EmailFilingJob) saves for the current Outlook user, with the legacy save dialog.</summary>
+    Private ReadOnly Property DmfAddInModule_BackstageContext As BackstageContext Implements IDmfAddInModule.BackstageContext
+        Get
+            Return New BackstageContext With {.CurrentUser = OutlookApplication?.Session?.CurrentUser?.Name}
+        End Get
+    End Property
+
+    Private ReadOnly Property DmfAddInModule_BackstageEvents As BackstageEvents Implements IDmfAddInModule.BackstageEvents
+        Get
+            Return _backstageEvents
+        End Get
+    End Property
+
+    ''' <summary>No REST client or PEF web service in this add-in.</summary>
+    Private ReadOnly Property DmfAddInModule_RestClient As Object Implements IDmfAddInModule.RestClient
+        Get
+            Return Nothing
+        End Get
+    End Property
+
+    Private ReadOnly Property DmfAddInModule_DMFService As Object Implements IDmfAddInModule.DMFService
+        Get
+            Return Nothing
+        End Get
+    End Property
+
+    Private ReadOnly Property DmfAddInModule_ExplorerCode As clsOutlookExplorer Implements IDmfAddInModule.ExplorerCode
+        Get
+            Return ExplorerCode
+        End Get
+    End Property
+
+    Private ReadOnly Property DmfAddInModule_EmailRulesOptions As EmailRulesOptions Implements IDmfAddInModule.EmailRulesOptions
+        Get
+            Return EmailRulesOptions.None
+        End Get
+    End Property
+
     ''' <summary>
     ''' The automation service (AutomationService) is there from the start, for the processes that
     ''' save Outlook items through the add-in.

@@ -8,6 +8,7 @@ using System.Net.Sockets;
 using System.ServiceModel;
 using System.Threading;
 using System.Threading.Tasks;
+using System.Xml.Linq;
 using RallaVik.DMF.ServiceProxy;
 using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.ServiceTypes.ServiceContracts;
@@ -24,31 +25,38 @@ namespace DMF.Tests
     /// </summary>
     public sealed class LocalServiceFixture : IDisposable
     {
-        public const int BasePort = 52000;
+        /// <summary>DMF_LOCALSERVICE_PORT when set, else a default away from the ports of the other tests' fake services.</summary>
+        public static readonly int BasePort =
+            int.TryParse(Environment.GetEnvironmentVariable("DMF_LOCALSERVICE_PORT"), out int port) ? port : 52000;
         private const string BindingNamespace = "http://rallavik.com.au/localservices";
         public readonly string DashboardUrl;
-        private readonly string _pidFile;
+        private readonly string _install;
 
         public LocalServiceFixture()
         {
             if (Path.DirectorySeparatorChar == '\\') return; // the stand-in shell is a Unix script
-            string install = ProgramRunner.NewFolder(), shell = ProgramRunner.NewFolder(), home = ProgramRunner.NewFolder();
+            string install = ProgramRunner.NewFolder(), home = ProgramRunner.NewFolder();
             foreach (var file in Directory.GetFiles(ProgramRunner.OutputFolder))
                 File.Copy(file, Path.Combine(install, Path.GetFileName(file)));
+            _install = install;
 
+            // The output folder's exe.config (its binding redirects are needed) with the job dashboard turned on.
             DashboardUrl = "http://localhost:" + FreePort() + "/";
-            File.WriteAllText(Path.Combine(install, "RallaVik.DMF.LocalService.exe.config"),
-                "<?xml version=\"1.0\"?><configuration><configSections><sectionGroup name=\"applicationSettings\" type=\"System.Configuration.ApplicationSettingsGroup, System\">" +
-                "<section name=\"RallaVik.DMF.LocalService.Properties.Settings\" type=\"System.Configuration.ClientSettingsSection, System\" /></sectionGroup></configSections>" +
-                "<applicationSettings><RallaVik.DMF.LocalService.Properties.Settings>" +
+            string configFile = Path.Combine(install, "RallaVik.DMF.LocalService.exe.config");
+            var config = XDocument.Load(configFile);
+            config.Root.AddFirst(XElement.Parse(
+                "<configSections><sectionGroup name=\"applicationSettings\" type=\"System.Configuration.ApplicationSettingsGroup, System\">" +
+                "<section name=\"RallaVik.DMF.LocalService.Properties.Settings\" type=\"System.Configuration.ClientSettingsSection, System\" /></sectionGroup></configSections>"));
+            config.Root.Add(XElement.Parse("<applicationSettings><RallaVik.DMF.LocalService.Properties.Settings>" +
                 "<setting name=\"EnableJobDashboard\" serializeAs=\"String\"><value>True</value></setting>" +
                 "<setting name=\"JobDashboardUrl\" serializeAs=\"String\"><value>" + DashboardUrl + "</value></setting>" +
-                "</RallaVik.DMF.LocalService.Properties.Settings></applicationSettings></configuration>");
+                "</RallaVik.DMF.LocalService.Properties.Settings></applicationSettings>"));
+            config.Save(configFile);
 
-            _pidFile = Path.Combine(shell, "service.pid");
-            File.WriteAllText(Path.Combine(shell, "explorer.exe"), "#!/bin/sh\necho $$ > '" + _pidFile + "'\nexec mono \"$1\"\n");
-            Process.Start("chmod", "+x \"" + Path.Combine(shell, "explorer.exe") + "\"").WaitForExit();
-
+            // The repository's stand-in shell (stubs/WindowsShell above the output folder): starts "mono <program>" detached and returns.
+            string shell = ProgramRunner.OutputFolder;
+            while (!Directory.Exists(Path.Combine(shell, "stubs", "WindowsShell"))) shell = Path.GetDirectoryName(shell);
+            shell = Path.Combine(shell, "stubs", "WindowsShell");
             var result = ProgramRunner.Run(Path.Combine(install, "LocalServiceLauncher.exe"), "", new Dictionary<string, string>
             {
                 ["WINDIR"] = shell,
@@ -73,18 +81,16 @@ namespace DMF.Tests
         {
             for (int i = 0; ; i++)
             {
-                var registry = Channel<IRegistryServicesNoCallBack>("PipeDMFRegistry");
+                IRegistryServicesNoCallBack registry = null;
                 try
                 {
+                    registry = Channel<IRegistryServicesNoCallBack>("PipeDMFRegistry");
                     if (registry.CheckReady()) return registry;
                 }
-                catch (CommunicationException) when (i < 120)
+                catch (Exception e) when ((e is CommunicationException || e is TimeoutException || e is SocketException) && i < 120)
                 {
                 }
-                catch (TimeoutException) when (i < 120)
-                {
-                }
-                ((ICommunicationObject)registry).Abort();
+                ((ICommunicationObject)registry)?.Abort();
                 Thread.Sleep(500);
             }
         }
@@ -100,9 +106,16 @@ namespace DMF.Tests
 
         public void Dispose()
         {
-            if (_pidFile != null && File.Exists(_pidFile) && int.TryParse(File.ReadAllText(_pidFile).Trim(), out int pid))
+            if (_install == null) return;
+            // The shell detached the service: find it by its command line (mono <install>/RallaVik.DMF.LocalService.exe).
+            foreach (var dir in Directory.GetDirectories("/proc"))
             {
-                try { Process.GetProcessById(pid).Kill(); } catch (ArgumentException) { } catch (InvalidOperationException) { }
+                string cmdline;
+                try { cmdline = File.ReadAllText(Path.Combine(dir, "cmdline")); } catch (IOException) { continue; } catch (UnauthorizedAccessException) { continue; }
+                if (cmdline.Contains(Path.Combine(_install, "RallaVik.DMF.LocalService.exe")) && int.TryParse(Path.GetFileName(dir), out int pid))
+                {
+                    try { Process.GetProcessById(pid).Kill(); } catch (ArgumentException) { } catch (InvalidOperationException) { }
+                }
             }
         }
     }
@@ -122,7 +135,7 @@ namespace DMF.Tests
             var registry = _service.Registry();
             _service.Channel<IDMFServiceAsync>("PipeDMFServiceAsyncProxy").CheckReady();
 
-            var server = new Server { Title = "Test farm", path = new Uri("https://farm.example/"), timeout = 15000, webServicePath = "_vti_bin", ServerType = ServerType.DefaultType() };
+            var server = new Server { Title = "Test farm", path = new Uri("https://farm.example/"), timeout = 15000, webServicePath = "_vti_bin", ServerType = ServerType.DefaultType(), BrowseResultSource = "8413cd39-2156-4e00-b54d-11efd9abdb89" };
             await registry.SaveServersAsync(new List<Server> { server });
 
             var servers = registry.GetServers();
@@ -137,8 +150,8 @@ namespace DMF.Tests
             var service = _service.Channel<IDMFServiceAsync>("PipeDMFServiceAsyncProxy");
 
             Assert.False(await service.DoesValidEvaluationLicenseExistAsync());
-            await Assert.ThrowsAnyAsync<FaultException>(() => service.RequestNewEvaluationLicenseAsync(new EvaluationUser()));
             await Assert.ThrowsAnyAsync<FaultException>(() => service.GetSpoLicenceAsync(Guid.NewGuid(), "user@farm.example"));
+            await Assert.ThrowsAnyAsync<FaultException>(() => service.RequestNewEvaluationLicenseAsync(new EvaluationUser { Id = Guid.NewGuid(), ProductCode = "DMF", Email = "user@farm.example" }));
         }
 
         [Fact]

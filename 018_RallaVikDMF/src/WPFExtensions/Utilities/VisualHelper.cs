@@ -20,6 +20,14 @@ namespace RallaVik.DMF.WPFExtensions.Utilities
         }
 
         /// <summary>The nearest ancestor (not the element itself) that meets the predicate.</summary>
+        /// <summary>The nearest ancestor of type T in the visual tree, or null.</summary>
+        public static T FindParent<T>(this DependencyObject element) where T : DependencyObject =>
+            element.TryGetParent(out T parent) ? parent : null;
+
+        /// <summary>The first descendant of type T in the visual tree, or null.</summary>
+        public static T FindChild<T>(this DependencyObject element) where T : DependencyObject =>
+            TryGetChild(element, out T child) ? child : null;
+
         public static bool TryGetParentWhere(DependencyObject element, Func<DependencyObject, bool> predicate, out DependencyObject parent)
         {
             for (var current = GetParent(element); current != null; current = GetParent(current))
