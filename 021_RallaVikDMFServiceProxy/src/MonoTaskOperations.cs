@@ -1,4 +1,5 @@
 using System;
+using System.Reflection;
 using System.ServiceModel.Channels;
 using System.ServiceModel.Description;
 using System.ServiceModel.Dispatcher;
@@ -87,7 +88,8 @@ namespace RallaVik.DMF.ServiceProxy
             public object Invoke(object instance, object[] inputs, out object[] outputs)
             {
                 var task = (Task)_inner.Invoke(instance, inputs, out outputs);
-                task.GetAwaiter().GetResult();
+                // Mono's dispatcher makes a fault only of a TargetInvocationException (as its own invoker throws); others drop the reply.
+                try { task.GetAwaiter().GetResult(); } catch (Exception e) { throw new TargetInvocationException(e); }
                 return task.GetType().IsGenericType ? task.GetType().GetProperty("Result").GetValue(task) : null;
             }
 

@@ -66,7 +66,7 @@ namespace RallaVik.DMF.WPFExtensions
 
             var application = InitialiseStrings();
             current.EnsureSynchronizationContext();
-            if (!s_uiThreadFactory)
+            if (!s_uiThreadFactory && application.Dispatcher != null)
             {
                 s_joinableTaskFactory = new JoinableTaskContext(application.Dispatcher.Thread, new DispatcherSynchronizationContext(application.Dispatcher)).Factory;
                 s_uiThreadFactory = true;

@@ -25,9 +25,11 @@ namespace DMF.Tests
     /// </summary>
     public sealed class LocalServiceFixture : IDisposable
     {
-        /// <summary>DMF_LOCALSERVICE_PORT when set, else a default away from the ports of the other tests' fake services.</summary>
-        public static readonly int BasePort =
-            int.TryParse(Environment.GetEnvironmentVariable("DMF_LOCALSERVICE_PORT"), out int port) ? port : 52000;
+        /// <summary>
+        /// The 1000 ports above those of the other tests' stand-in services (DMF_LOCALSERVICE_PORT when set, else 47000):
+        /// the killed service's ports stay in TIME_WAIT for a while, and a stand-in started then cannot take them.
+        /// </summary>
+        public static readonly int BasePort = LocalServiceChannel.TcpBasePort + 1000;
         private const string BindingNamespace = "http://rallavik.com.au/localservices";
         public readonly string DashboardUrl;
         private readonly string _install;
@@ -139,7 +141,9 @@ namespace DMF.Tests
             await registry.SaveServersAsync(new List<Server> { server });
 
             var servers = registry.GetServers();
-            Assert.Contains(servers, s => s.Title == "Test farm" && s.path == new Uri("https://farm.example/"));
+            var saved = Assert.Single(servers);
+            Assert.Equal("Test farm", saved.Title, ignoreCase: true); // Mono's registry keeps key names in lower case
+            Assert.Equal(new Uri("https://farm.example/"), saved.path);
         }
 
         [Fact]
