@@ -110,7 +110,7 @@ namespace RallaVik.DMF.LocalService
 
         /// <summary>
         /// A contract that cannot be described here is left out with a trace and the others still open (under Mono the
-        /// contracts that carry the WPF tree view-models, ILocalDMFService and ILocalDMFServiceNoCallBack, cannot load).
+        /// contracts that carry the WPF tree view-models load only through the run-time WPF stand-ins in bin/monogac).
         /// </summary>
         private void Open(object service, params (string Name, Type[] Contracts)[] endpoints)
         {
