@@ -1,14 +1,76 @@
+using System;
+using System.Collections.Generic;
+using System.Diagnostics;
+using System.IO;
+using System.ServiceModel;
 using RallaVik.DMF.Extensibility;
+using RallaVik.DMF.ServiceProxy;
+using RallaVik.DMF.SharePointArtifacts;
+using RallaVik.DMF.WPFExtensions.Models;
 using RallaVik.DMF.WPFExtensions.TreeView;
 using Xunit;
 
 namespace DMF.Tests.WPFExtensions
 {
+    /// <summary>ILocalDMFServiceNoCallBack as far as a term set node's terms go (same contract name and namespace).</summary>
+    [ServiceContract(Name = "ILocalDMFServiceNoCallBack", Namespace = "http://vendor.example/localservices")]
+    public interface ITermsService
+    {
+        [OperationContract]
+        bool CheckReady();
+
+        [OperationContract]
+        List<miveRenTerm> GetNavigationTermsFromTS(miveRenTermSet parentTermSet);
+    }
+
     /// <summary>
-    /// Which plug-in tree commands a node's context menu offers (ExternalTreeCommandRule). The tree view-models themselves
-    /// derive from TreeItemVM, which holds a WPF TreeViewItem, so Mono cannot load them; only this rule is plain code.
+    /// Serves one term, named after the term set it was asked about, on PipeDMFCache. While it runs, a process named
+    /// RallaVik.DMF.LocalService (a copy of sh) runs too unless one already does, so the client starts no launcher.
     /// </summary>
-    public class TreeTests
+    [ServiceBehavior(InstanceContextMode = InstanceContextMode.Single, ConcurrencyMode = ConcurrencyMode.Multiple)]
+    public sealed class TermsServiceStandIn : ITermsService, IDisposable
+    {
+        private readonly ServiceHost _host;
+        private readonly Process _service;
+
+        public TermsServiceStandIn()
+        {
+            if (Process.GetProcessesByName("RallaVik.DMF.LocalService").Length == 0)
+            {
+                string file = Path.Combine(ProgramRunner.NewFolder(), "RallaVik.DMF.LocalService");
+                File.Copy("/bin/sh", file);
+                Process.Start("chmod", "+x \"" + file + "\"").WaitForExit();
+                _service = Process.Start(new ProcessStartInfo(file, "-c \"while kill -0 " + Process.GetCurrentProcess().Id + " 2>/dev/null; do sleep 1; done\"")
+                    { UseShellExecute = false });
+            }
+
+            _host = new ServiceHost(this);
+            _host.AddServiceEndpoint(typeof(ITermsService), LocalServiceChannel.CreateBinding("http://rallavik.com.au/localservices"),
+                LocalServiceChannel.GetAddress("PipeDMFCache"));
+            _host.Open();
+        }
+
+        public bool CheckReady() => true;
+
+        public List<miveRenTerm> GetNavigationTermsFromTS(miveRenTermSet parentTermSet) =>
+            new List<miveRenTerm> { new miveRenTerm { Name = parentTermSet.Name + ": Finance", Children = 2 } };
+
+        public void Dispose()
+        {
+            _host.Abort();
+            if (_service != null && !_service.HasExited)
+            {
+                _service.Kill();
+                _service.WaitForExit();
+            }
+        }
+    }
+
+    /// <summary>
+    /// Which plug-in tree commands a node's context menu offers (ExternalTreeCommandRule), and a term set node loading its
+    /// terms through the local service (the WPF types its view-model holds load under Mono from bin/monogac).
+    /// </summary>
+    public class TreeTests : IClassFixture<TermsServiceStandIn>
     {
         // The shapes of the plug-ins' commands: 020 NewLibrary (sites, two modes), 020 UpdateLibrary (libraries), 036 Provision (site collections).
         private const TreeModes SharePointAndFavourites = TreeModes.SharePoint | TreeModes.Favourites;
@@ -64,6 +126,19 @@ namespace DMF.Tests.WPFExtensions
         {
             Assert.True(ExternalTreeCommandRule.IsShownFor(SharePointAndFavourites, TreeItemTypes.Library, TreeMode.Favourites, TreeItemTypes.Library));
             Assert.False(ExternalTreeCommandRule.IsShownFor(SharePointAndFavourites, TreeItemTypes.Library, TreeMode.Favourites, TreeItemTypes.Folder));
+        }
+
+        [Fact]
+        public void ATermSetNodeLoadsItsTermsFromTheLocalService()
+        {
+            var termSet = new TermSetVM(new miveRenTermSet { Name = "Department" }, null);
+
+            termSet.LoadChildren();
+
+            var term = Assert.IsType<TermVM>(Assert.Single(termSet.Children));
+            Assert.Equal("Department: Finance", term.Name);
+            Assert.True(term.HasChildren);
+            Assert.Same(termSet, term.Parent);
         }
     }
 }

@@ -9,6 +9,7 @@ using System.ServiceModel;
 using System.Threading;
 using System.Threading.Tasks;
 using System.Xml.Linq;
+using RallaVik.DMF.Extensibility.Jobs;
 using RallaVik.DMF.ServiceProxy;
 using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.ServiceTypes.ServiceContracts;
@@ -76,6 +77,22 @@ namespace DMF.Tests
             var factory = new ChannelFactory<T>(LocalServiceChannel.CreateBinding(BindingNamespace), address.Uri.ToString());
             LocalServiceChannel.SupportTaskOperations(factory.Endpoint);
             return factory.CreateChannel();
+        }
+
+        /// <summary>A page of the job dashboard (it starts some seconds after the service endpoints).</summary>
+        public string DashboardPage(string path)
+        {
+            for (int i = 0; ; i++)
+            {
+                try
+                {
+                    return new WebClient().DownloadString(DashboardUrl + path);
+                }
+                catch (WebException) when (i < 60)
+                {
+                    Thread.Sleep(500);
+                }
+            }
         }
 
         /// <summary>Waits until the registry endpoint answers CheckReady (Mono and the tray take some seconds to start).</summary>
@@ -176,6 +193,29 @@ namespace DMF.Tests
                 }
             }
             Assert.Contains("Hangfire", page);
+        }
+
+        [Fact]
+        public void ARecurringJobIsAddedAndRemoved()
+        {
+            if (!Unix) return;
+            _service.Registry();
+            var service = _service.Channel<ILocalDMFServiceNoCallBack>("PipeDMFCache");
+            string jobId = service.AddRecurringJob(new RecurringJobInfo { AssemblyLocation = typeof(YearlyTestJob).Assembly.Location, TypeFullName = typeof(YearlyTestJob).FullName });
+            Assert.Equal(typeof(YearlyTestJob).FullName, jobId);
+            Assert.Contains(jobId, _service.DashboardPage("hangfire/recurring"));
+
+            service.RemoveRecurringJob(jobId);
+            Assert.DoesNotContain(jobId, _service.DashboardPage("hangfire/recurring"));
+        }
+
+        public class YearlyTestJob : IRecurringJob
+        {
+            public string CronScheduleExpression => "0 0 1 1 *";
+
+            public void Execute()
+            {
+            }
         }
     }
 }
