@@ -34,8 +34,7 @@ namespace RallaVik.DMF.WPFExtensions.Models
 
         public override ItemFilter CreateFilter() => new SPListFilter(this)
         {
-            PageSize = DMFUtilities.DMFSettings.Current.FileListReturnRows.Value,
-            CorrelationId = ItemFilter.NewCorrelationId()
+            PageSize = DMFUtilities.DMFSettings.Current.FileListReturnRows.Value
         };
     }
 }

@@ -120,7 +120,6 @@ namespace RallaVik.DMF.WPFExtensions.Models
             return new SPListFilter(this)
             {
                 PageSize = DMFUtilities.DMFSettings.Current.FileListReturnRows.Value,
-                CorrelationId = ItemFilter.NewCorrelationId(),
                 ViewName = DefaultView
             };
         }

@@ -90,7 +90,6 @@ namespace RallaVik.DMF.WPFExtensions.Models
             return new SPListFilter(this)
             {
                 PageSize = DMFUtilities.DMFSettings.Current.FileListReturnRows.Value,
-                CorrelationId = ItemFilter.NewCorrelationId(),
                 ViewName = DefaultView
             };
         }

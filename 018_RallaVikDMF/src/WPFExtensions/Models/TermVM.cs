@@ -54,8 +54,7 @@ namespace RallaVik.DMF.WPFExtensions.Models
 
         public override ItemFilter CreateFilter() => new SPListFilter(this)
         {
-            PageSize = DMFUtilities.DMFSettings.Current.FileListReturnRows.Value,
-            CorrelationId = ItemFilter.NewCorrelationId()
+            PageSize = DMFUtilities.DMFSettings.Current.FileListReturnRows.Value
         };
 
         protected override void Load(bool skipFilter) => AddChildren(GetTerms(Term, ParentTermSet));
