@@ -24,6 +24,11 @@ Public Class TraceAndResourceTests
         For i = 1 To 100
             messages = appender.GetEvents().Select(Function(e) e.RenderedMessage).ToArray()
             If messages.Contains("error-from-web-services") Then Exit For
+            ' Trace's static constructor starts the queue's consumer only if the user options could be read at
+            ' its first use, which another test class may have made before the options were there.
+            If i = 50 AndAlso messages.Length = 0 Then
+                GetType(DMFUtilities.Trace).GetMethod("MonitorLogQueueAsync", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, Nothing)
+            End If
             Thread.Sleep(100)
         Next
         Assert.Contains("error-from-trace", messages)
