@@ -24,6 +24,8 @@ namespace RallaVik.DMF.ServiceProxy
 
         public static void Apply(ContractDescription contract)
         {
+            // First: its behaviour sets the client formatter that TaskResultFormatter wraps.
+            MonoKnownTypesBehavior.Apply(contract);
             foreach (OperationDescription op in contract.Operations)
             {
                 Type returnType = op.SyncMethod?.ReturnType;

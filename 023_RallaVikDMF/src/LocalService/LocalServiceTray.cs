@@ -77,6 +77,8 @@ namespace RallaVik.DMF.LocalService
             };
 
             LocalServiceCallbacks.SetIsLocalServiceProcess(LocalDMFService.Current.GetUserOptions, GetServers, GetServerBuildType);
+            // the user's Windows sign-in for the SharePoint web services (ServiceAuthenticator asks this provider first)
+            CredentialProviders.RegisterCredentialPromptProvider(PromptTypes.WindowsPrompt, new CredentialPrompt());
             Application.ApplicationExit += (s, e) => Stop();
             OpenHosts();
             StartJobs();

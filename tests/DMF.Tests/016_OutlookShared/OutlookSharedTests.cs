@@ -124,7 +124,7 @@ namespace DMF.Tests
             Assert.Equal(0, reported);
         }
 
-        [Fact(Skip = "Under Mono the client of IRegistryServicesNoCallBack.SaveUserOptions (the recent-tags update) fails to serialize UserOption<bool> (SerializationException: not expected), although the contract lists it as a known type")]
+        [Fact]
         public void CorporateFilingTag_InsertedIntoTheSubject_IsFoundAgainByTheRules()
         {
             var outlook = new ApplicationClass();
@@ -139,7 +139,7 @@ namespace DMF.Tests
                 RuleEnabled = true,
                 Expressions = new List<IWorkflowExpression>
                 {
-                    new WorkflowExpression { MailProperty = new ExpressionProperty("Subject", "Subject"), Keywords = @"PRJ\-(?<Id>\d+)", KeywordMatchType = RuleMatchType.Regex },
+                    new WorkflowExpression { MailProperty = new ExpressionProperty("Subject", "Subject"), Keywords = @"PRJ\-\d+", MatchEntireWord = true },
                 },
             });
             var item = new WorkflowOutlookItem(mail);

@@ -13,6 +13,10 @@ using RallaVik.DMF.Extensibility.Jobs;
 using RallaVik.DMF.ServiceProxy;
 using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.ServiceTypes.ServiceContracts;
+using RallaVik.DMF.Types;
+using RallaVik.DMF.WPFExtensions;
+using RallaVik.DMF.WPFExtensions.Commands;
+using RallaVik.DMF.WPFExtensions.Models;
 using Xunit;
 
 namespace DMF.Tests
@@ -33,7 +37,10 @@ namespace DMF.Tests
         public static readonly int BasePort = LocalServiceChannel.TcpBasePort + 1000;
         private const string BindingNamespace = "http://rallavik.com.au/localservices";
         public readonly string DashboardUrl;
+        /// <summary>The SharePoint stand-in (SharePointServer.exe) on a copy of its example data; its port from SHAREPOINT_STANDIN_PORT, else free.</summary>
+        public readonly string SharePointUrl;
         private readonly string _install;
+        private readonly Process _sharePoint;
 
         public LocalServiceFixture()
         {
@@ -59,6 +66,16 @@ namespace DMF.Tests
             // The repository's stand-in shell (stubs/WindowsShell above the output folder): starts "mono <program>" detached and returns.
             string shell = ProgramRunner.OutputFolder;
             while (!Directory.Exists(Path.Combine(shell, "stubs", "WindowsShell"))) shell = Path.GetDirectoryName(shell);
+            string data = ProgramRunner.NewFolder(), example = Path.Combine(shell, "stubs", "SharePointServer", "example");
+            foreach (var file in Directory.GetFiles(example, "*", SearchOption.AllDirectories))
+            {
+                string target = Path.Combine(data, file.Substring(example.Length + 1));
+                Directory.CreateDirectory(Path.GetDirectoryName(target));
+                File.Copy(file, target);
+            }
+            int port = int.TryParse(Environment.GetEnvironmentVariable("SHAREPOINT_STANDIN_PORT"), out int standInPort) ? standInPort : FreePort();
+            SharePointUrl = "http://127.0.0.1:" + port;
+            _sharePoint = Process.Start(new ProcessStartInfo("mono", $"\"{Path.Combine(install, "SharePointServer.exe")}\" \"{data}\" {port}") { UseShellExecute = false });
             shell = Path.Combine(shell, "stubs", "WindowsShell");
             var result = ProgramRunner.Run(Path.Combine(install, "LocalServiceLauncher.exe"), "", new Dictionary<string, string>
             {
@@ -69,12 +86,13 @@ namespace DMF.Tests
             Assert.Equal(0, result.ExitCode);
         }
 
-        /// <summary>A channel to one of the service's endpoints, on the fixture's ports.</summary>
-        public T Channel<T>(string name)
+        /// <summary>A channel to one of the service's endpoints, on the fixture's ports; with callbacks, a duplex one.</summary>
+        public T Channel<T>(string name, object callbacks = null)
         {
             var address = new UriBuilder(LocalServiceChannel.GetAddress(name));
             address.Port += BasePort - LocalServiceChannel.TcpBasePort;
-            var factory = new ChannelFactory<T>(LocalServiceChannel.CreateBinding(BindingNamespace), address.Uri.ToString());
+            var binding = LocalServiceChannel.CreateBinding(BindingNamespace);
+            var factory = callbacks == null ? new ChannelFactory<T>(binding, address.Uri.ToString()) : new DuplexChannelFactory<T>(callbacks, binding, address.Uri.ToString());
             LocalServiceChannel.SupportTaskOperations(factory.Endpoint);
             return factory.CreateChannel();
         }
@@ -126,6 +144,7 @@ namespace DMF.Tests
         public void Dispose()
         {
             if (_install == null) return;
+            try { _sharePoint.Kill(); } catch (InvalidOperationException) { }
             // The shell detached the service: find it by its command line (mono <install>/RallaVik.DMF.LocalService.exe).
             foreach (var dir in Directory.GetDirectories("/proc"))
             {
@@ -139,7 +158,14 @@ namespace DMF.Tests
         }
     }
 
-    public class LocalServiceTests : IClassFixture<LocalServiceFixture>
+    /// <summary>The test classes of the real local service share one service (its ports are fixed).</summary>
+    [CollectionDefinition("Local service")]
+    public class LocalServiceCollection : ICollectionFixture<LocalServiceFixture>
+    {
+    }
+
+    [Collection("Local service")]
+    public class LocalServiceTests
     {
         private readonly LocalServiceFixture _service;
 
@@ -207,6 +233,53 @@ namespace DMF.Tests
 
             service.RemoveRecurringJob(jobId);
             Assert.DoesNotContain(jobId, _service.DashboardPage("hangfire/recurring"));
+        }
+
+        [Fact]
+        public async Task ARecentFileReachesTheSubscribedClients()
+        {
+            if (!Unix) return;
+            _service.Registry();
+            var client = new RecentFilesCallbacks();
+            Assert.True(_service.Channel<ILocalDMFService>("PipeDMFCache", client).Subscribe());
+
+            // As the Outlook add-in adds a file it opened: the library's item behind a recent entry.
+            var file = new SPFileItem { FileName = "Report.docx", FullFilePath = "http://127.0.0.1:9/sites/a/Docs/Report.docx", ContainerPath = "http://127.0.0.1:9/sites/a/Docs",
+                ServerRelativeFolderUrl = "/sites/a/Docs/", SitePath = "http://127.0.0.1:9/sites/a", WebAppURL = "http://127.0.0.1:9", RootServerURL = "http://127.0.0.1:9" };
+            _service.Channel<ILocalDMFServiceNoCallBack>("PipeDMFCache").AddRecentFile(new RecentFileItem(file, AccessTypes.Available, null));
+
+            Assert.Same(client.Added.Task, await Task.WhenAny(client.Added.Task, Task.Delay(60000)));
+            var recent = Assert.Single(await client.Added.Task);
+            Assert.Equal("Report.docx", Assert.IsType<SPFileItem>(recent.ActualItem).FileName);
+            Assert.Equal(AccessTypes.Available, recent.AccessType);
+        }
+
+        /// <summary>A client window's callbacks as far as new recent files go.</summary>
+        [CallbackBehavior(ConcurrencyMode = ConcurrencyMode.Multiple, UseSynchronizationContext = false)]
+        public class RecentFilesCallbacks : IMessageCallbacks
+        {
+            public readonly TaskCompletionSource<List<RecentFileItem>> Added = new TaskCompletionSource<List<RecentFileItem>>();
+            public void PublishNewRecentFiles(List<RecentFileItem> newRecentFiles) => Added.TrySetResult(newRecentFiles);
+            public void UpdatedItems(IDMFItemsCollection item, string filterHash, List<string> changedIds, ItemFilter filter) { }
+            public void UpdatedLiteItems(IDMFItemsCollection item, string filterHash, List<string> changedIds, ItemFilter filter) { }
+            public void UpdatedRecycleBinItems(IDMFItemsCollection item, string filterHash, List<string> changedIds, ItemFilter filter) { }
+            public void PublishFavoriteUpdates() { }
+            public void PublishNewRecentSearch(SearchVM newRecentSearchVM, DateTime lastAccessed) { }
+            public void PublishNewRecentFileTaskbar(RecentFileItem newRecentFile, int index = 0) { }
+            public void PublishNewRecentLocation(TreeItemVM recentLocation) { }
+            public void PublishDeleteRecentSearch(SearchVM recentSearchVM) { }
+            public void PublishSearchUpdated(SearchVM recentSearchVM) { }
+            public void PublishFavourites(FavouriteRootVM favourites, bool forceSave) { }
+            public void PublishDeleteRecentFile(RecentFileItem recentFile) { }
+            public void PublishDeleteRecentFileTaskbar(RecentFileItem recentFile) { }
+            public void PublishDeleteRecentLocation(TreeItemVM recentLocation) { }
+            public void PublishQatUpdated(string state, Guid instanceId) { }
+            public void PublishServiceReady() { }
+            public void PublishLicenceChanged(RallaVikLicence licence) { }
+            public void AuthPrompt(IntPtr promptHandle) { }
+            public void AuthPromptComplete() { }
+            public void ProcessExecuteCommand(RemoteCommand command) { }
+            public void PublishConfigurationDataUpdated(string fileOrFolderPath) { }
         }
 
         public class YearlyTestJob : IRecurringJob

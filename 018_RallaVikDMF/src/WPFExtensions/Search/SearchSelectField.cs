@@ -9,6 +9,11 @@ namespace RallaVik.DMF.WPFExtensions.Search
     [DataContract]
     public class SearchSelectField
     {
+        // SerializableDictionary's XmlSerializer creates the field before reading it.
+        public SearchSelectField()
+        {
+        }
+
         public SearchSelectField(string name, string displayName, string type, bool hidden)
         {
             Name = name;

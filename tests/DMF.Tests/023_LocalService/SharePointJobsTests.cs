@@ -1,0 +1,163 @@
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.ServiceModel;
+using System.Text;
+using System.Threading;
+using System.Threading.Tasks;
+using System.Xml;
+using RallaVik.DMF.SharePointArtifacts;
+using RallaVik.DMF.ServiceTypes;
+using RallaVik.DMF.ServiceTypes.ServiceContracts;
+using RallaVik.DMF.WPFExtensions.Search;
+using miveRenFileVersions = RallaVik.SharePoint.Types.miveRenFileVersions;
+using Xunit;
+
+namespace DMF.Tests
+{
+    /// <summary>
+    /// The local service's SharePoint jobs on the non-lite path, through the real service and the SharePoint stand-in
+    /// (an on-premises SharePoint 2013 farm with the DMF server service) registered as the user's server. The stand-in
+    /// holds stubs/SharePointServer/example: the site collection /sites/team, its library "Documents" (folder
+    /// "Shared Documents": Plans with "Yearly plan.txt", Plans/2024, Reports) and its sub-site "Projects".
+    /// </summary>
+    [Collection("Local service")]
+    public class SharePointJobsTests
+    {
+        private readonly LocalServiceFixture _service;
+
+        public SharePointJobsTests(LocalServiceFixture service)
+        {
+            _service = service;
+            if (!Unix) return;
+            var type = ServerType.GetServerType(4);
+            _service.Registry().SaveServersAsync(new List<Server>
+            {
+                new Server { Title = "Stand-in farm", path = new Uri(service.SharePointUrl + "/"), timeout = 15000, ServerType = type, webServicePath = type.defaultServicePath, isMOSS = true, isServer2010 = true, IsLite = false, Is365 = false, search = true, BrowseResultSource = "" }
+            }).Wait();
+            for (int i = 0; ; i++)
+            {
+                try
+                {
+                    new WebClient().DownloadString(service.SharePointUrl + "/_layouts/authenticate.aspx");
+                    break;
+                }
+                catch (WebException) when (i < 60)
+                {
+                    Thread.Sleep(500);
+                }
+            }
+        }
+
+        private static bool Unix => Path.DirectorySeparatorChar == '/';
+
+        private string Url(string path) => _service.SharePointUrl + path;
+
+        private IDMFService Dmf => _service.Channel<IDMFService>("PipeDMFServiceProxy");
+
+        private static XmlElement Xml(string xml)
+        {
+            var document = new XmlDocument();
+            document.LoadXml(xml);
+            return document.DocumentElement;
+        }
+
+        private void Upload(string folder, string name, string content, string title, string list = "Documents") =>
+            Dmf.UploadFile(Encoding.UTF8.GetBytes(content), list, Xml($"<customprops><property name=\"Title\" type=\"Text\">{title}</property></customprops>"),
+                Url(folder), Url(folder + name), false);
+
+        [Fact]
+        public void TheSitesLibrariesAndFoldersAreBrowsed()
+        {
+            if (!Unix) return;
+            var cache = _service.Channel<ILocalDMFServiceNoCallBack>("PipeDMFCache");
+
+            var site = Assert.Single(cache.GetSites(_service.SharePointUrl));
+            Assert.Equal(("Team Site", Url("/sites/team")), (site.DisplayText, site.FullPathString));
+            var children = cache.GetWebChildren(site.RootWeb, true, true, true);
+            Assert.Equal("Projects", Assert.Single(children.OfType<miveRenWeb>()).DisplayText);
+            var library = Assert.Single(children.OfType<miveRenList>());
+            Assert.Equal(("Documents", Url("/sites/team/Shared Documents")), (library.DisplayText, library.FullPathString));
+
+            var folders = cache.GetListFolders(library, true);
+            Assert.Equal(new[] { "Plans", "Reports" }, folders.Select(f => f.DisplayText));
+            Assert.Equal(Url("/sites/team/Shared Documents/Plans"), folders[0].FullPathString);
+        }
+
+        [Fact]
+        public void TwoUploadedFilesAreListedWithTheirColumnValues()
+        {
+            if (!Unix) return;
+            Upload("/sites/team/Shared Documents/Reports/", "Budget 2025.txt", "Budget figures", "Budget");
+            Upload("/sites/team/Shared Documents/Reports/", "Forecast.txt", "Forecast figures", "Forecast");
+
+            var items = _service.Channel<IListsService>("PipeListServiceProxy").GetListItems(Url("/sites/team/Shared Documents/Reports"), "Documents", "", null, null, "",
+                Xml("<QueryOptions><Folder>sites/team/Shared Documents/Reports</Folder></QueryOptions>"), "");
+
+            var rows = items.SelectNodes("//*[local-name()='row']").Cast<XmlElement>().ToList();
+            Assert.Equal(new[] { ("Budget 2025.txt", "Budget"), ("Forecast.txt", "Forecast") },
+                rows.Select(r => (r.GetAttribute("ows_FileLeafRef").Split('#')[1], r.GetAttribute("ows_Title"))));
+            Assert.All(rows, r => Assert.Equal("1.0", r.GetAttribute("ows__UIVersionString")));
+        }
+
+        [Fact]
+        public async Task AnUploadedFileIsDownloaded()
+        {
+            if (!Unix) return;
+            Upload("/sites/team/Shared Documents/Plans/", "Holiday plan.txt", "Holidays in August", "Holidays");
+            string local = Path.Combine(ProgramRunner.NewFolder(), "Holiday plan.txt");
+
+            await _service.Channel<IDMFServiceAsync>("PipeDMFServiceAsyncProxy").DownloadFile(Url("/sites/team/Shared Documents/Plans/Holiday plan.txt"), local, Guid.NewGuid());
+
+            Assert.Equal("Holidays in August", File.ReadAllText(local));
+        }
+
+        [Fact]
+        public void AFileIsCheckedOutAndInAndItsVersionsRead()
+        {
+            if (!Unix) return;
+            string file = Url("/sites/team/Shared Documents/Plans/Yearly plan.txt");
+
+            Assert.Contains("checked out", Dmf.CheckOut(file, ""));
+            Assert.Equal("", Dmf.CheckInWithType(file, "", "Second draft", 1));
+
+            var versions = new miveRenFileVersions(Dmf.GetVersionData(file), CultureInfo.InvariantCulture);
+            Assert.Equal(new[] { "2.0", "1.0" }, versions.ToOrderedList().Select(v => v.Number));
+            Assert.Equal(("Second draft", "First draft"), (versions.LatestVersion.Comments, versions["1.0"].Comments));
+        }
+
+        [Fact]
+        public void ASearchFindsAnUploadedFileByAWordInItsName()
+        {
+            if (!Unix) return;
+            Upload("/sites/team/Shared Documents/", "Quarterly review.txt", "Review of the quarter", "Review");
+            var mask = new SearchMask { ServerLocation = Url("/sites/team"), Controls = new List<ISearchControlDefinition> { new AdvancedBooleanSearchControlDef { Name = "Keywords", Value = "FREETEXT(DEFAULTPROPERTIES, 'quarterly')" } } };
+            string sql = QueryProcessing.ToSQL(mask.ServerLocation, mask);
+
+            var results = Dmf.searchSP2(mask.ServerLocation, sql, false, false);
+
+            var found = Assert.Single(results.SelectNodes("//SearchData").Cast<XmlElement>());
+            Assert.Equal((Url("/sites/team/Shared Documents/Quarterly review.txt"), "Review"), (found["Path"].InnerText, found["Title"].InnerText));
+        }
+
+        [Fact]
+        public void AnUploadToALibraryThatDoesNotExistFails()
+        {
+            if (!Unix) return;
+            var fault = Assert.ThrowsAny<FaultException>(() => Upload("/sites/team/Missing/", "a.txt", "a", "A", "Missing"));
+
+            Assert.Contains("List 'Missing' does not exist", fault.Message);
+        }
+
+        [Fact]
+        public void TheFarmLicenceIsRefused()
+        {
+            if (!Unix) return;
+            Assert.Null(_service.Channel<ILocalDMFServiceNoCallBack>("PipeDMFCache").GetRallaVikLicence(new List<string> { "DMF" }, _service.SharePointUrl, true, false));
+            Assert.Contains("no licence", Assert.ThrowsAny<FaultException>(() => Dmf.GetFarmLicence(Url("/sites/team"), "DMF")).Message);
+        }
+    }
+}
