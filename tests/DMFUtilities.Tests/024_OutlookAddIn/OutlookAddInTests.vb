@@ -4,6 +4,8 @@ Imports System.ServiceModel
 Imports AddinExpress.MSO
 Imports Microsoft.Office.Core
 Imports Microsoft.Office.Interop.Outlook
+Imports RallaVik.DMF.Extensibility.Outlook
+Imports RallaVik.DMF.Outlook.Rules
 Imports RallaVik.DMF.Extensibility.Email
 Imports RallaVik.DMF.ServiceProxy
 
@@ -17,6 +19,9 @@ Public Interface ILocalServiceStandIn
     <OperationContract> Function CheckReady() As Boolean
     <OperationContract> Function IsServiceRunning() As Boolean
     <OperationContract> Function GetCorporateEmailFilingConfig() As String
+    <OperationContract> Function GetPEFServerUrl() As String
+    <OperationContract> Function IsEntryIdInCache(entryId As String, subject As String, sentTime As DateTime) As String
+    <OperationContract> Sub UpdateEntryIdToCache(entryId As String, subject As String, sentTime As DateTime, operation As String, saveOnSendOperation As String)
 End Interface
 
 <ServiceBehavior(InstanceContextMode:=InstanceContextMode.Single, ConcurrencyMode:=ConcurrencyMode.Multiple)>
@@ -56,6 +61,23 @@ Public NotInheritable Class LocalServiceStandIn
         Return String.Empty
     End Function
 
+    Public Function GetPEFServerUrl() As String Implements ILocalServiceStandIn.GetPEFServerUrl
+        Calls.Enqueue(NameOf(GetPEFServerUrl))
+        Return String.Empty
+    End Function
+
+    ''' <summary>The mail whose save on send did not finish: held in the cache until the add-in removes it.</summary>
+    Public PendingEntryId As String
+
+    Public Function IsEntryIdInCache(entryId As String, subject As String, sentTime As DateTime) As String Implements ILocalServiceStandIn.IsEntryIdInCache
+        Return If(entryId = PendingEntryId, "Save", Nothing)
+    End Function
+
+    Public Sub UpdateEntryIdToCache(entryId As String, subject As String, sentTime As DateTime, operation As String, saveOnSendOperation As String) Implements ILocalServiceStandIn.UpdateEntryIdToCache
+        Calls.Enqueue($"{NameOf(UpdateEntryIdToCache)} {entryId} {subject} {operation} {saveOnSendOperation}")
+        If entryId = PendingEntryId Then PendingEntryId = Nothing
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         _host.Abort()
         If _serviceProcess IsNot Nothing AndAlso Not _serviceProcess.HasExited Then _serviceProcess.Kill()
@@ -82,7 +104,7 @@ Public Class OutlookAddInTests
         Return addIn
     End Function
 
-    <Fact(Skip:="Under Mono the start stops at the Outlook pane's host (GetDmfTreeView): its WindowsFormsIntegration ElementHost does not exist there")>
+    <Fact>
     Public Sub Connecting_RunsTheStartToItsEnd()
         Dim outlook As New ApplicationClass()
         Dim addIn = Connect(outlook)
@@ -116,5 +138,78 @@ Public Class OutlookAddInTests
 
         Assert.Equal("Quarterly report", properties.EmailProp_Subject)
         Assert.NotNull(addIn.AutomationService)
+    End Sub
+
+    ''' <summary>Runs the job on a worker, closing the message boxes it shows, until it has shown <paramref name="expected"/>; returns how many it showed.</summary>
+    Private Shared Function RunClosingMessageBoxes(job As System.Action, expected As Integer) As Integer
+        Dim shown As New HashSet(Of Windows.Forms.Form)
+        Dim worker = Threading.Tasks.Task.Run(job)
+        Dim deadline = DateTime.Now.AddSeconds(60)
+        While (Not worker.Wait(200) OrElse shown.Count < expected) AndAlso DateTime.Now < deadline
+            For Each form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(f) f.IsHandleCreated).ToList()
+                If shown.Add(form) Then form.BeginInvoke(New System.Action(AddressOf form.Close))
+            Next
+        End While
+        worker.GetAwaiter().GetResult()
+        Return shown.Count
+    End Function
+
+    <Fact>
+    Public Sub SaveToSharePointButton_WithOneMailSelected_StartsTheSaveOfThatMail()
+        Dim outlook As New ApplicationClass()
+        Dim mail = CType(outlook.CreateItem(OlItemType.olMailItem), MailItem)
+        mail.Subject = "Invoice 4711"
+        outlook.ActiveExplorerObject.Select(mail.Move(outlook.Session.GetDefaultFolder(OlDefaultFolders.olFolderInbox)))
+        Dim addIn = Connect(outlook)
+        Dim save = addIn.GetContainer().Components.OfType(Of ADXRibbonButton)().Single(Function(b) b.Id = "OESharePointSave")
+        Dim before = _service.Calls.Count
+
+        ' The button's handler hands the selection to 016's MessageHelper.SaveSelectedAsync, which asks the local service
+        ' for the predictive filing server and passes the mail to 017's BulkEmailSave_DMFPipeAsync. Under Mono its next
+        ' step (clsOutlookExplorer.ProcessEmailAsync) cannot be compiled: it holds the WPF save dialog, whose window
+        ' classes Mono cannot load; the pipeline reports a failed save in a message box.
+        Dim messages = RunClosingMessageBoxes(Sub() save.Click(outlook.ActiveExplorer().Selection), 1)
+
+        Assert.Contains("GetPEFServerUrl", _service.Calls.Skip(before))
+        Assert.Equal(1, messages)
+    End Sub
+
+    <Fact>
+    Public Sub ItemSend_WithSaveOnSendNoRules_HoldsBackAMailWhoseSaveDidNotFinish_AndLetsTheRuleFileItNextTime()
+        Dim rules As New OutgoingWorkflowRules()
+        rules.Rules.Add(New OutgoingWorkflowRule("Invoices", "https://sp.example/sites/fin/Invoices", "https://sp.example") With {
+            .Scope = "Outgoing", .RuleEnabled = True,
+            .Expressions = New List(Of IWorkflowExpression) From {New WorkflowExpression With {.MailProperty = New ExpressionProperty("Subject", "Subject"), .Keywords = "invoice"}}})
+        Dim options = DMFUtilities.DMFSettings.Current
+        options.SaveOnSendNoRules.Value = True
+        options.SaveOnSend.Value = True
+        options.SaveOnSendRules.Value = rules.SerializeWorkflowRulesToString(rules)
+        Try
+            Dim outlook As New ApplicationClass()
+            Connect(outlook)
+            Dim mail = CType(outlook.CreateItem(OlItemType.olMailItem), MailItemClass)
+            mail.Subject = "Invoice 4712 for March"
+            mail.To = "bob@example.com"
+            _service.PendingEntryId = mail.EntryID
+
+            ' Outlook raises ItemSend through Add-in Express; the local service still holds the mail from an earlier save on
+            ' send that did not finish, so the add-in cancels the send, forgets the entry and tells the user.
+            Dim messages = RunClosingMessageBoxes(AddressOf mail.Send, 1)
+
+            Assert.False(mail.Sent)
+            Assert.Equal(1, messages)
+            Assert.Contains($"UpdateEntryIdToCache {mail.EntryID} {mail.Subject} Delete Save", _service.Calls)
+
+            ' Sent again: the user's outgoing rule matches, so the mail goes out and the rule files it.
+            RunClosingMessageBoxes(AddressOf mail.Send, 0)
+
+            Assert.True(mail.Sent)
+            Assert.Contains(mail, CType(outlook.Session.GetDefaultFolder(OlDefaultFolders.olFolderSentMail), FolderClass).ItemsObject.List)
+            Assert.Contains($"UpdateEntryIdToCache {mail.EntryID} {mail.Subject} Add ProcessOutgoingRule", _service.Calls)
+        Finally
+            options.SaveOnSendNoRules.Value = False
+            options.SaveOnSend.Value = False
+            options.SaveOnSendRules.Value = String.Empty
+        End Try
     End Sub
 End Class

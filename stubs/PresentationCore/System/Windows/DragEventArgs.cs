@@ -1,11 +1,7 @@
-// Stand-in for System.Windows.DragEventArgs, RoutedEventArgs and IDataObject (PresentationCore, absent in Mono): the type
+// Stand-in for System.Windows.DragEventArgs and IDataObject (PresentationCore, absent in Mono): the type
 // of a drop's arguments that the Outlook core (017) keeps in a field, see the .csproj; no behaviour.
 namespace System.Windows
 {
-    public class RoutedEventArgs : EventArgs
-    {
-    }
-
     public sealed class DragEventArgs : RoutedEventArgs
     {
         private DragEventArgs()
