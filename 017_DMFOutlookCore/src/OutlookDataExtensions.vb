@@ -4,7 +4,7 @@ Imports RallaVik.DMF.WPFExtensions
 
 ''' <summary>
 ''' The e-mail data members this project calls on the PEF contracts: the tracking-tag column of an e-mail's properties
-''' and the id an upload entry's Arg carries for an item (its entry ID).
+''' and the id an upload entry's Arg carries for an item (its entry ID); a string's encoded absolute URI (UrlUtility's).
 ''' </summary>
 Public Module OutlookDataExtensions
 
@@ -16,6 +16,11 @@ Public Module OutlookDataExtensions
     <Extension>
     Public Function OutlookStringId(outlookData As IOutlookData) As String
         Return outlookData.EntryId
+    End Function
+
+    <Extension>
+    Friend Function CreateEncodedAbsoluteUri(url As String) As String
+        Return DMFUtilities.UrlUtility.CreateEncodedAbsoluteUri(url)
     End Function
 
 End Module

@@ -67,7 +67,7 @@ Partial Public Class clsOutlook
                         ' When the item carries no ID, it is looked up from the container and
                         ' file path. It may still be empty, and then neither DocIdRedir links
                         ' nor the "[ID]" suffix are used.
-                        documentId = UDN.UdnUtility.GetDocumentID(CType(item, FileListItem).ContainerPath, filePath)
+                        documentId = UdnServiceClient.GetDocumentID(CType(item, FileListItem).ContainerPath, filePath)
                     End If
 
                     Dim docIdStr As String = String.Empty
@@ -123,7 +123,7 @@ Partial Public Class clsOutlook
                         If Not item.IsDocSet AndAlso Not item.IsFolder Then
                             ' retrieve the file properties to use, colUriAndVersions.volist
                             Dim uri = UrlUtility.CreateUri(CType(item, FileListItem).FullFilePath)
-                            Dim collVersions As miveRenFileVersionCollection = o365Util.getFileVersions(uri, item.ListID, CType(item, FileListItem).UniqueID)
+                            Dim collVersions As miveRenFileVersions = o365Util.getFileVersions(uri, item.ListID, CType(item, FileListItem).UniqueID)
                             orderedVersions = collVersions.ToOrderedList()
                             For Each version In orderedVersions
                                 ' This is an exact string match on the version label. No

@@ -37,6 +37,7 @@ namespace Microsoft.Office.Interop.Word
 
     public interface Hyperlink
     {
+        string TextToDisplay { get; set; }
     }
 
     public interface Shape

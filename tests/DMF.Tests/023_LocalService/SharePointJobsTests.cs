@@ -12,6 +12,7 @@ using System.Xml;
 using RallaVik.DMF.SharePointArtifacts;
 using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.ServiceTypes.ServiceContracts;
+using RallaVik.DMF.WPFExtensions;
 using RallaVik.DMF.WPFExtensions.Search;
 using miveRenFileVersions = RallaVik.SharePoint.Types.miveRenFileVersions;
 using Xunit;
@@ -137,10 +138,11 @@ namespace DMF.Tests
             var mask = new SearchMask { ServerLocation = Url("/sites/team"), Controls = new List<ISearchControlDefinition> { new AdvancedBooleanSearchControlDef { Name = "Keywords", Value = "FREETEXT(DEFAULTPROPERTIES, 'quarterly')" } } };
             string sql = QueryProcessing.ToSQL(mask.ServerLocation, mask);
 
-            var results = Dmf.searchSP2(mask.ServerLocation, sql, false, false);
+            var results = _service.Channel<ILocalDMFServiceNoCallBack>("PipeDMFCache").SearchSharePoint2(new SearchFilter(mask, 100, mask.ServerLocation), mask.ServerLocation, sql, false, false, out string raw);
 
-            var found = Assert.Single(results.SelectNodes("//SearchData").Cast<XmlElement>());
-            Assert.Equal((Url("/sites/team/Shared Documents/Quarterly review.txt"), "Review"), (found["Path"].InnerText, found["Title"].InnerText));
+            var found = Assert.Single(results.ItemsCollection);
+            Assert.Equal(Url("/sites/team/Shared Documents/Quarterly review.txt"), found.FullFilePath);
+            Assert.Contains("<Title>Review</Title>", raw);
         }
 
         [Fact]

@@ -39,4 +39,21 @@ Public Class OutlookCoreTests
         Assert.Equal(0, checker.synchronizeAsync().Result)
     End Sub
 
+    <Fact>
+    Public Sub InsertMultiAttachments_AsLink_PutsTheLinkAtTheTopOfTheHtmlBody()
+        LocalServiceSetup.Ensure()
+        Dim outlook As New ApplicationClass()
+        Dim mail As MailItemClass = CType(outlook.CreateItem(OlItemType.olMailItem), MailItemClass)
+        mail.HTMLBody = "<html><body lang=EN>Regards</body></html>"
+        ' A folder: its link needs no version lookup on the server.
+        Dim folder As New RallaVik.DMF.Types.SPFileItem With {.IsFolder = True, .FileName = "Plans", .DocumentId = "DOC-7",
+            .FullFilePath = "http://sp.example/sites/team/Shared Documents/Plans", .SitePath = "http://sp.example/sites/team"}
+
+        Dim outlookCore As New DMFOutlookCore.clsOutlook()
+        outlookCore.InsertMultiAttachmentsIntoEmailWithFullDetails(New List(Of RallaVik.DMF.Types.FileListItem) From {folder}, mail, False, True, Nothing).Wait()
+
+        Assert.Equal("<html><body lang=EN><a href=""http://sp.example/sites/team/Shared%20Documents/Plans"">" &
+                     "http://sp.example/sites/team/Shared Documents/Plans</a><br/>Regards</body></html>", mail.HTMLBody)
+    End Sub
+
 End Class

@@ -141,6 +141,9 @@ namespace RallaVik.DMF.ServiceTypes.ServiceContracts
         void ShowLicenseExpiringOrExpiredBalloon(List<string> licenseCodes, RallaVikLicence license);
 
         [OperationContract]
+        void SetCurrentFarmId(SPFileItem item, out Guid farmId);
+
+        [OperationContract]
         HttpStatusCode GetRootSiteHttpStatusCode(string serverUrl);
 
         /// <summary>

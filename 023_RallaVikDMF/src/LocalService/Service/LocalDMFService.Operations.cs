@@ -44,6 +44,18 @@ namespace RallaVik.DMF.LocalService.Service
             GetServers().Any(s => LicenceManager.GetLicence(s, DMFApplication.GetValidLicenceCodes(), false)?
                 .GetValidProducts(DMFApplication.GetValidLicenceCodes()).Any() == true);
 
+        /// <summary>The farm id of the item's server from its farm licence, kept on the server (its registry key).</summary>
+        public void SetCurrentFarmId(SPFileItem item, out Guid farmId)
+        {
+            var server = DMFUtilities.ServerCollection.Current[item.WebAppURL];
+            farmId = LicenceManager.GetLicence(server, DMFApplication.GetValidLicenceCodes(), false)?.FarmId ?? Guid.Empty;
+            if (farmId == Guid.Empty)
+                return;
+            server.FarmId = farmId;
+            ServersRegistry.saveServer(server);
+            PublishLatestServers();
+        }
+
         public XmlDocument CheckPefLicense() => GetPEFLicenseDetails();
 
         public string GetPEFLicenceDetails() => GetPEFLicenseDetails().OuterXml;
