@@ -12,8 +12,9 @@ using Xunit;
 
 namespace DMF.Tests.WPFExtensions
 {
-    /// <summary>ILocalDMFServiceNoCallBack as far as a term set node's terms go (same contract name and namespace).</summary>
+    /// <summary>ILocalDMFServiceNoCallBack as far as a term set node's terms and a library's folders go (same contract name and namespace).</summary>
     [ServiceContract(Name = "ILocalDMFServiceNoCallBack", Namespace = "http://vendor.example/localservices")]
+    [ServiceKnownType("GetKnownTypes", typeof(RallaVik.DMF.ServiceTypes.KnownTypes))]
     public interface ITermsService
     {
         [OperationContract]
@@ -21,6 +22,9 @@ namespace DMF.Tests.WPFExtensions
 
         [OperationContract]
         List<miveRenTerm> GetNavigationTermsFromTS(miveRenTermSet parentTermSet);
+
+        [OperationContract]
+        List<miveRenFolder> GetListFolders(ImvSPList list, bool showall);
     }
 
     /// <summary>
@@ -45,8 +49,8 @@ namespace DMF.Tests.WPFExtensions
             }
 
             _host = new ServiceHost(this);
-            _host.AddServiceEndpoint(typeof(ITermsService), LocalServiceChannel.CreateBinding("http://rallavik.com.au/localservices"),
-                LocalServiceChannel.GetAddress("PipeDMFCache"));
+            LocalServiceChannel.SupportTaskOperations(_host.AddServiceEndpoint(typeof(ITermsService), LocalServiceChannel.CreateBinding("http://rallavik.com.au/localservices"),
+                LocalServiceChannel.GetAddress("PipeDMFCache")));
             _host.Open();
         }
 
@@ -54,6 +58,9 @@ namespace DMF.Tests.WPFExtensions
 
         public List<miveRenTerm> GetNavigationTermsFromTS(miveRenTermSet parentTermSet) =>
             new List<miveRenTerm> { new miveRenTerm { Name = parentTermSet.Name + ": Finance", Children = 2 } };
+
+        public List<miveRenFolder> GetListFolders(ImvSPList list, bool showall) =>
+            new List<miveRenFolder> { new miveRenFolder { DisplayText = ((miveRenList)list).DisplayText + " 2024" } };
 
         public void Dispose()
         {
@@ -70,7 +77,7 @@ namespace DMF.Tests.WPFExtensions
     /// Which plug-in tree commands a node's context menu offers (ExternalTreeCommandRule), and a term set node loading its
     /// terms through the local service (the WPF types its view-model holds load under Mono from bin/monogac).
     /// </summary>
-    public class TreeTests : IClassFixture<TermsServiceStandIn>
+    public class TreeTests : IClassFixture<TermsServiceStandIn>, IClassFixture<RegistryServiceStandIn>
     {
         // The shapes of the plug-ins' commands: 020 NewLibrary (sites, two modes), 020 UpdateLibrary (libraries), 036 Provision (site collections).
         private const TreeModes SharePointAndFavourites = TreeModes.SharePoint | TreeModes.Favourites;
@@ -139,6 +146,18 @@ namespace DMF.Tests.WPFExtensions
             Assert.Equal("Department: Finance", term.Name);
             Assert.True(term.HasChildren);
             Assert.Same(termSet, term.Parent);
+        }
+
+        [Fact]
+        public void ALibraryNodeLoadsItsFoldersFromTheLocalService()
+        {
+            var library = new ListVM(new miveRenList { DisplayText = "Invoices", Children = 1 }, null);
+
+            library.LoadChildren();
+
+            var folder = Assert.IsType<FolderVM>(Assert.Single(library.Children));
+            Assert.Equal("Invoices 2024", folder.Name);
+            Assert.Same(library, folder.Parent);
         }
     }
 }

@@ -124,7 +124,7 @@ namespace DMF.Tests
                     registry = Channel<IRegistryServicesNoCallBack>("PipeDMFRegistry");
                     if (registry.CheckReady()) return registry;
                 }
-                catch (Exception e) when ((e is CommunicationException || e is TimeoutException || e is SocketException) && i < 120)
+                catch (Exception e) when ((e is CommunicationException || e is TimeoutException || e is SocketException || e is System.IO.IOException) && i < 120)
                 {
                 }
                 ((ICommunicationObject)registry)?.Abort();
