@@ -75,7 +75,7 @@ namespace DMF.Tests
         private static WorkflowExpression SubjectContains(string keywords) =>
             new WorkflowExpression { MailProperty = new ExpressionProperty("Subject", "Subject"), Keywords = keywords };
 
-        private static MailItemClass NewMail(ApplicationClass outlook, string subject)
+        internal static MailItemClass NewMail(ApplicationClass outlook, string subject)
         {
             var mail = (MailItemClass)outlook.CreateItem(OlItemType.olMailItem);
             mail.Subject = subject;

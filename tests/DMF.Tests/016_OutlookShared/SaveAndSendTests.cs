@@ -72,16 +72,6 @@ namespace DMF.Tests
             DMFApplication.InitialiseStrings();
         }
 
-        private static MailItemClass NewMail(ApplicationClass outlook, string subject)
-        {
-            var mail = (MailItemClass)outlook.CreateItem(OlItemType.olMailItem);
-            mail.Subject = subject;
-            mail.SenderName = "Ann Sender";
-            mail.SenderEmailAddress = "ann@example.com";
-            mail.To = "bob@example.com";
-            return mail;
-        }
-
         /// <summary>Runs the job on a worker, closing the message boxes it shows; returns how many it showed.</summary>
         private static int RunClosingMessageBoxes(Func<Task> job)
         {
@@ -125,8 +115,8 @@ namespace DMF.Tests
         {
             var outlook = new ApplicationClass();
             var inbox = (FolderClass)outlook.Session.GetDefaultFolder(OlDefaultFolders.olFolderInbox);
-            var first = NewMail(outlook, "Invoice 4711");
-            var second = NewMail(outlook, "Invoice 4712");
+            var first = OutlookSharedTests.NewMail(outlook, "Invoice 4711");
+            var second = OutlookSharedTests.NewMail(outlook, "Invoice 4712");
             foreach (var mail in new[] { first, second })
             {
                 mail.Sent = true;
@@ -152,7 +142,7 @@ namespace DMF.Tests
             SaveOnSendWithInvoiceRule();
             var outlook = new ApplicationClass();
             HandleItemSendAsTheAddInDoes(outlook);
-            var mail = NewMail(outlook, "Invoice 4711 for March");
+            var mail = OutlookSharedTests.NewMail(outlook, "Invoice 4711 for March");
 
             Task.Run(() => mail.Send()).GetAwaiter().GetResult();
 
@@ -166,7 +156,7 @@ namespace DMF.Tests
         {
             SaveOnSendWithInvoiceRule();
             var outlook = new ApplicationClass();
-            var mail = NewMail(outlook, "Invoice 4713 for March");
+            var mail = OutlookSharedTests.NewMail(outlook, "Invoice 4713 for March");
             mail.Display();
 
             await Task.Run(() => MessageHelper.SendAndSaveAsync(outlook, false, new OutlookItems(), new ClsOutlookExplorerExtension()));
@@ -181,7 +171,7 @@ namespace DMF.Tests
             SaveOnSendWithInvoiceRule();
             var outlook = new ApplicationClass();
             HandleItemSendAsTheAddInDoes(outlook);
-            var mail = NewMail(outlook, "Invoice 4712 for March");
+            var mail = OutlookSharedTests.NewMail(outlook, "Invoice 4712 for March");
             _service.SendCache[mail.EntryID] = SaveOnSendOperation.Save.ToString();
 
             int messages = RunClosingMessageBoxes(() => Task.Run(() => mail.Send()));
