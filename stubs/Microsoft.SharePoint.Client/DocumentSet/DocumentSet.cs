@@ -26,7 +26,6 @@ namespace Microsoft.SharePoint.Client.DocumentSet
                 return new ClientResult<string>(null);
             }
             Folder folder = parentFolder.Folders.Add(decodedName);
-            folder.ListItemAllFields = parentFolder.ParentList.AddItem(new ListItemCreationInformation());
             folder.ListItemAllFields.ContentType = contentType;
             return new ClientResult<string>(folder.ServerRelativeUrl);
         }

@@ -2,7 +2,7 @@ using RallaVik.DMF.Interop.Cache;
 
 namespace RallaVik.DMF.CommandExtensions.CreateDocumentSet.Utilities
 {
-    internal static class CommandUtility
+    internal static partial class CommandUtility
     {
         internal static DMFCache CanExecuteCache { get; } = new DMFCache();
 
