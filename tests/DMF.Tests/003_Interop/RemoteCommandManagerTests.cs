@@ -43,10 +43,7 @@ namespace DMF.Tests.Interop
 
         public RemoteCommandServiceStandIn()
         {
-            string process = Path.Combine(ProgramRunner.NewFolder(), "RallaVik.DMF.LocalService");
-            File.Copy("/bin/sh", process);
-            Process.Start("chmod", "+x \"" + process + "\"").WaitForExit();
-            _process = Process.Start(new ProcessStartInfo(process, "-c 'while true; do sleep 1; done'") { UseShellExecute = false });
+            _process = ProgramRunner.StartLocalServiceNamesake();
 
             _host = new ServiceHost(this);
             LocalServiceChannel.SupportTaskOperations(_host.AddServiceEndpoint(typeof(IRemoteCommandService),

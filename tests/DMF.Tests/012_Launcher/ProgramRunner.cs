@@ -18,6 +18,19 @@ namespace DMF.Tests
             return dir;
         }
 
+        /// <summary>
+        /// Starts a process named RallaVik.DMF.LocalService (a copy of sh that ends with the tests), so that clients that look
+        /// for the service by its process name find one and start no launcher.
+        /// </summary>
+        public static Process StartLocalServiceNamesake()
+        {
+            string file = Path.Combine(NewFolder(), "RallaVik.DMF.LocalService");
+            File.Copy("/bin/sh", file);
+            Process.Start("chmod", "+x \"" + file + "\"").WaitForExit();
+            return Process.Start(new ProcessStartInfo(file, "-c 'while kill -0 " + Process.GetCurrentProcess().Id + " 2>/dev/null; do sleep 1; done'")
+                { UseShellExecute = false });
+        }
+
         public static (int ExitCode, string Output) Run(string exe, string arguments, IDictionary<string, string> environment = null)
         {
             bool mono = Type.GetType("Mono.Runtime") != null;

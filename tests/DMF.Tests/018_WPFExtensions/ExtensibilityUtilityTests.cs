@@ -55,10 +55,7 @@ namespace DMF.Tests.WPFExtensions
 
         public ExtensionLicenceServiceStandIn()
         {
-            string process = Path.Combine(ProgramRunner.NewFolder(), "RallaVik.DMF.LocalService");
-            File.Copy("/bin/sh", process);
-            Process.Start("chmod", "+x \"" + process + "\"").WaitForExit();
-            _process = Process.Start(new ProcessStartInfo(process, "-c 'while true; do sleep 1; done'") { UseShellExecute = false });
+            _process = ProgramRunner.StartLocalServiceNamesake();
 
             _host = new ServiceHost(this);
             _host.AddServiceEndpoint(typeof(IExtensionLicenceService), LocalServiceChannel.CreateBinding("http://rallavik.com.au/localservices"),

@@ -49,10 +49,7 @@ namespace DMF.Tests
         {
             if (Environment.OSVersion.Platform == PlatformID.Unix)
             {
-                string shell = Path.Combine(ProgramRunner.NewFolder(), "RallaVik.DMF.LocalService");
-                File.Copy("/bin/sh", shell);
-                Process.Start("chmod", "+x \"" + shell + "\"").WaitForExit();
-                _serviceProcess = Process.Start(shell, "-c 'while kill -0 " + Process.GetCurrentProcess().Id + " 2>/dev/null; do sleep 1; done'");
+                _serviceProcess = ProgramRunner.StartLocalServiceNamesake();
             }
 
             _host = new ServiceHost(this);

@@ -29,11 +29,7 @@ namespace DMF.Tests
         {
             if (Process.GetProcessesByName("RallaVik.DMF.LocalService").Length == 0)
             {
-                string file = Path.Combine(ProgramRunner.NewFolder(), "RallaVik.DMF.LocalService");
-                File.Copy("/bin/sh", file);
-                Process.Start("chmod", "+x \"" + file + "\"").WaitForExit();
-                _service = Process.Start(new ProcessStartInfo(file, "-c \"while kill -0 " + Process.GetCurrentProcess().Id + " 2>/dev/null; do sleep 1; done\"")
-                    { UseShellExecute = false });
+                _service = ProgramRunner.StartLocalServiceNamesake();
             }
 
             _host = new ServiceHost(this);

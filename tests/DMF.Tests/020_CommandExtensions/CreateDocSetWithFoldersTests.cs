@@ -39,10 +39,7 @@ namespace DMF.Tests.CommandExtensions
 
         public AadAuthServiceStandIn()
         {
-            string process = Path.Combine(ProgramRunner.NewFolder(), "RallaVik.DMF.LocalService");
-            System.IO.File.Copy("/bin/sh", process);
-            Process.Start("chmod", "+x \"" + process + "\"").WaitForExit();
-            _process = Process.Start(new ProcessStartInfo(process, "-c 'while true; do sleep 1; done'") { UseShellExecute = false });
+            _process = ProgramRunner.StartLocalServiceNamesake();
 
             _host = new ServiceHost(this);
             _host.AddServiceEndpoint(typeof(IAadAuthService), LocalServiceChannel.CreateBinding("http://rallavik.com.au/localservices"),
