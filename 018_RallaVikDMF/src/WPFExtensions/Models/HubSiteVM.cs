@@ -75,19 +75,7 @@ namespace RallaVik.DMF.WPFExtensions.Models
 
         private void AddChildren(IEnumerable<object> children)
         {
-            foreach (var child in children)
-            {
-                switch (child)
-                {
-                    case HubSite hub:
-                        Children.Add(new HubSiteVM(hub, this));
-                        break;
-                    case miveRenSite site:
-                        Children.Add(new SiteVM(site, this) { Children = { new DummyVM() } });
-                        break;
-                }
-            }
-
+            WebAppVM.AddHubSitesAndSites(this, children);
             UpdateInfoPanel();
         }
     }

@@ -164,20 +164,25 @@ namespace RallaVik.DMF.WPFExtensions.Models
 
         private void AddChildren(IEnumerable<object> children)
         {
+            AddHubSitesAndSites(this, children);
+            UpdateInfoPanel();
+        }
+
+        /// <summary>Hub sites and site collections as child nodes of a web application or a hub site.</summary>
+        internal static void AddHubSitesAndSites(TreeItemVM parent, IEnumerable<object> children)
+        {
             foreach (var child in children)
             {
                 switch (child)
                 {
                     case HubSite hub:
-                        Children.Add(new HubSiteVM(hub, this));
+                        parent.Children.Add(new HubSiteVM(hub, parent));
                         break;
                     case miveRenSite site:
-                        Children.Add(new SiteVM(site, this) { Children = { new DummyVM() } });
+                        parent.Children.Add(new SiteVM(site, parent) { Children = { new DummyVM() } });
                         break;
                 }
             }
-
-            UpdateInfoPanel();
         }
     }
 }
