@@ -1,10 +1,6 @@
 using System;
 using System.IO;
 using System.Linq;
-using System.Net;
-using System.Net.Http;
-using System.Threading;
-using System.Threading.Tasks;
 using Microsoft.SharePoint.Client;
 using RallaVik.DMF.PnpCore;
 using RallaVik.DMF.PnpCore.Domain.Data;
@@ -13,7 +9,6 @@ using RallaVik.DMF.PnpCore.Domain.UI;
 using RallaVik.Solutions.Provisioning;
 using RallaVik.Solutions.Provisioning.Interfaces;
 using Xunit;
-using IHttpClientFactory = RallaVik.Solutions.Provisioning.Interfaces.IHttpClientFactory;
 
 namespace DMF.Tests.Provisioning
 {
@@ -22,24 +17,6 @@ namespace DMF.Tests.Provisioning
     /// </summary>
     public class BusinessProcessorTests : IDisposable
     {
-        private class Factories : IClientContextFactory, IHttpClientFactory
-        {
-            public ClientContext CreateClient(string url) => new ClientContext(url);
-            public HttpClient CreateSharePointClient(string url) => new HttpClient(new RootWebAnswer());
-            public HttpClient CreateGraphClient(string url) => throw new NotSupportedException();
-        }
-
-        /// <summary>Of SharePoint REST only the root web lookup is answered, from the farm.</summary>
-        private class RootWebAnswer : HttpMessageHandler
-        {
-            protected override Task<HttpResponseMessage> SendAsync(HttpRequestMessage request, CancellationToken cancellationToken)
-            {
-                string webUrl = request.RequestUri.AbsoluteUri.Replace("/_api/site/RootWeb/Url", string.Empty);
-                Site site = InMemoryFarm.Sites.Where(s => webUrl.StartsWith(s.Url, StringComparison.OrdinalIgnoreCase)).OrderByDescending(s => s.Url.Length).First();
-                return Task.FromResult(new HttpResponseMessage(HttpStatusCode.OK) { Content = new StringContent("{\"d\":{\"Url\":\"" + site.Url + "\"}}") });
-            }
-        }
-
         private const string Menus =
             "<Menus>" +
             "<Menu Key=\"ADD_SITE_FEATURES\" Title=\"Add Site Components\" OptionType=\"Add\" SpScope=\"Site\">" +
@@ -87,7 +64,7 @@ namespace DMF.Tests.Provisioning
             _department.RootWeb.Lists.Add(new ListCreationInformation { Title = "Documents", Url = "Shared Documents", TemplateType = 101 });
 
             Directory.CreateDirectory(_folder + "licence");
-            var factories = new Factories();
+            var factories = new ProvisioningStepTests.Factories();
             BusinessProcessor.Initialise(new PackageProcessor(false, null, "Tests", "1.0", null, null, null, builtIn, custom, "3.19.2003.0", null,
                 _folder + "export", _folder + "output", _folder + "licence", _folder, _folder + "payload", _folder + "destination", _folder + "configuration",
                 factories, factories), factories, factories);

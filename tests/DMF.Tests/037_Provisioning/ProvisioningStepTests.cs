@@ -22,7 +22,7 @@ namespace DMF.Tests.Provisioning
     public class ProvisioningStepTests
     {
         /// <summary>CSOM goes to the in-memory farm; of SharePoint REST only the root web lookup is answered, from the farm.</summary>
-        private class Factories : IClientContextFactory, IHttpClientFactory
+        internal class Factories : IClientContextFactory, IHttpClientFactory
         {
             public ClientContext CreateClient(string url) => new ClientContext(url);
             public HttpClient CreateSharePointClient(string url) => new HttpClient(new RootWebAnswer());
