@@ -46,8 +46,8 @@ Module Module1
     End Sub
 
     ''' <summary>
-    ''' Does nothing unless RequireRefreshServerTree is set, so in that case the options and tree
-    ''' order are not saved either. The order is: server collection first, then options, then tree
+    ''' Does nothing unless RequireRefreshServerTree is set, which the window sets on any change of a
+    ''' server or an option. The order is: server collection first, then options, then tree
     ''' order.
     ''' </summary>
     Private Sub SaveChanges(window As WPFExtensions.SettingsWindow)
@@ -83,8 +83,8 @@ Module Module1
 
                     End If
 
-                    ' Update display name.
-                    ServerCollection.Current(serverNode.path).WebAppName = ServerUtils.GetServerDisplayName(serverNode.Title, serverNode.path.OriginalString)
+                    ' Update display name (a removed server has none to update).
+                    If serverNode.search Then ServerCollection.Current(serverNode.path).WebAppName = ServerUtils.GetServerDisplayName(serverNode.Title, serverNode.path.OriginalString)
 
                 Next
 

@@ -19,13 +19,12 @@ namespace RallaVik.DMF.WPFExtensions
     /// <summary>
     /// The options: the servers (each checked one is used; a new one is found through server discovery)
     /// with their licence status, and the save-on-send rules. Changes are made on a copy of
-    /// the user options and the server list; the host saves them (SaveSettingsChangesAsync, SaveSharepointTree)
-    /// and refreshes what the Require* flags name.
+    /// the user options and the server list (SettingsChanges); the host saves them (SaveSettingsChangesAsync,
+    /// SaveSharepointTree) and refreshes what the Require* flags name.
     /// </summary>
     public partial class SettingsWindow : ChildWindow
     {
-        private readonly UserOptions _options = DMFSettings.Current;
-        private readonly ObservableCollection<Server> _servers = new ObservableCollection<Server>(ServerCollection.Current.GetServers());
+        private readonly SettingsChanges _changes = new SettingsChanges();
 
         public SettingsWindow()
         {
@@ -38,7 +37,7 @@ namespace RallaVik.DMF.WPFExtensions
             AddServerButton.Content = DMFLanguageCentre._AddServer();
             RemoveServerButton.Content = DMFLanguageCentre._Remove();
             SaveOnSendRulesButton.Content = DMFLanguageCentre._SaveOnSendRules();
-            ServerList.ItemsSource = _servers;
+            ServerList.ItemsSource = _changes.Servers;
         }
 
         public SettingsWindow(bool addNewServer) : this()
@@ -48,7 +47,7 @@ namespace RallaVik.DMF.WPFExtensions
 
         public bool AddServerOnInit { get; }
 
-        public bool RequireRefreshServerTree { get; private set; }
+        public bool RequireRefreshServerTree => _changes.RequireRefreshServerTree;
 
         public bool RequireRecentRefresh { get; }
 
@@ -58,7 +57,7 @@ namespace RallaVik.DMF.WPFExtensions
 
         public bool RequirePreviewPaneRefresh { get; }
 
-        public IEnumerable<Server> Servers => _servers;
+        public IEnumerable<Server> Servers => _changes.Servers;
 
         /// <summary>
         /// Finds a server through server discovery and adds it (checked, new). With
@@ -88,39 +87,16 @@ namespace RallaVik.DMF.WPFExtensions
 
         private void AddDiscoveredServer(IDiscoveryInfo info)
         {
-            if (info?.RootSiteUri == null || _servers.Any(s => s.path != null && Uri.Compare(s.path, info.RootSiteUri, UriComponents.SchemeAndServer, UriFormat.Unescaped, StringComparison.OrdinalIgnoreCase) == 0))
+            var server = _changes.AddDiscoveredServer(info);
+            if (server != null)
             {
-                return;
+                ServerList.SelectedItem = server;
             }
-
-            bool online = info.TenantType == TenantType.SharePointOnline;
-            var server = new Server { path = info.RootSiteUri, Title = info.OrganizationDisplayName, IsLite = online, Is365 = online, isNew = true, search = true };
-            _servers.Add(server);
-            ServerList.SelectedItem = server;
-            RequireRefreshServerTree = true;
         }
 
-        public async Task SaveSettingsChangesAsync()
-        {
-            await Task.Run(() => ServiceClient.RegistryServiceNoCallBack.RunOnChannel(service => service.SaveUserOptions(_options)));
-        }
+        public Task SaveSettingsChangesAsync() => _changes.SaveSettingsChangesAsync();
 
-        /// <summary>
-        /// Brings the cached SharePoint tree in line with the checked servers.
-        /// </summary>
-        public void SaveSharepointTree()
-        {
-            var servers = _servers.Where(s => s.search).ToList();
-            LocalServiceClient.LocalServiceNoCallback.RunOnChannel(service =>
-            {
-                var tree = service.GetSharePointTree();
-                if (tree != null)
-                {
-                    AsyncUtility.RunSync(() => tree.UpdateServersAsync(servers));
-                    service.SaveSharePointTree(tree, true, true);
-                }
-            });
-        }
+        public void SaveSharepointTree() => _changes.SaveSharepointTree();
 
         public void SaveExcludedSiteCollections(string serverPath, string siteCollections)
         {
@@ -158,14 +134,9 @@ namespace RallaVik.DMF.WPFExtensions
             RemoveServerButton.IsEnabled = ServerList.SelectedItem != null;
         }
 
-        private void ServerSearch_Changed(object sender, RoutedEventArgs e)
-        {
-            RequireRefreshServerTree = true;
-        }
-
         private void SaveOnSendRulesButton_Click(object sender, RoutedEventArgs e)
         {
-            new SaveOnSendRulesWindow(_options) { Owner = this }.ShowDialog();
+            new SaveOnSendRulesWindow(_changes.Options) { Owner = this }.ShowDialog();
         }
     }
 }
