@@ -52,6 +52,24 @@ namespace RallaVik.DMF.FileOperations
 
         public MoveModeEnum MoveMode { get; set; }
 
+        /// <summary>
+        /// The mode a paste takes from the clipboard's "Preferred DropEffect" (the shell's drop effect as four bytes, as
+        /// Copy and Cut put it there: copy 1, move 2); null without one.
+        /// </summary>
+        public static MoveModeEnum? GetMoveMode(object preferredDropEffect)
+        {
+            if (!(preferredDropEffect is System.IO.Stream stream) || stream.Length < 4)
+            {
+                return null;
+            }
+
+            var bytes = new byte[4];
+            stream.Position = 0;
+            stream.Read(bytes, 0, 4);
+            int effect = BitConverter.ToInt32(bytes, 0);
+            return (effect & 1) != 0 ? MoveModeEnum.copy : (effect & 2) != 0 ? MoveModeEnum.move : (MoveModeEnum?)null;
+        }
+
         public List<FileMoveInfo> FileMoveInfos { get; } = new List<FileMoveInfo>();
 
         /// <summary>A mover for dropping the items (all from the first item's folder) on a tree location.</summary>

@@ -88,9 +88,9 @@ namespace RallaVik.DMF.WPFExtensions
 
                 if (!(ItemData?.CurrentItemFilter is SPListFilter destinationFilter)) return;
 
-                // The Ctrl state is read when the drop is handled: Ctrl held means copy, otherwise
-                // move.
-                var moveMode = GetMoveMode();
+                // A paste follows the drop effect Copy or Cut put on the clipboard; otherwise the Ctrl
+                // state is read when the drop is handled: Ctrl held means copy, otherwise move.
+                var moveMode = FileCopyMover.GetMoveMode(droppedDataObject.GetData("Preferred DropEffect")) ?? GetMoveMode();
                 var sourceFileItems = DragDropUtilities.GetListViewItemsFromDataObject(droppedDataObject);
                 if (!sourceFileItems.Any())
                 {
