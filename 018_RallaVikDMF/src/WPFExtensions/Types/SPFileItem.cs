@@ -197,6 +197,10 @@ namespace RallaVik.DMF.Types
 
         public override Task OpenReadOnlyAsync() => OpenFileHelper.Current.OpenReadOnlyAsync(this);
 
+        /// <summary>The permissions dialog of the file (folder, document set) in its web; true when they were changed.</summary>
+        public override bool ManagePermissions() =>
+            new RallaVik.DMF.WPFExtensions.EDLS.PermissionsDialog(SitePath, FullFilePath, IsFolder || IsDocSet, Server).ShowDialog() == true;
+
         /// <summary>The item's properties dialog; returns the DialogResultType name (Ok when saved).</summary>
         public Task<string> ShowPropertiesAsync() => RallaVik.DMF.FileOperations.FilePropertiesHelper.ShowPropertiesAsync(this);
 
