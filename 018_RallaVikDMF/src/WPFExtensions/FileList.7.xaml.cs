@@ -501,6 +501,11 @@ namespace RallaVik.DMF.WPFExtensions
             Bind(ListItemCommands.RemoveInRecentFilesCommand, (s, e) => RaiseForSelection(RemoveRecentFileItems));
             Bind(ListItemCommands.PasteCommand, (s, e) => Paste());
             Bind(ListItemCommands.StandardizeCommand, (s, e) => ButtonStandardize_Click(this));
+            Bind(ListItemCommands.CheckOutCommand, (s, e) => RunOnSelectedFiles(item => item.CheckOut()));
+            Bind(ListItemCommands.CheckInCommand, (s, e) => RunOnSelectedFiles(CheckIn));
+            Bind(ListItemCommands.DiscardCheckOutCommand, (s, e) => RunOnSelectedFiles(item => OfficeDiscardCheckOutPrompt.DiscardCheckOut(item.FullFilePath)));
+            Bind(ListItemCommands.DeleteFileCommand, (s, e) => RunOnSelectedFiles(Delete));
+            Bind(ListItemCommands.ComplianceDetailsCommand, ComplianceDetailsBinding_Executed);
             Bind(ListDataCommands.MoveNext, moveNextBinding_Executed);
             Bind(ListDataCommands.MovePrevious, movePrevious_Executed);
         }
@@ -508,6 +513,77 @@ namespace RallaVik.DMF.WPFExtensions
         private void Bind(ICommand command, ExecutedRoutedEventHandler executed)
         {
             CommandBindings.Add(new CommandBinding(command, executed));
+        }
+
+        /// <summary>
+        /// Runs a file operation (check out / in, discard check-out, delete) on each selected SharePoint file, one
+        /// after the other on the UI thread as its prompts need, then reloads the list.
+        /// </summary>
+        private async void RunOnSelectedFiles(Action<SPFileItem> operation)
+        {
+            try
+            {
+                await Controls.OperationContextMenu.WaitForMenusToCloseAsync();
+                await DMFApplication.JoinableTaskFactory.SwitchToMainThreadAsync();
+                var items = (SelectedItems ?? new List<FileListItem>()).Select(i => i.GetActualItem()).OfType<SPFileItem>().ToList();
+                if (!items.Any())
+                {
+                    return;
+                }
+
+                PersistSelectedItems();
+                items.ForEach(operation);
+                ItemData?.RefreshFilesWithoutCache();
+            }
+            catch (Exception ex)
+            {
+                DMFUtilities.Trace.WriteError(ex);
+                DMFUtilities.DMFMessageBox.ShowError();
+            }
+        }
+
+        /// <summary>Checks the file in with the version type and comment the check-in prompt gives (none when cancelled).</summary>
+        private void CheckIn(SPFileItem item)
+        {
+            var window = Window.GetWindow(this);
+            var result = RallaVik.DMF.FileOperations.FileCheckInHelper.CheckInWithVersionPrompt(item, window == null ? IntPtr.Zero : new System.Windows.Interop.WindowInteropHelper(window).Handle);
+            if ((int)result.checkInType >= 0)
+            {
+                new DMFServiceClient(item.SitePath, item.Server).CheckInWithTypeAndWebUrl(item.FullFilePath, item.UniqueID, result.Comment, (int)result.checkInType, item.SitePath);
+            }
+        }
+
+        private static void Delete(SPFileItem item)
+        {
+            if (DMFUtilities.DMFMessageBox.ShowYesNo(DMFUtilities.DMFLanguageCentre._AreYouSureDelete(item.FileName)) == System.Windows.Forms.DialogResult.Yes)
+            {
+                new DMFServiceClient(item.SitePath, item.Server).DeleteFileOrFolder(item.SitePath, item.FullFilePath, item.IsFolder || item.IsDocSet);
+            }
+        }
+
+        /// <summary>The compliance details (retention, hold, record) of the first selected file; the list reloads after a change.</summary>
+        private async void ComplianceDetailsBinding_Executed(object sender, ExecutedRoutedEventArgs args)
+        {
+            try
+            {
+                await Controls.OperationContextMenu.WaitForMenusToCloseAsync();
+                await DMFApplication.JoinableTaskFactory.SwitchToMainThreadAsync();
+                if (!(SelectedItems?.FirstOrDefault()?.GetActualItem() is SPFileItem item))
+                {
+                    return;
+                }
+
+                var window = new Compliance.ComplianceDetailsWindow(item) { Owner = Window.GetWindow(this) };
+                window.ShowDialog();
+                if (window.HasChanges)
+                {
+                    ItemData?.RefreshFilesWithoutCache();
+                }
+            }
+            catch (Exception ex)
+            {
+                DMFUtilities.Trace.WriteError(ex);
+            }
         }
 
         private void RaiseForSelection(RoutedEvent routedEvent)
