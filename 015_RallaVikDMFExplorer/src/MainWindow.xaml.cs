@@ -1,11 +1,14 @@
 using System;
+using System.Collections.Generic;
 using System.Diagnostics;
 using System.Linq;
 using System.Windows;
 using System.Windows.Input;
 using DMFUtilities;
 using RallaVik.DMF.WPFExtensions;
+using RallaVik.DMF.Types;
 using RallaVik.DMF.WPFExtensions.Commands;
+using RallaVik.DMF.WPFExtensions.Events;
 using RallaVik.DMF.WPFExtensions.Models;
 using RallaVik.DMF.WPFExtensions.Ribbon.ViewModel;
 using RallaVik.DMF.WPFExtensions.TreeView;
@@ -43,6 +46,19 @@ namespace RallaVik.DMF.Explorer
 
             Files.FileList.GetCurrentLocation = () => Tree.SelectedItem as TreeItemVM;
             Tree.AddHandler(DmfTreeView.LocationChanged, new RoutedEventHandler((s, e) => ShowFiles()));
+
+            // The file list's routed events, handled as the Outlook pane (024's SharePointItemView) handles them.
+            Files.AddHandler(FileList.ItemDoubleClick, new RoutedEventHandler((s, e) => OpenFiles(new List<FileListItem> { (FileListItem)e.OriginalSource }, false)));
+            Files.AddHandler(FileList.FilesOpen, new RoutedEventHandler((s, e) => OpenFiles((List<FileListItem>)e.OriginalSource, false)));
+            Files.AddHandler(FileList.FilesOpenReadOnly, new RoutedEventHandler((s, e) => OpenFiles((List<FileListItem>)e.OriginalSource, true)));
+            Files.AddHandler(FileList.FolderNavigation, new RoutedEventHandler(HandleFolderNavigation));
+            Files.AddHandler(FileList.OpenLocationEvent, new RoutedEventHandler(HandleOpenLocation));
+            Files.AddHandler(FileList.FolderRename, new RoutedEventHandler((s, e) =>
+            {
+                if (e is UrlChangedEventArgs args) Tree.HandleFolderUrlChanged(args.FromUrl, args.ToUrl);
+            }));
+            Files.AddHandler(FileList.SendLink, new RoutedEventHandler((s, e) => Send(e, SendUtils.SendType.Link)));
+            Files.AddHandler(FileList.SendFile, new RoutedEventHandler((s, e) => Send(e, SendUtils.SendType.Attachment)));
 
             Bind(RibbonCommands.BrowseMode, () => Tree.SetMode(TreeMode.SharePoint));
             Bind(RibbonCommands.FavoritesMode, () => Tree.SetMode(TreeMode.Favourites));
@@ -95,6 +111,80 @@ namespace RallaVik.DMF.Explorer
                 Modes.SetMode(ViewMode.Browse);
                 Tree.SetMode(TreeMode.SharePoint, location);
             }));
+        }
+
+        /// <summary>
+        /// One folder or document set is navigated to (a OneNote notebook opens); other items open through
+        /// OpenFileHelper, read-only when asked.
+        /// </summary>
+        private async void OpenFiles(List<FileListItem> items, bool readOnly)
+        {
+            try
+            {
+                if (items?.Count == 1 && items[0] is SPFileItem folder && (folder.IsFolder || folder.IsDocSet) && !folder.IsOneNoteNotebook)
+                {
+                    Files.FileList.RaiseEvent(new RoutedEventArgs(FileList.FolderNavigation, folder));
+                    return;
+                }
+
+                foreach (var item in items ?? new List<FileListItem>())
+                {
+                    await (readOnly ? item.OpenReadOnlyAsync() : item.OpenAsync());
+                }
+            }
+            catch (Exception ex)
+            {
+                Trace.WriteError(ex);
+            }
+        }
+
+        /// <summary>A folder is shown in the tree (a file: its folder); without an item the node shown is refreshed.</summary>
+        private async void HandleFolderNavigation(object sender, RoutedEventArgs e)
+        {
+            try
+            {
+                e.Handled = true;
+                if (e.OriginalSource is SPFileItem item)
+                {
+                    Tree.SetMode(TreeMode.SharePoint, item.IsFile ? item.ContainerPath : item.FullFilePath);
+                }
+                else
+                {
+                    await Tree.RefreshThisNode();
+                }
+            }
+            catch (Exception ex)
+            {
+                Trace.WriteError("Folder navigation: " + ex);
+            }
+        }
+
+        /// <summary>The tree goes to the folder holding the item (Open file location).</summary>
+        private void HandleOpenLocation(object sender, RoutedEventArgs e)
+        {
+            string location = e.OriginalSource is FileListItem item ? item.GetActualItem().ContainerPath : e.OriginalSource?.ToString();
+            if (string.IsNullOrWhiteSpace(location))
+            {
+                Trace.WriteError("Could not get Url from source");
+                return;
+            }
+
+            Tree.SetMode(TreeMode.SharePoint, location);
+        }
+
+        /// <summary>A new Outlook mail with the selected files as links or attachments.</summary>
+        private async void Send(RoutedEventArgs e, SendUtils.SendType sendType)
+        {
+            try
+            {
+                e.Handled = true;
+                await SendUtils.SendItemsAsync(DMFApplication.OutlookApp ?? new Microsoft.Office.Interop.Outlook.Application(), (List<FileListItem>)e.OriginalSource, sendType, false, null);
+            }
+            catch (Exception ex)
+            {
+                Trace.WriteError(ex);
+                DMFMessageBox.ShowError();
+            }
         }
 
         private void ShowFiles()
