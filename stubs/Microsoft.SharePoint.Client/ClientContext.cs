@@ -1,4 +1,5 @@
-// Stand-in for Microsoft.SharePoint.Client.ClientContext (SharePoint CSOM, not served here).
+// Stand-in for Microsoft.SharePoint.Client.ClientContext (SharePoint CSOM, not served here): a URL of the in-memory farm
+// works against it; any other URL against the server's site collections, read into the same object model (ServerFarm).
 using System;
 using System.Xml.Linq;
 
@@ -14,21 +15,33 @@ namespace Microsoft.SharePoint.Client
         {
         }
 
-        /// <summary>The web at the context's URL in the in-memory farm (an empty web for any other URL).</summary>
-        public Web Web => InMemoryFarm.FindWeb(Url) ?? new Web(this);
+        private ServerFarm _server;
 
-        /// <summary>The site collection that holds the context's URL in the in-memory farm.</summary>
-        public Site Site => InMemoryFarm.FindSite(Url) ?? new Site(this);
+        /// <summary>The server's site collections as this context read them (null for a URL of the in-memory farm).</summary>
+        internal ServerFarm Server => InMemoryFarm.Holds(Url) ? null : _server ?? (_server = ServerFarm.Read(this));
 
-        /// <summary>A URL of the in-memory farm is answered by the farm; any other goes to the server.</summary>
+        /// <summary>The web at the context's URL (an empty web when there is none).</summary>
+        public Web Web => InMemoryFarm.FindWeb(Url) ?? Server?.FindWeb(Url) ?? new Web(this);
+
+        /// <summary>The site collection that holds the context's URL.</summary>
+        public Site Site => InMemoryFarm.SiteOf(this) ?? new Site(this);
+
+        /// <summary>A URL of the in-memory farm is answered by the farm; for any other the changes go to the server.</summary>
         public override void ExecuteQuery()
         {
-            if (InMemoryFarm.Holds(Url))
+            if (!InMemoryFarm.Holds(Url))
             {
-                InMemoryFarm.Execute();
-                return;
+                Server.Write();
             }
-            base.ExecuteQuery();
+            InMemoryFarm.Execute();
+        }
+
+        /// <summary>Posts a body to the site's client.svc and returns the server's answer: ServerFarm's form, or CSOM's
+        /// JSON answer of a server that holds no state for the stand-in.</summary>
+        internal string ProcessQuery(string body)
+        {
+            string response = ExecuteRequest("_vti_bin/client.svc/ProcessQuery", "text/xml; charset=utf-8", body, string.Empty).TrimStart();
+            return response.StartsWith("<") || response.StartsWith("[") ? response : throw new ClientRequestException("Cannot contact site at the specified URL " + Url + ".");
         }
 
         /// <summary>Asks the site's sites.asmx for a new form digest, as CSOM does.</summary>

@@ -37,11 +37,13 @@ namespace Microsoft.SharePoint.Client
 
         private Version _serverVersion;
 
+        internal void ReadServerVersion(string version) => _serverVersion = Version.TryParse(version ?? string.Empty, out Version read) ? read : _serverVersion;
+
         /// <summary>The server's version, known after a query (the in-memory farm's at once).</summary>
         public Version ServerVersion => ServerLibraryVersion ?? _serverVersion;
 
-        /// <summary>The server's CSOM version; the in-memory farm reports its own.</summary>
-        public Version ServerLibraryVersion => InMemoryFarm.Holds(Url) ? InMemoryFarm.ServerLibraryVersion : null;
+        /// <summary>The server's CSOM version, known once the server was read; the in-memory farm reports its own.</summary>
+        public Version ServerLibraryVersion => InMemoryFarm.Holds(Url) ? InMemoryFarm.ServerLibraryVersion : _serverVersion;
 
         /// <summary>Marks the object as loaded; the in-memory model's objects always hold their values.</summary>
         public void Load<T>(T clientObject, params System.Linq.Expressions.Expression<Func<T, object>>[] retrievals) where T : ClientObject

@@ -25,9 +25,37 @@ namespace Microsoft.SharePoint.Client
 
         public string ServerRelativeUrl { get; internal set; }
 
-        internal byte[] Content { get; set; }
+        private byte[] _content;
 
-        public long Length => Content?.LongLength ?? 0;
+        /// <summary>The content; a file read from a server (ServerFarm) fetches it on first use.</summary>
+        internal byte[] Content
+        {
+            get
+            {
+                if (_content == null && ContentSource != null)
+                {
+                    _content = ContentSource();
+                    ContentSource = null;
+                }
+                return _content;
+            }
+            set
+            {
+                _content = value;
+                ContentSource = null;
+                ContentChanged = true;
+            }
+        }
+
+        internal Func<byte[]> ContentSource { get; set; }
+
+        /// <summary>Set when the content is replaced, until the server has taken it.</summary>
+        internal bool ContentChanged { get; set; }
+
+        /// <summary>The size the server reports while the content is not fetched.</summary>
+        internal long ServerLength { get; set; }
+
+        public long Length => ContentSource != null ? ServerLength : Content?.LongLength ?? 0;
 
         internal Folder ParentFolder { get; set; }
 
@@ -43,7 +71,7 @@ namespace Microsoft.SharePoint.Client
         public CheckOutType CheckOutType { get; internal set; } = CheckOutType.None;
 
         /// <summary>The user holding the check-out; a null server object when the file is not checked out.</summary>
-        public User CheckedOutByUser { get; private set; }
+        public User CheckedOutByUser { get; internal set; }
 
         public string CheckInComment { get; private set; } = string.Empty;
 
@@ -80,7 +108,11 @@ namespace Microsoft.SharePoint.Client
                 }
                 return _listItemAllFields ?? new ListItem(Context) { Missing = true };
             }
+            internal set => _listItemAllFields = value;
         }
+
+        /// <summary>The file's list item if it has been made.</summary>
+        internal ListItem ItemIfMade => _listItemAllFields;
 
         internal override void Loaded(LambdaExpression[] retrievals)
         {
@@ -310,7 +342,7 @@ namespace Microsoft.SharePoint.Client
             }
         }
 
-        private Site Site() => InMemoryFarm.FindSite(Context.Url);
+        private Site Site() => InMemoryFarm.SiteOf(Context);
 
         private bool Found(string operation)
         {

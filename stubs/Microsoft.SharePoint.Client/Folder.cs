@@ -50,6 +50,9 @@ namespace Microsoft.SharePoint.Client
             internal set => _listItemAllFields = value;
         }
 
+        /// <summary>The folder's list item if it has been made.</summary>
+        internal ListItem ItemIfMade => _listItemAllFields;
+
         /// <summary>The list content types offered on the new button, in order (folder types excepted).</summary>
         public IList<ContentTypeId> ContentTypeOrder => ParentList?.ContentTypes.Where(ct => !ct.Hidden && !ct.StringId.StartsWith("0x0120", StringComparison.OrdinalIgnoreCase)).Select(ct => ct.Id).ToList() ?? new List<ContentTypeId>();
 
@@ -77,7 +80,7 @@ namespace Microsoft.SharePoint.Client
         {
             newUrl = newUrl.TrimEnd('/');
             string name = newUrl.Substring(newUrl.LastIndexOf('/') + 1);
-            Folder target = Missing ? null : InMemoryFarm.FindSite(Context.Url)?.FolderAt(newUrl.Substring(0, newUrl.LastIndexOf('/')));
+            Folder target = Missing ? null : InMemoryFarm.SiteOf(Context)?.FolderAt(newUrl.Substring(0, newUrl.LastIndexOf('/')));
             if (target == null || target.Folders.Any(f => f != this && f.Name.Equals(name, StringComparison.OrdinalIgnoreCase)))
             {
                 InMemoryFarm.Fail(target == null ? "File Not Found." : $"A file or folder with the name {newUrl} already exists.", "System.IO.IOException");

@@ -1,6 +1,7 @@
-// Part of the stand-in for SharePoint CSOM (not served here): there is no SharePoint server, so the
-// stand-in keeps an in-memory farm. A test (or a host) adds site collections to it; a ClientContext
-// whose URL lies in a site collection of the farm works against it, any other URL goes to the network.
+// Part of the stand-in for SharePoint CSOM (not served here): the stand-in keeps its object model in memory.
+// A test (or a host) adds site collections to this farm; a ClientContext whose URL lies in a site collection
+// of the farm works against it. For any other URL the context reads the server's site collections into the
+// same object model and sends back what it changed (ServerFarm).
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -53,6 +54,12 @@ namespace Microsoft.SharePoint.Client
             return url == null ? null : s_sites.Where(s => url.Equals(s.Url, StringComparison.OrdinalIgnoreCase) || url.StartsWith(s.Url + "/", StringComparison.OrdinalIgnoreCase))
                 .OrderByDescending(s => s.Url.Length).FirstOrDefault();
         }
+
+        /// <summary>The site collection holding the context's URL: of this farm, else of the server the context reads.</summary>
+        internal static Site SiteOf(ClientRuntimeContext context) => FindSite(context.Url) ?? (context as ClientContext)?.Server?.FindSite(context.Url);
+
+        /// <summary>The site collections a context works on: this farm's, or those of the server the context reads.</summary>
+        internal static IReadOnlyList<Site> SitesOf(ClientRuntimeContext context) => Holds(context.Url) ? s_sites : (context as ClientContext)?.Server?.Sites ?? new List<Site>();
 
         internal static Web FindWeb(string url)
         {

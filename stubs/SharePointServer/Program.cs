@@ -56,6 +56,7 @@ namespace SharePointServer
                 {
                     Console.WriteLine(context.Request.HttpMethod + " " + context.Request.Url.PathAndQuery + " " + context.Request.Headers["SOAPAction"]);
                     farm.BaseUrl = context.Request.Url.GetLeftPart(UriPartial.Authority);
+                    if (ClientService.Answer(farm, context, path)) return; // CSOM: client.svc, sites.asmx's form digest (ClientService.cs)
                     if (context.Request.HttpMethod == "POST" && path.EndsWith(".asmx", StringComparison.OrdinalIgnoreCase))
                     {
                         Call(farm, context, path);

@@ -1,6 +1,9 @@
-// Stand-in for Microsoft.SharePoint.Client.Search.Query (SharePoint CSOM search, not served here). The in-memory farm
-// keeps no search index: a query answers one relevant-results table with no rows.
+// Stand-in for Microsoft.SharePoint.Client.Search.Query (SharePoint CSOM search, not served here). A query is answered
+// from the farm the context works on (the in-memory farm, or the server's site collections it read): its sites, webs,
+// lists, folders and files are matched against the query text (FarmSearch) and the relevant-results table holds the
+// matches in the query's page, with the selected properties.
 using System.Collections.Generic;
+using System.Linq;
 
 namespace Microsoft.SharePoint.Client.Search.Query
 {
@@ -55,8 +58,19 @@ namespace Microsoft.SharePoint.Client.Search.Query
 
         public ClientResult<ResultTableCollection> ExecuteQuery(KeywordQuery query)
         {
+            List<Dictionary<string, object>> matches = FarmSearch.Documents(InMemoryFarm.SitesOf(Context)).Where(FarmSearch.Matcher(query.QueryText)).ToList();
+            ResultTable table = new ResultTable(Context) { TotalRows = matches.Count };
+            foreach (Dictionary<string, object> row in matches.Skip(query.StartRow).Take(query.RowLimit))
+            {
+                row.Remove(FarmSearch.Text);
+                foreach (string property in query.SelectProperties.Where(p => !row.ContainsKey(p)))
+                {
+                    row[property] = null;
+                }
+                table.ResultRows.Add(row);
+            }
             ResultTableCollection tables = new ResultTableCollection(Context);
-            tables.AddItem(new ResultTable(Context));
+            tables.AddItem(table);
             return new ClientResult<ResultTableCollection>(tables);
         }
     }
@@ -67,7 +81,8 @@ namespace Microsoft.SharePoint.Client.Search.Query
         {
         }
 
-        public int TotalRows => ResultRows.Count;
+        /// <summary>The number of matches, of which ResultRows holds one page.</summary>
+        public int TotalRows { get; internal set; }
 
         public List<IDictionary<string, object>> ResultRows { get; } = new List<IDictionary<string, object>>();
     }

@@ -1,0 +1,176 @@
+// Part of the stand-in for SharePoint CSOM (not served here): the site collections of a server, read into the stand-in's
+// object model for one ClientContext. The context posts to the site's _vti_bin/client.svc/ProcessQuery (with the request
+// digest and sign-in of ExecutingWebRequest): a <Request> is answered with the server's state (<Farm>: site collections,
+// webs, libraries, folders and files with their ids, versions, check-outs and column values); a <Farm> is that state as
+// the context changed it (new contents included), which the server takes. A file's content is read by GET on first use.
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Xml.Linq;
+
+namespace Microsoft.SharePoint.Client
+{
+    internal sealed class ServerFarm
+    {
+        private readonly ClientContext _context;
+        private readonly List<Site> _sites = new List<Site>();
+        private Exception _failure;
+        private string _state;
+
+        private ServerFarm(ClientContext context)
+        {
+            _context = context;
+        }
+
+        public IReadOnlyList<Site> Sites => _sites;
+
+        /// <summary>Reads the server's state; a server that cannot be read fails the context's next query.</summary>
+        public static ServerFarm Read(ClientContext context)
+        {
+            ServerFarm farm = new ServerFarm(context);
+            try
+            {
+                string response = context.ProcessQuery("<Request xmlns=\"http://schemas.microsoft.com/sharepoint/clientquery/2009\"><Actions /></Request>");
+                XElement state = response.StartsWith("[") ? new XElement("Farm", new XAttribute("LibraryVersion", System.Text.RegularExpressions.Regex.Match(response, "\"LibraryVersion\"\\s*:\\s*\"([0-9.]+)\"").Groups[1].Value)) : XElement.Parse(response);
+                context.ReadServerVersion((string)state.Attribute("LibraryVersion"));
+                foreach (XElement site in state.Elements("Site"))
+                {
+                    Site read = new Site(context) { Id = (Guid)site.Attribute("Id"), Url = (string)site.Attribute("Url") };
+                    read.RootWeb = farm.ReadWeb(read, null, site.Element("Web"));
+                    farm._sites.Add(read);
+                }
+                farm._state = farm.State(false).ToString(SaveOptions.DisableFormatting);
+            }
+            catch (Exception ex) when (ex is WebException || ex is ClientRequestException || ex is System.Xml.XmlException)
+            {
+                farm._failure = ex;
+            }
+            return farm;
+        }
+
+        public Site FindSite(string url)
+        {
+            url = InMemoryFarm.Normalise(url);
+            return _sites.Where(s => url.Equals(s.Url, StringComparison.OrdinalIgnoreCase) || url.StartsWith(s.Url + "/", StringComparison.OrdinalIgnoreCase))
+                .OrderByDescending(s => s.Url.Length).FirstOrDefault();
+        }
+
+        public Web FindWeb(string url) => FindSite(url)?.AllWebs().FirstOrDefault(w => w.Url.Equals(InMemoryFarm.Normalise(url), StringComparison.OrdinalIgnoreCase));
+
+        /// <summary>Sends the state to the server when the context changed it.</summary>
+        public void Write()
+        {
+            if (_failure != null)
+            {
+                throw _failure;
+            }
+            string state = State(false).ToString(SaveOptions.DisableFormatting);
+            List<File> changed = Files().Where(f => f.ContentChanged).ToList();
+            if (state == _state && changed.Count == 0)
+            {
+                return;
+            }
+            _context.ProcessQuery(State(true).ToString(SaveOptions.DisableFormatting));
+            _state = state;
+            changed.ForEach(f => f.ContentChanged = false);
+        }
+
+        private IEnumerable<File> Files() => _sites.SelectMany(s => s.AllWebs()).SelectMany(w => w.AllFiles());
+
+        private Web ReadWeb(Site site, Web parent, XElement x)
+        {
+            Web web = Web.Create(_context, site, parent, (string)x.Attribute("Url"), (string)x.Attribute("Title"), (string)x.Attribute("WebTemplate"), 1033);
+            web.Id = (Guid)x.Attribute("Id");
+            web.Description = (string)x.Attribute("Description") ?? string.Empty;
+            foreach (XElement l in x.Elements("List"))
+            {
+                string url = (string)l.Attribute("Url");
+                List list = web.Lists.Add(new ListCreationInformation { Title = (string)l.Attribute("Title"), Url = url.Substring(url.LastIndexOf('/') + 1), TemplateType = (int)l.Attribute("BaseTemplate") });
+                list.Id = (Guid)l.Attribute("Id");
+                list.RootFolder.Properties["vti_listname"] = list.Id.ToString("B");
+                ReadFolder(list, list.RootFolder, l);
+            }
+            foreach (XElement w in x.Elements("Web"))
+            {
+                web.Webs.AddItem(ReadWeb(site, web, w));
+            }
+            return web;
+        }
+
+        private void ReadFolder(List list, Folder folder, XElement x)
+        {
+            foreach (XElement f in x.Elements("Folder"))
+            {
+                Folder read = folder.Folders.Add((string)f.Attribute("Name"));
+                read.UniqueId = (Guid)f.Attribute("UniqueId");
+                ListItem item = ReadItem(list, f);
+                item.Folder = read;
+                read.ListItemAllFields = item;
+                ReadFolder(list, read, f);
+            }
+            foreach (XElement f in x.Elements("File"))
+            {
+                string url = folder.ServerRelativeUrl + "/" + (string)f.Attribute("Name");
+                string[] version = ((string)f.Attribute("Version") ?? "1.0").Split('.');
+                File file = folder.Files.AddItem(new File(_context)
+                {
+                    Name = (string)f.Attribute("Name"), ServerRelativeUrl = url, ParentFolder = folder, UniqueId = (Guid)f.Attribute("UniqueId"),
+                    MajorVersion = int.Parse(version[0]), MinorVersion = int.Parse(version[1]), ServerLength = (long)f.Attribute("Length"), ContentSource = () => Download(url),
+                });
+                if (f.Attribute("CheckedOutTo") != null)
+                {
+                    file.CheckOutType = CheckOutType.Online;
+                    file.CheckedOutByUser = new User(_context) { LoginName = (string)f.Attribute("CheckedOutTo"), Title = (string)f.Attribute("CheckedOutTo") };
+                }
+                ListItem item = ReadItem(list, f);
+                item.File = file;
+                item["FileLeafRef"] = file.Name;
+                item["FileRef"] = url;
+                file.ListItemAllFields = item;
+            }
+        }
+
+        private static ListItem ReadItem(List list, XElement x)
+        {
+            ListItem item = list.AddItem(new ListItemCreationInformation());
+            item.Id = (int)x.Attribute("ItemId");
+            foreach (XElement field in x.Elements("Field"))
+            {
+                item[(string)field.Attribute("Name")] = field.Value;
+            }
+            return item;
+        }
+
+        private byte[] Download(string serverRelativeUrl)
+        {
+            WebRequest request = WebRequest.Create(new Uri(new Uri(_context.Url), serverRelativeUrl));
+            request.Credentials = _context.Credentials;
+            using (WebResponse response = request.GetResponse())
+            using (MemoryStream memory = new MemoryStream())
+            {
+                response.GetResponseStream().CopyTo(memory);
+                return memory.ToArray();
+            }
+        }
+
+        /// <summary>The state in the form the server sends it; with the contents that changed when they are to be sent.</summary>
+        private XElement State(bool withContent)
+        {
+            XElement WebState(Web web) => new XElement("Web", new XAttribute("Id", web.Id), new XAttribute("Url", web.Url), new XAttribute("Title", web.Title ?? string.Empty),
+                new XAttribute("Description", web.Description ?? string.Empty), new XAttribute("WebTemplate", web.WebTemplate + "#" + web.Configuration),
+                web.Lists.AsEnumerable().Select(l => new XElement("List", new XAttribute("Id", l.Id), new XAttribute("Title", l.Title), new XAttribute("Url", l.RootFolder.ServerRelativeUrl),
+                    new XAttribute("BaseTemplate", l.BaseTemplate), FolderState(l.RootFolder))),
+                web.Webs.AsEnumerable().Select(WebState));
+            IEnumerable<XElement> Fields(ListItem item) => (item?.FieldValuesAsText.FieldValues ?? new Dictionary<string, string>())
+                .Where(v => v.Key != "FileLeafRef" && v.Key != "FileRef").Select(v => new XElement("Field", new XAttribute("Name", v.Key), v.Value));
+            IEnumerable<XElement> FolderState(Folder folder) => folder.Folders.AsEnumerable().Select(f => new XElement("Folder", new XAttribute("Name", f.Name), new XAttribute("UniqueId", f.UniqueId),
+                    new XAttribute("ItemId", f.ItemIfMade?.Id ?? 0), Fields(f.ItemIfMade), FolderState(f)))
+                .Concat(folder.Files.AsEnumerable().Select(f => new XElement("File", new XAttribute("Name", f.Name), new XAttribute("UniqueId", f.UniqueId), new XAttribute("ItemId", f.ItemIfMade?.Id ?? 0),
+                    new XAttribute("Length", f.Length), new XAttribute("Version", f.UIVersionLabel), f.CheckOutType == CheckOutType.None ? null : new XAttribute("CheckedOutTo", f.CheckedOutByUser.LoginName ?? string.Empty),
+                    new XAttribute("Comment", f.CheckInComment), Fields(f.ItemIfMade), withContent && f.ContentChanged ? new XElement("Content", Convert.ToBase64String(f.Content ?? new byte[0])) : null)));
+            return new XElement("Farm", _sites.Select(s => new XElement("Site", new XAttribute("Id", s.Id), new XAttribute("Url", s.Url), WebState(s.RootWeb))));
+        }
+    }
+}
