@@ -95,12 +95,28 @@ namespace Microsoft.SharePoint.Client
         {
             get
             {
-                if (_listItemAllFields == null && ParentFolder?.ParentList != null && !Missing)
+                if ((_listItemAllFields == null || _listItemAllFields.Missing) && ParentFolder?.ParentList != null && !Missing)
                 {
-                    _listItemAllFields = ParentFolder.ParentList.AddItem(new ListItemCreationInformation());
+                    ListItem made = ParentFolder.ParentList.AddItem(new ListItemCreationInformation());
+                    if (_listItemAllFields != null)
+                    {
+                        // the item asked for while the file was missing becomes the new file's item
+                        made.RemoveFromParent();
+                        _listItemAllFields.Missing = false;
+                        _listItemAllFields.Id = made.Id;
+                        _listItemAllFields.ParentList = made.ParentList;
+                        _listItemAllFields.ContentType = made.ContentType;
+                        made = ParentFolder.ParentList.Items.AddItem(_listItemAllFields);
+                    }
+                    _listItemAllFields = made;
                     _listItemAllFields.File = this;
                     _listItemAllFields["FileLeafRef"] = Name;
                     _listItemAllFields["FileRef"] = ServerRelativeUrl;
+                }
+                if (_listItemAllFields == null && Missing)
+                {
+                    // as on the server, the item of a missing file fails when it is loaded (ListItem.Loaded), not when it is named
+                    _listItemAllFields = new ListItem(Context) { Missing = true, MissingMessage = $"Cannot read the item of \"{ServerRelativeUrl}\": File Not Found." };
                 }
                 if (_listItemAllFields == null)
                 {

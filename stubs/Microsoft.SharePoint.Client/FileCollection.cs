@@ -34,7 +34,17 @@ namespace Microsoft.SharePoint.Client
                 {
                     memory.Write(parameters.Content, 0, parameters.Content.Length);
                 }
-                File file = existing ?? AddItem(new File(Context) { Name = name, ServerRelativeUrl = _folder.ServerRelativeUrl + "/" + name, ParentFolder = _folder });
+                string url = _folder.ServerRelativeUrl + "/" + name;
+                File file = existing ?? AddItem(_folder.ParentList?.ParentWeb?.Site?.TakeMissingFile(url) ?? new File(Context));
+                file.Name = name;
+                file.ServerRelativeUrl = url;
+                file.ParentFolder = _folder;
+                if (file.Missing)
+                {
+                    // the object asked for at this URL before the file was there; so is its item
+                    file.Missing = false;
+                    _ = file.ItemIfMade != null ? file.ListItemAllFields : null;
+                }
                 file.SetContent(memory.ToArray());
                 return file;
             }

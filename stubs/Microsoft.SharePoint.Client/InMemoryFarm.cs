@@ -14,8 +14,9 @@ namespace Microsoft.SharePoint.Client
         private static readonly List<Site> s_sites = new List<Site>();
         private static readonly Dictionary<string, TermStore> s_termStores = new Dictionary<string, TermStore>(StringComparer.OrdinalIgnoreCase);
 
-        [ThreadStatic]
-        private static Exception s_pending;
+        /// <summary>The failure to report at the next query, per logical flow of control (it follows ExecuteQueryAsync's task).</summary>
+        private static readonly System.Threading.AsyncLocal<System.Runtime.CompilerServices.StrongBox<Exception>> s_pending =
+            new System.Threading.AsyncLocal<System.Runtime.CompilerServices.StrongBox<Exception>>();
 
         /// <summary>The version the farm reports as ClientRuntimeContext.ServerLibraryVersion.</summary>
         public static Version ServerLibraryVersion { get; set; } = new Version(16, 0, 10337, 12109);
@@ -43,7 +44,7 @@ namespace Microsoft.SharePoint.Client
         {
             s_sites.Clear();
             s_termStores.Clear();
-            s_pending = null;
+            s_pending.Value = null;
         }
 
         internal static string Normalise(string url) => url?.TrimEnd('/');
@@ -91,17 +92,24 @@ namespace Microsoft.SharePoint.Client
         /// <summary>Records a failure the server reports when the current query is executed.</summary>
         internal static void Fail(string message, string serverErrorTypeName = "System.ArgumentException")
         {
-            if (s_pending == null)
+            if (s_pending.Value == null)
             {
-                s_pending = new ServerException(message, serverErrorTypeName);
+                s_pending.Value = new System.Runtime.CompilerServices.StrongBox<Exception>();
+            }
+            if (s_pending.Value.Value == null)
+            {
+                s_pending.Value.Value = new ServerException(message, serverErrorTypeName);
             }
         }
 
         /// <summary>Executes the query: throws the first failure recorded since the last query.</summary>
         internal static void Execute()
         {
-            Exception pending = s_pending;
-            s_pending = null;
+            Exception pending = s_pending.Value?.Value;
+            if (pending != null)
+            {
+                s_pending.Value.Value = null;
+            }
             if (pending != null)
             {
                 throw pending;

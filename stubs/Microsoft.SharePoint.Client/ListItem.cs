@@ -11,6 +11,18 @@ namespace Microsoft.SharePoint.Client
 
         public List ParentList { get; internal set; }
 
+        /// <summary>The failure that loading this item reports while it stands for nothing (the item of a missing file).</summary>
+        internal string MissingMessage { get; set; }
+
+        internal override void Loaded(System.Linq.Expressions.LambdaExpression[] retrievals)
+        {
+            if (Missing && MissingMessage != null)
+            {
+                InMemoryFarm.Fail(MissingMessage, "System.IO.FileNotFoundException");
+            }
+            base.Loaded(retrievals);
+        }
+
         public int Id { get; internal set; }
 
         public ContentType ContentType { get; internal set; }
@@ -51,6 +63,10 @@ namespace Microsoft.SharePoint.Client
 
         public void Update()
         {
+            if (Missing && MissingMessage != null)
+            {
+                InMemoryFarm.Fail(MissingMessage, "System.IO.FileNotFoundException");
+            }
         }
 
         public void DeleteObject()

@@ -57,5 +57,27 @@ namespace Microsoft.SharePoint.Client
             .FirstOrDefault(f => f.ServerRelativeUrl.Equals(serverRelativeUrl.TrimEnd('/'), StringComparison.OrdinalIgnoreCase));
 
         internal IEnumerable<Web> AllWebs() => RootWeb?.AllWebs() ?? new Web[0];
+
+        private readonly Dictionary<string, File> _missingFiles = new Dictionary<string, File>(StringComparer.OrdinalIgnoreCase);
+
+        /// <summary>The object for a file not at the server-relative URL: the same one each time, so that a file made there
+        /// later (FileCollection.Add) is the object asked for before, as a path names a file on the server.</summary>
+        internal File MissingFile(ClientRuntimeContext context, string url)
+        {
+            if (!_missingFiles.TryGetValue(url, out File file))
+            {
+                _missingFiles[url] = file = new File(context) { Missing = true, Name = url.Substring(url.LastIndexOf('/') + 1), ServerRelativeUrl = url };
+            }
+            return file;
+        }
+
+        internal File TakeMissingFile(string url)
+        {
+            if (_missingFiles.TryGetValue(url, out File file))
+            {
+                _missingFiles.Remove(url);
+            }
+            return file;
+        }
     }
 }

@@ -170,7 +170,7 @@ namespace Microsoft.SharePoint.Client
             string wanted = serverRelativeUrl.StartsWith("/") ? serverRelativeUrl : ServerRelativeUrl.TrimEnd('/') + "/" + serverRelativeUrl;
             // A missing file fails when it is loaded or used (File.Loaded), so that its Exists can be asked.
             return AllFiles().FirstOrDefault(f => f.ServerRelativeUrl.Equals(wanted, StringComparison.OrdinalIgnoreCase))
-                ?? new File(Context) { Missing = true, Name = wanted.Substring(wanted.LastIndexOf('/') + 1), ServerRelativeUrl = wanted };
+                ?? Site?.MissingFile(Context, wanted) ?? new File(Context) { Missing = true, Name = wanted.Substring(wanted.LastIndexOf('/') + 1), ServerRelativeUrl = wanted };
         }
 
         public File GetFileById(Guid uniqueId) => AllFiles().FirstOrDefault(f => f.UniqueId == uniqueId) ?? new File(Context) { Missing = true, ServerRelativeUrl = string.Empty };

@@ -36,7 +36,7 @@ namespace SharePointServer
             string port = args.Length > 1 ? args[1] : Environment.GetEnvironmentVariable("SHAREPOINT_STANDIN_PORT") ?? "53500";
             var farm = new Farm(Path.GetFullPath(args[0]));
             var listener = new HttpListener();
-            listener.Prefixes.Add("http://127.0.0.1:" + port + "/");
+            listener.Prefixes.Add("http://+:" + port + "/"); // any host name: also one routed here through a proxy (a SharePoint Online name)
             listener.Start();
             Console.WriteLine("SharePoint stand-in on http://127.0.0.1:" + port + "/ holding " + farm.Root);
             while (true)
@@ -55,7 +55,7 @@ namespace SharePointServer
                 lock (farm)
                 {
                     Console.WriteLine(context.Request.HttpMethod + " " + context.Request.Url.PathAndQuery + " " + context.Request.Headers["SOAPAction"]);
-                    farm.BaseUrl = context.Request.Url.GetLeftPart(UriPartial.Authority);
+                    farm.BaseUrl = context.Request.Url.Scheme + "://" + (context.Request.Headers["Host"] ?? context.Request.Url.Authority); // as the caller named it (through a proxy too)
                     if (ClientService.Answer(farm, context, path)) return; // CSOM: client.svc, sites.asmx's form digest (ClientService.cs)
                     if (context.Request.HttpMethod == "POST" && path.EndsWith(".asmx", StringComparison.OrdinalIgnoreCase))
                     {

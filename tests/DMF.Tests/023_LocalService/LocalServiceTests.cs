@@ -82,6 +82,8 @@ namespace DMF.Tests
                 ["WINDIR"] = shell,
                 ["HOME"] = home,
                 ["DMF_LOCALSERVICE_PORT"] = BasePort.ToString(),
+                // other host names (a SharePoint Online name for a lite registration) reach the stand-in as through a proxy
+                ["http_proxy"] = SharePointUrl, ["no_proxy"] = "127.0.0.1,localhost",
             });
             Assert.Equal(0, result.ExitCode);
         }

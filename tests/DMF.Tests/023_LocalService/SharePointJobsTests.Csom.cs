@@ -1,14 +1,60 @@
+using System;
+using System.Collections.Concurrent;
+using System.Collections.Generic;
+using System.IO;
 using System.Linq;
+using System.Net;
+using System.Threading;
 using System.Threading.Tasks;
 using RallaVik.DMF.SharePointArtifacts;
+using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.ServiceTypes.ServiceContracts;
 using Xunit;
 
 namespace DMF.Tests
 {
-    /// <summary>The jobs that the local service sends through CSOM, answered by the stand-in's client.svc from its data folder.</summary>
+    /// <summary>The jobs that the local service sends through CSOM, answered by the stand-in's client.svc from its data folder.
+    /// The lite ones go to the stand-in registered under a SharePoint Online name (team.sharepoint.com, which the fixture routes to it).</summary>
     public partial class SharePointJobsTests
     {
+        private static string LiteUrl(string path) => "http://team.sharepoint.com" + path;
+
+        /// <summary>Registers the stand-in also as a lite (SharePoint Online) server and subscribes to the transfer progress.</summary>
+        private (IDMFServiceAsync Dmf, ConcurrentQueue<FileProgressNotification> Progress) Lite()
+        {
+            var registry = _service.Registry();
+            var servers = registry.GetServers();
+            var type = ServerType.GetServerType(5);
+            servers.Add(new Server { Title = "Stand-in online", path = new Uri(LiteUrl("/")), timeout = 15000, ServerType = type, webServicePath = type.defaultServicePath, IsLite = true, Is365 = true, search = true, BrowseResultSource = "" });
+            registry.SaveServersAsync(servers).Wait();
+            var callbacks = new ProgressCallbacks();
+            Assert.True(_service.Channel<IDMFServiceAsyncCallbacks>("PipeDMFServiceAsyncProxy", callbacks).Subscribe());
+            return (_service.Channel<IDMFServiceAsync>("PipeDMFServiceAsyncProxy"), callbacks.Progress);
+        }
+
+        private static string BigFile(int length)
+        {
+            string path = Path.Combine(ProgramRunner.NewFolder(), "Big.bin");
+            File.WriteAllBytes(path, Enumerable.Range(0, length).Select(i => (byte)(i % 251)).ToArray());
+            return path;
+        }
+
+        private static async Task<UploadJobInfo> Finished(IDMFServiceAsync dmf, Guid job)
+        {
+            for (int i = 0; i < 240; i++, await Task.Delay(500))
+            {
+                var info = await dmf.GetUploadJobAsync(job);
+                if (info.IsCompleted) return info;
+            }
+            throw new TimeoutException("The upload job did not finish.");
+        }
+
+        private UploadJobCreationInfo Job(string local, string name) => new UploadJobCreationInfo
+        {
+            SourceUrlOrPath = local, UploadUrl = LiteUrl("/sites/team/Shared Documents/Plans/2024/" + name), WebUrl = LiteUrl("/sites/team"),
+            XmlPropertyUpdates = Xml("<customprops />"), CallbackId = Guid.NewGuid(), CheckInType = 1, CheckInComments = "",
+        };
+
         [Fact]
         public void AFoldersSubFoldersAreReadThroughCsom()
         {
@@ -23,6 +69,38 @@ namespace DMF.Tests
         }
 
         [Fact]
+        public async Task AFileLargerThanOneSliceIsUploadedInChunksWithItsProgress()
+        {
+            if (!Unix) return;
+            var (dmf, progress) = Lite();
+            int length = 10485760 + 5000;
+            var creation = Job(BigFile(length), "Chunked.bin");
+
+            var info = await Finished(dmf, (await dmf.CreateUploadJobAsync(creation)).JobId);
+
+            Assert.True(info.State == UploadJobState.Completed, info.State + " " + info.ErrorMessage);
+            Assert.Equal(length, new WebClient().DownloadData(Url("/sites/team/Shared%20Documents/Plans/2024/Chunked.bin")).Length);
+            var reported = progress.Where(p => p.id == creation.CallbackId).ToList();
+            Assert.NotEmpty(reported);
+            Assert.All(reported, p => Assert.Equal((creation.UploadUrl, 99L, (long)length), (p.FilePath, p.Percent, p.Size)));
+        }
+
+        [Fact]
+        public async Task ACancelledChunkedUploadLeavesNoFile()
+        {
+            if (!Unix) return;
+            var (dmf, _) = Lite();
+
+            var job = await dmf.CreateUploadJobAsync(Job(BigFile(3 * 10485760), "Cancelled.bin"));
+            await dmf.CancelUploadJobAsync(job.JobId);
+            var info = await Finished(dmf, job.JobId);
+
+            Assert.True(info.IsCanceled, info.State + " " + info.ErrorMessage);
+            var missing = Assert.Throws<WebException>(() => new WebClient().DownloadData(Url("/sites/team/Shared%20Documents/Plans/2024/Cancelled.bin")));
+            Assert.Equal(HttpStatusCode.NotFound, ((HttpWebResponse)missing.Response).StatusCode);
+        }
+
+        [Fact]
         public async Task ACsomSearchFindsAFileByAWordInItsTitle()
         {
             if (!Unix) return;
@@ -34,6 +112,13 @@ namespace DMF.Tests
 
             Assert.Equal(("Zeppelin minutes", Url("/sites/team/Shared Documents/Plans/2024/Minutes.txt")), (found.Title, found.Path));
             Assert.Empty(none);
+        }
+
+        public class ProgressCallbacks : IDMFServiceCallbacks
+        {
+            public readonly ConcurrentQueue<FileProgressNotification> Progress = new ConcurrentQueue<FileProgressNotification>();
+            public void UpdateProgressPercent(FileProgressNotification notification) => Progress.Enqueue(notification);
+            public void CheckReady() { }
         }
     }
 }
