@@ -2,7 +2,9 @@
 // object model for one ClientContext. The context posts to the site's _vti_bin/client.svc/ProcessQuery (with the request
 // digest and sign-in of ExecutingWebRequest): a <Request> is answered with the server's state (<Farm>: site collections,
 // webs, libraries, folders and files with their ids, versions, check-outs and column values); a <Farm> is that state as
-// the context changed it (new contents included), which the server takes. A file's content is read by GET on first use.
+// the context changed it, which the server takes: new contents included, the folders and files the context did not change
+// marked Unchanged, those it removed listed as <Removed>, so that what others wrote meanwhile stays. A file's content is
+// read by GET on first use.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -18,6 +20,7 @@ namespace Microsoft.SharePoint.Client
         private readonly List<Site> _sites = new List<Site>();
         private Exception _failure;
         private string _state;
+        private Dictionary<Guid, string> _synced = new Dictionary<Guid, string>();
 
         private ServerFarm(ClientContext context)
         {
@@ -41,7 +44,7 @@ namespace Microsoft.SharePoint.Client
                     read.RootWeb = farm.ReadWeb(read, null, site.Element("Web"));
                     farm._sites.Add(read);
                 }
-                farm._state = farm.State(false).ToString(SaveOptions.DisableFormatting);
+                farm.Synced(farm.State(false));
             }
             catch (Exception ex) when (ex is WebException || ex is ClientRequestException || ex is System.Xml.XmlException)
             {
@@ -66,16 +69,35 @@ namespace Microsoft.SharePoint.Client
             {
                 throw _failure;
             }
-            string state = State(false).ToString(SaveOptions.DisableFormatting);
+            XElement now = State(false);
             List<File> changed = Files().Where(f => f.ContentChanged).ToList();
-            if (state == _state && changed.Count == 0)
+            if (now.ToString(SaveOptions.DisableFormatting) == _state && changed.Count == 0)
             {
                 return;
             }
-            _context.ProcessQuery(State(true).ToString(SaveOptions.DisableFormatting));
-            _state = state;
+            XElement posted = State(true);
+            List<XElement> items = posted.Descendants().Where(e => e.Name == "Folder" || e.Name == "File").ToList();
+            foreach (XElement item in items.Where(e => _synced.TryGetValue((Guid)e.Attribute("UniqueId"), out string was) && was == Own(e) && e.Element("Content") == null))
+            {
+                item.SetAttributeValue("Unchanged", true);
+            }
+            HashSet<Guid> present = new HashSet<Guid>(items.Select(e => (Guid)e.Attribute("UniqueId")));
+            posted.Add(_synced.Keys.Where(id => !present.Contains(id)).Select(id => new XElement("Removed", new XAttribute("UniqueId", id))));
+            _context.ProcessQuery(posted.ToString(SaveOptions.DisableFormatting));
+            Synced(now);
             changed.ForEach(f => f.ContentChanged = false);
         }
+
+        /// <summary>Remembers the state as the server now holds it.</summary>
+        private void Synced(XElement state)
+        {
+            _state = state.ToString(SaveOptions.DisableFormatting);
+            _synced = state.Descendants().Where(e => e.Name == "Folder" || e.Name == "File").ToDictionary(e => (Guid)e.Attribute("UniqueId"), Own);
+        }
+
+        /// <summary>A folder's or file's own state: its place (the folder or list holding it), attributes and column values, without what it holds.</summary>
+        private static string Own(XElement item) => (string)item.Parent.Attribute("UniqueId") + (string)item.Parent.Attribute("Id") +
+            new XElement(item.Name, item.Attributes(), item.Elements("Field")).ToString(SaveOptions.DisableFormatting);
 
         private IEnumerable<File> Files() => _sites.SelectMany(s => s.AllWebs()).SelectMany(w => w.AllFiles());
 

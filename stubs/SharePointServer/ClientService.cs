@@ -2,8 +2,8 @@
 // (stubs/Microsoft.SharePoint.Client, ServerFarm) sends. sites.asmx GetUpdatedFormDigestInformation gives a request digest;
 // _vti_bin/client.svc/ProcessQuery answers a <Request> with the farm's state (<Farm>: site collections, webs, libraries,
 // folders and files with ids, versions, check-outs and column values) and takes a posted <Farm>, the state as the client
-// changed it: moved, new and removed folders and files, new contents (a new version), column values, check-outs and
-// version labels, and new libraries, written to the data folder.
+// changed it: moved, new and removed (<Removed>) folders and files, new contents (a new version), column values, check-outs
+// and version labels, and new libraries, written to the data folder. What the client marks Unchanged is left as it is here.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -84,6 +84,7 @@ namespace SharePointServer
         private static void Take(Farm farm, XElement posted)
         {
             var webs = farm.Webs();
+            var removed = new HashSet<Guid>(posted.Elements("Removed").Select(r => (Guid)r.Attribute("UniqueId")));
             foreach (var postedWeb in posted.Descendants("Web"))
             {
                 var web = webs.FirstOrDefault(w => w.Id == (Guid)postedWeb.Attribute("Id"));
@@ -102,16 +103,16 @@ namespace SharePointServer
                         library = new Library(farm, web, dir);
                     }
                     if (library != null)
-                        Take(farm, library, postedList);
+                        Take(farm, library, postedList, removed);
                 }
             }
         }
 
-        private static void Take(Farm farm, Library library, XElement postedList)
+        private static void Take(Farm farm, Library library, XElement postedList, HashSet<Guid> removed)
         {
             string RelOf(XElement e) => string.Join("/", e.AncestorsAndSelf().TakeWhile(a => a.Name != "List").Reverse().Select(a => (string)a.Attribute("Name")));
             var posted = postedList.Descendants().Where(e => e.Name == "Folder" || e.Name == "File").Select(e => (Rel: RelOf(e), Node: e))
-                .Where(p => p.Rel.Split('/').All(Farm.Visible)).ToList();
+                .Where(p => p.Rel.Split('/').All(Farm.Visible) && p.Node.Attribute("Unchanged") == null).ToList();
             // moved and renamed folders and files keep their item (found by its unique id)
             foreach (var (rel, node) in posted)
             {
@@ -129,8 +130,7 @@ namespace SharePointServer
                     moved.SetAttributeValue("file", rel + ((string)moved.Attribute("file")).Substring(old.Length));
             }
             // removed ones, deepest first
-            var kept = new HashSet<string>(posted.Select(p => p.Rel), StringComparer.OrdinalIgnoreCase);
-            foreach (var item in library.Items.Where(i => !kept.Contains((string)i.Attribute("file"))).OrderByDescending(i => ((string)i.Attribute("file")).Length).ToList())
+            foreach (var item in library.Items.Where(i => removed.Contains(Guid.Parse((string)i.Attribute("uniqueId")))).OrderByDescending(i => ((string)i.Attribute("file")).Length).ToList())
             {
                 string local = library.Local((string)item.Attribute("file"));
                 if (Directory.Exists(local))
