@@ -89,9 +89,13 @@ namespace DMF.Tests
         public async Task ACancelledChunkedUploadLeavesNoFile()
         {
             if (!Unix) return;
-            var (dmf, _) = Lite();
+            var (dmf, progress) = Lite();
+            var creation = Job(BigFile(5 * 10485760), "Cancelled.bin");
 
-            var job = await dmf.CreateUploadJobAsync(Job(BigFile(3 * 10485760), "Cancelled.bin"));
+            // cancelled once its first slice is up (the first progress reported)
+            var job = await dmf.CreateUploadJobAsync(creation);
+            while (!progress.Any(p => p.id == creation.CallbackId) && !(await dmf.GetUploadJobAsync(job.JobId)).IsCompleted)
+                await Task.Delay(10);
             await dmf.CancelUploadJobAsync(job.JobId);
             var info = await Finished(dmf, job.JobId);
 
