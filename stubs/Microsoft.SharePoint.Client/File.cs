@@ -25,9 +25,37 @@ namespace Microsoft.SharePoint.Client
 
         public string ServerRelativeUrl { get; internal set; }
 
-        internal byte[] Content { get; set; }
+        private byte[] _content;
 
-        public long Length => Content?.LongLength ?? 0;
+        /// <summary>The content; a file read from a server (ServerFarm) fetches it on first use.</summary>
+        internal byte[] Content
+        {
+            get
+            {
+                if (_content == null && ContentSource != null)
+                {
+                    _content = ContentSource();
+                    ContentSource = null;
+                }
+                return _content;
+            }
+            set
+            {
+                _content = value;
+                ContentSource = null;
+                ContentChanged = true;
+            }
+        }
+
+        internal Func<byte[]> ContentSource { get; set; }
+
+        /// <summary>Set when the content is replaced, until the server has taken it.</summary>
+        internal bool ContentChanged { get; set; }
+
+        /// <summary>The size the server reports while the content is not fetched.</summary>
+        internal long ServerLength { get; set; }
+
+        public long Length => ContentSource != null ? ServerLength : Content?.LongLength ?? 0;
 
         internal Folder ParentFolder { get; set; }
 
@@ -43,7 +71,7 @@ namespace Microsoft.SharePoint.Client
         public CheckOutType CheckOutType { get; internal set; } = CheckOutType.None;
 
         /// <summary>The user holding the check-out; a null server object when the file is not checked out.</summary>
-        public User CheckedOutByUser { get; private set; }
+        public User CheckedOutByUser { get; internal set; }
 
         public string CheckInComment { get; private set; } = string.Empty;
 
@@ -67,12 +95,28 @@ namespace Microsoft.SharePoint.Client
         {
             get
             {
-                if (_listItemAllFields == null && ParentFolder?.ParentList != null && !Missing)
+                if ((_listItemAllFields == null || _listItemAllFields.Missing) && ParentFolder?.ParentList != null && !Missing)
                 {
-                    _listItemAllFields = ParentFolder.ParentList.AddItem(new ListItemCreationInformation());
+                    ListItem made = ParentFolder.ParentList.AddItem(new ListItemCreationInformation());
+                    if (_listItemAllFields != null)
+                    {
+                        // the item asked for while the file was missing becomes the new file's item
+                        made.RemoveFromParent();
+                        _listItemAllFields.Missing = false;
+                        _listItemAllFields.Id = made.Id;
+                        _listItemAllFields.ParentList = made.ParentList;
+                        _listItemAllFields.ContentType = made.ContentType;
+                        made = ParentFolder.ParentList.Items.AddItem(_listItemAllFields);
+                    }
+                    _listItemAllFields = made;
                     _listItemAllFields.File = this;
                     _listItemAllFields["FileLeafRef"] = Name;
                     _listItemAllFields["FileRef"] = ServerRelativeUrl;
+                }
+                if (_listItemAllFields == null && Missing)
+                {
+                    // as on the server, the item of a missing file fails when it is loaded (ListItem.Loaded), not when it is named
+                    _listItemAllFields = new ListItem(Context) { Missing = true, MissingMessage = $"Cannot read the item of \"{ServerRelativeUrl}\": File Not Found." };
                 }
                 if (_listItemAllFields == null)
                 {
@@ -80,7 +124,11 @@ namespace Microsoft.SharePoint.Client
                 }
                 return _listItemAllFields ?? new ListItem(Context) { Missing = true };
             }
+            internal set => _listItemAllFields = value;
         }
+
+        /// <summary>The file's list item if it has been made.</summary>
+        internal ListItem ItemIfMade => _listItemAllFields;
 
         internal override void Loaded(LambdaExpression[] retrievals)
         {
@@ -310,7 +358,7 @@ namespace Microsoft.SharePoint.Client
             }
         }
 
-        private Site Site() => InMemoryFarm.FindSite(Context.Url);
+        private Site Site() => InMemoryFarm.SiteOf(Context);
 
         private bool Found(string operation)
         {
