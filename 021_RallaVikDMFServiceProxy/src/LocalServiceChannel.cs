@@ -39,7 +39,8 @@ namespace RallaVik.DMF.ServiceProxy
         /// <summary>
         /// Receive timeout and every size quota are raised to their maximum so large XML
         /// payloads and idle pooled channels are not cut off by binding limits. A host takes one binding
-        /// per endpoint: Mono serves the endpoints that share a binding object on one port.
+        /// per endpoint: Mono serves the endpoints that share a binding object on one port. Under Mono a client's
+        /// aborted channel leaves its factory working (MonoChannelAbortBindingElement).
         /// </summary>
         public static Binding CreateBinding(string bindingNamespace)
         {
@@ -47,7 +48,9 @@ namespace RallaVik.DMF.ServiceProxy
             {
                 var tcp = new NetTcpBinding(SecurityMode.None) { Namespace = bindingNamespace, MaxReceivedMessageSize = int.MaxValue, ReceiveTimeout = TimeSpan.MaxValue };
                 SetMaxQuotas(tcp.ReaderQuotas);
-                return tcp;
+                var custom = new CustomBinding(tcp);
+                custom.Elements.Insert(0, new MonoChannelAbortBindingElement());
+                return custom;
             }
 
             // this Namespace MUST match the NetNamedPipeActivationListener namespace!!

@@ -89,12 +89,18 @@ namespace DMF.Tests
         /// <summary>A channel to one of the service's endpoints, on the fixture's ports; with callbacks, a duplex one.</summary>
         public T Channel<T>(string name, object callbacks = null)
         {
-            var address = new UriBuilder(LocalServiceChannel.GetAddress(name));
-            address.Port += BasePort - LocalServiceChannel.TcpBasePort;
             var binding = LocalServiceChannel.CreateBinding(BindingNamespace);
-            var factory = callbacks == null ? new ChannelFactory<T>(binding, address.Uri.ToString()) : new DuplexChannelFactory<T>(callbacks, binding, address.Uri.ToString());
+            var factory = callbacks == null ? new ChannelFactory<T>(binding, Address(name)) : new DuplexChannelFactory<T>(callbacks, binding, Address(name));
             LocalServiceChannel.SupportTaskOperations(factory.Endpoint);
             return factory.CreateChannel();
+        }
+
+        /// <summary>The address of one of the service's endpoints, on the fixture's ports.</summary>
+        public string Address(string name)
+        {
+            var address = new UriBuilder(LocalServiceChannel.GetAddress(name));
+            address.Port += BasePort - LocalServiceChannel.TcpBasePort;
+            return address.Uri.ToString();
         }
 
         /// <summary>A page of the job dashboard (it starts some seconds after the service endpoints).</summary>
@@ -199,6 +205,21 @@ namespace DMF.Tests
             Assert.False(await service.DoesValidEvaluationLicenseExistAsync());
             await Assert.ThrowsAnyAsync<FaultException>(() => service.GetSpoLicenceAsync(Guid.NewGuid(), "user@farm.example"));
             await Assert.ThrowsAnyAsync<FaultException>(() => service.RequestNewEvaluationLicenseAsync(new EvaluationUser { Id = Guid.NewGuid(), ProductCode = "DMF", Email = "user@farm.example" }));
+        }
+
+        [Fact]
+        public async Task AProxyWorksOnAfterAFault()
+        {
+            if (!Unix) return;
+            _service.Registry();
+            // As ServiceClient.LocalServiceAsync, the one proxy a program keeps; it starts no launcher while a process of the service's name runs.
+            if (Process.GetProcessesByName("RallaVik.DMF.LocalService").Length == 0) ProgramRunner.StartLocalServiceNamesake();
+            var proxy = new ServiceProxy<IDMFServiceAsync>(_service.Address("PipeDMFServiceAsyncProxy"), p => p.CheckReady());
+
+            await Assert.ThrowsAnyAsync<FaultException>(() => proxy.RunOnChannelAsync(p => p.GetSpoLicenceAsync(Guid.NewGuid(), "user@farm.example")));
+            bool? evaluation = null;
+            proxy.RunOnChannel(p => evaluation = p.DoesValidEvaluationLicenseExistAsync().Result);
+            Assert.False(evaluation);
         }
 
         [Fact]
