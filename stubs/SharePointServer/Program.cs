@@ -189,6 +189,22 @@ namespace SharePointServer
                     return Versions(farm, a("pathToFile"));
                 case "dmf/searchSharePoint2":
                     return Search(farm, a("siteURL"), a("sql"));
+                case "dmf/GetListDetailsFromURL": // the library holding the URL; the caller looks for its "list" element
+                {
+                    var library = farm.LibraryOf(Farm.PathOf(a("url"))) ?? throw new SoapFault("There is no list at " + a("url") + ".");
+                    return new XElement("listdetails", new XElement("list", new XAttribute("name", library.Title), new XAttribute("id", library.Id), new XAttribute("siteid", library.Web.Site.Id),
+                        new XAttribute("webid", library.Web.Id), new XAttribute("serverrelativeurl", library.Path), new XAttribute("description", (string)library.Meta.Attribute("description") ?? ""),
+                        new XAttribute("cansave", "True"), new XAttribute("children", CountOf(library, ""))));
+                }
+                case "dmf/GetFolderItemDetails":
+                {
+                    string path = Farm.PathOf(a("folderUrl"));
+                    var library = farm.LibraryOf(path);
+                    var item = library?.Item(library.Rel(path));
+                    if (item == null || !library.IsFolder(item))
+                        throw new SoapFault("The folder " + a("folderUrl") + " does not exist.");
+                    return Row(library, item);
+                }
                 case "dmf/GetFarmLicence":
                 case "dmf/CheckLicencesForFarm":
                 case "dmf/IsFarmLicensed":

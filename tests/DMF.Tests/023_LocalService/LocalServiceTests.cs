@@ -256,35 +256,17 @@ namespace DMF.Tests
             Assert.DoesNotContain(jobId, _service.DashboardPage("hangfire/recurring"));
         }
 
-        [Fact]
-        public async Task ARecentFileReachesTheSubscribedClients()
-        {
-            if (!Unix) return;
-            _service.Registry();
-            var client = new RecentFilesCallbacks();
-            Assert.True(_service.Channel<ILocalDMFService>("PipeDMFCache", client).Subscribe());
-
-            // As the Outlook add-in adds a file it opened: the library's item behind a recent entry.
-            var file = new SPFileItem { FileName = "Report.docx", FullFilePath = "http://127.0.0.1:9/sites/a/Docs/Report.docx", ContainerPath = "http://127.0.0.1:9/sites/a/Docs",
-                ServerRelativeFolderUrl = "/sites/a/Docs/", SitePath = "http://127.0.0.1:9/sites/a", WebAppURL = "http://127.0.0.1:9", RootServerURL = "http://127.0.0.1:9" };
-            _service.Channel<ILocalDMFServiceNoCallBack>("PipeDMFCache").AddRecentFile(new RecentFileItem(file, AccessTypes.Available, null));
-
-            Assert.Same(client.Added.Task, await Task.WhenAny(client.Added.Task, Task.Delay(60000)));
-            var recent = Assert.Single(await client.Added.Task);
-            Assert.Equal("Report.docx", Assert.IsType<SPFileItem>(recent.ActualItem).FileName);
-            Assert.Equal(AccessTypes.Available, recent.AccessType);
-        }
-
-        /// <summary>A client window's callbacks as far as new recent files go.</summary>
+        /// <summary>A client window's callbacks as far as new recent files and favourites go.</summary>
         [CallbackBehavior(ConcurrencyMode = ConcurrencyMode.Multiple, UseSynchronizationContext = false)]
-        public class RecentFilesCallbacks : IMessageCallbacks
+        public class ClientCallbacks : IMessageCallbacks
         {
             public readonly TaskCompletionSource<List<RecentFileItem>> Added = new TaskCompletionSource<List<RecentFileItem>>();
+            public int FavoriteUpdates;
             public void PublishNewRecentFiles(List<RecentFileItem> newRecentFiles) => Added.TrySetResult(newRecentFiles);
             public void UpdatedItems(IDMFItemsCollection item, string filterHash, List<string> changedIds, ItemFilter filter) { }
             public void UpdatedLiteItems(IDMFItemsCollection item, string filterHash, List<string> changedIds, ItemFilter filter) { }
             public void UpdatedRecycleBinItems(IDMFItemsCollection item, string filterHash, List<string> changedIds, ItemFilter filter) { }
-            public void PublishFavoriteUpdates() { }
+            public void PublishFavoriteUpdates() => Interlocked.Increment(ref FavoriteUpdates);
             public void PublishNewRecentSearch(SearchVM newRecentSearchVM, DateTime lastAccessed) { }
             public void PublishNewRecentFileTaskbar(RecentFileItem newRecentFile, int index = 0) { }
             public void PublishNewRecentLocation(TreeItemVM recentLocation) { }

@@ -12,6 +12,7 @@ using System.Xml;
 using RallaVik.DMF.SharePointArtifacts;
 using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.ServiceTypes.ServiceContracts;
+using RallaVik.DMF.Types;
 using RallaVik.DMF.WPFExtensions;
 using RallaVik.DMF.WPFExtensions.Search;
 using miveRenFileVersions = RallaVik.SharePoint.Types.miveRenFileVersions;
@@ -152,6 +153,24 @@ namespace DMF.Tests
             var fault = Assert.ThrowsAny<FaultException>(() => Upload("/sites/team/Missing/", "a.txt", "a", "A", "Missing"));
 
             Assert.Contains("List 'Missing' does not exist", fault.Message);
+        }
+
+        [Fact]
+        public async Task ARecentFileReachesTheSubscribedClients()
+        {
+            if (!Unix) return;
+            var client = new LocalServiceTests.ClientCallbacks();
+            Assert.True(_service.Channel<ILocalDMFService>("PipeDMFCache", client).Subscribe());
+
+            // As the Outlook add-in adds a file it opened: the library's item behind a recent entry, on the registered farm.
+            var file = new SPFileItem { FileName = "Yearly plan.txt", FullFilePath = Url("/sites/team/Shared Documents/Plans/Yearly plan.txt"), ContainerPath = Url("/sites/team/Shared Documents/Plans"),
+                ServerRelativeFolderUrl = "/sites/team/Shared Documents/Plans/", SitePath = Url("/sites/team"), WebAppURL = _service.SharePointUrl, RootServerURL = _service.SharePointUrl };
+            _service.Channel<ILocalDMFServiceNoCallBack>("PipeDMFCache").AddRecentFile(new RecentFileItem(file, AccessTypes.Available, null));
+
+            Assert.Same(client.Added.Task, await Task.WhenAny(client.Added.Task, Task.Delay(60000)));
+            var recent = Assert.Single(await client.Added.Task);
+            Assert.Equal("Yearly plan.txt", Assert.IsType<SPFileItem>(recent.ActualItem).FileName);
+            Assert.Equal(AccessTypes.Available, recent.AccessType);
         }
 
         [Fact]
