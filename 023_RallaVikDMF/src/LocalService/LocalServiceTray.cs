@@ -294,8 +294,9 @@ namespace RallaVik.DMF.LocalService
             }
 
             favourites = favourites ?? LocalDMFService.LoadFile<FavouriteRootVM>(SyncedFavoritesXmlFilePath);
+            // Kept without expiry: the tree is updated in place and holds the pushed favourites.
             if (favourites != null)
-                LocalServiceCache.Default.Set(LocalServiceCache.SyncedFavorites, favourites);
+                LocalServiceCache.Default.Set(LocalServiceCache.SyncedFavorites, favourites, new System.Runtime.Caching.CacheItemPolicy());
         }
 
         /// <summary>The favourites of the older, unsynchronized file (key "Favourites"); a given tree replaces them.</summary>

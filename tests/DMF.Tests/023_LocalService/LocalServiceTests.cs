@@ -223,6 +223,26 @@ namespace DMF.Tests
         }
 
         [Fact]
+        public async Task AFavouriteIsAddedAndRemovedUnderTheRootGroupAndTheSubscriberIsTold()
+        {
+            if (!Unix) return;
+            _service.Registry();
+            var client = new ClientCallbacks();
+            Assert.True(_service.Channel<ILocalDMFService>("PipeDMFCache", client).Subscribe());
+            var cache = _service.Channel<ILocalDMFServiceNoCallBack>("PipeDMFCache");
+            FavouriteGroupVM Root() => Assert.Single(cache.GetFavorites(false).Children.OfType<FavouriteGroupVM>(), g => g.IsRootNode);
+            var group = new FavouriteGroupVM("Projects", false) { ID = Guid.NewGuid() };
+
+            Assert.True(await cache.AddFavoriteItemOrGroupAsync(Root(), group));
+            Assert.True(await client.FavoritesUpdated.WaitAsync(30000));
+            Assert.Contains(Root().Children, c => c.Name == "Projects");
+
+            Assert.True(await cache.RemoveFavoriteItemOrGroupAsync(Root(), group));
+            Assert.True(await client.FavoritesUpdated.WaitAsync(30000));
+            Assert.DoesNotContain(Root().Children, c => c.Name == "Projects");
+        }
+
+        [Fact]
         public void TheJobDashboardAnswersWhenItIsTurnedOn()
         {
             if (!Unix) return;
@@ -261,12 +281,12 @@ namespace DMF.Tests
         public class ClientCallbacks : IMessageCallbacks
         {
             public readonly TaskCompletionSource<List<RecentFileItem>> Added = new TaskCompletionSource<List<RecentFileItem>>();
-            public int FavoriteUpdates;
+            public readonly SemaphoreSlim FavoritesUpdated = new SemaphoreSlim(0);
             public void PublishNewRecentFiles(List<RecentFileItem> newRecentFiles) => Added.TrySetResult(newRecentFiles);
             public void UpdatedItems(IDMFItemsCollection item, string filterHash, List<string> changedIds, ItemFilter filter) { }
             public void UpdatedLiteItems(IDMFItemsCollection item, string filterHash, List<string> changedIds, ItemFilter filter) { }
             public void UpdatedRecycleBinItems(IDMFItemsCollection item, string filterHash, List<string> changedIds, ItemFilter filter) { }
-            public void PublishFavoriteUpdates() => Interlocked.Increment(ref FavoriteUpdates);
+            public void PublishFavoriteUpdates() => FavoritesUpdated.Release();
             public void PublishNewRecentSearch(SearchVM newRecentSearchVM, DateTime lastAccessed) { }
             public void PublishNewRecentFileTaskbar(RecentFileItem newRecentFile, int index = 0) { }
             public void PublishNewRecentLocation(TreeItemVM recentLocation) { }

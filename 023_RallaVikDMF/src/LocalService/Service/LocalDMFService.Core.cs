@@ -277,7 +277,9 @@ namespace RallaVik.DMF.LocalService.Service
                 return favourites;
             if (LocalServiceCache.Default.TryGetValue("Favourites", out favourites) && favourites != null)
                 return favourites;
-            return LocalServiceCache.Default.Set(LocalServiceCache.SyncedFavorites, new FavouriteRootVM());
+            // None cached (e.g. after the user data was invalidated): read the synchronized favourites again, as at start.
+            LocalServiceApplication.Current.TrayApp?.LoadSynchronizedFavoritesCacheAsync().Wait();
+            return LocalServiceCache.Default.TryGetValue(LocalServiceCache.SyncedFavorites, out favourites) && favourites != null ? favourites : new FavouriteRootVM();
         }
 
         public void OnPublishFavouriteUpdates() => ProcessCallbacks(LocalServiceCallbackSubscribers, c => c.PublishFavoriteUpdates());

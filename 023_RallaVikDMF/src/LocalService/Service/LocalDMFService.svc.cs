@@ -287,17 +287,28 @@ namespace RallaVik.DMF.LocalService.Service
 
 		public async Task<bool> AddFavoriteItemOrGroupAsync(TreeItemVM parentNode, TreeItemVM itemToAdd)
 		{
-			return await FavoriteSyncManager.AddFavoriteItemOrGroupAsync(parentNode, itemToAdd);
+			return FavouritesChanged(await FavoriteSyncManager.AddFavoriteItemOrGroupAsync(parentNode, itemToAdd));
 		}
 
 		public async Task<bool> RemoveFavoriteItemOrGroupAsync(TreeItemVM parentNode, TreeItemVM itemToRemove)
 		{
-			return await FavoriteSyncManager.RemoveFavoriteItemOrGroupAsync(parentNode, itemToRemove);
+			return FavouritesChanged(await FavoriteSyncManager.RemoveFavoriteItemOrGroupAsync(parentNode, itemToRemove));
 		}
 
 		public async Task<bool> RenameFavoriteItemOrGroupAsync(TreeItemVM parentNode, TreeItemVM itemToRename, string newName)
 		{
-			return await FavoriteSyncManager.RenameFavoriteItemOrGroupAsync(parentNode, itemToRename, newName);
+			return FavouritesChanged(await FavoriteSyncManager.RenameFavoriteItemOrGroupAsync(parentNode, itemToRename, newName));
+		}
+
+		/// <summary>After a change the cached tree is read again from the synchronized favourites and the subscribers are told.</summary>
+		private bool FavouritesChanged(bool changed)
+		{
+			if (changed)
+			{
+				GetFavorites(true);
+				OnPublishFavouriteUpdates();
+			}
+			return changed;
 		}
 
 		public void UpdateFavorites(FavouriteRootVM favData, bool forceSave)

@@ -489,8 +489,8 @@ namespace RallaVik.DMF.LocalService.Sync
         private static bool IsFavoriteRootNode(TreeItemVM parentNode)
         {
             // The root is recognised by its flag together with its localized display name compared
-            // exactly.
-            return parentNode is FavouriteGroupVM favouriteGroupVm && favouriteGroupVm.IsRootNode &&
+            // exactly; the tree's root itself (a FavouriteRootVM) stands for it too.
+            return parentNode is FavouriteRootVM || parentNode is FavouriteGroupVM favouriteGroupVm && favouriteGroupVm.IsRootNode &&
                    favouriteGroupVm.Name.Equals(DMFApplication.Current.GetStringResource("_DMF_P6_MyFavorites"),
                        StringComparison.Ordinal);
         }
