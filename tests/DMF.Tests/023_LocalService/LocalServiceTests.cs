@@ -6,6 +6,7 @@ using System.Linq;
 using System.Net;
 using System.Net.Sockets;
 using System.ServiceModel;
+using System.Text;
 using System.Threading;
 using System.Threading.Tasks;
 using System.Xml.Linq;
@@ -39,13 +40,15 @@ namespace DMF.Tests
         public readonly string DashboardUrl;
         /// <summary>The SharePoint stand-in (SharePointServer.exe) on a copy of its example data; its port from SHAREPOINT_STANDIN_PORT, else free.</summary>
         public readonly string SharePointUrl;
+        /// <summary>The service's HOME (its registry and application data).</summary>
+        public readonly string Home;
         private readonly string _install;
         private readonly Process _sharePoint;
 
         public LocalServiceFixture()
         {
             if (Path.DirectorySeparatorChar == '\\') return; // the stand-in shell is a Unix script
-            string install = ProgramRunner.NewFolder(), home = ProgramRunner.NewFolder();
+            string install = ProgramRunner.NewFolder(), home = Home = ProgramRunner.NewFolder();
             foreach (var file in Directory.GetFiles(ProgramRunner.OutputFolder))
                 File.Copy(file, Path.Combine(install, Path.GetFileName(file)));
             _install = install;
@@ -138,7 +141,7 @@ namespace DMF.Tests
             }
         }
 
-        private static int FreePort()
+        internal static int FreePort()
         {
             var listener = new TcpListener(IPAddress.Loopback, 0);
             listener.Start();
@@ -240,6 +243,47 @@ namespace DMF.Tests
             Assert.True(await cache.RemoveFavoriteItemOrGroupAsync(Root(), group));
             Assert.True(await client.FavoritesUpdated.WaitAsync(30000));
             Assert.DoesNotContain(Root().Children, c => c.Name == "Projects");
+        }
+
+        [Fact]
+        public void AnUnsignedFarmLicenceIsRefused()
+        {
+            if (!Unix) return;
+            _service.Registry();
+            var cache = _service.Channel<ILocalDMFServiceNoCallBack>("PipeDMFCache");
+            const string licence = "<rallavikproductdetails farmid=\"8413cd39-2156-4e00-b54d-11efd9abdb89\"><product code=\"DMF\" name=\"DMF\" expirydate=\"2099-01-01\" /></rallavikproductdetails>";
+            string farmUrl = "http://127.0.0.1:" + LocalServiceFixture.FreePort() + "/";
+
+            // A farm whose DMF service answers GetFarmLicence with the licence, unsigned.
+            var farm = new HttpListener();
+            farm.Prefixes.Add(farmUrl);
+            farm.Start();
+            _ = Task.Run(() =>
+            {
+                while (farm.IsListening)
+                {
+                    HttpListenerContext context;
+                    try { context = farm.GetContext(); } catch (HttpListenerException) { return; } catch (ObjectDisposedException) { return; }
+                    var call = XDocument.Load(context.Request.InputStream).Root.Elements().Last().Elements().First();
+                    var body = Encoding.UTF8.GetBytes("<soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"><soap:Body>" +
+                        new XElement(call.Name + "Response", new XElement(call.Name.Namespace + (call.Name.LocalName + "Result"), XElement.Parse(licence))) + "</soap:Body></soap:Envelope>");
+                    context.Response.ContentType = "text/xml; charset=utf-8";
+                    context.Response.OutputStream.Write(body, 0, body.Length);
+                    context.Response.Close();
+                }
+            });
+            try
+            {
+                Assert.Null(cache.GetRallaVikLicence(new List<string> { "DMF" }, farmUrl, true, false));
+            }
+            finally
+            {
+                farm.Close();
+            }
+
+            // The same licence kept in the licence folder.
+            File.WriteAllText(Path.Combine(_service.Home, ".config", "RallaVik DMF", "Licence", "FARMLICENCE_DMF_127.0.0.1"), licence);
+            Assert.Null(cache.GetRallaVikLicence(new List<string> { "DMF" }, farmUrl, false, false));
         }
 
         [Fact]

@@ -2,6 +2,9 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Security.Cryptography;
+using System.Security.Cryptography.Xml;
+using System.Xml;
 using System.Xml.Linq;
 using DMFUtilities;
 using RallaVik.DMF.LocalService.Service;
@@ -14,7 +17,9 @@ namespace RallaVik.DMF.LocalService
     /// <summary>
     /// Server farm licences (rallavikproductdetails XML) of the DMF products: asked of the farm through DMFService.GetFarmLicence
     /// per product code and kept in the licence folder as FARMLICENCE_* files (cleared by ClearCachesAsync). A farm that
-    /// answers no licence gives no licence: the caller treats that as unlicensed.
+    /// answers no licence gives no licence: the caller treats that as unlicensed. As in LorneLor's RallaVikXMLLicensing,
+    /// a licence, fetched or kept, counts only when its one signature covers the whole document and verifies against the
+    /// product's public key (DMFLicenseKey.xml, embedded as there); the key is not shipped, so no licence verifies.
     /// </summary>
     public static class LicenceManager
     {
@@ -35,22 +40,29 @@ namespace RallaVik.DMF.LocalService
                 var file = Path.Combine(WindowsUtils.LicenceLocation(), "FARMLICENCE_" + code + "_" + new Uri(root).Host);
                 try
                 {
-                    XDocument xml;
+                    // Whitespace is kept as received: the signature covers the original text.
+                    var xml = new XmlDocument { PreserveWhitespace = true };
                     if (!refresh && File.Exists(file))
                     {
-                        xml = XDocument.Load(file);
+                        xml.Load(file);
                     }
                     else
                     {
                         var element = DMFService.Current.GetFarmLicence(root, code);
                         if (element == null)
                             continue;
-                        xml = XDocument.Parse(element.OuterXml);
+                        xml.LoadXml(element.OuterXml);
                         Directory.CreateDirectory(WindowsUtils.LicenceLocation());
                         xml.Save(file);
                     }
 
-                    return new RallaVikLicence(xml, root);
+                    if (!IsSignedByProduct(xml))
+                    {
+                        Trace.WriteWarning(string.Format("The {0} licence of farm {1} is not signed correctly.", code, root));
+                        continue;
+                    }
+
+                    return new RallaVikLicence(XDocument.Parse(xml.OuterXml), root);
                 }
                 catch (Exception ex)
                 {
@@ -59,6 +71,24 @@ namespace RallaVik.DMF.LocalService
             }
 
             return null;
+        }
+
+        private static bool IsSignedByProduct(XmlDocument licence)
+        {
+            var assembly = typeof(LicenceManager).Assembly;
+            string keyResource = assembly.GetManifestResourceNames().FirstOrDefault(n => n.EndsWith("DMFLicenseKey.xml", StringComparison.OrdinalIgnoreCase));
+            var signatures = licence.GetElementsByTagName("Signature");
+            if (keyResource == null || signatures.Count != 1)
+                return false;
+
+            using (var reader = new StreamReader(assembly.GetManifestResourceStream(keyResource)))
+            using (var key = new RSACryptoServiceProvider())
+            {
+                key.FromXmlString(reader.ReadToEnd());
+                var signed = new SignedXml(licence);
+                signed.LoadXml((XmlElement)signatures[0]);
+                return signed.CheckSignature(key) && signed.SignedInfo.References.Cast<Reference>().Any(r => r.Uri == "");
+            }
         }
 
         public static Dictionary<Server, RallaVikLicence> GetPEFServerLicences(List<Server> servers)
