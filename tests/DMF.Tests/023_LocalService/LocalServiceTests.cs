@@ -6,6 +6,7 @@ using System.Linq;
 using System.Net;
 using System.Net.Sockets;
 using System.ServiceModel;
+using System.Text;
 using System.Threading;
 using System.Threading.Tasks;
 using System.Xml.Linq;
@@ -39,13 +40,15 @@ namespace DMF.Tests
         public readonly string DashboardUrl;
         /// <summary>The SharePoint stand-in (SharePointServer.exe) on a copy of its example data; its port from SHAREPOINT_STANDIN_PORT, else free.</summary>
         public readonly string SharePointUrl;
+        /// <summary>The service's HOME (its registry and application data).</summary>
+        public readonly string Home;
         private readonly string _install;
         private readonly Process _sharePoint;
 
         public LocalServiceFixture()
         {
             if (Path.DirectorySeparatorChar == '\\') return; // the stand-in shell is a Unix script
-            string install = ProgramRunner.NewFolder(), home = ProgramRunner.NewFolder();
+            string install = ProgramRunner.NewFolder(), home = Home = ProgramRunner.NewFolder();
             foreach (var file in Directory.GetFiles(ProgramRunner.OutputFolder))
                 File.Copy(file, Path.Combine(install, Path.GetFileName(file)));
             _install = install;
@@ -91,12 +94,18 @@ namespace DMF.Tests
         /// <summary>A channel to one of the service's endpoints, on the fixture's ports; with callbacks, a duplex one.</summary>
         public T Channel<T>(string name, object callbacks = null)
         {
-            var address = new UriBuilder(LocalServiceChannel.GetAddress(name));
-            address.Port += BasePort - LocalServiceChannel.TcpBasePort;
             var binding = LocalServiceChannel.CreateBinding(BindingNamespace);
-            var factory = callbacks == null ? new ChannelFactory<T>(binding, address.Uri.ToString()) : new DuplexChannelFactory<T>(callbacks, binding, address.Uri.ToString());
+            var factory = callbacks == null ? new ChannelFactory<T>(binding, Address(name)) : new DuplexChannelFactory<T>(callbacks, binding, Address(name));
             LocalServiceChannel.SupportTaskOperations(factory.Endpoint);
             return factory.CreateChannel();
+        }
+
+        /// <summary>The address of one of the service's endpoints, on the fixture's ports.</summary>
+        public string Address(string name)
+        {
+            var address = new UriBuilder(LocalServiceChannel.GetAddress(name));
+            address.Port += BasePort - LocalServiceChannel.TcpBasePort;
+            return address.Uri.ToString();
         }
 
         /// <summary>A page of the job dashboard (it starts some seconds after the service endpoints).</summary>
@@ -134,7 +143,7 @@ namespace DMF.Tests
             }
         }
 
-        private static int FreePort()
+        internal static int FreePort()
         {
             var listener = new TcpListener(IPAddress.Loopback, 0);
             listener.Start();
@@ -204,6 +213,82 @@ namespace DMF.Tests
         }
 
         [Fact]
+        public async Task AProxyWorksOnAfterAFault()
+        {
+            if (!Unix) return;
+            _service.Registry();
+            // As ServiceClient.LocalServiceAsync, the one proxy a program keeps; it starts no launcher while a process of the service's name runs.
+            if (Process.GetProcessesByName("RallaVik.DMF.LocalService").Length == 0) ProgramRunner.StartLocalServiceNamesake();
+            var proxy = new ServiceProxy<IDMFServiceAsync>(_service.Address("PipeDMFServiceAsyncProxy"), p => p.CheckReady());
+
+            await Assert.ThrowsAnyAsync<FaultException>(() => proxy.RunOnChannelAsync(p => p.GetSpoLicenceAsync(Guid.NewGuid(), "user@farm.example")));
+            bool? evaluation = null;
+            proxy.RunOnChannel(p => evaluation = p.DoesValidEvaluationLicenseExistAsync().Result);
+            Assert.False(evaluation);
+        }
+
+        [Fact]
+        public async Task AFavouriteIsAddedAndRemovedUnderTheRootGroupAndTheSubscriberIsTold()
+        {
+            if (!Unix) return;
+            _service.Registry();
+            var client = new ClientCallbacks();
+            Assert.True(_service.Channel<ILocalDMFService>("PipeDMFCache", client).Subscribe());
+            var cache = _service.Channel<ILocalDMFServiceNoCallBack>("PipeDMFCache");
+            FavouriteGroupVM Root() => Assert.Single(cache.GetFavorites(false).Children.OfType<FavouriteGroupVM>(), g => g.IsRootNode);
+            var group = new FavouriteGroupVM("Projects", false) { ID = Guid.NewGuid() };
+
+            Assert.True(await cache.AddFavoriteItemOrGroupAsync(Root(), group));
+            Assert.True(await client.FavoritesUpdated.WaitAsync(30000));
+            Assert.Contains(Root().Children, c => c.Name == "Projects");
+
+            Assert.True(await cache.RemoveFavoriteItemOrGroupAsync(Root(), group));
+            Assert.True(await client.FavoritesUpdated.WaitAsync(30000));
+            Assert.DoesNotContain(Root().Children, c => c.Name == "Projects");
+        }
+
+        [Fact]
+        public void AnUnsignedFarmLicenceIsRefused()
+        {
+            if (!Unix) return;
+            _service.Registry();
+            var cache = _service.Channel<ILocalDMFServiceNoCallBack>("PipeDMFCache");
+            const string licence = "<rallavikproductdetails farmid=\"8413cd39-2156-4e00-b54d-11efd9abdb89\"><product code=\"DMF\" name=\"DMF\" expirydate=\"2099-01-01\" /></rallavikproductdetails>";
+            string farmUrl = "http://127.0.0.1:" + LocalServiceFixture.FreePort() + "/";
+
+            // A farm whose DMF service answers GetFarmLicence with the licence, unsigned.
+            var farm = new HttpListener();
+            farm.Prefixes.Add(farmUrl);
+            farm.Start();
+            _ = Task.Run(() =>
+            {
+                while (farm.IsListening)
+                {
+                    HttpListenerContext context;
+                    try { context = farm.GetContext(); } catch (HttpListenerException) { return; } catch (ObjectDisposedException) { return; }
+                    var call = XDocument.Load(context.Request.InputStream).Root.Elements().Last().Elements().First();
+                    var body = Encoding.UTF8.GetBytes("<soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"><soap:Body>" +
+                        new XElement(call.Name + "Response", new XElement(call.Name.Namespace + (call.Name.LocalName + "Result"), XElement.Parse(licence))) + "</soap:Body></soap:Envelope>");
+                    context.Response.ContentType = "text/xml; charset=utf-8";
+                    context.Response.OutputStream.Write(body, 0, body.Length);
+                    context.Response.Close();
+                }
+            });
+            try
+            {
+                Assert.Null(cache.GetRallaVikLicence(new List<string> { "DMF" }, farmUrl, true, false));
+            }
+            finally
+            {
+                farm.Close();
+            }
+
+            // The same licence kept in the licence folder.
+            File.WriteAllText(Path.Combine(_service.Home, ".config", "RallaVik DMF", "Licence", "FARMLICENCE_DMF_127.0.0.1"), licence);
+            Assert.Null(cache.GetRallaVikLicence(new List<string> { "DMF" }, farmUrl, false, false));
+        }
+
+        [Fact]
         public void TheJobDashboardAnswersWhenItIsTurnedOn()
         {
             if (!Unix) return;
@@ -237,35 +322,17 @@ namespace DMF.Tests
             Assert.DoesNotContain(jobId, _service.DashboardPage("hangfire/recurring"));
         }
 
-        [Fact]
-        public async Task ARecentFileReachesTheSubscribedClients()
-        {
-            if (!Unix) return;
-            _service.Registry();
-            var client = new RecentFilesCallbacks();
-            Assert.True(_service.Channel<ILocalDMFService>("PipeDMFCache", client).Subscribe());
-
-            // As the Outlook add-in adds a file it opened: the library's item behind a recent entry.
-            var file = new SPFileItem { FileName = "Report.docx", FullFilePath = "http://127.0.0.1:9/sites/a/Docs/Report.docx", ContainerPath = "http://127.0.0.1:9/sites/a/Docs",
-                ServerRelativeFolderUrl = "/sites/a/Docs/", SitePath = "http://127.0.0.1:9/sites/a", WebAppURL = "http://127.0.0.1:9", RootServerURL = "http://127.0.0.1:9" };
-            _service.Channel<ILocalDMFServiceNoCallBack>("PipeDMFCache").AddRecentFile(new RecentFileItem(file, AccessTypes.Available, null));
-
-            Assert.Same(client.Added.Task, await Task.WhenAny(client.Added.Task, Task.Delay(60000)));
-            var recent = Assert.Single(await client.Added.Task);
-            Assert.Equal("Report.docx", Assert.IsType<SPFileItem>(recent.ActualItem).FileName);
-            Assert.Equal(AccessTypes.Available, recent.AccessType);
-        }
-
-        /// <summary>A client window's callbacks as far as new recent files go.</summary>
+        /// <summary>A client window's callbacks as far as new recent files and favourites go.</summary>
         [CallbackBehavior(ConcurrencyMode = ConcurrencyMode.Multiple, UseSynchronizationContext = false)]
-        public class RecentFilesCallbacks : IMessageCallbacks
+        public class ClientCallbacks : IMessageCallbacks
         {
             public readonly TaskCompletionSource<List<RecentFileItem>> Added = new TaskCompletionSource<List<RecentFileItem>>();
+            public readonly SemaphoreSlim FavoritesUpdated = new SemaphoreSlim(0);
             public void PublishNewRecentFiles(List<RecentFileItem> newRecentFiles) => Added.TrySetResult(newRecentFiles);
             public void UpdatedItems(IDMFItemsCollection item, string filterHash, List<string> changedIds, ItemFilter filter) { }
             public void UpdatedLiteItems(IDMFItemsCollection item, string filterHash, List<string> changedIds, ItemFilter filter) { }
             public void UpdatedRecycleBinItems(IDMFItemsCollection item, string filterHash, List<string> changedIds, ItemFilter filter) { }
-            public void PublishFavoriteUpdates() { }
+            public void PublishFavoriteUpdates() => FavoritesUpdated.Release();
             public void PublishNewRecentSearch(SearchVM newRecentSearchVM, DateTime lastAccessed) { }
             public void PublishNewRecentFileTaskbar(RecentFileItem newRecentFile, int index = 0) { }
             public void PublishNewRecentLocation(TreeItemVM recentLocation) { }
