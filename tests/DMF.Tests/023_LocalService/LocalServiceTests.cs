@@ -216,13 +216,21 @@ namespace DMF.Tests
             if (!Unix) return;
             _service.Registry();
             // As ServiceClient.LocalServiceAsync, the one proxy a program keeps; it starts no launcher while a process of the service's name runs.
-            if (Process.GetProcessesByName("RallaVik.DMF.LocalService").Length == 0) ProgramRunner.StartLocalServiceNamesake();
-            var proxy = new ServiceProxy<IDMFServiceAsync>(_service.Address("PipeDMFServiceAsyncProxy"), p => p.CheckReady());
+            var namesake = Process.GetProcessesByName("RallaVik.DMF.LocalService").Length == 0 ? ProgramRunner.StartLocalServiceNamesake() : null;
+            try
+            {
+                var proxy = new ServiceProxy<IDMFServiceAsync>(_service.Address("PipeDMFServiceAsyncProxy"), p => p.CheckReady());
 
-            await Assert.ThrowsAnyAsync<FaultException>(() => proxy.RunOnChannelAsync(p => p.GetSpoLicenceAsync(Guid.NewGuid(), "user@farm.example")));
-            bool? evaluation = null;
-            proxy.RunOnChannel(p => evaluation = p.DoesValidEvaluationLicenseExistAsync().Result);
-            Assert.False(evaluation);
+                await Assert.ThrowsAnyAsync<FaultException>(() => proxy.RunOnChannelAsync(p => p.GetSpoLicenceAsync(Guid.NewGuid(), "user@farm.example")));
+                bool? evaluation = null;
+                proxy.RunOnChannel(p => evaluation = p.DoesValidEvaluationLicenseExistAsync().Result);
+                Assert.False(evaluation);
+            }
+            finally
+            {
+                namesake?.Kill(); // the other tests' stand-in services wait for the launcher that its presence keeps away
+                namesake?.WaitForExit();
+            }
         }
 
         [Fact]
