@@ -108,6 +108,7 @@ namespace SharePointServer
             if (!Directory.Exists(Local(Parent(rel))))
                 throw new SoapFault("The folder " + _farm.Abs(Path + "/" + Parent(rel)) + " does not exist.");
             var item = Item(rel);
+            SharePointSoap.KeepVersion(this, item);
             File.WriteAllBytes(Local(rel), data);
             if (item == null)
             {

@@ -3,7 +3,8 @@
 // with their versions and column values in the data folder it is given (see Farm.cs), and answers, from what it holds,
 // the SOAP 1.1 calls (document/literal) that the local service's SharePoint jobs send on the non-lite path: the DMF
 // server service (_vti_bin/lornelorservice.asmx, LorneLorServiceMOSS.asmx: DMF.MessageServiceMOSS), SharePoint's
-// authentication, Webs and Lists services, REST's _api/web, and plain GETs of files. Callers are taken as signed in
+// authentication, Webs, Lists and Versions services (the operations beyond browsing, check-out / in and upload in
+// SharePointSoap.cs), REST's _api/web, and plain GETs of files. Callers are taken as signed in
 // (Windows). The farm-licence operations always refuse; any other operation gets ASP.NET's answer for an unknown SOAPAction.
 // Run: mono SharePointServer.exe <data folder> [port]   (or the port in SHAREPOINT_STANDIN_PORT; default 53500)
 using System;
@@ -135,7 +136,7 @@ namespace SharePointServer
             Write(response, "text/xml; charset=utf-8", Encoding.UTF8.GetBytes("<?xml version=\"1.0\" encoding=\"utf-8\"?>" + envelope.ToString(SaveOptions.DisableFormatting)));
         }
 
-        private static object Answer(Farm farm, string call, Func<string, string> a, Func<string, XElement> node, string webPath, string action)
+        internal static object Answer(Farm farm, string call, Func<string, string> a, Func<string, XElement> node, string webPath, string action)
         {
             switch (call)
             {
@@ -194,7 +195,8 @@ namespace SharePointServer
                 case "dmf/IsFarmLicensed":
                     throw new SoapFault("This farm holds no licence.");
                 default:
-                    throw new SoapFault("Server did not recognize the value of HTTP Header SOAPAction: " + action + ".");
+                    return SharePointSoap.Answer(farm, call, a, node, webPath, action)
+                        ?? throw new SoapFault("Server did not recognize the value of HTTP Header SOAPAction: " + action + ".");
             }
         }
 
@@ -246,7 +248,7 @@ namespace SharePointServer
                 new XElement(Rs + "data", new XAttribute("ItemCount", items.Count), items.Select(i => Row(library, i))));
         }
 
-        private static XElement Row(Library library, XElement item)
+        internal static XElement Row(Library library, XElement item)
         {
             string id = (string)item.Attribute("id"), path = library.FullPath(item);
             bool folder = library.IsFolder(item);
