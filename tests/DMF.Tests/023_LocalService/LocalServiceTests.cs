@@ -41,6 +41,7 @@ namespace DMF.Tests
         public readonly string SharePointUrl;
         private readonly string _install;
         private readonly Process _sharePoint;
+        private readonly List<ICommunicationObject> _channels = new List<ICommunicationObject>();
 
         public LocalServiceFixture()
         {
@@ -94,7 +95,19 @@ namespace DMF.Tests
             var binding = LocalServiceChannel.CreateBinding(BindingNamespace);
             var factory = callbacks == null ? new ChannelFactory<T>(binding, address.Uri.ToString()) : new DuplexChannelFactory<T>(callbacks, binding, address.Uri.ToString());
             LocalServiceChannel.SupportTaskOperations(factory.Endpoint);
-            return factory.CreateChannel();
+            var channel = factory.CreateChannel();
+            lock (_channels) _channels.Add((ICommunicationObject)channel);
+            return channel;
+        }
+
+        /// <summary>Ends the channels opened so far: each holds a session, and Mono's service host serves ten at once.</summary>
+        public void CloseChannels()
+        {
+            lock (_channels)
+            {
+                _channels.ForEach(c => c.Abort());
+                _channels.Clear();
+            }
         }
 
         /// <summary>A page of the job dashboard (it starts some seconds after the service endpoints).</summary>

@@ -1,3 +1,4 @@
+using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Net;
@@ -13,8 +14,10 @@ using Xunit;
 namespace DMF.Tests
 {
     /// <summary>The local service's jobs that go through the stand-in's SOAP services beyond browsing and check-in: list details, search, versions, move.</summary>
-    public partial class SharePointJobsTests
+    public partial class SharePointJobsTests : IDisposable
     {
+        public void Dispose() => _service.CloseChannels();
+
         [Fact]
         public void AnUploadReadsItsLibrarysDetailsAndContentTypesAndAMissingLibraryIsRefused()
         {
