@@ -212,7 +212,7 @@ namespace RallaVik.DMF.OutlookShared
                         return;
                     }
 
-                    prediction = rulesManager.Execute(RuleType.SaveOnSend);
+                    prediction = rulesManager.Execute(RuleType.SaveOnSend, workflowOutlookItem);
                     // A Suppress result cancels filing and reports it as cancelled by rule.
                     // UserChoice leads to a prompt; any other result files automatically.
                     if (prediction.SaveLocation == SaveLocation.Suppress)
@@ -221,7 +221,7 @@ namespace RallaVik.DMF.OutlookShared
                         return;
                     }
 
-                    ruleSaveLocation = prediction.SaveLocation == SaveLocation.UserChoice ? RuleSaveLocation.PromptUser : RuleSaveLocation.AutoFile;
+                    ruleSaveLocation = prediction.SaveLocation == SaveLocation.UserChoice ? RuleSaveLocation.PromptUser : GetRuleSaveLocation(prediction.Destination);
                 }
                 else
                 {
@@ -234,14 +234,14 @@ namespace RallaVik.DMF.OutlookShared
                         return;
                     }
 
-                    prediction = rulesManager.Execute(RuleType.IncomingMessage);
+                    prediction = rulesManager.Execute(RuleType.IncomingMessage, workflowOutlookItem);
                     if (prediction.SaveLocation == SaveLocation.Suppress)
                     {
                         _addIn.BackstageEvents.OnFileSaved(new SaveCompleteEventArgs { Error = Resources.CancelledByRule });
                         return;
                     }
 
-                    ruleSaveLocation = prediction.SaveLocation == SaveLocation.UserChoice ? RuleSaveLocation.PromptUser : RuleSaveLocation.AutoFile;
+                    ruleSaveLocation = prediction.SaveLocation == SaveLocation.UserChoice ? RuleSaveLocation.PromptUser : GetRuleSaveLocation(prediction.Destination);
                 }
                 // Combine filed name path with filing tag path (if required)
                 var filingTag = prediction.FilingTag;
@@ -445,6 +445,13 @@ namespace RallaVik.DMF.OutlookShared
         {
             var emailRulesOptions = ((IDmfAddInModule)_addIn).EmailRulesOptions;
 
+            // The mails being filed give the item data, as they do for a save of selected mails (MessageHelper.SaveSelectedAsync).
+            if (outlookItems != null && !(outlookItems.ItemData?.Count > 0))
+            {
+                var currentUser = _addIn.Application?.Session?.CurrentUser?.Name;
+                SetEmailProperties(outlookItems, items.Select(i => (IEmailProperties)Utils.GetEmailProperties(i is WorkflowOutlookItem w ? w.item : i, currentUser)).ToList());
+            }
+
             // Outlook can't provide property values for an email that's being scanned for viruses.  Don't process it when this is the case.
             if (outlookItems?.ItemData?.Count > 0)
             {
@@ -484,6 +491,7 @@ namespace RallaVik.DMF.OutlookShared
 
                 // Use the UploaderData to get the flag
                 emailUploader.UploadedData = new UploaderData() { TagListItemData = itemsWithTagList };
+                emailUploader.args = outlookItems;
 
                 foreach (var item in items)
                 {
@@ -703,6 +711,14 @@ namespace RallaVik.DMF.OutlookShared
                 return (name, id, serverRelativeUrl);
             }
             return (name, id, serverRelativeUrl);
+        }
+
+        /// <summary>The library of a matched rule's save path, on the known server whose URL it holds.</summary>
+        private RuleSaveLocation GetRuleSaveLocation(string savePath)
+        {
+            var server = ServerRepository.Current.AllServers.FirstOrDefault(s => savePath.IndexOf(s.URL, StringComparison.OrdinalIgnoreCase) >= 0);
+            var (name, id, serverRelativeUrl) = GetListInfosFromSavePath(server, savePath);
+            return new RuleSaveLocation(name, id, serverRelativeUrl, server, null, _isInteractive, IsOverwritingOfDuplicateMessagesEnabled());
         }
 
         private static Dictionary<string, string> CreateRulePropertiesDictionary(WorkflowOutlookItem workflowOutlookItem)

@@ -3,7 +3,9 @@ using System.Collections.Generic;
 using System.Linq;
 using DMFOutlookCore;
 using DMFUtilities;
+using RallaVik.DMF.Extensibility.Outlook;
 using RallaVik.DMF.Extensibility.PEF;
+using RallaVik.DMF.Outlook.Rules;
 using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.WPFExtensions;
 
@@ -55,8 +57,9 @@ namespace RallaVik.DMF.OutlookShared
     }
 
     /// <summary>
-    /// Personal rules engine: the rules XML of the rule type decides. Without a rule set the mail is not filed;
-    /// otherwise the user chooses the location, with the "FilingFolder" property as filing tag.
+    /// Personal rules engine: the user's rules of the rule type (001's outgoing / incoming workflow rules) run on the mail.
+    /// The first matching rule's save path is where the mail is filed, automatically; without a match it is not filed.
+    /// The "FilingFolder" property is the filing tag.
     /// </summary>
     public class RulesManager
     {
@@ -64,14 +67,24 @@ namespace RallaVik.DMF.OutlookShared
 
         public RulesManager(IDictionary<string, string> ruleProperties) => _ruleProperties = ruleProperties ?? new Dictionary<string, string>();
 
-        public PredictionResult Execute(RuleType ruleType)
+        public PredictionResult Execute(RuleType ruleType, IMailItem mailItem)
         {
-            var rulesXml = ruleType == RuleType.SaveOnSend ? DMFSettings.Current.SaveOnSendRules.Value : DMFSettings.Current.IncomingRules.Value;
+            var outgoing = ruleType == RuleType.SaveOnSend;
+            var rulesXml = outgoing ? DMFSettings.Current.SaveOnSendRules.Value : DMFSettings.Current.IncomingRules.Value;
             _ruleProperties.TryGetValue("FilingFolder", out var filingTag);
+            IMatchedRule matched = null;
+            if (!string.IsNullOrWhiteSpace(rulesXml) && mailItem != null)
+            {
+                IWorkflowRules rules = outgoing ? new OutgoingWorkflowRules() : (IWorkflowRules)new IncomingWorkflowRules();
+                var ruleSet = rulesXml.StartsWith("<RuleSet") ? WorkflowHelper.DeserializeRuleSet(rulesXml) : rules.DeserializeWorkflowRules(rulesXml).GetWorkflowRuleset();
+                matched = rules.GetMatchedRuleLocation(ruleSet, mailItem, outgoing ? RuleScope.Outgoing : RuleScope.Incoming);
+            }
+
             return new PredictionResult
             {
-                SaveLocation = string.IsNullOrWhiteSpace(rulesXml) ? SaveLocation.Suppress : SaveLocation.UserChoice,
-                FilingTag = filingTag ?? string.Empty
+                SaveLocation = string.IsNullOrEmpty(matched?.SavePath) ? SaveLocation.Suppress : SaveLocation.AutoFile,
+                FilingTag = filingTag ?? string.Empty,
+                Destination = matched?.SavePath
             };
         }
     }
@@ -80,6 +93,38 @@ namespace RallaVik.DMF.OutlookShared
     public interface IDmfWebServicesV2Extended
     {
         PredictraitResult PredictFiltering(object mailItem, object options, string value, string pefServer);
+    }
+
+    /// <summary>
+    /// PEF predictions from the tracking server through the local service (IPEFService.GetSuggestedLocations): the
+    /// mail's value of one field is asked for; each suggested library is a prediction to file there.
+    /// Without a tracking server or a value there is nothing to ask, and no prediction.
+    /// </summary>
+    public class LocalServicePredictions : IDmfWebServicesV2Extended
+    {
+        public PredictraitResult PredictFiltering(object mailItem, object options, string value, string pefServer)
+        {
+            var resultSet = new PredictraitResultSet();
+            var result = new PredictraitResult { ServiceTypeName = nameof(ServiceProxy.ServiceClient.PEFService) };
+            result.PredictraitResults.Add(resultSet);
+            if (string.IsNullOrEmpty(pefServer) || string.IsNullOrEmpty(value)) return result;
+
+            var item = mailItem as WorkflowOutlookItem;
+            var request = new System.Xml.Linq.XElement("Fields",
+                new System.Xml.Linq.XElement("Field", new System.Xml.Linq.XAttribute("EntryId", item?.EntryID ?? string.Empty), new System.Xml.Linq.XAttribute("Value", value)));
+            var reply = string.Empty;
+            ServiceProxy.ServiceClient.PEFService.RunOnChannel(proxy => reply = proxy.GetSuggestedLocations(pefServer, request.ToString()));
+            if (string.IsNullOrEmpty(reply)) return result;
+
+            foreach (var field in System.Xml.Linq.XDocument.Parse(reply).Descendants("Field"))
+            {
+                var url = (string)field.Attribute("ListFullUrl");
+                if (!string.IsNullOrEmpty(url))
+                    resultSet.PredictionResults.Add(new PredictionSuggestion { PredictionResult = new PredictionResult { SaveLocation = SaveLocation.AutoFile, Destination = url } });
+            }
+
+            return result;
+        }
     }
 
     /// <summary>PEF predictions for one field: result sets of suggestions, and the service type they came from.</summary>
