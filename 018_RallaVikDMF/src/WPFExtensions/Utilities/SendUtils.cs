@@ -21,8 +21,14 @@ namespace RallaVik.DMF.WPFExtensions.Utilities
         public static string GetAbsoluteUriForTreeItem(TreeItemVM item) =>
             Uri.TryCreate(item?.Path, UriKind.Absolute, out var uri) ? uri.AbsoluteUri : item?.Path;
 
-        public static void InsertLinkIntoEmail(MailItem mail, string absoluteUri, string name) =>
-            mail.HTMLBody = Link(absoluteUri, name) + "<br/>" + mail.HTMLBody;
+        /// <summary>Puts the link at the start of the mail's body: after its &lt;body&gt; tag, or first when there is none.</summary>
+        public static void InsertLinkIntoEmail(MailItem mail, string absoluteUri, string name)
+        {
+            var html = mail.HTMLBody ?? string.Empty;
+            var body = System.Text.RegularExpressions.Regex.Match(html, "<body[^>]*>", System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+            var at = body.Success ? body.Index + body.Length : 0;
+            mail.HTMLBody = html.Insert(at, Link(absoluteUri, name) + "<br/>");
+        }
 
         /// <summary>
         /// Puts the items into mail (a new one, shown to the user, when null) as links or attachments;
