@@ -14,7 +14,7 @@ Imports RallaVik.DMF.WPFExtensions
 Imports RallaVik.SharePoint.Types
 Imports System.Runtime.CompilerServices
 
-Imports UCOM = System.Runtime.InteropServices.Marshal
+Imports UCOM = RallaVik.DMF.Outlook.Marshal
 Imports Outlook = Microsoft.Office.Interop.Outlook
 
 Namespace Outlook

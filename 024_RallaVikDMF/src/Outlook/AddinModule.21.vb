@@ -60,16 +60,19 @@ Partial Public Class AddinModule
         End Get
     End Property
 
-    ''' <summary>No REST client or PEF web service in this add-in.</summary>
+    ''' <summary>The personal rules engine (RulesManagerFactory) runs the user's rules in the add-in and calls no REST client.</summary>
     Private ReadOnly Property DmfAddInModule_RestClient As Object Implements IDmfAddInModule.RestClient
         Get
             Return Nothing
         End Get
     End Property
 
+    Private ReadOnly _predictions As New LocalServicePredictions()
+
+    ''' <summary>PEF predictions, from the tracking server through the local service.</summary>
     Private ReadOnly Property DmfAddInModule_DMFService As Object Implements IDmfAddInModule.DMFService
         Get
-            Return Nothing
+            Return _predictions
         End Get
     End Property
 
@@ -81,6 +84,9 @@ Partial Public Class AddinModule
 
     Private ReadOnly Property DmfAddInModule_EmailRulesOptions As EmailRulesOptions Implements IDmfAddInModule.EmailRulesOptions
         Get
+            ' The user's rules: incoming ones when they are on, else those run on send.
+            If DMFUtilities.DMFSettings.Current.EnableIncomingRules.Value Then Return EmailRulesOptions.Incoming
+            If DMFUtilities.DMFSettings.Current.SaveOnSend.Value Then Return EmailRulesOptions.Outgoing
             Return EmailRulesOptions.None
         End Get
     End Property
