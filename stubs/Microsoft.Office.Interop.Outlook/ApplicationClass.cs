@@ -1,6 +1,7 @@
 // Stand-in for the Outlook application objects (Outlook interop, not served here): an Outlook that holds its folders,
 // mail items, categories, user properties and attachments in memory, saves a mail item as .msg (MsgKit), raises
-// Items.ItemAdd when an item enters a folder and Application.ItemSend when an item is sent.
+// Items.ItemAdd when an item enters a folder and Application.ItemSend when an item is sent; its default profile is an
+// Exchange mailbox, a folder's Folders raise FolderAdd / FolderChange / FolderRemove, an inspector's editor is a Word stand-in document.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -83,7 +84,8 @@ namespace Microsoft.Office.Interop.Outlook
         public Stores Stores => new ListCollection<StoreClass>(new List<StoreClass> { StoreObject });
 
         public NameSpace Session => this;
-        public OlExchangeConnectionMode ExchangeConnectionMode => OlExchangeConnectionMode.olNoExchange;
+        /// <summary>A default profile: an Exchange mailbox, cached and connected.</summary>
+        public OlExchangeConnectionMode ExchangeConnectionMode { get; set; } = OlExchangeConnectionMode.olCachedConnectedFull;
         public MAPIFolder GetDefaultFolder(OlDefaultFolders FolderType) => _defaults[FolderType];
 
         public object GetItemFromID(string EntryIDItem, object EntryIDStore = null) =>
@@ -102,7 +104,7 @@ namespace Microsoft.Office.Interop.Outlook
         public string StoreID { get; } = NewId();
         public string DisplayName { get; }
         public MAPIFolder GetRootFolder() => Root;
-        public OlExchangeStoreType ExchangeStoreType => OlExchangeStoreType.olNotExchange;
+        public OlExchangeStoreType ExchangeStoreType { get; set; } = OlExchangeStoreType.olPrimaryExchangeMailbox;
         public string FilePath => string.Empty;
         public MAPIFolder GetDefaultFolder(OlDefaultFolders FolderType) => Root.Session.GetDefaultFolder(FolderType);
         internal static string NewId() => Guid.NewGuid().ToString("N").ToUpperInvariant();
@@ -175,9 +177,11 @@ namespace Microsoft.Office.Interop.Outlook
     {
         public InspectorClass(object item) => CurrentItem = item;
         public object CurrentItem { get; }
-        public OlEditorType EditorType => OlEditorType.olEditorHTML;
-        public object WordEditor => null;
-        public bool IsWordMail() => false;
+        public OlEditorType EditorType => OlEditorType.olEditorWord;
+        private object _wordEditor;
+        /// <summary>The mail's editor: a document of the Word stand-in.</summary>
+        public object WordEditor => _wordEditor ??= new Word.ApplicationClass().Documents.Add();
+        public bool IsWordMail() => true;
         public void Activate() { }
         public void Display(object Modal = null) { }
         public void Close(OlInspectorClose SaveMode) { }
@@ -193,6 +197,7 @@ namespace Microsoft.Office.Interop.Outlook
             ParentFolder = parent;
             Name = name;
             ItemsObject = new ItemsClass(this);
+            FoldersObject = new FoldersClass(this);
         }
 
         public string Name { get; set; }
@@ -205,7 +210,8 @@ namespace Microsoft.Office.Interop.Outlook
         public Store Store => ParentFolder == null ? ((NameSpaceClass)Session).StoreObject : ParentFolder.Store;
         public ItemsClass ItemsObject { get; }
         public Items Items => ItemsObject;
-        public Folders Folders => new FoldersClass(this);
+        public FoldersClass FoldersObject { get; }
+        public Folders Folders => FoldersObject;
         public Application Application { get; }
         public NameSpace Session => Application.Session;
         public OlItemType DefaultItemType => OlItemType.olMailItem;
@@ -215,7 +221,7 @@ namespace Microsoft.Office.Interop.Outlook
 
         public void Delete()
         {
-            ParentFolder?.Children.List.Remove(this);
+            if (ParentFolder?.Children.List.Remove(this) == true) ParentFolder.FoldersObject.Removed();
         }
 
         internal IEnumerable<FolderClass> AllFolders() => new[] { this }.Concat(Children.List.SelectMany(c => c.AllFolders()));
@@ -240,10 +246,23 @@ namespace Microsoft.Office.Interop.Outlook
                 throw new COMException("Cannot create the folder.", unchecked((int)0x80040604));
             var folder = new FolderClass((ApplicationClass)_owner.Application, _owner, Name);
             _owner.Children.List.Add(folder);
+            FolderAdd?.Invoke(folder);
             return folder;
         }
 
-        public void Remove(int Index) => _owner.Children.List.RemoveAt(Index - 1);
+        public void Remove(int Index)
+        {
+            _owner.Children.List.RemoveAt(Index - 1);
+            Removed();
+        }
+
+        /// <summary>A sub-folder was added, changed (an item entered or left it) or removed.</summary>
+        public event FoldersEvents_FolderAddEventHandler FolderAdd;
+        public event FoldersEvents_FolderChangeEventHandler FolderChange;
+        public event FoldersEvents_FolderRemoveEventHandler FolderRemove;
+
+        internal void Changed(FolderClass folder) => FolderChange?.Invoke(folder);
+        internal void Removed() => FolderRemove?.Invoke();
         public IEnumerator GetEnumerator() => _owner.Children.GetEnumerator();
     }
 
@@ -266,11 +285,14 @@ namespace Microsoft.Office.Interop.Outlook
             item.ParentFolder = _folder;
             List.Add(item);
             ItemAdd?.Invoke(item);
+            _folder.ParentFolder?.FoldersObject.Changed(_folder);
         }
 
         internal void Removed(MailItemClass item)
         {
-            if (List.Remove(item)) ItemRemove?.Invoke();
+            if (!List.Remove(item)) return;
+            ItemRemove?.Invoke();
+            _folder.ParentFolder?.FoldersObject.Changed(_folder);
         }
 
         internal void Changed(MailItemClass item) => ItemChange?.Invoke(item);

@@ -10,6 +10,9 @@ namespace Microsoft.Office.Interop.Outlook
     public delegate void ItemsEvents_ItemAddEventHandler(object Item);
     public delegate void ItemsEvents_ItemChangeEventHandler(object Item);
     public delegate void ItemsEvents_ItemRemoveEventHandler();
+    public delegate void FoldersEvents_FolderAddEventHandler(MAPIFolder Folder);
+    public delegate void FoldersEvents_FolderChangeEventHandler(MAPIFolder Folder);
+    public delegate void FoldersEvents_FolderRemoveEventHandler();
 
     public interface _Application
     {
