@@ -42,7 +42,12 @@ Partial Public Class EmailListFileUploader
                 Return CallbackResult.Cancel
             End If
             IsInteractive = options.IsInteractive
-            Await UploadEmailsAsync(context?.CurrentUser, RuleProperties, options.IsAutomaticChecking, options.ShowUploadDialog, Nothing, RulesOptions)
+            ' Saved as the core saves e-mails (clsOutlookExplorer.SaveEmailObjectsAsync), their files found as its other saves
+            ' find them (DMFOutlookFolder, OfflineChecker).
+            Using explorer As New clsOutlookExplorer()
+                Await explorer.SaveEmailObjectsAsync(Me, New RallaVik.DMF.WPFExtensions.Outlook.ClsOutlookExplorerExtension, context?.CurrentUser,
+                                                     options.IsAutomaticChecking, RulesOptions, options.ShowUploadDialog, RuleProperties)
+            End Using
             Return If(Cancelled, CallbackResult.Cancel, CallbackResult.OK)
         Catch ex As Exception
             DMFUtilities.Trace.WriteError(ex)

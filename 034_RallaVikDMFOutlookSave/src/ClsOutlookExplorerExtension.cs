@@ -24,10 +24,16 @@ namespace RallaVik.DMF.WPFExtensions.Outlook
     [Export(typeof(IOutlookExplorer))]
     public class ClsOutlookExplorerExtension : IOutlookExplorer
     {        
+        /// <summary>
+        /// The files the uploader saves for one mail (paramsXml: its "parameters"): the complete message, at its temporary
+        /// location (the user options' default, SaveCompleteMessage). Cancel stays false.
+        /// </summary>
         public ISaveAttachment GetFileLocationsToSave(string paramsXml, object olNamespace)
         {            
-            // Every call returns a fresh result: Cancel stays false and no locations are proposed.
-            return new SaveAttachment();                        
+            var result = new SaveAttachment();
+            var location = (string)System.Xml.Linq.XElement.Parse(paramsXml).Attribute("emailTemporaryLocation");
+            if (!string.IsNullOrEmpty(location)) result.FileLocationsToSave[location] = OutlookFileType.Email.ToString();
+            return result;
         }        
     }
 }

@@ -461,7 +461,7 @@ namespace RallaVik.DMF.OutlookShared
                     // The value is a list of entries separated by ';', each in the form "display
                     // name, logon name". For example, "Ann, dom\ann; Bob" yields one To entry for
                     // Ann, because "Bob" has no comma and is skipped.
-                    var toFiles = outlookItems.ItemData[0].EmailProperties.Values["ows_SharedWithUsers"];
+                    outlookItems.ItemData[0].EmailProperties.Values.TryGetValue("ows_SharedWithUsers", out var toFiles);
 
                     if (!string.IsNullOrEmpty(toFiles))
                     {
