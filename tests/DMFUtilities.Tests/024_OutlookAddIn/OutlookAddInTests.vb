@@ -34,18 +34,22 @@ Public NotInheritable Class LocalServiceStandIn
 
     Public Sub New()
         LocalServiceSetup.Ensure()
-        If Environment.OSVersion.Platform = PlatformID.Unix Then
-            Dim shell = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName(), "RallaVik.DMF.LocalService")
-            Directory.CreateDirectory(Path.GetDirectoryName(shell))
-            File.Copy("/bin/sh", shell)
-            Process.Start("chmod", "+x """ & shell & """").WaitForExit()
-            _serviceProcess = Process.Start(shell, "-c 'while kill -0 " & Process.GetCurrentProcess().Id & " 2>/dev/null; do sleep 1; done'")
-        End If
+        _serviceProcess = StartNamesake()
         _host = New ServiceHost(Me)
         LocalServiceChannel.SupportTaskOperations(_host.AddServiceEndpoint(GetType(ILocalServiceStandIn),
             LocalServiceChannel.CreateBinding("http://vendor.example/localservices"), LocalServiceChannel.GetAddress("PipeDMFCache")))
         _host.Open()
     End Sub
+
+    ''' <summary>Off Windows: a process named RallaVik.DMF.LocalService (a copy of sh that ends with the tests).</summary>
+    Friend Shared Function StartNamesake() As Process
+        If Environment.OSVersion.Platform <> PlatformID.Unix Then Return Nothing
+        Dim shell = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName(), "RallaVik.DMF.LocalService")
+        Directory.CreateDirectory(Path.GetDirectoryName(shell))
+        File.Copy("/bin/sh", shell)
+        Process.Start("chmod", "+x """ & shell & """").WaitForExit()
+        Return Process.Start(shell, "-c 'while kill -0 " & Process.GetCurrentProcess().Id & " 2>/dev/null; do sleep 1; done'")
+    End Function
 
     Public Function CheckReady() As Boolean Implements ILocalServiceStandIn.CheckReady
         Return True

@@ -1,0 +1,138 @@
+Imports System.Diagnostics
+Imports System.IO
+Imports System.ServiceModel
+Imports Microsoft.Office.Interop.Outlook
+Imports RallaVik.DMF.Extensibility.Outlook
+Imports RallaVik.DMF.Outlook.Rules
+Imports RallaVik.DMF.ServiceProxy
+Imports RallaVik.DMF.ServiceTypes
+Imports RallaVik.DMF.ServiceTypes.ServiceContracts
+
+''' <summary>
+''' The local service (023) as Outlook's users have it, started from the build's output folder on this process's ports,
+''' with the SharePoint stand-in (stubs/SharePointServer) on a copy of its example data, registered as the user's server.
+''' The add-in in this process takes its options and servers as in the other tests (LocalServiceSetup).
+''' </summary>
+Public NotInheritable Class LocalServiceAndSharePoint
+    Implements IDisposable
+
+    Public ReadOnly SharePointUrl As String
+    Public ReadOnly Data As String
+    Public ReadOnly Server As Server
+    Private ReadOnly _processes As New List(Of Process)
+
+    Public Sub New()
+        LocalServiceSetup.Ensure()
+        Dim output = Path.GetDirectoryName(New Uri(GetType(LocalServiceAndSharePoint).Assembly.CodeBase).LocalPath)
+        Dim root = output
+        While Not Directory.Exists(Path.Combine(root, "stubs", "SharePointServer"))
+            root = Path.GetDirectoryName(root)
+        End While
+        Dim bin = Path.Combine(root, "bin"), example = Path.Combine(root, "stubs", "SharePointServer", "example")
+        Data = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        For Each file In Directory.GetFiles(example, "*", SearchOption.AllDirectories)
+            Dim target = Path.Combine(Data, file.Substring(example.Length + 1))
+            Directory.CreateDirectory(Path.GetDirectoryName(target))
+            IO.File.Copy(file, target)
+        Next
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+        listener.Stop()
+        SharePointUrl = "http://127.0.0.1:" & port
+        _processes.Add(Process.Start(New ProcessStartInfo("mono", $"""{Path.Combine(bin, "SharePointServer.exe")}"" ""{Data}"" {port}") With {.UseShellExecute = False}))
+        Dim service As New ProcessStartInfo("mono", """" & Path.Combine(bin, "RallaVik.DMF.LocalService.exe") & """") With {.UseShellExecute = False}
+        service.EnvironmentVariables("HOME") = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        service.EnvironmentVariables("MONO_GAC_PREFIX") = Path.Combine(bin, "monogac")
+        _processes.Add(Process.Start(service))
+        _processes.Add(LocalServiceStandIn.StartNamesake())
+
+        Dim type = ServerType.GetServerType(4)
+        Server = New Server With {.Title = "Stand-in farm", .path = New Uri(SharePointUrl & "/"), .timeout = 15000, .ServerType = type,
+            .webServicePath = type.defaultServicePath, .isMOSS = True, .isServer2010 = True, .IsLite = False, .Is365 = False, .search = True, .BrowseResultSource = ""}
+        LocalServiceSetup.Servers.Add(Server)
+        ' The service opens its endpoints one after another, the telemetry one last: the add-in may connect once it answers.
+        Dim binding = LocalServiceChannel.CreateBinding("http://rallavik.com.au/localservices")
+        For i = 0 To 120
+            Dim telemetry = New ChannelFactory(Of ITelemetryService)(binding, LocalServiceChannel.GetAddress("PipeDMFTelemetryProxy"))
+            Try
+                telemetry.CreateChannel().CheckReady()
+                Exit For
+            Catch ex As Exception When i < 120 AndAlso (TypeOf ex Is CommunicationException OrElse TypeOf ex Is TimeoutException OrElse TypeOf ex Is Net.Sockets.SocketException)
+                telemetry.Abort()
+                Threading.Thread.Sleep(500)
+            End Try
+        Next
+        Dim registry = New ChannelFactory(Of IRegistryServicesNoCallBack)(binding, LocalServiceChannel.GetAddress("PipeDMFRegistry"))
+        LocalServiceChannel.SupportTaskOperations(registry.Endpoint)
+        registry.CreateChannel().SaveServersAsync(New List(Of Server) From {Server}).Wait()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        LocalServiceSetup.Servers.Remove(Server)
+        For Each p In _processes
+            If p IsNot Nothing AndAlso Not p.HasExited Then p.Kill()
+        Next
+    End Sub
+End Class
+
+''' <summary>
+''' Filing by rules through the add-in as the stand-in Outlook connects it, into the SharePoint stand-in through the local
+''' service.
+''' </summary>
+Public Class RuleFilingTests
+    Implements IClassFixture(Of LocalServiceAndSharePoint)
+
+    Private ReadOnly _farm As LocalServiceAndSharePoint
+
+    Public Sub New(farm As LocalServiceAndSharePoint)
+        _farm = farm
+    End Sub
+
+    Private Shared Function Connect(outlook As ApplicationClass) As RallaVik.DMF.Outlook.AddinModule
+        Dim addIn As New RallaVik.DMF.Outlook.AddinModule()
+        Dim comAddIn As New Microsoft.Office.Core.COMAddInClass("RallaVik.DMF.Outlook.AddinModule", addIn, outlook)
+        comAddIn.Connect = True
+        Return addIn
+    End Function
+
+    <Fact>
+    Public Sub ASentMailMatchingAnOutgoingRule_IsUploadedToTheRulesLibraryAfterSend()
+        Dim library = _farm.SharePointUrl & "/sites/team/Shared Documents"
+        Dim rules As New OutgoingWorkflowRules()
+        rules.Rules.Add(New OutgoingWorkflowRule("Contracts", library, _farm.SharePointUrl) With {
+            .Scope = "Outgoing", .RuleEnabled = True,
+            .Expressions = New List(Of IWorkflowExpression) From {New WorkflowExpression With {.MailProperty = New ExpressionProperty("Subject", "Subject"), .Keywords = "contract"}}})
+        Dim options = DMFUtilities.DMFSettings.Current
+        options.SaveOnSend.Value = True
+        options.SaveOnSendRules.Value = rules.SerializeWorkflowRulesToString(rules)
+        Try
+            Dim outlook As New ApplicationClass()
+            Dim addIn = Connect(outlook)
+            Dim saves As New Concurrent.ConcurrentQueue(Of String)
+            AddHandler CType(addIn, RallaVik.DMF.OutlookShared.IDmfAddInModule).BackstageEvents.FileSaved, Sub(s, e) saves.Enqueue("saved: " & e.Error)
+            AddHandler CType(addIn, RallaVik.DMF.OutlookShared.IDmfAddInModule).BackstageEvents.FileSaving, Sub(s, e) saves.Enqueue("saving: " & e.ConfigurationInformationText)
+            Dim mail = CType(outlook.CreateItem(OlItemType.olMailItem), MailItemClass)
+            mail.Subject = "Contract 17 signed"
+            mail.To = "bob@example.com"
+            mail.Body = "Attached."
+
+            ' Sent Items is monitored (the profile's primary mailbox); the mail that arrives there matches the rule.
+            mail.Send()
+
+            Assert.True(mail.Sent)
+            ' The rule's library is read through the local service from the SharePoint stand-in and the upload to it starts
+            ' (the uploader's SaveStarted, which has no text). Under Mono the upload then stops at the metadata prompt, a WPF
+            ' window (ListFileUploader.PromptMetadataAsync), which Mono cannot load.
+            Dim deadline = DateTime.Now.AddSeconds(60)
+            While Not saves.Any(Function(x) x.StartsWith("saved: ")) AndAlso DateTime.Now < deadline
+                Threading.Thread.Sleep(200)
+            End While
+            Assert.Equal({"saving: Saving Outgoing Email with Personal Rules...", "saving: "}, saves.Take(2))
+            Assert.DoesNotContain("saved: No save location.", saves)
+        Finally
+            options.SaveOnSend.Value = False
+            options.SaveOnSendRules.Value = String.Empty
+        End Try
+    End Sub
+End Class
