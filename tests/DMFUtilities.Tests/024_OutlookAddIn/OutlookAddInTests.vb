@@ -145,7 +145,7 @@ Public Class OutlookAddInTests
     End Sub
 
     ''' <summary>Runs the job on a worker, closing the message boxes it shows, until it has shown <paramref name="expected"/>; returns how many it showed.</summary>
-    Private Shared Function RunClosingMessageBoxes(job As System.Action, expected As Integer) As Integer
+    Friend Shared Function RunClosingMessageBoxes(job As System.Action, expected As Integer) As Integer
         Dim shown As New HashSet(Of Windows.Forms.Form)
         Dim worker = Threading.Tasks.Task.Run(job)
         Dim deadline = DateTime.Now.AddSeconds(60)

@@ -97,6 +97,38 @@ Public Class RuleFilingTests
     End Function
 
     <Fact>
+    Public Sub AReceivedMail_IsFiledWhereThePredictiveFilingPredicts_WithoutAPredictionTheUserIsTold()
+        Dim rules As New OutgoingWorkflowRules()
+        rules.Rules.Add(New OutgoingWorkflowRule("Contracts", _farm.SharePointUrl & "/sites/team/Shared Documents", _farm.SharePointUrl) With {
+            .Scope = "Incoming", .RuleEnabled = True,
+            .Expressions = New List(Of IWorkflowExpression) From {New WorkflowExpression With {.MailProperty = New ExpressionProperty("Subject", "Subject"), .Keywords = "contract"}}})
+        Dim options = DMFUtilities.DMFSettings.Current
+        options.EnableIncomingRules.Value = True
+        options.IncomingRules.Value = rules.SerializeWorkflowRulesToString(rules)
+        Try
+            Dim outlook As New ApplicationClass()
+            Dim addIn = Connect(outlook)
+            Dim saves As New Concurrent.ConcurrentQueue(Of String)
+            AddHandler CType(addIn, RallaVik.DMF.OutlookShared.IDmfAddInModule).BackstageEvents.FileSaved, Sub(s, e) saves.Enqueue("saved: " & e.Error)
+            AddHandler CType(addIn, RallaVik.DMF.OutlookShared.IDmfAddInModule).BackstageEvents.FileSaving, Sub(s, e) saves.Enqueue("saving: " & e.ConfigurationInformationText)
+            Dim mail = CType(outlook.CreateItem(OlItemType.olMailItem), MailItemClass)
+            mail.Subject = "Contract 19 for review"
+            mail.SenderEmailAddress = "ann@example.com"
+
+            ' Received mail is filed by predictive filing (the add-in's DMFService); the user has no tracking server, so
+            ' there is no prediction: nothing is filed and the user is told.
+            Dim inbox = CType(outlook.Session.GetDefaultFolder(OlDefaultFolders.olFolderInbox), FolderClass)
+            Dim messages = OutlookAddInTests.RunClosingMessageBoxes(Sub() inbox.ItemsObject.Insert(mail), 1)
+
+            Assert.Equal(1, messages)
+            Assert.Equal({"saving: Saving Email with PEF..."}, saves)
+        Finally
+            options.EnableIncomingRules.Value = False
+            options.IncomingRules.Value = String.Empty
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ASentMailMatchingAnOutgoingRule_IsUploadedToTheRulesLibraryAfterSend()
         Dim library = _farm.SharePointUrl & "/sites/team/Shared Documents"
         Dim rules As New OutgoingWorkflowRules()
