@@ -124,50 +124,43 @@ namespace DMF.Tests
         }
 
         /// <summary>
-        /// The rows of the export (one per result, from row 2, one string cell per column) read back
-        /// with OpenXml. The header row and the sheet name come from the application's resources, a
-        /// WPF object, so the test ends the sheet itself.
+        /// The export of the loaded search results (header row, one row per result, the sheet) read back with OpenXml: each
+        /// cell holds its result's value as SearchResultConverter formats it for the mask's field type.
         /// </summary>
         [Fact]
-        public void ExportToExcel_WritesOneRowPerResult()
+        public void ExportToExcel_WritesTheResultsValues()
         {
+            DMFApplication.InitialiseStrings();
+            var mask = CreateMask();
+            mask.SelectedFields.Add("Signed", new SearchSelectField("Signed", "Signed", "Boolean", false));
+            var filter = new SearchFilter(mask, 50, "http://sp.test");
             var items = new DMFItemsCollection();
-            for (int i = 0; i < 3; i++)
+            items.FieldNameMappings["Title"] = new FileItemField("Title", "Title", null, "Text");
+            items.FieldNameMappings["Signed"] = new FileItemField("Signed", "Signed", null, "Boolean");
+            foreach (var (title, signed) in new[] { ("Lease", "1"), ("Invoice", "boolean;#0") })
             {
-                items.ItemsCollection.Add(new FileListItem { FileName = $"Report {i}.docx" });
+                var item = new FileListItem { FileName = title + ".docx" };
+                item.Fields["Title"] = new FileItemField("Title", "Title", title, "Text");
+                item.Fields["Signed"] = new FileItemField("Signed", "Signed", signed, "Boolean");
+                items.ItemsCollection.Add(item);
             }
 
-            var columns = new List<string> { "DocIcon", "Title", "Author" };
             var progress = new CountingProgress();
             string path = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".xlsx");
             try
             {
-                using (var document = SpreadsheetDocument.Create(path, SpreadsheetDocumentType.Workbook))
-                {
-                    WorksheetPart worksheetPart = ExcelExportUtilities.InitializeExcelSheet(document, out OpenXmlWriter writer);
-                    uint next = ExcelExportUtilities.WriteDataIntoExcelRows(writer, progress, null, items, 2, columns);
-                    Assert.Equal(5u, next);
-                    Assert.Equal(2u, ExcelExportUtilities.WriteDataIntoExcelRows(writer, progress, null, null, 2, columns));
-                    writer.WriteEndElement();
-                    writer.WriteEndElement();
-                    writer.Close();
-                    document.WorkbookPart.Workbook = new Workbook(new Sheets(new Sheet
-                    {
-                        Name = "Sheet1", SheetId = 1, Id = document.WorkbookPart.GetIdOfPart(worksheetPart)
-                    }));
-                }
+                ExcelExportUtilities.WriteAvailableSearchResultItemsToExcel(progress, items, filter, path);
 
-                Assert.Equal(3, progress.ProcessedCount);
+                Assert.Equal(2, progress.ProcessedCount);
                 using (var document = SpreadsheetDocument.Open(path, false))
                 {
-                    var rows = document.WorkbookPart.WorksheetParts.Single().Worksheet.Descendants<Row>().ToList();
-                    Assert.Equal(new uint[] { 2, 3, 4 }, rows.Select(r => r.RowIndex.Value));
-                    Assert.All(rows, r =>
-                    {
-                        var cells = r.Elements<Cell>().ToList();
-                        Assert.Equal(3, cells.Count);
-                        Assert.All(cells, c => Assert.Equal(CellValues.String, c.DataType.Value));
-                    });
+                    Assert.Equal("Sheet1", document.WorkbookPart.Workbook.Descendants<Sheet>().Single().Name.Value);
+                    var rows = document.WorkbookPart.WorksheetParts.Single().Worksheet.Descendants<Row>()
+                        .Select(r => r.Elements<Cell>().Select(c => c.CellValue.Text).ToArray()).ToList();
+                    Assert.Equal(new[] { "Type", "Title", "Signed" }, rows[0]);
+                    Assert.Equal(new[] { "", "Lease", "Yes" }, rows[1]);
+                    Assert.Equal(new[] { "", "Invoice", "No" }, rows[2]);
+                    Assert.Equal(3, rows.Count);
                 }
             }
             finally
