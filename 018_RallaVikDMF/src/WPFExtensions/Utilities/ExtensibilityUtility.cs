@@ -166,7 +166,13 @@ namespace RallaVik.DMF.WPFExtensions.Utilities
                 return true;
             }
 
-            string typeName = import.Value.GetType().AssemblyQualifiedName;
+            var extension = Create(import);
+            if (extension == null)
+            {
+                return false;
+            }
+
+            string typeName = extension.GetType().AssemblyQualifiedName;
             if (IsExtensionLicensed(typeName))
             {
                 return true;

@@ -1,0 +1,9 @@
+// Stand-in for System.Windows.Controls.Image (PresentationFramework, absent in Mono): the type of the plug-in commands' Icon
+// (IExternalItemCommandDefinition / IExternalTreeCommandDefinition) and the base of 003's DpiAwareBitmapImage they create it
+// as, see the .csproj; it shows nothing.
+namespace System.Windows.Controls
+{
+    public class Image : FrameworkElement
+    {
+    }
+}
