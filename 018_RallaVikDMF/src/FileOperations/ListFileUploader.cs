@@ -207,6 +207,39 @@ namespace RallaVik.DMF.FileOperations
         }
 
         /// <summary>
+        /// Uploads the files and folders at the paths (as a drop or Send To passes them): each folder is created under the
+        /// destination through the local service, its sub-folders within it, and its files go into it. False (nothing
+        /// uploaded) when the paths hold no file.
+        /// </summary>
+        public Task<bool> UploadFilesAndFoldersAsync(IEnumerable<string> paths)
+        {
+            var files = new List<FileWithProperties>();
+            foreach (string path in paths ?? Enumerable.Empty<string>())
+            {
+                if (File.Exists(path))
+                    files.Add(new FileWithProperties(new FileInfo(path), Server));
+                else if (Directory.Exists(path))
+                    AddFolder(new DirectoryInfo(path), string.Empty, files);
+            }
+            return UploadFilesAsync(files);
+        }
+
+        private void AddFolder(DirectoryInfo folder, string parentPath, List<FileWithProperties> files)
+        {
+            string relativePath = string.IsNullOrEmpty(parentPath) ? folder.Name : parentPath + "/" + folder.Name;
+            string serverRelativeUrl = new Uri(listPath.TrimEnd('/') + "/" + relativePath).AbsolutePath;
+            int itemId = -1;
+            LocalServiceClient.LocalServiceNoCallback.RunOnChannel(proxy => itemId = proxy.CreateNewFolder(WebUrl, serverRelativeUrl));
+            if (itemId > 0)
+                NewFoldersCreated = true;
+            else
+                Trace.WriteWarning($"Folder {serverRelativeUrl} not created (it may exist); its files are uploaded into it.");
+            files.AddRange(folder.GetFiles().Select(f => new FileWithProperties(f, Server) { RelativeContainerPath = relativePath }));
+            foreach (var subFolder in folder.GetDirectories())
+                AddFolder(subFolder, relativePath, files);
+        }
+
+        /// <summary>
         /// Uploads prepared files, each with the upload entry the caller made for it in uploadInfos (matched by local
         /// file) or else a plain one; no files, no upload. A failure is kept in Error.
         /// </summary>
@@ -424,6 +457,8 @@ namespace RallaVik.DMF.FileOperations
             public Server Server { get; }
             public Dictionary<string, string> Values { get; }
             public DuplicateCheckValues DuplicateCheckValues { get; set; } = new DuplicateCheckValues();
+            /// <summary>The folder (below the destination, "/"-separated) the file goes into; none for the destination itself.</summary>
+            public string RelativeContainerPath { get; set; }
             /// <summary>What the caller maps the file back to (an Outlook item's entry ID).</summary>
             public object Arg { get; set; }
             /// <summary>An error the file's upload entry starts with, so the file is reported and not sent.</summary>
@@ -448,6 +483,7 @@ namespace RallaVik.DMF.FileOperations
                 fileName = file.File.Name;
                 values = file.Values;
                 duplicateCheckValues = file.DuplicateCheckValues;
+                RelativeContainerPath = file.RelativeContainerPath;
                 arg = file.Arg;
                 Error = file.ForcedError;
             }

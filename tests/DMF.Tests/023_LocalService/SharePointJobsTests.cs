@@ -26,7 +26,7 @@ namespace DMF.Tests
     /// "Shared Documents": Plans with "Yearly plan.txt", Plans/2024, Reports) and its sub-site "Projects".
     /// </summary>
     [Collection("Local service")]
-    public class SharePointJobsTests
+    public partial class SharePointJobsTests
     {
         private readonly LocalServiceFixture _service;
 

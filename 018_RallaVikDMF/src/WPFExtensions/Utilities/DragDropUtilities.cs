@@ -90,20 +90,17 @@ namespace RallaVik.DMF.WPFExtensions.Utilities
         }
 
         /// <summary>
-        /// Uploads the dropped files (FileDrop paths) with the uploader; folders are left out. False when there is no
-        /// uploader or no file, so nothing is uploaded and no completion event follows.
+        /// Uploads the dropped files and folders (FileDrop paths) with the uploader, folders with their files and sub-folders.
+        /// False when there is no uploader or no file, so nothing is uploaded and no completion event follows.
         /// </summary>
         public static async Task<bool> UploadFilesOrFoldersFromSystemAsync(IDataObject data, ListFileUploader uploader, DependencyObject owner)
         {
             var paths = data?.GetData(System.Windows.DataFormats.FileDrop) as string[] ?? new string[0];
-            foreach (var folder in paths.Where(Directory.Exists))
-                Trace.WriteWarning($"Dropped folder not uploaded: {folder}");
-            var files = paths.Where(File.Exists).Select(p => new ListFileUploader.FileWithProperties(new FileInfo(p), uploader?.Server)).ToList();
-            if (uploader == null || files.Count == 0)
+            if (uploader == null || !paths.Any(p => File.Exists(p) || Directory.Exists(p)))
                 return false;
             if (uploader.List == null)
                 await uploader.InitializeAsync();
-            return await uploader.UploadFilesAsync(files);
+            return await uploader.UploadFilesAndFoldersAsync(paths);
         }
 
         /// <summary>Mail items dropped from Outlook arrive as virtual .msg files: saved to the temp folder and uploaded.</summary>

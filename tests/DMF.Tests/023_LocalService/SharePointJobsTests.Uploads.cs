@@ -1,0 +1,80 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Xml;
+using RallaVik.DMF.ServiceTypes;
+using RallaVik.DMF.ServiceTypes.ServiceContracts;
+using Xunit;
+
+namespace DMF.Tests
+{
+    /// <summary>The uploads of 018's ListFileUploader as Send To (009) and a drop on the explorer start them, to the stand-in farm.</summary>
+    public partial class SharePointJobsTests
+    {
+        private string[] FileNames(string folder) =>
+            _service.Channel<IListsService>("PipeListServiceProxy").GetListItems(Url(folder), "Documents", "", null, null, "",
+                    Xml($"<QueryOptions><Folder>{folder.TrimStart('/')}</Folder></QueryOptions>"), "")
+                .SelectNodes("//*[local-name()='row']").Cast<XmlElement>().Select(r => r.GetAttribute("ows_FileLeafRef").Split('#').Last()).ToArray();
+
+        /// <summary>Send To (009) of a folder with a sub-folder: both levels are created in the library with their files.</summary>
+        [Fact]
+        public void AFolderSentToALibraryLandsWithItsSubFolder()
+        {
+            if (!Unix) return;
+            string minutes = Path.Combine(ProgramRunner.NewFolder(), "Minutes");
+            Directory.CreateDirectory(Path.Combine(minutes, "2024"));
+            File.WriteAllText(Path.Combine(minutes, "Board.txt"), "Board minutes");
+            File.WriteAllText(Path.Combine(minutes, "2024", "March.txt"), "March minutes");
+
+            var result = UploaderDomain.Run(u => u.SendTo(Url("/sites/team/Shared Documents"), "Documents", Url("/sites/team"), new[] { minutes }));
+
+            Assert.Equal("True", result[0]);
+            Assert.Contains("Board.txt", FileNames("/sites/team/Shared Documents/Minutes"));
+            Assert.Contains("March.txt", FileNames("/sites/team/Shared Documents/Minutes/2024"));
+        }
+    }
+
+    /// <summary>
+    /// 018's uploader run as the programs run it, in an application domain of its own whose local-service clients reach the
+    /// fixture's service (LocalServiceChannel takes its ports from DMF_LOCALSERVICE_PORT when it loads there). The user's
+    /// options ask about duplicates and confirm no good save in a window.
+    /// </summary>
+    public sealed class UploaderDomain : MarshalByRefObject
+    {
+        public static string[] Run(Func<UploaderDomain, string[]> call)
+        {
+            string port = Environment.GetEnvironmentVariable("DMF_LOCALSERVICE_PORT");
+            Environment.SetEnvironmentVariable("DMF_LOCALSERVICE_PORT", LocalServiceFixture.BasePort.ToString());
+            var domain = AppDomain.CreateDomain("uploader", null, AppDomain.CurrentDomain.SetupInformation);
+            try
+            {
+                return call((UploaderDomain)domain.CreateInstanceAndUnwrap(typeof(UploaderDomain).Assembly.FullName, typeof(UploaderDomain).FullName));
+            }
+            finally
+            {
+                Environment.SetEnvironmentVariable("DMF_LOCALSERVICE_PORT", port);
+            }
+        }
+
+        private static RallaVik.DMF.FileOperations.ListFileUploader Uploader(string listUrl, string listName, string site)
+        {
+            var options = new UserOptions(ProgramRunner.NewFolder());
+            options.DontPromptToOverwriteDuplicates.Value = false;
+            options.InformOfGoodSave.Value = false;
+            DMFUtilities.DMFSettings.Current = options;
+            var uploader = new RallaVik.DMF.FileOperations.ListFileUploader(listUrl, listName, site);
+            uploader.InitializeAsync().GetAwaiter().GetResult();
+            return uploader;
+        }
+
+        /// <summary>As SharePointUpload.exe (009) uploads what Send To passes it: whether anything was uploaded.</summary>
+        public string[] SendTo(string listUrl, string listName, string site, string[] paths)
+        {
+            using (var uploader = Uploader(listUrl, listName, site))
+            {
+                uploader.DeleteLocalFilesOnComplete();
+                return new[] { uploader.UploadFilesAndFoldersAsync(paths).GetAwaiter().GetResult().ToString() };
+            }
+        }
+    }
+}
