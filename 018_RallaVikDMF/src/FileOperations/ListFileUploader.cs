@@ -193,7 +193,11 @@ namespace RallaVik.DMF.FileOperations
 
         public void DeleteLocalFilesOnComplete(bool delete = true) => _deleteLocalFiles = delete;
 
-        /// <summary>Uploads the files one after another; false (and no upload, no event) for an empty list.</summary>
+        /// <summary>
+        /// Uploads the files one after another, once the user was asked about duplicates and missing properties
+        /// (PromptBeforeSendingAsync; not for a document an Office add-in sends back to its own place); false (and no
+        /// upload, no event) for an empty list.
+        /// </summary>
         public virtual async Task<bool> UploadFilesAsync(List<FileWithProperties> files)
         {
             if (files == null || files.Count == 0)
@@ -202,8 +206,84 @@ namespace RallaVik.DMF.FileOperations
             foreach (var file in files)
                 UploadFileInfos.Add(new UploadFileInfo(file) { ListPath = listPath });
             TotalCount = UploadFileInfos.Count;
+            if (!IsBounceFile)
+                await PromptBeforeSendingAsync();
             await SendFilesAsync(true);
             return true;
+        }
+
+        /// <summary>
+        /// Before any file is sent: unless the user turned duplicate prompts off (DontPromptToOverwriteDuplicates), every
+        /// file is checked against the destination (a file of its name there, through the local service; a file of the same
+        /// content when the hash check is on; a file of the same ID value when the caller gave one), then each file with
+        /// duplicates is put to the user (FileDuplicatePrompt: OK uploads it, over a file of its name as a new version, with
+        /// the check-in prompt when version comments are asked for; Cancel skips it; the answer may be kept for the
+        /// remaining files). Then the properties of each file going ahead are asked where the library requires them.
+        /// </summary>
+        protected async Task PromptBeforeSendingAsync()
+        {
+            var infos = UploadFileInfos.OfType<UploadFileInfo>().Where(i => i.Error == null && !i.cancelled).ToList();
+            bool dontPrompt = DMFSettings.Current.DontPromptToOverwriteDuplicates.Value;
+            if (!dontPrompt)
+            {
+                await Task.Run(() => infos.ForEach(FindDuplicates));
+                var duplicates = infos.Where(i => i.FileExists == true || i.DestinationHashDuplicates?.Files.Count > 0 || i.DestinationIDDuplicates?.Files.Count > 0).ToList();
+                remainingFilesDuplicatePrompt = duplicates.Count;
+                bool? answerForRemaining = null;
+                foreach (var info in duplicates)
+                {
+                    bool upload = answerForRemaining ?? PromptDuplicate(info, ref answerForRemaining);
+                    remainingFilesDuplicatePrompt--;
+                    if (!upload)
+                    {
+                        info.cancelled = true;
+                        info.CancelReason = CancelReasons.UserDuplicate;
+                    }
+                    else if (DMFSettings.Current.PromptVersionComments.Value)
+                    {
+                        bool versionCancelled = false;
+                        PromptVersionDialog(info, ref versionCancelled);
+                        if (versionCancelled)
+                        {
+                            Cancel();
+                            return;
+                        }
+                    }
+                }
+            }
+
+            var going = infos.Where(i => !i.cancelled).ToList();
+            remainingFilesMetadataPrompt = going.Count;
+            foreach (var info in going)
+            {
+                if (await IsProfilingRequiredAsync(info, Server, dontPrompt))
+                    await PromptMetadataAsync(info, false, Server, dontPrompt);
+                remainingFilesMetadataPrompt--;
+            }
+        }
+
+        private void FindDuplicates(UploadFileInfo info)
+        {
+            bool exists = false;
+            LocalServiceClient.LocalServiceNoCallback.RunOnChannel(proxy => exists = proxy.FileExists(WebUrl, info.destinationFilePath));
+            info.FileExists = exists;
+            if (List == null)
+                return;
+            if (DMFRegistryInterface.GetHashDuplicateCheck())
+                info.DestinationHashDuplicates = DuplicateChecker.CheckHashDuplicates(WebUrl, List, FileUtils.HashFile(info.localFile.FullName), Server);
+            if (!string.IsNullOrEmpty(info.duplicateCheckValues?.IdColumn) && !string.IsNullOrEmpty(info.duplicateCheckValues.Id))
+                info.DestinationIDDuplicates = DuplicateChecker.CheckIDDuplicates(WebUrl, List, info.duplicateCheckValues.IdColumn, info.duplicateCheckValues.Id, Server);
+        }
+
+        /// <summary>Whether the user lets the file with duplicates go; the answer is kept for the remaining files when asked to.</summary>
+        private bool PromptDuplicate(UploadFileInfo info, ref bool? answerForRemaining)
+        {
+            var prompt = new WPFExtensions.FileDuplicatePrompt(info.DuplicateLocations ?? new List<DuplicateLocation>(), remainingFilesDuplicatePrompt - 1,
+                info.destinationFilePath, info.DestinationHashDuplicates, info.DestinationIDDuplicates);
+            bool upload = prompt.ShowDialog() == true;
+            if (prompt.Reuse)
+                answerForRemaining = upload;
+            return upload;
         }
 
         /// <summary>

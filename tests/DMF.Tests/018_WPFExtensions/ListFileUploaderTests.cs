@@ -90,6 +90,8 @@ namespace DMF.Tests
         public async Task UploadFilesAsync_SendsEachFileAsAnUploadJob_AndReportsCompletion()
         {
             while (_service.Created.TryDequeue(out _)) { }
+            // The user's options as installed: no prompt about duplicates before the upload.
+            DMFUtilities.DMFSettings.Current = new UserOptions(ProgramRunner.NewFolder());
             string dir = ProgramRunner.NewFolder(), a = Path.Combine(dir, "a.txt"), b = Path.Combine(dir, "b.txt");
             File.WriteAllText(a, "first");
             File.WriteAllText(b, "second");

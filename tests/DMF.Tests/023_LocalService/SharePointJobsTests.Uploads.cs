@@ -32,6 +32,25 @@ namespace DMF.Tests
             Assert.Contains("Board.txt", FileNames("/sites/team/Shared Documents/Minutes"));
             Assert.Contains("March.txt", FileNames("/sites/team/Shared Documents/Minutes/2024"));
         }
+
+        /// <summary>
+        /// A drop of two files into a folder that holds one of them: that one is found as a duplicate and put to the user
+        /// (FileDuplicatePrompt, a WPF window, which stops the upload here) before any file is sent.
+        /// </summary>
+        [Fact]
+        public void ADropFindsTheFileThatExistsBeforeAnyUpload()
+        {
+            if (!Unix) return;
+            string dir = ProgramRunner.NewFolder(), existing = Path.Combine(dir, "Yearly plan.txt"), fresh = Path.Combine(dir, "Weekly plan.txt");
+            File.WriteAllText(existing, "Second plan");
+            File.WriteAllText(fresh, "Weekly plan");
+
+            var result = UploaderDomain.Run(u => u.Drop(Url("/sites/team/Shared Documents/Plans"), "Documents", Url("/sites/team"), new[] { existing, fresh }));
+
+            Assert.Equal(new[] { "True", "False" }, result.Take(2));
+            Assert.Contains("FileDuplicatePrompt", result[2]);
+            Assert.DoesNotContain("Weekly plan.txt", FileNames("/sites/team/Shared Documents/Plans"));
+        }
     }
 
     /// <summary>
@@ -74,6 +93,24 @@ namespace DMF.Tests
             {
                 uploader.DeleteLocalFilesOnComplete();
                 return new[] { uploader.UploadFilesAndFoldersAsync(paths).GetAwaiter().GetResult().ToString() };
+            }
+        }
+
+        /// <summary>As a drop of files on the explorer's file list: each file's FileExists, then the error that stopped the upload.</summary>
+        public string[] Drop(string listUrl, string listName, string site, string[] paths)
+        {
+            using (var uploader = Uploader(listUrl, listName, site))
+            {
+                string error = "";
+                try
+                {
+                    uploader.UploadFilesAndFoldersAsync(paths).GetAwaiter().GetResult();
+                }
+                catch (Exception e)
+                {
+                    error = e.ToString();
+                }
+                return uploader.UploadFileInfos.Select(i => i.FileExists.ToString()).Concat(new[] { error }).ToArray();
             }
         }
     }
