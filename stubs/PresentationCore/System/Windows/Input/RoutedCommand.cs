@@ -10,8 +10,8 @@ namespace System.Windows.Input
     public class RoutedCommand : ICommand
     {
         public RoutedCommand()
-            : this(string.Empty, typeof(RoutedCommand))
         {
+            Name = string.Empty;
         }
 
         public RoutedCommand(string name, Type ownerType)
@@ -59,15 +59,14 @@ namespace System.Windows.Input
                 return false;
             if (!(target is UIElement element))
                 throw new InvalidOperationException("The command target must be a UIElement.");
-            foreach (var binding in element.CommandBindings.Cast<CommandBinding>().Where(b => b.Command == this).ToList())
-            {
-                var canExecute = new CanExecuteRoutedEventArgs(this, parameter) { Source = target };
-                binding.OnCanExecute(target, canExecute);
-                if (canExecute.CanExecute && execute)
-                    binding.OnExecuted(target, new ExecutedRoutedEventArgs(this, parameter) { Source = target });
-                return canExecute.CanExecute;
-            }
-            return false;
+            var binding = element.CommandBindings.Cast<CommandBinding>().FirstOrDefault(b => b.Command == this);
+            if (binding == null)
+                return false;
+            var canExecute = new CanExecuteRoutedEventArgs(this, parameter) { Source = target };
+            binding.OnCanExecute(target, canExecute);
+            if (canExecute.CanExecute && execute)
+                binding.OnExecuted(target, new ExecutedRoutedEventArgs(this, parameter) { Source = target });
+            return canExecute.CanExecute;
         }
     }
 
