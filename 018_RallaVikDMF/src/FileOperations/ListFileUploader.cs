@@ -307,7 +307,7 @@ namespace RallaVik.DMF.FileOperations
         private void AddFolder(DirectoryInfo folder, string parentPath, List<FileWithProperties> files)
         {
             string relativePath = string.IsNullOrEmpty(parentPath) ? folder.Name : parentPath + "/" + folder.Name;
-            string serverRelativeUrl = new Uri(listPath.TrimEnd('/') + "/" + relativePath).AbsolutePath;
+            string serverRelativeUrl = Uri.UnescapeDataString(new Uri(listPath.TrimEnd('/') + "/" + relativePath).AbsolutePath);
             int itemId = -1;
             LocalServiceClient.LocalServiceNoCallback.RunOnChannel(proxy => itemId = proxy.CreateNewFolder(WebUrl, serverRelativeUrl));
             if (itemId > 0)
