@@ -61,33 +61,35 @@ namespace SharePointServer
                     {
                         Call(farm, context, path);
                     }
-                    else if (context.Request.HttpMethod == "GET" && path.EndsWith("/_api/web", StringComparison.OrdinalIgnoreCase))
+                    else if (Rest.Handle(farm, context, path))
                     {
-                        // REST: the web (its URL and the caller's permissions: all), as the service asks for it after Webs
-                        var web = farm.WebOf(path.Substring(0, path.Length - "/_api/web".Length));
-                        if (web == null)
-                            response.StatusCode = 404;
-                        else
-                            Write(response, "application/json;odata=nometadata;charset=utf-8", Encoding.UTF8.GetBytes("{\"Id\":\"" + web.Id + "\",\"Title\":" +
-                                HttpUtility.JavaScriptStringEncode(web.Title, true) + ",\"Url\":" + HttpUtility.JavaScriptStringEncode(farm.Abs(web.Path), true) +
-                                ",\"EffectiveBasePermissions\":{\"High\":2147483647,\"Low\":4294967295}}"));
+                        // REST: <web>/_api/... (Rest.cs)
                     }
                     else if (context.Request.HttpMethod == "GET" && !path.EndsWith("/_layouts/authenticate.aspx", StringComparison.OrdinalIgnoreCase))
                     {
-                        // a file's content; the sign-in page and OPTIONS just answer 200
-                        var library = farm.LibraryOf(Farm.PathOf(path));
-                        string rel = library?.Rel(Farm.PathOf(path));
-                        if (rel != null && File.Exists(library.Local(rel)) && rel.Split('/').All(Farm.Visible))
+                        // a file's content, or an earlier version's (<web>/_vti_history/<major * 512 + minor>/<file>); the sign-in page and OPTIONS just answer 200
+                        var history = Regex.Match(path, @"^(.*?)/_vti_history/(\d+)(/.*)$");
+                        string file = history.Success ? history.Groups[1].Value + history.Groups[3].Value : path;
+                        var library = farm.LibraryOf(Farm.PathOf(file));
+                        string rel = library?.Rel(Farm.PathOf(file));
+                        if (history.Success && library?.Item(rel) != null)
+                            rel = SharePointSoap.VersionFile(library, library.Item(rel), int.Parse(history.Groups[2].Value) / 512 + "." + int.Parse(history.Groups[2].Value) % 512).Substring(library.Dir.Length + 1);
+                        if (rel != null && File.Exists(library.Local(rel)) && (history.Success || rel.Split('/').All(Farm.Visible)))
                             Write(response, "application/octet-stream", File.ReadAllBytes(library.Local(rel)));
                         else
                             response.StatusCode = 404;
+                    }
+                    else if (context.Request.HttpMethod != "GET" && context.Request.HttpMethod != "OPTIONS" && !path.EndsWith("/_vti_bin/client.svc/ProcessQuery", StringComparison.OrdinalIgnoreCase))
+                    {
+                        // a request to no service the stand-in knows: a server refuses it
+                        response.StatusCode = 405;
                     }
                 }
             }
             catch (Exception ex)
             {
                 Console.Error.WriteLine(ex);
-                response.StatusCode = 500;
+                try { response.StatusCode = 500; } catch (ObjectDisposedException) { } // a request HttpListener already refused (411)
             }
             finally
             {

@@ -1,0 +1,306 @@
+// Part of the stand-in for a SharePoint server with the vendor's server add-on (see Program.cs): SharePoint's REST API
+// (<web>/_api/...) as the local service's jobs use it on the non-lite path, answered as odata=nometadata JSON from the data
+// folder: the form digest (contextinfo), the site and web, a library (Lists(guid'..'), GetList(@v)) with its views, fields,
+// root folder and RenderListDataAsStream rows (column values, a folder's items), a file or folder by path
+// (GetFileByServerRelativePath / ...Url, GetFolderBy...) with its list item, ValidateUpdateListItem (column values;
+// FileLeafRef renames), Recycle() (into the library's _recycle) and UndoCheckout(), folders/addUsingPath, and HubSites (none).
+// A library's views are its _list.xml's <view title=".." fields="a,b" query=".." default="true"/>, else "All Documents";
+// its fields are the built-in ones and the columns its items hold. Any other resource gets 404, as a server answers it.
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Text;
+using System.Text.RegularExpressions;
+using System.Web.Script.Serialization;
+using System.Xml.Linq;
+
+namespace SharePointServer
+{
+    internal static class Rest
+    {
+        private static readonly JavaScriptSerializer Json = new JavaScriptSerializer { MaxJsonLength = int.MaxValue };
+        private static readonly Dictionary<string, object> FullMask = new Dictionary<string, object> { ["High"] = 2147483647, ["Low"] = 4294967295 };
+
+        /// <summary>Built-in fields (internal name, display name, type) every library has.</summary>
+        private static readonly string[][] BuiltIn =
+        {
+            new[] { "ID", "ID", "Counter" }, new[] { "DocIcon", "Type", "Computed" }, new[] { "LinkFilename", "Name", "Computed" },
+            new[] { "FileLeafRef", "Name", "File" }, new[] { "FileRef", "URL Path", "Lookup" }, new[] { "FSObjType", "Item Type", "Lookup" },
+            new[] { "Title", "Title", "Text" }, new[] { "Modified", "Modified", "DateTime" }, new[] { "Editor", "Modified By", "User" },
+            new[] { "ContentType", "Content Type", "Computed" }, new[] { "CheckoutUser", "Checked Out To", "User" }, new[] { "_UIVersionString", "Version", "Text" },
+        };
+
+        /// <summary>Answers one request to <web>/_api/...; false when it is none.</summary>
+        public static bool Handle(Farm farm, HttpListenerContext context, string path)
+        {
+            int at = path.IndexOf("/_api/", StringComparison.OrdinalIgnoreCase);
+            if (at < 0)
+                return false;
+            string api = path.Substring(at + "/_api/".Length).TrimEnd('/'), post = context.Request.HttpMethod == "POST" ? new StreamReader(context.Request.InputStream).ReadToEnd() : null;
+            var web = farm.WebOf(path.Substring(0, at));
+            string Arg(string name) => Regex.Replace(context.Request.QueryString[name] ?? "", "^'(.*)'$", "$1").Replace("''", "'");
+            object answer = web == null ? null : Answer(farm, web, api, Arg, post == null ? null : Json.DeserializeObject(post == "" ? "{}" : post) as Dictionary<string, object>);
+            var response = context.Response;
+            if (answer == null)
+            {
+                response.StatusCode = 404;
+                answer = new Dictionary<string, object> { ["odata.error"] = new Dictionary<string, object> { ["code"] = "-1, Microsoft.SharePoint.Client.ResourceNotFoundException",
+                    ["message"] = new Dictionary<string, object> { ["lang"] = "en-US", ["value"] = "Cannot find resource for the request " + api + "." } } };
+            }
+            byte[] data = Encoding.UTF8.GetBytes(Json.Serialize(answer));
+            response.ContentType = "application/json;odata=nometadata;charset=utf-8";
+            response.ContentLength64 = data.Length;
+            response.OutputStream.Write(data, 0, data.Length);
+            return true;
+        }
+
+        private static object Answer(Farm farm, Web web, string api, Func<string, string> arg, Dictionary<string, object> body)
+        {
+            Match m;
+            if (api.Equals("contextinfo", StringComparison.OrdinalIgnoreCase) && body != null)
+                return new Dictionary<string, object> { ["FormDigestTimeoutSeconds"] = 1800, ["FormDigestValue"] = "0x" + Guid.NewGuid().ToString("N").ToUpperInvariant() + "," + DateTime.UtcNow.ToString("dd MMM yyyy HH:mm:ss") + " -0000",
+                    ["LibraryVersion"] = "16.0.0.0", ["SiteFullUrl"] = farm.Abs(web.Site.Path), ["WebFullUrl"] = farm.Abs(web.Path) };
+            if (api.Equals("site", StringComparison.OrdinalIgnoreCase))
+                return new Dictionary<string, object> { ["Id"] = web.Site.Id, ["Url"] = farm.Abs(web.Site.Path), ["CurrentChangeToken"] = Token(web.Site.Id), ["RootWeb"] = Web(farm, web.Site) };
+            if (api.Equals("web", StringComparison.OrdinalIgnoreCase))
+                return Web(farm, web);
+            if (api.Equals("HubSites", StringComparison.OrdinalIgnoreCase))
+                return new Dictionary<string, object> { ["value"] = new object[0] };
+            if ((m = Regex.Match(api, @"^web/(?:lists\(guid'(?<id>[^']+)'\)|getlist\(@v\)|getlistusingpath\(decodedurl=@v\))(?<rest>/.*)?$", RegexOptions.IgnoreCase)).Success)
+            {
+                var library = m.Groups["id"].Success ? farm.Libraries(web).FirstOrDefault(l => l.Is(m.Groups["id"].Value)) : farm.LibraryOf(Farm.PathOf(arg("@v")));
+                return library == null ? null : ListPart(farm, library, m.Groups["rest"].Value.ToLowerInvariant(), arg, body);
+            }
+            if ((m = Regex.Match(api, @"^web/getf(?:ile|older)byserverrelative(?:url\(@v\)|path\(decodedurl=@v\))(?<rest>/.*)?$", RegexOptions.IgnoreCase)).Success)
+            {
+                string path = Farm.PathOf(arg("@v"));
+                var library = farm.LibraryOf(path);
+                var item = library?.Item(library.Rel(path));
+                return item == null ? null : ItemPart(farm, library, item, m.Groups["rest"].Value.ToLowerInvariant(), body);
+            }
+            if (Regex.IsMatch(api, @"^web/folders/add(?:usingpath)?\(", RegexOptions.IgnoreCase) && body != null)
+            {
+                string path = Farm.PathOf(arg("@v"));
+                var library = farm.LibraryOf(path);
+                if (library == null || library.Rel(path) == "" || !library.Rel(path).Split('/').All(Farm.Visible) || !Directory.Exists(library.Local(Library.Parent(library.Rel(path)))))
+                    return null;
+                Directory.CreateDirectory(library.Local(library.Rel(path)));
+                library = farm.LibraryOf(path); // its item is made as the library is read again
+                return Folder(farm, library, library.Item(library.Rel(path)));
+            }
+            return null;
+        }
+
+        private static Dictionary<string, object> Token(Guid id) => new Dictionary<string, object> { ["StringValue"] = "1;1;" + id + ";" + DateTime.UtcNow.Ticks + ";1" };
+
+        private static Dictionary<string, object> Web(Farm farm, Web web) => new Dictionary<string, object>
+        {
+            ["Id"] = web.Id, ["Title"] = web.Title, ["Description"] = web.Description, ["Url"] = farm.Abs(web.Path), ["ServerRelativeUrl"] = web.Path == "" ? "/" : web.Path,
+            ["WebTemplate"] = "STS", ["EffectiveBasePermissions"] = FullMask, ["CurrentChangeToken"] = Token(web.Id),
+        };
+
+        /// <summary>The library's views: those its _list.xml holds, else All Documents with the columns its items hold.</summary>
+        private static List<Dictionary<string, object>> Views(Library library)
+        {
+            var views = library.Meta.Elements("view").ToList();
+            if (views.Count == 0)
+                views.Add(new XElement("view", new XAttribute("title", "All Documents"), new XAttribute("default", "true"),
+                    new XAttribute("fields", string.Join(",", new[] { "DocIcon", "LinkFilename", "Modified", "Editor" }.Concat(Columns(library).Where(c => c != "Title"))))));
+            return views.Select((v, index) => new Dictionary<string, object>
+            {
+                ["Id"] = Farm.IdOf("view" + library.Path + (string)v.Attribute("title")), ["Title"] = (string)v.Attribute("title"), ["BaseViewId"] = index + 1,
+                ["DefaultView"] = (bool?)v.Attribute("default") ?? false, ["PersonalView"] = false, ["Hidden"] = false, ["TabularView"] = true, ["Paged"] = true, ["RowLimit"] = 30,
+                ["Scope"] = 0, ["ViewQuery"] = (string)v.Attribute("query") ?? "<OrderBy><FieldRef Name=\"FileLeafRef\" /></OrderBy>",
+                ["ServerRelativeUrl"] = library.Path + "/Forms/" + (string)v.Attribute("title") + ".aspx",
+                ["ViewFields"] = new Dictionary<string, object> { ["Items"] = ((string)v.Attribute("fields") ?? "LinkFilename").Split(','), ["SchemaXml"] = "" },
+            }).ToList();
+        }
+
+        /// <summary>The names of the columns the library's items hold.</summary>
+        private static IEnumerable<string> Columns(Library library) =>
+            new[] { "Title" }.Concat(library.Items.SelectMany(i => i.Elements("field")).Select(f => (string)f.Attribute("name"))).Distinct(StringComparer.OrdinalIgnoreCase);
+
+        private static IEnumerable<Dictionary<string, object>> Fields(Library library) =>
+            BuiltIn.Concat(Columns(library).Where(c => !BuiltIn.Any(b => b[0] == c)).Select(c => new[] { c, c, "Text" })).Select(f => new Dictionary<string, object>
+            {
+                ["Id"] = Farm.IdOf("field" + f[0]), ["InternalName"] = f[0], ["StaticName"] = f[0], ["Title"] = f[1], ["TypeAsString"] = f[2], ["Hidden"] = false,
+                ["ReadOnlyField"] = f[2] != "Text" && f[2] != "File", ["Sealed"] = false, ["Indexed"] = false,
+            });
+
+        private static object ListPart(Farm farm, Library library, string rest, Func<string, string> arg, Dictionary<string, object> body)
+        {
+            var views = Views(library);
+            var defaultView = views.FirstOrDefault(v => (bool)v["DefaultView"]) ?? views[0];
+            switch (rest)
+            {
+                case "":
+                    return new Dictionary<string, object>
+                    {
+                        ["Id"] = library.Id, ["Title"] = library.Title, ["Description"] = (string)library.Meta.Attribute("description") ?? "", ["BaseTemplate"] = 101, ["BaseType"] = 1,
+                        ["ItemCount"] = library.Items.Count(), ["EnableFolderCreation"] = true, ["EnableVersioning"] = true, ["EnableMinorVersions"] = true, ["ForceCheckout"] = false,
+                        ["Hidden"] = false, ["EffectiveBasePermissions"] = FullMask, ["CurrentChangeToken"] = Token(library.Id), ["DefaultView"] = defaultView,
+                        ["DefaultViewUrl"] = defaultView["ServerRelativeUrl"], ["ParentWeb"] = Web(farm, library.Web), ["RootFolder"] = RootFolder(library),
+                    };
+                case "/views":
+                    return new Dictionary<string, object> { ["value"] = views };
+                case "/defaultview":
+                    return defaultView;
+                case "/views/getbytitle(@t)":
+                    return views.FirstOrDefault(v => string.Equals((string)v["Title"], arg("@t"), StringComparison.OrdinalIgnoreCase));
+                case "/fields":
+                    return new Dictionary<string, object> { ["value"] = Fields(library) };
+                case "/rootfolder":
+                    return RootFolder(library);
+                case "/rootfolder/properties":
+                    return RootFolder(library)["Properties"];
+                case "/renderlistdataasstream":
+                    return body == null ? null : Render(farm, library, arg, body);
+                default:
+                    return null;
+            }
+        }
+
+        private static Dictionary<string, object> RootFolder(Library library) => new Dictionary<string, object>
+        {
+            ["ServerRelativeUrl"] = library.Path, ["Name"] = Path.GetFileName(library.Dir), ["Exists"] = true,
+            ["Properties"] = new Dictionary<string, object> { ["vti_x005f_foldersubfolderitemcount"] = library.Items.Count(i => library.IsFolder(i) && !((string)i.Attribute("file")).Contains('/')),
+                ["vti_x005f_folderitemcount"] = library.Items.Count(i => !((string)i.Attribute("file")).Contains('/')), ["vti_x005f_listname"] = library.Id.ToString("B") },
+        };
+
+        /// <summary>
+        /// RenderListDataAsStream: the items of the folder (parameters.FolderServerRelativeUrl, else RootFolder in the query,
+        /// else the library's root) as rows of their field values, folders first, then by name.
+        /// </summary>
+        private static object Render(Farm farm, Library library, Func<string, string> arg, Dictionary<string, object> body)
+        {
+            var parameters = body.TryGetValue("parameters", out object p) ? (Dictionary<string, object>)p : new Dictionary<string, object>();
+            string folder = parameters.TryGetValue("FolderServerRelativeUrl", out object f) && f is string fs && fs != "" ? fs : arg("RootFolder");
+            folder = folder == "" ? "" : library.Rel(Farm.PathOf(folder));
+            var rows = library.Items.Where(i => Library.Parent((string)i.Attribute("file")) == folder)
+                .OrderBy(i => library.IsFolder(i) ? 0 : 1).ThenBy(i => (string)i.Attribute("file"), StringComparer.OrdinalIgnoreCase).Select(i => Row(library, i)).ToList();
+            return new Dictionary<string, object>
+            {
+                ["ListData"] = new Dictionary<string, object> { ["Row"] = rows, ["FirstRow"] = 1, ["LastRow"] = rows.Count, ["RowLimit"] = Math.Max(rows.Count, 1), ["NextHref"] = "", ["PrevHref"] = "" },
+                ["AllowCreateFolder"] = true,
+            };
+        }
+
+        /// <summary>An item's field values as RenderListDataAsStream and ListItemAllFields give them (strings; folders without file fields).</summary>
+        private static Dictionary<string, object> Row(Library library, XElement item)
+        {
+            string id = (string)item.Attribute("id"), path = library.FullPath(item);
+            bool folder = library.IsFolder(item);
+            var last = item.Elements("version").LastOrDefault();
+            var row = new Dictionary<string, object>
+            {
+                ["ID"] = id, ["UniqueId"] = "{" + (string)item.Attribute("uniqueId") + "}", ["FileRef"] = path, ["FileLeafRef"] = Path.GetFileName(path),
+                ["FileDirRef"] = path.Substring(0, path.LastIndexOf('/')), ["FSObjType"] = folder ? "1" : "0", ["ContentType"] = folder ? "Folder" : "Document",
+                ["ContentTypeId"] = folder ? "0x0120" : "0x0101", ["Editor"] = new[] { new Dictionary<string, object> { ["id"] = "1", ["title"] = Farm.UserName } },
+            };
+            if (!folder)
+            {
+                row["Modified"] = (string)last?.Attribute("created");
+                row["_UIVersionString"] = (string)last?.Attribute("label");
+                row["File_x0020_Type"] = Path.GetExtension(path).TrimStart('.');
+                if (item.Attribute("checkedOutTo") != null)
+                    row["CheckoutUser"] = new[] { new Dictionary<string, object> { ["id"] = "1", ["title"] = Farm.UserName } };
+            }
+            foreach (var field in item.Elements("field"))
+                row[(string)field.Attribute("name")] = field.Value;
+            return row;
+        }
+
+        private static Dictionary<string, object> Folder(Farm farm, Library library, XElement item) => new Dictionary<string, object>
+        {
+            ["Name"] = Path.GetFileName((string)item.Attribute("file")), ["ServerRelativeUrl"] = library.FullPath(item), ["Exists"] = true, ["UniqueId"] = (string)item.Attribute("uniqueId"),
+            ["ItemCount"] = library.Items.Count(i => Library.Parent((string)i.Attribute("file")) == (string)item.Attribute("file")),
+            ["ListItemAllFields"] = new Dictionary<string, object> { ["Id"] = (int)item.Attribute("id"), ["ID"] = (int)item.Attribute("id") },
+        };
+
+        /// <summary>A file or folder by path: itself, its list item, the item's list, column updates, recycling, discarding the check-out.</summary>
+        private static object ItemPart(Farm farm, Library library, XElement item, string rest, Dictionary<string, object> body)
+        {
+            bool folder = library.IsFolder(item);
+            switch (rest)
+            {
+                case "":
+                    if (folder)
+                        return Folder(farm, library, item);
+                    var last = item.Elements("version").Last();
+                    return new Dictionary<string, object>
+                    {
+                        ["Name"] = Path.GetFileName((string)item.Attribute("file")), ["ServerRelativeUrl"] = library.FullPath(item), ["Exists"] = true, ["UniqueId"] = (string)item.Attribute("uniqueId"),
+                        ["Length"] = new FileInfo(library.Local((string)item.Attribute("file"))).Length.ToString(), ["UIVersionLabel"] = (string)last.Attribute("label"),
+                        ["TimeLastModified"] = (string)last.Attribute("created"), ["CheckInComment"] = (string)last.Attribute("comments"), ["CheckOutType"] = item.Attribute("checkedOutTo") == null ? 2 : 0,
+                    };
+                case "/listitemallfields":
+                    var row = Row(library, item);
+                    row["Id"] = (int)item.Attribute("id");
+                    row["ID"] = (int)item.Attribute("id");
+                    row["UniqueId"] = (string)item.Attribute("uniqueId");
+                    row["FSObjType"] = folder ? 1 : 0;
+                    row["EffectiveBasePermissions"] = FullMask;
+                    row["ParentList"] = new Dictionary<string, object> { ["Id"] = library.Id, ["ID"] = library.Id };
+                    return row;
+                case "/listitemallfields/parentlist":
+                    return new Dictionary<string, object> { ["Id"] = library.Id, ["ID"] = library.Id };
+                case "/listitemallfields/validateupdatelistitem()":
+                    return body == null ? null : Update(library, item, body);
+                case "/recycle()":
+                    if (body == null)
+                        return null;
+                    string bin = Path.Combine(library.Dir, "_recycle", (string)item.Attribute("uniqueId")), source = library.Local((string)item.Attribute("file"));
+                    Directory.CreateDirectory(bin);
+                    if (folder)
+                        Directory.Move(source, Path.Combine(bin, Path.GetFileName(source)));
+                    else
+                        File.Move(source, Path.Combine(bin, Path.GetFileName(source)));
+                    new Library(farm, library.Web, library.Dir); // drops the gone items from _list.xml
+                    return new Dictionary<string, object> { ["value"] = (string)item.Attribute("uniqueId") };
+                case "/undocheckout()":
+                    if (body == null || folder)
+                        return null;
+                    item.Attribute("checkedOutTo")?.Remove();
+                    library.Save();
+                    return new Dictionary<string, object> { ["odata.null"] = true };
+                default:
+                    return null;
+            }
+        }
+
+        /// <summary>ValidateUpdateListItem: sets each formValue as a column value; FileLeafRef renames the file or folder in its folder.</summary>
+        private static object Update(Library library, XElement item, Dictionary<string, object> body)
+        {
+            var results = new List<Dictionary<string, object>>();
+            foreach (Dictionary<string, object> value in body.TryGetValue("formValues", out object v) ? (object[])v : new object[0])
+            {
+                string name = (string)value["FieldName"], text = value.TryGetValue("FieldValue", out object t) ? (string)t ?? "" : "", error = null;
+                if (name == "FileLeafRef")
+                {
+                    string old = (string)item.Attribute("file"), rel = (Library.Parent(old) == "" ? "" : Library.Parent(old) + "/") + text;
+                    if (!Farm.Visible(text) || text.Contains('/') || library.Item(rel) != null)
+                        error = "The file or folder name \"" + text + "\" is not valid or is taken.";
+                    else
+                    {
+                        if (library.IsFolder(item))
+                            Directory.Move(library.Local(old), library.Local(rel));
+                        else
+                            File.Move(library.Local(old), library.Local(rel));
+                        foreach (var moved in library.Items.Where(i => Farm.Within((string)i.Attribute("file"), old)))
+                            moved.SetAttributeValue("file", rel + ((string)moved.Attribute("file")).Substring(old.Length));
+                    }
+                }
+                else
+                {
+                    item.Elements("field").Where(f => (string)f.Attribute("name") == name).Remove();
+                    item.AddFirst(new XElement("field", new XAttribute("name", name), text));
+                }
+                results.Add(new Dictionary<string, object> { ["FieldName"] = name, ["FieldValue"] = text, ["HasException"] = error != null, ["ErrorMessage"] = error, ["ItemId"] = (int)item.Attribute("id") });
+            }
+            library.Save();
+            return new Dictionary<string, object> { ["value"] = results };
+        }
+    }
+}
