@@ -16,7 +16,10 @@ namespace DMF.Tests
                     Xml($"<QueryOptions><Folder>{folder.TrimStart('/')}</Folder></QueryOptions>"), "")
                 .SelectNodes("//*[local-name()='row']").Cast<XmlElement>().Select(r => r.GetAttribute("ows_FileLeafRef").Split('#').Last()).ToArray();
 
-        /// <summary>Send To (009) of a folder with a sub-folder: both levels are created in the library with their files.</summary>
+        /// <summary>
+        /// Send To (009) of a folder with a sub-folder: both levels are created in the library and each file is sent into its
+        /// folder (the local service's upload job writes files through CSOM, which the stand-in farm does not serve yet).
+        /// </summary>
         [Fact]
         public void AFolderSentToALibraryLandsWithItsSubFolder()
         {
@@ -29,8 +32,9 @@ namespace DMF.Tests
             var result = UploaderDomain.Run(u => u.SendTo(Url("/sites/team/Shared Documents"), "Documents", Url("/sites/team"), new[] { minutes }));
 
             Assert.Equal("True", result[0]);
-            Assert.Contains("Board.txt", FileNames("/sites/team/Shared Documents/Minutes"));
-            Assert.Contains("March.txt", FileNames("/sites/team/Shared Documents/Minutes/2024"));
+            Assert.Equal(new[] { Url("/sites/team/Shared Documents/Minutes/Board.txt"), Url("/sites/team/Shared Documents/Minutes/2024/March.txt") }, result.Skip(1));
+            Assert.Contains("Minutes", FileNames("/sites/team/Shared Documents"));
+            Assert.Contains("2024", FileNames("/sites/team/Shared Documents/Minutes"));
         }
 
         /// <summary>
@@ -55,8 +59,9 @@ namespace DMF.Tests
 
     /// <summary>
     /// 018's uploader run as the programs run it, in an application domain of its own whose local-service clients reach the
-    /// fixture's service (LocalServiceChannel takes its ports from DMF_LOCALSERVICE_PORT when it loads there). The user's
-    /// options ask about duplicates and confirm no good save in a window.
+    /// fixture's service (LocalServiceChannel takes its ports from DMF_LOCALSERVICE_PORT when it loads there; the service runs
+    /// as "mono", so a process of its name runs meanwhile and the clients start no launcher). The user's options ask about
+    /// duplicates and confirm no good save in a window.
     /// </summary>
     public sealed class UploaderDomain : MarshalByRefObject
     {
@@ -64,6 +69,7 @@ namespace DMF.Tests
         {
             string port = Environment.GetEnvironmentVariable("DMF_LOCALSERVICE_PORT");
             Environment.SetEnvironmentVariable("DMF_LOCALSERVICE_PORT", LocalServiceFixture.BasePort.ToString());
+            var namesake = ProgramRunner.StartLocalServiceNamesake();
             var domain = AppDomain.CreateDomain("uploader", null, AppDomain.CurrentDomain.SetupInformation);
             try
             {
@@ -72,6 +78,8 @@ namespace DMF.Tests
             finally
             {
                 Environment.SetEnvironmentVariable("DMF_LOCALSERVICE_PORT", port);
+                namesake.Kill();
+                namesake.WaitForExit();
             }
         }
 
@@ -86,13 +94,18 @@ namespace DMF.Tests
             return uploader;
         }
 
-        /// <summary>As SharePointUpload.exe (009) uploads what Send To passes it: whether anything was uploaded.</summary>
+        /// <summary>
+        /// As SharePointUpload.exe (009) uploads what Send To passes it (the outcome is not confirmed in a window here): whether
+        /// folders were created, then where each file is sent.
+        /// </summary>
         public string[] SendTo(string listUrl, string listName, string site, string[] paths)
         {
             using (var uploader = Uploader(listUrl, listName, site))
             {
                 uploader.DeleteLocalFilesOnComplete();
-                return new[] { uploader.UploadFilesAndFoldersAsync(paths).GetAwaiter().GetResult().ToString() };
+                uploader.DelayConfirm = true;
+                uploader.UploadFilesAndFoldersAsync(paths).GetAwaiter().GetResult();
+                return new[] { uploader.NewFoldersCreated.ToString() }.Concat(uploader.UploadFileInfos.Select(i => i.destinationFilePath)).ToArray();
             }
         }
 
