@@ -193,7 +193,11 @@ namespace RallaVik.DMF.FileOperations
 
         public void DeleteLocalFilesOnComplete(bool delete = true) => _deleteLocalFiles = delete;
 
-        /// <summary>Uploads the files one after another; false (and no upload, no event) for an empty list.</summary>
+        /// <summary>
+        /// Uploads the files one after another, once the user was asked about duplicates and missing properties
+        /// (PromptBeforeSendingAsync; not for a document an Office add-in sends back to its own place); false (and no
+        /// upload, no event) for an empty list.
+        /// </summary>
         public virtual async Task<bool> UploadFilesAsync(List<FileWithProperties> files)
         {
             if (files == null || files.Count == 0)
@@ -202,8 +206,117 @@ namespace RallaVik.DMF.FileOperations
             foreach (var file in files)
                 UploadFileInfos.Add(new UploadFileInfo(file) { ListPath = listPath });
             TotalCount = UploadFileInfos.Count;
+            if (!IsBounceFile)
+                await PromptBeforeSendingAsync();
             await SendFilesAsync(true);
             return true;
+        }
+
+        /// <summary>
+        /// Before any file is sent: unless the user turned duplicate prompts off (DontPromptToOverwriteDuplicates), every
+        /// file is checked against the destination (a file of its name there, through the local service; a file of the same
+        /// content when the hash check is on; a file of the same ID value when the caller gave one), then each file with
+        /// duplicates is put to the user (FileDuplicatePrompt: OK uploads it, over a file of its name as a new version, with
+        /// the check-in prompt when version comments are asked for; Cancel skips it; the answer may be kept for the
+        /// remaining files). Then the properties of each file going ahead are asked where the library requires them.
+        /// </summary>
+        protected async Task PromptBeforeSendingAsync()
+        {
+            var infos = UploadFileInfos.OfType<UploadFileInfo>().Where(i => i.Error == null && !i.cancelled).ToList();
+            bool dontPrompt = DMFSettings.Current.DontPromptToOverwriteDuplicates.Value;
+            if (!dontPrompt)
+            {
+                await Task.Run(() => infos.ForEach(FindDuplicates));
+                var duplicates = infos.Where(i => i.FileExists == true || i.DestinationHashDuplicates?.Files.Count > 0 || i.DestinationIDDuplicates?.Files.Count > 0).ToList();
+                remainingFilesDuplicatePrompt = duplicates.Count;
+                bool? answerForRemaining = null;
+                foreach (var info in duplicates)
+                {
+                    bool upload = answerForRemaining ?? PromptDuplicate(info, ref answerForRemaining);
+                    remainingFilesDuplicatePrompt--;
+                    if (!upload)
+                    {
+                        info.cancelled = true;
+                        info.CancelReason = CancelReasons.UserDuplicate;
+                    }
+                    else if (DMFSettings.Current.PromptVersionComments.Value)
+                    {
+                        bool versionCancelled = false;
+                        PromptVersionDialog(info, ref versionCancelled);
+                        if (versionCancelled)
+                        {
+                            Cancel();
+                            return;
+                        }
+                    }
+                }
+            }
+
+            var going = infos.Where(i => !i.cancelled).ToList();
+            remainingFilesMetadataPrompt = going.Count;
+            foreach (var info in going)
+            {
+                if (await IsProfilingRequiredAsync(info, Server, dontPrompt))
+                    await PromptMetadataAsync(info, false, Server, dontPrompt);
+                remainingFilesMetadataPrompt--;
+            }
+        }
+
+        private void FindDuplicates(UploadFileInfo info)
+        {
+            bool exists = false;
+            LocalServiceClient.LocalServiceNoCallback.RunOnChannel(proxy => exists = proxy.FileExists(WebUrl, info.destinationFilePath));
+            info.FileExists = exists;
+            if (List == null)
+                return;
+            if (DMFRegistryInterface.GetHashDuplicateCheck())
+                info.DestinationHashDuplicates = DuplicateChecker.CheckHashDuplicates(WebUrl, List, FileUtils.HashFile(info.localFile.FullName), Server);
+            if (!string.IsNullOrEmpty(info.duplicateCheckValues?.IdColumn) && !string.IsNullOrEmpty(info.duplicateCheckValues.Id))
+                info.DestinationIDDuplicates = DuplicateChecker.CheckIDDuplicates(WebUrl, List, info.duplicateCheckValues.IdColumn, info.duplicateCheckValues.Id, Server);
+        }
+
+        /// <summary>Whether the user lets the file with duplicates go; the answer is kept for the remaining files when asked to.</summary>
+        private bool PromptDuplicate(UploadFileInfo info, ref bool? answerForRemaining)
+        {
+            var prompt = new WPFExtensions.FileDuplicatePrompt(info.DuplicateLocations ?? new List<DuplicateLocation>(), remainingFilesDuplicatePrompt - 1,
+                info.destinationFilePath, info.DestinationHashDuplicates, info.DestinationIDDuplicates);
+            bool upload = prompt.ShowDialog() == true;
+            if (prompt.Reuse)
+                answerForRemaining = upload;
+            return upload;
+        }
+
+        /// <summary>
+        /// Uploads the files and folders at the paths (as a drop or Send To passes them): each folder is created under the
+        /// destination through the local service, its sub-folders within it, and its files go into it. False (nothing
+        /// uploaded) when the paths hold no file.
+        /// </summary>
+        public Task<bool> UploadFilesAndFoldersAsync(IEnumerable<string> paths)
+        {
+            var files = new List<FileWithProperties>();
+            foreach (string path in paths ?? Enumerable.Empty<string>())
+            {
+                if (File.Exists(path))
+                    files.Add(new FileWithProperties(new FileInfo(path), Server));
+                else if (Directory.Exists(path))
+                    AddFolder(new DirectoryInfo(path), string.Empty, files);
+            }
+            return UploadFilesAsync(files);
+        }
+
+        private void AddFolder(DirectoryInfo folder, string parentPath, List<FileWithProperties> files)
+        {
+            string relativePath = string.IsNullOrEmpty(parentPath) ? folder.Name : parentPath + "/" + folder.Name;
+            string serverRelativeUrl = Uri.UnescapeDataString(new Uri(listPath.TrimEnd('/') + "/" + relativePath).AbsolutePath);
+            int itemId = -1;
+            LocalServiceClient.LocalServiceNoCallback.RunOnChannel(proxy => itemId = proxy.CreateNewFolder(WebUrl, serverRelativeUrl));
+            if (itemId > 0)
+                NewFoldersCreated = true;
+            else
+                Trace.WriteWarning($"Folder {serverRelativeUrl} not created (it may exist); its files are uploaded into it.");
+            files.AddRange(folder.GetFiles().Select(f => new FileWithProperties(f, Server) { RelativeContainerPath = relativePath }));
+            foreach (var subFolder in folder.GetDirectories())
+                AddFolder(subFolder, relativePath, files);
         }
 
         /// <summary>
@@ -424,6 +537,8 @@ namespace RallaVik.DMF.FileOperations
             public Server Server { get; }
             public Dictionary<string, string> Values { get; }
             public DuplicateCheckValues DuplicateCheckValues { get; set; } = new DuplicateCheckValues();
+            /// <summary>The folder (below the destination, "/"-separated) the file goes into; none for the destination itself.</summary>
+            public string RelativeContainerPath { get; set; }
             /// <summary>What the caller maps the file back to (an Outlook item's entry ID).</summary>
             public object Arg { get; set; }
             /// <summary>An error the file's upload entry starts with, so the file is reported and not sent.</summary>
@@ -448,6 +563,7 @@ namespace RallaVik.DMF.FileOperations
                 fileName = file.File.Name;
                 values = file.Values;
                 duplicateCheckValues = file.DuplicateCheckValues;
+                RelativeContainerPath = file.RelativeContainerPath;
                 arg = file.Arg;
                 Error = file.ForcedError;
             }
