@@ -4,6 +4,7 @@ using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
 using System.Linq;
+using System.Runtime.CompilerServices;
 using System.Threading.Tasks;
 using System.Windows.Forms;
 using DMFUtilities;
@@ -47,21 +48,9 @@ namespace RallaVik.DMF.Office
                     ISPLocation location;
                     if (unSavedDocument)
                     {
-                        string fileName = DMFStringProcessing.RemoveInvalidCharacters(f.Name, server, DMFSettings.Current.RemoveInvalidChars.Value);
-                        SaveDialog dlg = null;
-                        try
-                        {
-                            dlg = new SaveDialog(fileName, supportedFileTypes.Split('|').ToList(), Path.GetExtension(f.FullName), DMFSettings.Current.LockFileFormat.Value,
-                                SPLocation.IsUrl(path, out var defaultLocation) ? defaultLocation : null, isRecentLocation, server);
-                            dlg.ShowDialog();
-                            if (string.IsNullOrEmpty(dlg.FileName))
-                                return false;
-                            location = SPLocation.FromDialog(dlg);
-                        }
-                        finally
-                        {
-                            dlg?.Close();
-                        }
+                        location = ShowSaveDialog(f, path, supportedFileTypes, isRecentLocation, server);
+                        if (location == null)
+                            return false;
                     }
                     else
                     {
@@ -119,6 +108,34 @@ namespace RallaVik.DMF.Office
             }
         }
 
+        /// <summary>
+        /// The Save dialog for a file not yet in SharePoint: the location picked, or null when cancelled. A method of its
+        /// own, so that only this path loads the WPF dialog.
+        /// </summary>
+        [MethodImpl(MethodImplOptions.NoInlining)]
+        private static ISPLocation ShowSaveDialog<T>(T f, string path, string supportedFileTypes, bool isRecentLocation, Server server)
+            where T : OfficeFile, IDmfOfficeFile
+        {
+            string fileName = DMFStringProcessing.RemoveInvalidCharacters(f.Name, server, DMFSettings.Current.RemoveInvalidChars.Value);
+            SaveDialog dlg = null;
+            try
+            {
+                dlg = new SaveDialog(fileName, supportedFileTypes.Split('|').ToList(), Path.GetExtension(f.FullName), DMFSettings.Current.LockFileFormat.Value,
+                    SPLocation.IsUrl(path, out var defaultLocation) ? defaultLocation : null, isRecentLocation, server);
+                dlg.ShowDialog();
+                return string.IsNullOrEmpty(dlg.FileName) ? null : SPLocation.FromDialog(dlg);
+            }
+            finally
+            {
+                dlg?.Close();
+            }
+        }
+
+        /// <summary>The properties prompt (WPF), in a method of its own like the Save dialog.</summary>
+        [MethodImpl(MethodImplOptions.NoInlining)]
+        private static void ShowPropertyDiscovery(MetadataPrompter prompter) =>
+            new PropertyDiscoveryWindow(prompter.PropertyDiscovery, OutlookFileType.File).ShowDialog();
+
         internal static async Task<DialogResult> SaveAsAndCheckoutAsync<T>(T file, ISPLocation location, MetadataProviders providers, string originalPath,
             int format, bool suppressProfiling, Server server, string webUrl, CultureInfo cultureInfo, Action<bool> saveCompleteAction)
             where T : OfficeFile, IDmfOfficeFile
@@ -144,7 +161,7 @@ namespace RallaVik.DMF.Office
             if (!suppressProfiling)
             {
                 providers.Providers.ForEach(provider => provider.OnInitialized(prompter));
-                new PropertyDiscoveryWindow(prompter.PropertyDiscovery, OutlookFileType.File).ShowDialog();
+                ShowPropertyDiscovery(prompter);
                 if (prompter.IsCancelled)
                     return DialogResult.Cancel;
                 providers.Providers.ForEach(provider => provider.OnAfterProfiling(prompter));
