@@ -177,6 +177,7 @@ namespace Microsoft.Office.Interop.Excel
         internal WorkbookClass(ApplicationClass app, string fullName) : base(fullName) => _app = app;
 
         public Application Application => _app;
+        public string Path => FullName.Substring(0, Math.Max(FullName.LastIndexOfAny(new[] { '/', '\\' }), 0));
         public XlFileFormat FileFormat { get; private set; } = XlFileFormat.xlOpenXMLWorkbook;
         public object BuiltinDocumentProperties => BuiltInProperties;
         public object CustomDocumentProperties => CustomProperties;

@@ -142,7 +142,13 @@ namespace Microsoft.Office.Interop.Word
 
             public Document Open(object FileName, object ConfirmConversions = null, object ReadOnly = null) => _app.Open(Convert.ToString(FileName));
 
-            public Document Add(object Template = null, object NewTemplate = null, object DocumentType = null, object Visible = null) => _app.Add();
+            public Document Add(object Template = null, object NewTemplate = null, object DocumentType = null, object Visible = null)
+            {
+                var doc = (DocumentClass)_app.Add();
+                if (Template != null)
+                    doc.AttachedTemplate = new Template(Convert.ToString(Template));
+                return doc;
+            }
 
             public bool CanCheckOut(string FileName) =>
                 FileName.StartsWith("http", StringComparison.OrdinalIgnoreCase) && !LibraryFile.Get(FileName).CheckedOut;
@@ -171,6 +177,10 @@ namespace Microsoft.Office.Interop.Word
         public Application Application => _app;
         public Window ActiveWindow { get; }
         public string Path => FullName.Substring(0, Math.Max(FullName.LastIndexOfAny(new[] { '/', '\\' }), 0));
+
+        /// <summary>The template the document was made from: Normal.dotm in the user's templates folder unless Documents.Add names one.</summary>
+        public Template AttachedTemplate { get; internal set; } = new Template(System.IO.Path.Combine(
+            Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Microsoft", "Templates", "Normal.dotm"));
         public int SaveFormat { get; private set; } = (int)WdSaveFormat.wdFormatXMLDocument;
         public bool SpellingChecked { get; set; }
         public bool GrammarChecked { get; set; }

@@ -2,13 +2,20 @@
 // and the SharePoint library that web documents come from.
 using System;
 using System.Collections.Concurrent;
+using System.IO;
+using System.Net;
 using System.Runtime.InteropServices;
 
 namespace Microsoft.Office.Core
 {
     public abstract class DocumentStandIn
     {
-        protected DocumentStandIn(string fullName) => FullName = fullName;
+        protected DocumentStandIn(string fullName)
+        {
+            FullName = fullName;
+            foreach (var name in new[] { "Title", "Keywords" })
+                BuiltInProperties.Add(name, false, MsoDocProperties.msoPropertyTypeString, "", null);
+        }
 
         public string FullName { get; protected set; }
 
@@ -36,10 +43,45 @@ namespace Microsoft.Office.Core
 
         public void Save() => Saved = true;
 
+        /// <summary>Saves under the name; to a web address, as Office does, the file goes to the server (HTTP PUT).</summary>
         protected void SaveTo(string fullName)
         {
             FullName = fullName;
+            if (IsWebDocument)
+            {
+                try
+                {
+                    using (var client = new WebClient { UseDefaultCredentials = true })
+                        client.UploadData(fullName, "PUT", Package());
+                }
+                catch (WebException ex)
+                {
+                    throw new COMException("Sorry, we couldn't save " + fullName + ". " + ex.Message, unchecked((int)0x800A1066));
+                }
+            }
             Saved = true;
+        }
+
+        /// <summary>
+        /// The file as the stand-in holds it: an Open XML package with the built-in Title and Keywords as its core
+        /// properties and the custom XML parts under /customXml (there is no body).
+        /// </summary>
+        private byte[] Package()
+        {
+            var stream = new MemoryStream();
+            using (var package = System.IO.Packaging.Package.Open(stream, FileMode.Create))
+            {
+                package.PackageProperties.Title = Convert.ToString(BuiltInProperties["Title"].Value);
+                package.PackageProperties.Keywords = Convert.ToString(BuiltInProperties["Keywords"].Value);
+                int n = 0;
+                foreach (CustomXMLPartClass part in CustomXMLParts)
+                {
+                    var packagePart = package.CreatePart(new Uri("/customXml/item" + ++n + ".xml", UriKind.Relative), "application/xml");
+                    using (var writer = new StreamWriter(packagePart.GetStream()))
+                        writer.Write(part.XML);
+                }
+            }
+            return stream.ToArray();
         }
 
         /// <summary>Checks in (saving the changes as a new or the same version) or, without saving, discards the check-out.</summary>
