@@ -71,6 +71,10 @@ namespace SharePointServer
                                 HttpUtility.JavaScriptStringEncode(web.Title, true) + ",\"Url\":" + HttpUtility.JavaScriptStringEncode(farm.Abs(web.Path), true) +
                                 ",\"EffectiveBasePermissions\":{\"High\":2147483647,\"Low\":4294967295}}"));
                     }
+                    else if (context.Request.HttpMethod == "PUT")
+                    {
+                        DocumentPut.Handle(farm, context, path);
+                    }
                     else if (context.Request.HttpMethod == "GET" && !path.EndsWith("/_layouts/authenticate.aspx", StringComparison.OrdinalIgnoreCase))
                     {
                         // a file's content; the sign-in page and OPTIONS just answer 200
