@@ -3,7 +3,7 @@
 // with their versions and column values in the data folder it is given (see Farm.cs), and answers, from what it holds,
 // the SOAP 1.1 calls (document/literal) that the local service's SharePoint jobs send on the non-lite path: the DMF
 // server service (_vti_bin/lornelorservice.asmx, LorneLorServiceMOSS.asmx: DMF.MessageServiceMOSS), SharePoint's
-// authentication, Webs and Lists services, REST's _api/web, and plain GETs of files. Callers are taken as signed in
+// authentication, Webs and Lists services, REST's _api/web, plain GETs of files and PUTs of them (DocumentPut.cs). Callers are taken as signed in
 // (Windows). The farm-licence operations always refuse; any other operation gets ASP.NET's answer for an unknown SOAPAction.
 // Run: mono SharePointServer.exe <data folder> [port]   (or the port in SHAREPOINT_STANDIN_PORT; default 53500)
 using System;
