@@ -1,6 +1,7 @@
-// Part of the stand-in for SharePoint CSOM (not served here): there is no SharePoint server, so the
-// stand-in keeps an in-memory farm. A test (or a host) adds site collections to it; a ClientContext
-// whose URL lies in a site collection of the farm works against it, any other URL goes to the network.
+// Part of the stand-in for SharePoint CSOM (not served here): the stand-in keeps its object model in memory.
+// A test (or a host) adds site collections to this farm; a ClientContext whose URL lies in a site collection
+// of the farm works against it. For any other URL the context reads the server's site collections into the
+// same object model and sends back what it changed (ServerFarm).
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -13,8 +14,9 @@ namespace Microsoft.SharePoint.Client
         private static readonly List<Site> s_sites = new List<Site>();
         private static readonly Dictionary<string, TermStore> s_termStores = new Dictionary<string, TermStore>(StringComparer.OrdinalIgnoreCase);
 
-        [ThreadStatic]
-        private static Exception s_pending;
+        /// <summary>The failure to report at the next query, per logical flow of control (it follows ExecuteQueryAsync's task).</summary>
+        private static readonly System.Threading.AsyncLocal<System.Runtime.CompilerServices.StrongBox<Exception>> s_pending =
+            new System.Threading.AsyncLocal<System.Runtime.CompilerServices.StrongBox<Exception>>();
 
         /// <summary>The version the farm reports as ClientRuntimeContext.ServerLibraryVersion.</summary>
         public static Version ServerLibraryVersion { get; set; } = new Version(16, 0, 10337, 12109);
@@ -42,7 +44,7 @@ namespace Microsoft.SharePoint.Client
         {
             s_sites.Clear();
             s_termStores.Clear();
-            s_pending = null;
+            s_pending.Value = null;
         }
 
         internal static string Normalise(string url) => url?.TrimEnd('/');
@@ -53,6 +55,12 @@ namespace Microsoft.SharePoint.Client
             return url == null ? null : s_sites.Where(s => url.Equals(s.Url, StringComparison.OrdinalIgnoreCase) || url.StartsWith(s.Url + "/", StringComparison.OrdinalIgnoreCase))
                 .OrderByDescending(s => s.Url.Length).FirstOrDefault();
         }
+
+        /// <summary>The site collection holding the context's URL: of this farm, else of the server the context reads.</summary>
+        internal static Site SiteOf(ClientRuntimeContext context) => FindSite(context.Url) ?? (context as ClientContext)?.Server?.FindSite(context.Url);
+
+        /// <summary>The site collections a context works on: this farm's, or those of the server the context reads.</summary>
+        internal static IReadOnlyList<Site> SitesOf(ClientRuntimeContext context) => Holds(context.Url) ? s_sites : (context as ClientContext)?.Server?.Sites ?? new List<Site>();
 
         internal static Web FindWeb(string url)
         {
@@ -84,17 +92,24 @@ namespace Microsoft.SharePoint.Client
         /// <summary>Records a failure the server reports when the current query is executed.</summary>
         internal static void Fail(string message, string serverErrorTypeName = "System.ArgumentException")
         {
-            if (s_pending == null)
+            if (s_pending.Value == null)
             {
-                s_pending = new ServerException(message, serverErrorTypeName);
+                s_pending.Value = new System.Runtime.CompilerServices.StrongBox<Exception>();
+            }
+            if (s_pending.Value.Value == null)
+            {
+                s_pending.Value.Value = new ServerException(message, serverErrorTypeName);
             }
         }
 
         /// <summary>Executes the query: throws the first failure recorded since the last query.</summary>
         internal static void Execute()
         {
-            Exception pending = s_pending;
-            s_pending = null;
+            Exception pending = s_pending.Value?.Value;
+            if (pending != null)
+            {
+                s_pending.Value.Value = null;
+            }
             if (pending != null)
             {
                 throw pending;
