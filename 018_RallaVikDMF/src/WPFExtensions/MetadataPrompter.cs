@@ -49,13 +49,30 @@ namespace RallaVik.DMF.WPFExtensions
         /// </summary>
         public Task InitializeAsync()
         {
-            var contentTypes = (ContentTypes ?? new List<miveRenContentType>())
-                .OrderBy(ct => ContentTypeOrder.Contains(ct.Id) ? ContentTypeOrder.IndexOf(ct.Id) : int.MaxValue).ToList();
+            var contentTypes = OrderedContentTypes();
             var metadata = contentTypes.Select(ct => new PropertyDiscovery.ContentTypeMetadata(ct, ct.Fields.Select(CreateFieldValue).ToList())).ToList();
             PropertyDiscovery = new PropertyDiscovery(this, metadata);
-            string contentTypeName = GetValue("ContentType");
-            PropertyDiscovery.SelectedContentType = contentTypes.FirstOrDefault(ct => ct.Name == contentTypeName) ?? contentTypes.FirstOrDefault();
+            PropertyDiscovery.SelectedContentType = NamedContentType(contentTypes);
             return Task.CompletedTask;
+        }
+
+        /// <summary>
+        /// What the prompt would start from, without its control (no prompt is shown): the content type the item names, else
+        /// the first, and the values of its fields.
+        /// </summary>
+        public (miveRenContentType ContentType, List<FieldValue> FieldValues) GetValuesWithoutPrompt()
+        {
+            var contentType = NamedContentType(OrderedContentTypes());
+            return (contentType, contentType?.Fields.Select(CreateFieldValue).ToList() ?? new List<FieldValue>());
+        }
+
+        private List<miveRenContentType> OrderedContentTypes() => (ContentTypes ?? new List<miveRenContentType>())
+            .OrderBy(ct => ContentTypeOrder.Contains(ct.Id) ? ContentTypeOrder.IndexOf(ct.Id) : int.MaxValue).ToList();
+
+        private miveRenContentType NamedContentType(List<miveRenContentType> contentTypes)
+        {
+            string contentTypeName = GetValue("ContentType");
+            return contentTypes.FirstOrDefault(ct => ct.Name == contentTypeName) ?? contentTypes.FirstOrDefault();
         }
 
         private FieldValue CreateFieldValue(Field field)

@@ -136,6 +136,11 @@ namespace RallaVik.DMF.Office
         private static void ShowPropertyDiscovery(MetadataPrompter prompter) =>
             new PropertyDiscoveryWindow(prompter.PropertyDiscovery, OutlookFileType.File).ShowDialog();
 
+        /// <summary>The content type and values chosen in the prompt's control (WPF).</summary>
+        [MethodImpl(MethodImplOptions.NoInlining)]
+        private static (miveRenContentType, List<FieldValue>) PromptedValues(MetadataPrompter prompter) =>
+            (prompter.PropertyDiscovery.SelectedContentType, prompter.PropertyDiscovery.FieldValues);
+
         internal static async Task<DialogResult> SaveAsAndCheckoutAsync<T>(T file, ISPLocation location, MetadataProviders providers, string originalPath,
             int format, bool suppressProfiling, Server server, string webUrl, CultureInfo cultureInfo, Action<bool> saveCompleteAction)
             where T : OfficeFile, IDmfOfficeFile
@@ -156,10 +161,9 @@ namespace RallaVik.DMF.Office
                 ContentTypes = uploader.ContentTypes.Select(ct => ct.Clone()).ToList(),
                 Values = values,
             };
-            await prompter.InitializeAsync();
-
             if (!suppressProfiling)
             {
+                await prompter.InitializeAsync();
                 providers.Providers.ForEach(provider => provider.OnInitialized(prompter));
                 ShowPropertyDiscovery(prompter);
                 if (prompter.IsCancelled)
@@ -167,9 +171,8 @@ namespace RallaVik.DMF.Office
                 providers.Providers.ForEach(provider => provider.OnAfterProfiling(prompter));
             }
 
-            var contentType = prompter.PropertyDiscovery.SelectedContentType;
-            var fieldValues = prompter.PropertyDiscovery.FieldValues
-                .Concat(FieldValue.CreateForContentType(contentType)).ToList();
+            var (contentType, columnValues) = suppressProfiling ? prompter.GetValuesWithoutPrompt() : PromptedValues(prompter);
+            var fieldValues = columnValues.Concat(FieldValue.CreateForContentType(contentType)).ToList();
             SharePointProperties.Apply(file, Path.GetExtension(originalPath), Path.GetExtension(location.FileName), fieldValues,
                 location.ListPath, contentType, server, webUrl, cultureInfo);
 
