@@ -42,6 +42,8 @@ namespace DMF.Tests
         public readonly string SharePointUrl;
         /// <summary>The service's HOME (its registry and application data).</summary>
         public readonly string Home;
+        /// <summary>The stand-in Windows shell (stubs/WindowsShell), the WINDIR of the service's clients.</summary>
+        public readonly string Shell;
         private readonly string _install;
         private readonly Process _sharePoint;
 
@@ -79,7 +81,7 @@ namespace DMF.Tests
             int port = int.TryParse(Environment.GetEnvironmentVariable("SHAREPOINT_STANDIN_PORT"), out int standInPort) ? standInPort : FreePort();
             SharePointUrl = "http://127.0.0.1:" + port;
             _sharePoint = Process.Start(new ProcessStartInfo("mono", $"\"{Path.Combine(install, "SharePointServer.exe")}\" \"{data}\" {port}") { UseShellExecute = false });
-            shell = Path.Combine(shell, "stubs", "WindowsShell");
+            shell = Shell = Path.Combine(shell, "stubs", "WindowsShell");
             var result = ProgramRunner.Run(Path.Combine(install, "LocalServiceLauncher.exe"), "", new Dictionary<string, string>
             {
                 ["WINDIR"] = shell,
@@ -140,6 +142,28 @@ namespace DMF.Tests
                 }
                 ((ICommunicationObject)registry)?.Abort();
                 Thread.Sleep(500);
+            }
+        }
+
+        /// <summary>Registers the SharePoint stand-in as the user's server (type 4, not lite) and waits until it answers.</summary>
+        public void RegisterSharePointStandIn()
+        {
+            var type = ServerType.GetServerType(4);
+            Registry().SaveServersAsync(new List<Server>
+            {
+                new Server { Title = "Stand-in farm", path = new Uri(SharePointUrl + "/"), timeout = 15000, ServerType = type, webServicePath = type.defaultServicePath, isMOSS = true, isServer2010 = true, IsLite = false, Is365 = false, search = true, BrowseResultSource = "" }
+            }).Wait();
+            for (int i = 0; ; i++)
+            {
+                try
+                {
+                    new WebClient().DownloadString(SharePointUrl + "/_layouts/authenticate.aspx");
+                    break;
+                }
+                catch (WebException) when (i < 60)
+                {
+                    Thread.Sleep(500);
+                }
             }
         }
 

@@ -34,24 +34,8 @@ namespace DMF.Tests
         public SharePointJobsTests(LocalServiceFixture service)
         {
             _service = service;
-            if (!Unix) return;
-            var type = ServerType.GetServerType(4);
-            _service.Registry().SaveServersAsync(new List<Server>
-            {
-                new Server { Title = "Stand-in farm", path = new Uri(service.SharePointUrl + "/"), timeout = 15000, ServerType = type, webServicePath = type.defaultServicePath, isMOSS = true, isServer2010 = true, IsLite = false, Is365 = false, search = true, BrowseResultSource = "" }
-            }).Wait();
-            for (int i = 0; ; i++)
-            {
-                try
-                {
-                    new WebClient().DownloadString(service.SharePointUrl + "/_layouts/authenticate.aspx");
-                    break;
-                }
-                catch (WebException) when (i < 60)
-                {
-                    Thread.Sleep(500);
-                }
-            }
+            if (Unix)
+                service.RegisterSharePointStandIn();
         }
 
         private static bool Unix => Path.DirectorySeparatorChar == '/';
