@@ -4,8 +4,9 @@
 // the SOAP 1.1 calls (document/literal) that the local service's SharePoint jobs send on the non-lite path: the DMF
 // server service (_vti_bin/lornelorservice.asmx, LorneLorServiceMOSS.asmx: DMF.MessageServiceMOSS), SharePoint's
 // authentication, Webs, Lists and Versions services (the operations beyond browsing, check-out / in and upload in
-// SharePointSoap.cs), REST's _api/web, and plain GETs of files. Callers are taken as signed in
-// (Windows). The farm-licence operations always refuse; any other operation gets ASP.NET's answer for an unknown SOAPAction.
+// SharePointSoap.cs), SharePoint's REST API (_api, Rest.cs), and plain GETs of files and their earlier versions (_vti_history).
+// Callers are taken as signed in (Windows). The farm-licence operations always refuse; any other operation gets ASP.NET's
+// answer for an unknown SOAPAction, any other REST resource 404 and any other non-GET request 405.
 // Run: mono SharePointServer.exe <data folder> [port]   (or the port in SHAREPOINT_STANDIN_PORT; default 53500)
 using System;
 using System.Collections.Generic;

@@ -107,7 +107,7 @@ namespace SharePointServer
             var views = library.Meta.Elements("view").ToList();
             if (views.Count == 0)
                 views.Add(new XElement("view", new XAttribute("title", "All Documents"), new XAttribute("default", "true"),
-                    new XAttribute("fields", string.Join(",", new[] { "DocIcon", "LinkFilename", "Modified", "Editor" }.Concat(Columns(library).Where(c => c != "Title"))))));
+                    new XAttribute("fields", string.Join(",", new[] { "DocIcon", "LinkFilename", "Modified", "Editor" }.Concat(Columns(library))))));
             return views.Select((v, index) => new Dictionary<string, object>
             {
                 ["Id"] = Farm.IdOf("view" + library.Path + (string)v.Attribute("title")), ["Title"] = (string)v.Attribute("title"), ["BaseViewId"] = index + 1,
