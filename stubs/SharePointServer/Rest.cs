@@ -3,7 +3,8 @@
 // folder: the form digest (contextinfo), the site and web, a library (Lists(guid'..'), GetList(@v)) with its views, fields,
 // root folder and RenderListDataAsStream rows (column values, a folder's items), a file or folder by path
 // (GetFileByServerRelativePath / ...Url, GetFolderBy...) with its list item, ValidateUpdateListItem (column values;
-// FileLeafRef renames), Recycle() (into the library's _recycle) and UndoCheckout(), folders/addUsingPath, and HubSites (none).
+// FileLeafRef renames), Recycle() (into the library's _recycle) and UndoCheckout(), folders/addUsingPath, the web's libraries
+// and sub-webs (Lists, WebInfos), the current user (the farm's one), regional settings (en-US) and HubSites (none).
 // A library's views are its _list.xml's <view title=".." fields="a,b" query=".." default="true"/>, else "All Documents";
 // its fields are the built-in ones and the columns its items hold. Any other resource gets 404, as a server answers it.
 using System;
@@ -66,6 +67,14 @@ namespace SharePointServer
                 return new Dictionary<string, object> { ["Id"] = web.Site.Id, ["Url"] = farm.Abs(web.Site.Path), ["CurrentChangeToken"] = Token(web.Site.Id), ["RootWeb"] = Web(farm, web.Site) };
             if (api.Equals("web", StringComparison.OrdinalIgnoreCase))
                 return Web(farm, web);
+            if (api.Equals("web/currentuser", StringComparison.OrdinalIgnoreCase))
+                return new Dictionary<string, object> { ["Id"] = 1, ["LoginName"] = Farm.User, ["Title"] = Farm.UserName, ["Email"] = "", ["UserPrincipalName"] = "" };
+            if (api.Equals("web/RegionalSettings", StringComparison.OrdinalIgnoreCase))
+                return new Dictionary<string, object> { ["LocaleId"] = 1033, ["Time24"] = false };
+            if (api.Equals("web/Lists", StringComparison.OrdinalIgnoreCase))
+                return new Dictionary<string, object> { ["value"] = farm.Libraries(web).Select(l => ListPart(farm, l, "", arg, null)) };
+            if (api.Equals("web/WebInfos", StringComparison.OrdinalIgnoreCase) || api.Equals("web/webs", StringComparison.OrdinalIgnoreCase))
+                return new Dictionary<string, object> { ["value"] = farm.Webs().Where(w => w.Parent?.Path == web.Path).Select(w => Web(farm, w)) };
             if (api.Equals("HubSites", StringComparison.OrdinalIgnoreCase))
                 return new Dictionary<string, object> { ["value"] = new object[0] };
             if ((m = Regex.Match(api, @"^web/(?:lists\(guid'(?<id>[^']+)'\)|getlist\(@v\)|getlistusingpath\(decodedurl=@v\))(?<rest>/.*)?$", RegexOptions.IgnoreCase)).Success)

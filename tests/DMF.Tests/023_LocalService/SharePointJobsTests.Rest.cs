@@ -77,6 +77,13 @@ namespace DMF.Tests
         }
 
         [Fact]
+        public void AWebsChildrenAreCounted()
+        {
+            if (!Unix) return;
+            Assert.Equal(2, Cache.GetWebChildCount(Url("/sites/team"))); // the library Documents and the sub-site Projects
+        }
+
+        [Fact]
         public void DeletingWhatTheServerDoesNotHoldFails()
         {
             if (!Unix) return;
