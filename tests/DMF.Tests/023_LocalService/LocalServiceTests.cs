@@ -46,6 +46,7 @@ namespace DMF.Tests
         public readonly string Shell;
         private readonly string _install;
         private readonly Process _sharePoint;
+        private readonly List<ICommunicationObject> _channels = new List<ICommunicationObject>();
 
         public LocalServiceFixture()
         {
@@ -99,7 +100,19 @@ namespace DMF.Tests
             var binding = LocalServiceChannel.CreateBinding(BindingNamespace);
             var factory = callbacks == null ? new ChannelFactory<T>(binding, Address(name)) : new DuplexChannelFactory<T>(callbacks, binding, Address(name));
             LocalServiceChannel.SupportTaskOperations(factory.Endpoint);
-            return factory.CreateChannel();
+            var channel = factory.CreateChannel();
+            lock (_channels) _channels.Add((ICommunicationObject)channel);
+            return channel;
+        }
+
+        /// <summary>Ends the channels opened so far: each holds a session, and Mono's service host serves ten at once.</summary>
+        public void CloseChannels()
+        {
+            lock (_channels)
+            {
+                _channels.ForEach(c => c.Abort());
+                _channels.Clear();
+            }
         }
 
         /// <summary>The address of one of the service's endpoints, on the fixture's ports.</summary>
