@@ -1,3 +1,4 @@
+using System.Collections.Generic;
 using System.IO;
 using Xunit;
 
@@ -28,6 +29,36 @@ namespace DMF.Tests
         {
             var (exitCode, _) = ProgramRunner.Run(CopyWithoutOtherPrograms(), "\"http://nowhere.example/sites/x/Docs/a.docx\" " + option);
             Assert.Equal(1, exitCode);
+        }
+    }
+
+    /// <summary>VelriZo.exe as 033's FileHelper starts it, beside the real local service and the SharePoint stand-in.</summary>
+    [Collection("Local service")]
+    public class VelriZoWithTheLocalServiceTests
+    {
+        private readonly LocalServiceFixture _service;
+
+        public VelriZoWithTheLocalServiceTests(LocalServiceFixture service) => _service = service;
+
+        [Fact]
+        public void AStandInFileIsOpenedReadOnly_FromADownloadedCopy()
+        {
+            if (Path.DirectorySeparatorChar != '/') return;
+            _service.RegisterSharePointStandIn();
+            string temp = ProgramRunner.NewFolder();
+
+            var (exitCode, output) = ProgramRunner.Run(Path.Combine(ProgramRunner.OutputFolder, "VelriZo.exe"),
+                "\"" + _service.SharePointUrl + "/sites/team/Shared Documents/Plans/Yearly plan.txt\" -readonly", new Dictionary<string, string>
+                {
+                    ["DMF_LOCALSERVICE_PORT"] = LocalServiceFixture.BasePort.ToString(),
+                    ["WINDIR"] = _service.Shell,
+                    ["TMPDIR"] = temp,
+                });
+
+            Assert.True(exitCode == 0, output);
+            var copy = new FileInfo(Assert.Single(Directory.GetFiles(temp, "Yearly plan.txt", SearchOption.AllDirectories)));
+            Assert.Equal("Plan for the year.", File.ReadAllText(copy.FullName).Trim());
+            Assert.True(copy.IsReadOnly);
         }
     }
 }
