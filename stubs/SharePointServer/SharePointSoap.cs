@@ -249,7 +249,8 @@ namespace SharePointServer
                     new XAttribute("id", library.Id), new XAttribute("siteid", library.Web.Site.Id), new XAttribute("webid", library.Web.Id),
                     new XAttribute("children", library.Items.Count(i => Library.Parent((string)i.Attribute("file")) == "")),
                     new XAttribute("serverrelativeurl", library.Path), new XAttribute("defaultview", "All Documents"), new XAttribute("cansave", "true"),
-                    new XAttribute("requirecheckout", "false"), new XAttribute("enableminorversions", "true"), new XAttribute("hasdocumentsetcontenttype", "false"));
+                    new XAttribute("requirecheckout", "false"), new XAttribute("enableminorversions", "true"), new XAttribute("hasdocumentsetcontenttype", "false"),
+                    new XAttribute("enablefoldercreation", "true"), new XAttribute("enablemoderation", "false"), new XAttribute("enableversioning", "true"));
             return list;
         }
 
