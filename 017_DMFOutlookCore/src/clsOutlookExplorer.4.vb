@@ -113,7 +113,7 @@ Partial Public Class clsOutlookExplorer
 
                 ' The COM reference is released each iteration, so outlookItem must not be used
                 ' after this line.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(outlookItem)
+                Marshal.ReleaseComObject(outlookItem)
             Next
             ' All tag entries gathered in both loops are handed over in one call after the loops.
             RemoveAndDeleteTrackingTag(gcEmailTagContainer, CType(e.Args, IOutlookItems)) '  perform offline check
@@ -277,7 +277,7 @@ Partial Public Class clsOutlookExplorer
                         DeleteEmail(outlookItem)
                     End If
 
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(outlookItem)
+                    Marshal.ReleaseComObject(outlookItem)
                 End If
             Next
             RemoveAndDeleteTrackingTag(gcEmailTagContainer, CType(e.Args, IOutlookItems)) '  perform offline check

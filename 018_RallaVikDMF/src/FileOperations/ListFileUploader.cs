@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Runtime.CompilerServices;
 using System.Threading;
 using System.Threading.Tasks;
 using System.Xml;
@@ -149,9 +150,11 @@ namespace RallaVik.DMF.FileOperations
         }
 
         /// <summary>
-        /// Asks for the file's properties (PropertyDiscoveryWindow) and puts them into its values;
-        /// a cancel cancels the file. Once the user chose to reuse the properties, the next files get
-        /// them without a prompt unless forcePrompt. Returns whether the properties are being reused.
+        /// Takes the file's properties into its values. Where there is something to ask (a duplicate to be put to the user,
+        /// i.e. not dontPrompt, or a library that requires profiling) the user is asked (PropertyDiscoveryWindow), and a
+        /// cancel cancels the file; otherwise (automatic filing) the properties the file brings are taken with the content
+        /// type the prompt would select, and no window opens. Once the user chose to reuse the properties, the next files
+        /// get them without a prompt unless forcePrompt. Returns whether the properties are being reused.
         /// </summary>
         protected async Task<bool> PromptMetadataAsync(UploadFileInfo uploadInfo, bool forcePrompt, Server server, bool dontPrompt)
         {
@@ -166,17 +169,23 @@ namespace RallaVik.DMF.FileOperations
                     Values = uploadInfo.values,
                     ContentTypeOrder = ContentTypes.Select(ct => ct.Id).ToList(),
                 };
-                await prompter.InitializeAsync();
-                prompter.PropertyDiscovery.FileCount = remainingFilesMetadataPrompt - 1;
-                new WPFExtensions.Windows.PropertyDiscoveryWindow(prompter.PropertyDiscovery, OutlookFileType.File).ShowDialog();
-                if (prompter.IsCancelled)
+                List<FieldValue> fieldValues;
+                if (dontPrompt && !await IsProfilingRequiredAsync(uploadInfo, server, dontPrompt))
                 {
-                    uploadInfo.cancelled = true;
-                    return false;
+                    var (contentType, values) = prompter.GetValuesWithoutPrompt();
+                    fieldValues = values.Where(WPFExtensions.MetadataFieldUtilities.showPromptForField)
+                        .Concat(contentType == null ? new List<FieldValue>() : FieldValue.CreateForContentType(contentType)).ToList();
                 }
-                var fieldValues = prompter.PropertyDiscovery.FieldValues.Where(WPFExtensions.MetadataFieldUtilities.showPromptForField)
-                    .Concat(FieldValue.CreateForContentType(prompter.PropertyDiscovery.SelectedContentType)).ToList();
-                _reusedFieldValues = prompter.PropertyDiscovery.reuseProperties() ? fieldValues : null;
+                else
+                {
+                    await prompter.InitializeAsync();
+                    fieldValues = ShowPropertyDiscovery(prompter);
+                    if (fieldValues == null)
+                    {
+                        uploadInfo.cancelled = true;
+                        return false;
+                    }
+                }
                 uploadInfo.fieldValues = fieldValues;
             }
             else
@@ -186,6 +195,23 @@ namespace RallaVik.DMF.FileOperations
                 uploadInfo.values["ows_" + fieldValue.Field.InternalName] = fieldValue.Value;
             uploadInfo.metadataComplete = true;
             return _reusedFieldValues != null;
+        }
+
+        /// <summary>
+        /// The prompt's window (WPF, so in a method of its own that only the prompting path calls): the values the user
+        /// chose, kept for the next files when the user chose to reuse them; null when the user cancelled.
+        /// </summary>
+        [MethodImpl(MethodImplOptions.NoInlining)]
+        private List<FieldValue> ShowPropertyDiscovery(WPFExtensions.MetadataPrompter prompter)
+        {
+            prompter.PropertyDiscovery.FileCount = remainingFilesMetadataPrompt - 1;
+            new WPFExtensions.Windows.PropertyDiscoveryWindow(prompter.PropertyDiscovery, OutlookFileType.File).ShowDialog();
+            if (prompter.IsCancelled)
+                return null;
+            var fieldValues = prompter.PropertyDiscovery.FieldValues.Where(WPFExtensions.MetadataFieldUtilities.showPromptForField)
+                .Concat(FieldValue.CreateForContentType(prompter.PropertyDiscovery.SelectedContentType)).ToList();
+            _reusedFieldValues = prompter.PropertyDiscovery.reuseProperties() ? fieldValues : null;
+            return fieldValues;
         }
 
         private static string GetValue(IDictionary<string, string> values, string internalName) =>

@@ -153,15 +153,15 @@ Public Class RuleFilingTests
             mail.Send()
 
             Assert.True(mail.Sent)
-            ' The rule's library is read through the local service from the SharePoint stand-in and the upload to it starts
-            ' (the uploader's SaveStarted, which has no text). Under Mono the upload then stops at the metadata prompt, a WPF
-            ' window (ListFileUploader.PromptMetadataAsync), which Mono cannot load.
+            ' The rule's library is read through the local service from the SharePoint stand-in; the mail is uploaded there
+            ' without a properties prompt (automatic filing), as its message file (the subject in it).
             Dim deadline = DateTime.Now.AddSeconds(60)
             While Not saves.Any(Function(x) x.StartsWith("saved: ")) AndAlso DateTime.Now < deadline
                 Threading.Thread.Sleep(200)
             End While
-            Assert.Equal({"saving: Saving Outgoing Email with Personal Rules...", "saving: "}, saves.Take(2))
-            Assert.DoesNotContain("saved: No save location.", saves)
+            Assert.Equal({"saving: Saving Outgoing Email with Personal Rules...", "saving: ", "saved: "}, saves)
+            Dim filed = Directory.GetFiles(Path.Combine(_farm.Data, "sites", "team", "Shared Documents"), "*Contract 17 signed.eml")
+            Assert.Contains("Contract 17 signed", Text.Encoding.Unicode.GetString(IO.File.ReadAllBytes(Assert.Single(filed))))
         Finally
             options.SaveOnSend.Value = False
             options.SaveOnSendRules.Value = String.Empty
