@@ -132,8 +132,9 @@ namespace Microsoft.SharePoint.Client
 
         internal override void Loaded(LambdaExpression[] retrievals)
         {
-            // As on the server, a missing file may be asked whether it exists; anything else fails.
-            if (Missing && !(retrievals.Length > 0 && retrievals.All(r => ((r.Body as UnaryExpression)?.Operand ?? r.Body) is MemberExpression m && m.Member.Name == nameof(Exists))))
+            // As on the server, a missing file may be asked whether it exists; anything else fails, unless the server got it
+            // since the context read it.
+            if (Missing && (Context as ClientContext)?.Server?.ReadNewFile(this) != true && !(retrievals.Length > 0 && retrievals.All(r => ((r.Body as UnaryExpression)?.Operand ?? r.Body) is MemberExpression m && m.Member.Name == nameof(Exists))))
             {
                 InMemoryFarm.Fail("File Not Found.", "System.IO.FileNotFoundException");
             }

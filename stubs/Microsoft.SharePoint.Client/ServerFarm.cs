@@ -134,24 +134,81 @@ namespace Microsoft.SharePoint.Client
             }
             foreach (XElement f in x.Elements("File"))
             {
-                string url = folder.ServerRelativeUrl + "/" + (string)f.Attribute("Name");
-                string[] version = ((string)f.Attribute("Version") ?? "1.0").Split('.');
-                File file = folder.Files.AddItem(new File(_context)
+                ReadFile(list, folder, f, new File(_context));
+            }
+        }
+
+        /// <summary>A file of the server's state into the folder, as the given object (one asked for before it was there keeps
+        /// its item object too).</summary>
+        private void ReadFile(List list, Folder folder, XElement f, File file)
+        {
+            string url = folder.ServerRelativeUrl + "/" + (string)f.Attribute("Name");
+            string[] version = ((string)f.Attribute("Version") ?? "1.0").Split('.');
+            file.Name = (string)f.Attribute("Name");
+            file.ServerRelativeUrl = url;
+            file.ParentFolder = folder;
+            file.UniqueId = (Guid)f.Attribute("UniqueId");
+            file.MajorVersion = int.Parse(version[0]);
+            file.MinorVersion = int.Parse(version[1]);
+            file.ServerLength = (long)f.Attribute("Length");
+            file.ContentSource = () => Download(url);
+            folder.Files.AddItem(file);
+            if (f.Attribute("CheckedOutTo") != null)
+            {
+                file.CheckOutType = CheckOutType.Online;
+                file.CheckedOutByUser = new User(_context) { LoginName = (string)f.Attribute("CheckedOutTo"), Title = (string)f.Attribute("CheckedOutTo") };
+            }
+            if (file.Missing)
+            {
+                // the object asked for at this URL before the server had the file: the file, with the item asked for then
+                file.Missing = false;
+                ListItem item = file.ListItemAllFields;
+                item.Id = (int)f.Attribute("ItemId");
+                foreach (XElement field in f.Elements("Field"))
                 {
-                    Name = (string)f.Attribute("Name"), ServerRelativeUrl = url, ParentFolder = folder, UniqueId = (Guid)f.Attribute("UniqueId"),
-                    MajorVersion = int.Parse(version[0]), MinorVersion = int.Parse(version[1]), ServerLength = (long)f.Attribute("Length"), ContentSource = () => Download(url),
-                });
-                if (f.Attribute("CheckedOutTo") != null)
-                {
-                    file.CheckOutType = CheckOutType.Online;
-                    file.CheckedOutByUser = new User(_context) { LoginName = (string)f.Attribute("CheckedOutTo"), Title = (string)f.Attribute("CheckedOutTo") };
+                    item[(string)field.Attribute("Name")] = field.Value;
                 }
+            }
+            else
+            {
                 ListItem item = ReadItem(list, f);
                 item.File = file;
                 item["FileLeafRef"] = file.Name;
                 item["FileRef"] = url;
                 file.ListItemAllFields = item;
             }
+        }
+
+        /// <summary>
+        /// A file the server got after the context read it (a PUT to its address, another writer): read from the server's
+        /// state now into the folder the context holds, as the object the context asked for at its URL (Site.MissingFile).
+        /// False when the server holds no file there.
+        /// </summary>
+        public bool ReadNewFile(File missing)
+        {
+            string url = missing.ServerRelativeUrl ?? string.Empty;
+            string folderUrl = url.Substring(0, Math.Max(url.LastIndexOf('/'), 0));
+            Folder folder = _sites.Select(s => s.FolderAt(folderUrl)).FirstOrDefault(f => f != null);
+            string response = folder == null ? null : _context.ProcessQuery("<Request xmlns=\"http://schemas.microsoft.com/sharepoint/clientquery/2009\"><Actions /></Request>");
+            if (response == null || !response.StartsWith("<"))
+            {
+                return false;
+            }
+            XElement list = XElement.Parse(response).Descendants("List").FirstOrDefault(l => (Guid)l.Attribute("Id") == folder.ParentList.Id);
+            XElement at = list;
+            foreach (string name in folderUrl.Substring(Math.Min(folder.ParentList.RootFolder.ServerRelativeUrl.Length + 1, folderUrl.Length)).Split(new[] { '/' }, StringSplitOptions.RemoveEmptyEntries))
+            {
+                at = at?.Elements("Folder").FirstOrDefault(e => name.Equals((string)e.Attribute("Name"), StringComparison.OrdinalIgnoreCase));
+            }
+            XElement file = at?.Elements("File").FirstOrDefault(e => missing.Name.Equals((string)e.Attribute("Name"), StringComparison.OrdinalIgnoreCase));
+            if (file == null)
+            {
+                return false;
+            }
+            missing.ParentFolder = folder;
+            ReadFile(folder.ParentList, folder, file, folder.ParentList.ParentWeb.Site.TakeMissingFile(url) ?? missing);
+            _synced[(Guid)file.Attribute("UniqueId")] = Own(file);
+            return true;
         }
 
         private static ListItem ReadItem(List list, XElement x)

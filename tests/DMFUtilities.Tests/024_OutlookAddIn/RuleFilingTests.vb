@@ -1,6 +1,7 @@
 Imports System.Diagnostics
 Imports System.IO
 Imports System.ServiceModel
+Imports System.Xml.Linq
 Imports Microsoft.Office.Interop.Outlook
 Imports RallaVik.DMF.Extensibility.Outlook
 Imports RallaVik.DMF.Outlook.Rules
@@ -154,7 +155,8 @@ Public Class RuleFilingTests
 
             Assert.True(mail.Sent)
             ' The rule's library is read through the local service from the SharePoint stand-in; the mail is uploaded there
-            ' without a properties prompt (automatic filing), as its message file (the subject in it).
+            ' without a properties prompt (automatic filing), as its message file (the subject in it), through the local service's
+            ' upload job (its CSOM context sees the file PUT after it read the library).
             Dim deadline = DateTime.Now.AddSeconds(60)
             While Not saves.Any(Function(x) x.StartsWith("saved: ")) AndAlso DateTime.Now < deadline
                 Threading.Thread.Sleep(200)
@@ -162,6 +164,10 @@ Public Class RuleFilingTests
             Assert.Equal({"saving: Saving Outgoing Email with Personal Rules...", "saving: ", "saved: "}, saves)
             Dim filed = Directory.GetFiles(Path.Combine(_farm.Data, "sites", "team", "Shared Documents"), "*Contract 17 signed.eml")
             Assert.Contains("Contract 17 signed", Text.Encoding.Unicode.GetString(IO.File.ReadAllBytes(Assert.Single(filed))))
+            ' Its item has the mail's subject as Title; the mail is marked as saved there (its categories).
+            Dim list = XDocument.Load(Path.Combine(_farm.Data, "sites", "team", "Shared Documents", "_list.xml"))
+            Assert.Equal("Contract 17 signed", list.Root.Elements("item").Single(Function(i) i.@file = Path.GetFileName(filed(0))).Elements("field").Single(Function(f) f.@name = "Title").Value)
+            Assert.Equal({DMFUtilities.DMFLanguageCentre._SavedToSharePoint(), library}, mail.Categories.Split(","c).Where(Function(c) c.Trim() <> "").Select(Function(c) c.Trim()))
         Finally
             options.SaveOnSend.Value = False
             options.SaveOnSendRules.Value = String.Empty
