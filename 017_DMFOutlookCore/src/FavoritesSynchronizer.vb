@@ -127,7 +127,7 @@ Public Class FavoritesSynchronizer
                 If Not IsNothing(topFolder) Then
                     ' Deletion is gated like a sync: a stored run marked current blocks it.
                     If Not doUpdate(topFolder) Then
-                        Runtime.InteropServices.Marshal.ReleaseComObject(topFolder)
+                        Marshal.ReleaseComObject(topFolder)
                         Exit Sub
                     End If
                 End If
@@ -141,7 +141,7 @@ Public Class FavoritesSynchronizer
                     Next
                     For Each fd In fList
                         fd.Delete()
-                        Runtime.InteropServices.Marshal.ReleaseComObject(fd)
+                        Marshal.ReleaseComObject(fd)
                     Next
 
                 End If
@@ -217,7 +217,7 @@ Public Class FavoritesSynchronizer
     ''' </summary>
     Private Shared Sub ReleaseObject(topFolder As Object)
         If Not IsNothing(topFolder) Then
-            Runtime.InteropServices.Marshal.ReleaseComObject(topFolder)
+            Marshal.ReleaseComObject(topFolder)
         End If
     End Sub
     Private Sub completeUpdate()
@@ -280,7 +280,7 @@ Public Class FavoritesSynchronizer
                 End Try
             Next
             topFolder.Description = n.OuterXml
-            Runtime.InteropServices.Marshal.ReleaseComObject(topFolder)
+            Marshal.ReleaseComObject(topFolder)
             ' The registry flag is cleared only after the Description is saved. Any failure
             ' sets it on again.
             DMFUtilities.DMFRegistryInterface.SetFavoritesRequireUpdateOff()
@@ -398,7 +398,7 @@ Public Class FavoritesSynchronizer
                         FolderNames.Add(f.Name)
                         f.Delete()
                     End If
-                    runtime.InteropServices.Marshal.ReleaseComObject(f)
+                    Marshal.ReleaseComObject(f)
                 Next
                 ' Deleted folders land in Deleted Items and are removed there by name.
                 removeFromDeleted(FolderNames)
@@ -451,7 +451,7 @@ Public Class FavoritesSynchronizer
                 For Each f In foldersToDelete
                     FolderNames.Add(f.Name)
                     f.Delete()
-                    runtime.InteropServices.Marshal.ReleaseComObject(f)
+                    Marshal.ReleaseComObject(f)
                 Next
                 removeFromDeleted(FolderNames)
             End If
@@ -476,12 +476,12 @@ Public Class FavoritesSynchronizer
                     Catch ex As Exception
                         DMFUtilities.Trace.WriteWarning("Failed to delete deleted items favorite folder - " & FolderName & ". " & ex.ToString)
                     Finally
-                        runtime.InteropServices.Marshal.ReleaseComObject(toDelete)
+                        Marshal.ReleaseComObject(toDelete)
                     End Try
                 End If
             Next
-            runtime.InteropServices.Marshal.ReleaseComObject(deletedFolder)
-            runtime.InteropServices.Marshal.ReleaseComObject(nSpace)
+            Marshal.ReleaseComObject(deletedFolder)
+            Marshal.ReleaseComObject(nSpace)
         Catch ex As Exception
             DMFUtilities.Trace.WriteError(ex)
         End Try
@@ -594,7 +594,7 @@ Public Class FavoritesSynchronizer
                 End If
             Catch ex As NullReferenceException
                 If Not IsNothing(newFolder) Then
-                    runtime.InteropServices.Marshal.ReleaseComObject(newFolder)
+                    Marshal.ReleaseComObject(newFolder)
                 End If
                 ' A server-missing error skips this item and its subtree. Any other
                 ' NullReferenceException continues with theFilter Nothing, so a list or folder
@@ -632,7 +632,7 @@ Public Class FavoritesSynchronizer
                 AddSubFavFolders(favItem, newFolder, g)
             End If
             If Not IsNothing(newFolder) Then
-                runtime.InteropServices.Marshal.ReleaseComObject(newFolder)
+                Marshal.ReleaseComObject(newFolder)
             End If
         End If
     End Sub
