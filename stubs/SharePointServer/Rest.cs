@@ -1,8 +1,8 @@
 // Part of the stand-in for a SharePoint server with the vendor's server add-on (see Program.cs): SharePoint's REST API
 // (<web>/_api/...) as the local service's jobs use it on the non-lite path, answered as odata=nometadata JSON from the data
 // folder: the form digest (contextinfo), the site and web, a library (Lists(guid'..'), GetList(@v)) with its views, fields,
-// root folder and RenderListDataAsStream rows (column values, a folder's items), a file or folder by path
-// (GetFileByServerRelativePath / ...Url, GetFolderBy...) with its list item, ValidateUpdateListItem (column values;
+// root folder and RenderListDataAsStream rows (column values, a folder's items; the view's scope and collapsed group-by),
+// a file or folder by path (GetFileByServerRelativePath / ...Url, GetFolderBy...) with its list item, ValidateUpdateListItem (column values;
 // FileLeafRef renames), Recycle() (into the library's _recycle) and UndoCheckout(), folders/addUsingPath, the web's libraries
 // and sub-webs (Lists, WebInfos), the current user (the farm's one), regional settings (en-US) and HubSites (none).
 // A library's views are its _list.xml's <view title=".." fields="a,b" query=".." default="true"/>, else "All Documents";
@@ -187,8 +187,15 @@ namespace SharePointServer
             var parameters = body.TryGetValue("parameters", out object p) ? (Dictionary<string, object>)p : new Dictionary<string, object>();
             string folder = parameters.TryGetValue("FolderServerRelativeUrl", out object f) && f is string fs && fs != "" ? fs : arg("RootFolder");
             folder = folder == "" ? "" : library.Rel(Farm.PathOf(folder));
-            var rows = library.Items.Where(i => Library.Parent((string)i.Attribute("file")) == folder)
+            var view = parameters.TryGetValue("ViewXml", out object x) && x is string xml && xml != "" ? XElement.Parse(xml) : new XElement("View");
+            string scope = (string)view.Attribute("Scope") ?? "";
+            var rows = library.Items.Where(i => scope.StartsWith("Recursive") ? folder == "" || Farm.Within((string)i.Attribute("file"), folder) && (string)i.Attribute("file") != folder
+                    : Library.Parent((string)i.Attribute("file")) == folder).Where(i => scope != "Recursive" && scope != "FilesOnly" || !library.IsFolder(i))
                 .OrderBy(i => library.IsFolder(i) ? 0 : 1).ThenBy(i => (string)i.Attribute("file"), StringComparer.OrdinalIgnoreCase).Select(i => Row(library, i)).ToList();
+            // a collapsed group-by (as filter choices ask for it): one row per value of the field
+            string group = (string)view.Descendants("GroupBy").FirstOrDefault(g => (string)g.Attribute("Collapse") == "TRUE")?.Element("FieldRef")?.Attribute("Name");
+            if (group != null)
+                rows = rows.GroupBy(r => r.TryGetValue(group, out object v) ? v as string ?? Json.Serialize(v) : "").Select(g => g.First()).ToList();
             return new Dictionary<string, object>
             {
                 ["ListData"] = new Dictionary<string, object> { ["Row"] = rows, ["FirstRow"] = 1, ["LastRow"] = rows.Count, ["RowLimit"] = Math.Max(rows.Count, 1), ["NextHref"] = "", ["PrevHref"] = "" },

@@ -45,6 +45,19 @@ namespace DMF.Tests
         }
 
         [Fact]
+        public async Task AColumnsFilterChoicesAreItsValuesBelowTheLibrary()
+        {
+            if (!Unix) return;
+            var filter = new SPListFilter(new ListVM(Documents())) { PageSize = 100 };
+            var title = new RallaVik.SharePoint.Types.miveRenField { InternalName = "Title", DisplayName = "Title", Type = "Text" };
+
+            var choices = (await Cache.GetFilterChoicesAsync(title, null, filter, RallaVik.DMF.ServiceTypes.Rest.ViewScope.RecursiveAll)).Select(c => c.Value).ToList();
+
+            Assert.Contains("Yearly plan", choices); // Plans/Yearly plan.txt
+            Assert.Equal(choices.Distinct(), choices);
+        }
+
+        [Fact]
         public void AFolderIsCreatedRenamedAndDeletedAsARelistingShows()
         {
             if (!Unix) return;
