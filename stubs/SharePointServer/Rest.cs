@@ -4,7 +4,8 @@
 // root folder and RenderListDataAsStream rows (column values, a folder's items; the view's scope and collapsed group-by),
 // a file or folder by path (GetFileByServerRelativePath / ...Url, GetFolderBy...) with its list item, ValidateUpdateListItem (column values;
 // FileLeafRef renames), Recycle() (into the library's _recycle) and UndoCheckout(), folders/addUsingPath, the web's libraries
-// and sub-webs (Lists, WebInfos), the current user (the farm's one), regional settings (en-US) and HubSites (none).
+// and sub-webs (Lists, WebInfos), search/query over sites, webs and libraries, the current user (the farm's one), regional
+// settings (en-US) and HubSites (none).
 // A library's views are its _list.xml's <view title=".." fields="a,b" query=".." default="true"/>, else "All Documents";
 // its fields are the built-in ones and the columns its items hold. Any other resource gets 404, as a server answers it.
 using System;
@@ -42,7 +43,7 @@ namespace SharePointServer
             string api = path.Substring(at + "/_api/".Length).TrimEnd('/'), post = context.Request.HttpMethod == "POST" ? new StreamReader(context.Request.InputStream).ReadToEnd() : null;
             var web = farm.WebOf(path.Substring(0, at));
             string Arg(string name) => Regex.Replace(context.Request.QueryString[name] ?? "", "^'(.*)'$", "$1").Replace("''", "'");
-            object answer = web == null ? null : Answer(farm, web, api, Arg, post == null ? null : Json.DeserializeObject(post == "" ? "{}" : post) as Dictionary<string, object>);
+            object answer = Answer(farm, web, api, Arg, post == null ? null : Json.DeserializeObject(post == "" ? "{}" : post) as Dictionary<string, object>);
             var response = context.Response;
             if (answer == null)
             {
@@ -60,6 +61,10 @@ namespace SharePointServer
         private static object Answer(Farm farm, Web web, string api, Func<string, string> arg, Dictionary<string, object> body)
         {
             Match m;
+            if (api.Equals("search/query", StringComparison.OrdinalIgnoreCase)) // also at the root, where no web is
+                return Search(farm, arg("querytext"), int.TryParse(arg("rowlimit"), out int limit) ? limit : 500, int.TryParse(arg("startRow"), out int start) ? start : 0);
+            if (web == null)
+                return null;
             if (api.Equals("contextinfo", StringComparison.OrdinalIgnoreCase) && body != null)
                 return new Dictionary<string, object> { ["FormDigestTimeoutSeconds"] = 1800, ["FormDigestValue"] = "0x" + Guid.NewGuid().ToString("N").ToUpperInvariant() + "," + DateTime.UtcNow.ToString("dd MMM yyyy HH:mm:ss") + " -0000",
                     ["LibraryVersion"] = "16.0.0.0", ["SiteFullUrl"] = farm.Abs(web.Site.Path), ["WebFullUrl"] = farm.Abs(web.Path) };
@@ -100,6 +105,40 @@ namespace SharePointServer
                 return Folder(farm, library, library.Item(library.Rel(path)));
             }
             return null;
+        }
+
+        /// <summary>
+        /// search/query over the farm's site collections (STS_Site), webs (STS_Web) and libraries (STS_List_DocumentLibrary): the
+        /// KQL's terms (Prop:"value", a closing * matching a prefix, Path and ParentLink the URLs below; Prop<>value), all of
+        /// them (AND or a space) or one of a bracketed group (OR).
+        /// </summary>
+        private static object Search(Farm farm, string kql, int limit, int start)
+        {
+            var documents = new List<Dictionary<string, string>>();
+            foreach (var web in farm.Webs())
+            {
+                var d = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase) { ["Title"] = web.Title, ["Description"] = web.Description, ["OriginalPath"] = farm.Abs(web.Path),
+                    ["SiteId"] = web.Site.Id.ToString(), ["WebId"] = web.Id.ToString(), ["WebTemplate"] = "STS", ["ParentLink"] = web.Parent == null ? "" : farm.Abs(web.Parent.Path) };
+                documents.Add(new Dictionary<string, string>(d, StringComparer.OrdinalIgnoreCase) { ["contentclass"] = web.Parent == null ? "STS_Site" : "STS_Web" });
+                documents.AddRange(farm.Libraries(web).Select(l => new Dictionary<string, string>(d, StringComparer.OrdinalIgnoreCase)
+                    { ["contentclass"] = "STS_List_DocumentLibrary", ["Title"] = l.Title, ["OriginalPath"] = farm.Abs(l.Path), ["ParentLink"] = farm.Abs(web.Path) }));
+            }
+            foreach (var d in documents)
+                d["Path"] = d["OriginalPath"];
+            bool Term(Dictionary<string, string> d, Match t)
+            {
+                string value = t.Groups[3].Value.Trim('"'), actual = d.TryGetValue(t.Groups[1].Value, out string v) ? v : null;
+                bool url = t.Groups[1].Value.Equals("Path", StringComparison.OrdinalIgnoreCase) || t.Groups[1].Value.Equals("ParentLink", StringComparison.OrdinalIgnoreCase);
+                bool match = actual != null && (value.EndsWith("*") ? actual.StartsWith(value.TrimEnd('*'), StringComparison.OrdinalIgnoreCase)
+                    : url && t.Groups[1].Value.Equals("Path", StringComparison.OrdinalIgnoreCase) ? Farm.Within(actual, value.TrimEnd('/')) : actual.Equals(value, StringComparison.OrdinalIgnoreCase));
+                return t.Groups[2].Value == "<>" ? !match : match;
+            }
+            const string term = @"(\w+)(:|<>|=)(""[^""]*""|[^\s()]+)";
+            var clauses = Regex.Matches(kql, @"\(([^)]*)\)|" + term).Cast<Match>().ToList();
+            var found = documents.Where(d => clauses.All(c => c.Groups[1].Success ? Regex.Matches(c.Groups[1].Value, term).Cast<Match>().Any(t => Term(d, t)) : Term(d, Regex.Match(c.Value, term)))).ToList();
+            var rows = found.Skip(start).Take(limit).Select(d => new Dictionary<string, object> { ["Cells"] = d.Select(p => new Dictionary<string, object> { ["Key"] = p.Key, ["Value"] = p.Value, ["ValueType"] = "Edm.String" }) });
+            return new Dictionary<string, object> { ["ElapsedTime"] = 0, ["PrimaryQueryResult"] = new Dictionary<string, object> { ["RelevantResults"] = new Dictionary<string, object>
+                { ["TotalRows"] = found.Count, ["TotalRowsIncludingDuplicates"] = found.Count, ["RowCount"] = rows.Count(), ["Table"] = new Dictionary<string, object> { ["Rows"] = rows } } } };
         }
 
         private static Dictionary<string, object> Token(Guid id) => new Dictionary<string, object> { ["StringValue"] = "1;1;" + id + ";" + DateTime.UtcNow.Ticks + ";1" };

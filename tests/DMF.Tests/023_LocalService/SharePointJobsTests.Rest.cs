@@ -90,6 +90,15 @@ namespace DMF.Tests
         }
 
         [Fact]
+        public void SiteCollectionsAreFoundBySearch()
+        {
+            if (!Unix) return;
+            var sites = Cache.GetSitesUsingSearch(_service.SharePointUrl, true, "tea", out int total);
+
+            Assert.Equal((1, "Team Site", Url("/sites/team")), (total, Assert.Single(sites).DisplayText, sites[0].FullPathString));
+        }
+
+        [Fact]
         public void AWebsChildrenAreCounted()
         {
             if (!Unix) return;
