@@ -154,6 +154,9 @@ namespace RallaVik.DMF.LocalService
             {
                 if (host.Description.Endpoints.Count == 0)
                     return;
+                // every client (explorer, add-ins, ...) holds sessions for its life: no throttle on them (Mono's default is ten)
+                host.Description.Behaviors.Add(new System.ServiceModel.Description.ServiceThrottlingBehavior
+                    { MaxConcurrentSessions = int.MaxValue, MaxConcurrentCalls = int.MaxValue, MaxConcurrentInstances = int.MaxValue });
                 host.Open();
                 _hosts.Add(host);
             }
