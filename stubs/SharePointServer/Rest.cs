@@ -318,6 +318,9 @@ namespace SharePointServer
                     if (body == null || folder)
                         return null;
                     item.Attribute("checkedOutTo")?.Remove();
+                    string kept = Path.Combine(library.Dir, "_history", (string)item.Attribute("id"), (string)item.Elements("version").Last().Attribute("label"));
+                    if (File.Exists(kept)) // what was saved under the check-out goes: the checked-in content is back
+                        File.Copy(kept, library.Local((string)item.Attribute("file")), true);
                     library.Save();
                     return new Dictionary<string, object> { ["odata.null"] = true };
                 default:

@@ -106,6 +106,22 @@ namespace DMF.Tests
         }
 
         [Fact]
+        public async Task ACheckOutIsDiscardedWithWhatWasSavedUnderIt()
+        {
+            if (!Unix) return;
+            string file = Url("/sites/team/Shared Documents/Plans/2024/Draft.txt"), local = Path.Combine(ProgramRunner.NewFolder(), "Draft.txt");
+            Upload("/sites/team/Shared Documents/Plans/2024/", "Draft.txt", "Checked-in text", "Draft");
+            Dmf.CheckOut(file, "");
+            Upload("/sites/team/Shared Documents/Plans/2024/", "Draft.txt", "Unwanted edit", "Draft");
+
+            Assert.True(Cache.DiscardCheckout(Url("/sites/team"), file));
+
+            await _service.Channel<IDMFServiceAsync>("PipeDMFServiceAsyncProxy").DownloadFile(file, local, Guid.NewGuid());
+            Assert.Equal("Checked-in text", File.ReadAllText(local));
+            Assert.Contains("checked out", Dmf.CheckOut(file, "")); // by no one before
+        }
+
+        [Fact]
         public void DeletingWhatTheServerDoesNotHoldFails()
         {
             if (!Unix) return;
