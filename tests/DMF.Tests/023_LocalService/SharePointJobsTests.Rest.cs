@@ -45,6 +45,19 @@ namespace DMF.Tests
         }
 
         [Fact]
+        public async Task AColumnsFilterChoicesAreItsValuesBelowTheLibrary()
+        {
+            if (!Unix) return;
+            var filter = new SPListFilter(new ListVM(Documents())) { PageSize = 100 };
+            var title = new RallaVik.SharePoint.Types.miveRenField { InternalName = "Title", DisplayName = "Title", Type = "Text" };
+
+            var choices = (await Cache.GetFilterChoicesAsync(title, null, filter, RallaVik.DMF.ServiceTypes.Rest.ViewScope.RecursiveAll)).Select(c => c.Value).ToList();
+
+            Assert.Contains("Yearly plan", choices); // Plans/Yearly plan.txt
+            Assert.Equal(choices.Distinct(), choices);
+        }
+
+        [Fact]
         public void AFolderIsCreatedRenamedAndDeletedAsARelistingShows()
         {
             if (!Unix) return;
@@ -77,10 +90,35 @@ namespace DMF.Tests
         }
 
         [Fact]
+        public void SiteCollectionsAreFoundBySearch()
+        {
+            if (!Unix) return;
+            var sites = Cache.GetSitesUsingSearch(_service.SharePointUrl, true, "tea", out int total);
+
+            Assert.Equal((1, "Team Site", Url("/sites/team")), (total, Assert.Single(sites).DisplayText, sites[0].FullPathString));
+        }
+
+        [Fact]
         public void AWebsChildrenAreCounted()
         {
             if (!Unix) return;
             Assert.Equal(2, Cache.GetWebChildCount(Url("/sites/team"))); // the library Documents and the sub-site Projects
+        }
+
+        [Fact]
+        public async Task ACheckOutIsDiscardedWithWhatWasSavedUnderIt()
+        {
+            if (!Unix) return;
+            string file = Url("/sites/team/Shared Documents/Plans/2024/Draft.txt"), local = Path.Combine(ProgramRunner.NewFolder(), "Draft.txt");
+            Upload("/sites/team/Shared Documents/Plans/2024/", "Draft.txt", "Checked-in text", "Draft");
+            Dmf.CheckOut(file, "");
+            Upload("/sites/team/Shared Documents/Plans/2024/", "Draft.txt", "Unwanted edit", "Draft");
+
+            Assert.True(Cache.DiscardCheckout(Url("/sites/team"), file));
+
+            await _service.Channel<IDMFServiceAsync>("PipeDMFServiceAsyncProxy").DownloadFile(file, local, Guid.NewGuid());
+            Assert.Equal("Checked-in text", File.ReadAllText(local));
+            Assert.Contains("checked out", Dmf.CheckOut(file, "")); // by no one before
         }
 
         [Fact]
