@@ -154,9 +154,14 @@ namespace RallaVik.DMF.LocalService
             {
                 if (host.Description.Endpoints.Count == 0)
                     return;
-                // every client (explorer, add-ins, ...) holds sessions for its life: no throttle on them (Mono's default is ten)
-                host.Description.Behaviors.Add(new System.ServiceModel.Description.ServiceThrottlingBehavior
-                    { MaxConcurrentSessions = int.MaxValue, MaxConcurrentCalls = int.MaxValue, MaxConcurrentInstances = int.MaxValue });
+                // every client (explorer, add-ins, ...) holds sessions for its life: under Mono (whose default is ten sessions)
+                // the throttle of .NET 4 on Windows
+                if (LocalServiceChannel.UseTcp)
+                    host.Description.Behaviors.Add(new System.ServiceModel.Description.ServiceThrottlingBehavior
+                    {
+                        MaxConcurrentSessions = 100 * Environment.ProcessorCount, MaxConcurrentCalls = 16 * Environment.ProcessorCount,
+                        MaxConcurrentInstances = 116 * Environment.ProcessorCount
+                    });
                 host.Open();
                 _hosts.Add(host);
             }

@@ -17,11 +17,13 @@ namespace DMF.Tests.Interop
     /// them), so that the test's other clients keep theirs.
     /// </summary>
     [Collection("Local service")]
-    public class ReadmeExampleTests
+    public class ReadmeExampleTests : IDisposable
     {
         private readonly LocalServiceFixture _service;
 
         public ReadmeExampleTests(LocalServiceFixture service) => _service = service;
+
+        public void Dispose() => _service.CloseChannels();
 
         private static bool Unix => Path.DirectorySeparatorChar == '/';
 

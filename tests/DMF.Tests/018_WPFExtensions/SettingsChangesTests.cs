@@ -17,7 +17,7 @@ namespace DMF.Tests
     /// the real local service.
     /// </summary>
     [Collection("Local service")]
-    public class SettingsChangesTests
+    public class SettingsChangesTests : IDisposable
     {
         private readonly LocalServiceFixture _service;
 
@@ -34,6 +34,8 @@ namespace DMF.Tests
             ServerCollection.Current = servers;
             DMFSettings.Current = new UserOptions(ProgramRunner.NewFolder());
         }
+
+        public void Dispose() => _service.CloseChannels();
 
         private static bool Unix => Path.DirectorySeparatorChar == '/';
 

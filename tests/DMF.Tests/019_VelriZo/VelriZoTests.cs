@@ -1,3 +1,4 @@
+using System;
 using System.Collections.Generic;
 using System.IO;
 using Xunit;
@@ -34,11 +35,13 @@ namespace DMF.Tests
 
     /// <summary>VelriZo.exe as 033's FileHelper starts it, beside the real local service and the SharePoint stand-in.</summary>
     [Collection("Local service")]
-    public class VelriZoWithTheLocalServiceTests
+    public class VelriZoWithTheLocalServiceTests : IDisposable
     {
         private readonly LocalServiceFixture _service;
 
         public VelriZoWithTheLocalServiceTests(LocalServiceFixture service) => _service = service;
+
+        public void Dispose() => _service.CloseChannels();
 
         [Fact]
         public void AStandInFileIsOpenedReadOnly_FromADownloadedCopy()

@@ -14,12 +14,14 @@ namespace DMF.Tests
     /// through the real local service.
     /// </summary>
     [Collection("Local service")]
-    public class OfficeAddInHostTests
+    public class OfficeAddInHostTests : IDisposable
     {
         private static (int ExitCode, string Output)? s_run;
         private readonly LocalServiceFixture _service;
 
         public OfficeAddInHostTests(LocalServiceFixture service) => _service = service;
+
+        public void Dispose() => _service.CloseChannels();
 
         private static bool Unix => Path.DirectorySeparatorChar == '/';
 

@@ -213,11 +213,13 @@ namespace DMF.Tests
     }
 
     [Collection("Local service")]
-    public class LocalServiceTests
+    public class LocalServiceTests : IDisposable
     {
         private readonly LocalServiceFixture _service;
 
         public LocalServiceTests(LocalServiceFixture service) => _service = service;
+
+        public void Dispose() => _service.CloseChannels();
 
         private static bool Unix => Path.DirectorySeparatorChar == '/';
 
