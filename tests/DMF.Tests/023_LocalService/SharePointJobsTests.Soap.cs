@@ -54,9 +54,9 @@ namespace DMF.Tests
         public void AnOlderVersionIsRestored()
         {
             if (!Unix) return;
-            Upload("/sites/team/Shared Documents/Plans/2024/", "Minutes.txt", "First minutes", "Minutes");
-            Upload("/sites/team/Shared Documents/Plans/2024/", "Minutes.txt", "Second minutes", "Minutes");
-            string file = Url("/sites/team/Shared Documents/Plans/2024/Minutes.txt");
+            Upload("/sites/team/Shared Documents/Plans/2024/", "Agenda.txt", "First minutes", "Minutes");
+            Upload("/sites/team/Shared Documents/Plans/2024/", "Agenda.txt", "Second minutes", "Minutes");
+            string file = Url("/sites/team/Shared Documents/Plans/2024/Agenda.txt");
 
             var versions = new miveRenFileVersions(_service.Channel<IVersionsService>("PipeVersionServiceProxy").RestoreVersion(Url("/sites/team"), file, "1.0"), System.Globalization.CultureInfo.InvariantCulture);
 
