@@ -132,8 +132,9 @@ namespace Microsoft.SharePoint.Client
 
         internal override void Loaded(LambdaExpression[] retrievals)
         {
-            // As on the server, a missing file may be asked whether it exists; anything else fails.
-            if (Missing && !(retrievals.Length > 0 && retrievals.All(r => ((r.Body as UnaryExpression)?.Operand ?? r.Body) is MemberExpression m && m.Member.Name == nameof(Exists))))
+            // As on the server, a missing file may be asked whether it exists; anything else fails. A file the model of a
+            // server's context lacks is looked up on the server again: it may have been written there since.
+            if (Missing && !((Context as ClientContext)?.Server?.Find(this) ?? false) && !(retrievals.Length > 0 && retrievals.All(r => ((r.Body as UnaryExpression)?.Operand ?? r.Body) is MemberExpression m && m.Member.Name == nameof(Exists))))
             {
                 InMemoryFarm.Fail("File Not Found.", "System.IO.FileNotFoundException");
             }

@@ -22,6 +22,8 @@ namespace Microsoft.SharePoint.Client
         private string _state;
         private Dictionary<Guid, string> _synced = new Dictionary<Guid, string>();
 
+        private const string Request = "<Request xmlns=\"http://schemas.microsoft.com/sharepoint/clientquery/2009\"><Actions /></Request>";
+
         private ServerFarm(ClientContext context)
         {
             _context = context;
@@ -35,7 +37,7 @@ namespace Microsoft.SharePoint.Client
             ServerFarm farm = new ServerFarm(context);
             try
             {
-                string response = context.ProcessQuery("<Request xmlns=\"http://schemas.microsoft.com/sharepoint/clientquery/2009\"><Actions /></Request>");
+                string response = context.ProcessQuery(Request);
                 XElement state = response.StartsWith("[") ? new XElement("Farm", new XAttribute("LibraryVersion", System.Text.RegularExpressions.Regex.Match(response, "\"LibraryVersion\"\\s*:\\s*\"([0-9.]+)\"").Groups[1].Value)) : XElement.Parse(response);
                 context.ReadServerVersion((string)state.Attribute("LibraryVersion"));
                 foreach (XElement site in state.Elements("Site"))
@@ -58,6 +60,35 @@ namespace Microsoft.SharePoint.Client
             url = InMemoryFarm.Normalise(url);
             return _sites.Where(s => url.Equals(s.Url, StringComparison.OrdinalIgnoreCase) || url.StartsWith(s.Url + "/", StringComparison.OrdinalIgnoreCase))
                 .OrderByDescending(s => s.Url.Length).FirstOrDefault();
+        }
+
+        /// <summary>Looks a file the context's model lacks up on the server again (written there since the context read it,
+        /// e.g. by a PUT): the object asked for becomes that file, in its folder, with its item. False when the server lacks it too.</summary>
+        public bool Find(File missing)
+        {
+            XElement state;
+            try
+            {
+                state = XElement.Parse(_context.ProcessQuery(Request));
+            }
+            catch (Exception ex) when (ex is WebException || ex is ClientRequestException || ex is System.Xml.XmlException)
+            {
+                return false;
+            }
+            string UrlOf(XElement e) => (string)e.Ancestors("List").First().Attribute("Url") + string.Concat(e.AncestorsAndSelf().TakeWhile(a => a.Name != "List").Reverse().Select(a => "/" + (string)a.Attribute("Name")));
+            string url = missing.ServerRelativeUrl;
+            XElement found = state.Descendants("File").FirstOrDefault(f => UrlOf(f).Equals(url, StringComparison.OrdinalIgnoreCase));
+            Folder folder = found == null ? null : _sites.Select(s => s.FolderAt(url.Substring(0, url.LastIndexOf('/')))).FirstOrDefault(f => f != null);
+            if (folder?.ParentList == null || folder.Files.Any(f => f.Name.Equals((string)found.Attribute("Name"), StringComparison.OrdinalIgnoreCase)))
+            {
+                return false;
+            }
+            folder.ParentList.ParentWeb?.Site?.TakeMissingFile(url);
+            missing.Missing = false;
+            ReadFile(folder.ParentList, folder, found, missing);
+            XElement own = State(false).Descendants("File").First(f => (Guid)f.Attribute("UniqueId") == missing.UniqueId);
+            _synced[missing.UniqueId] = Own(own);
+            return true;
         }
 
         public Web FindWeb(string url) => FindSite(url)?.AllWebs().FirstOrDefault(w => w.Url.Equals(InMemoryFarm.Normalise(url), StringComparison.OrdinalIgnoreCase));
@@ -134,30 +165,51 @@ namespace Microsoft.SharePoint.Client
             }
             foreach (XElement f in x.Elements("File"))
             {
-                string url = folder.ServerRelativeUrl + "/" + (string)f.Attribute("Name");
-                string[] version = ((string)f.Attribute("Version") ?? "1.0").Split('.');
-                File file = folder.Files.AddItem(new File(_context)
-                {
-                    Name = (string)f.Attribute("Name"), ServerRelativeUrl = url, ParentFolder = folder, UniqueId = (Guid)f.Attribute("UniqueId"),
-                    MajorVersion = int.Parse(version[0]), MinorVersion = int.Parse(version[1]), ServerLength = (long)f.Attribute("Length"), ContentSource = () => Download(url),
-                });
-                if (f.Attribute("CheckedOutTo") != null)
-                {
-                    file.CheckOutType = CheckOutType.Online;
-                    file.CheckedOutByUser = new User(_context) { LoginName = (string)f.Attribute("CheckedOutTo"), Title = (string)f.Attribute("CheckedOutTo") };
-                }
-                ListItem item = ReadItem(list, f);
-                item.File = file;
-                item["FileLeafRef"] = file.Name;
-                item["FileRef"] = url;
-                file.ListItemAllFields = item;
+                ReadFile(list, folder, f, new File(_context));
             }
         }
 
-        private static ListItem ReadItem(List list, XElement x)
+        /// <summary>Reads a file of the folder into the object given (a new one, or the one asked for while the model lacked it).</summary>
+        private void ReadFile(List list, Folder folder, XElement f, File file)
+        {
+            string url = folder.ServerRelativeUrl + "/" + (string)f.Attribute("Name");
+            string[] version = ((string)f.Attribute("Version") ?? "1.0").Split('.');
+            file.Name = (string)f.Attribute("Name");
+            file.ServerRelativeUrl = url;
+            file.ParentFolder = folder;
+            file.UniqueId = (Guid)f.Attribute("UniqueId");
+            file.MajorVersion = int.Parse(version[0]);
+            file.MinorVersion = int.Parse(version[1]);
+            file.ServerLength = (long)f.Attribute("Length");
+            file.ContentSource = () => Download(url);
+            folder.Files.AddItem(file);
+            if (f.Attribute("CheckedOutTo") != null)
+            {
+                file.CheckOutType = CheckOutType.Online;
+                file.CheckedOutByUser = new User(_context) { LoginName = (string)f.Attribute("CheckedOutTo"), Title = (string)f.Attribute("CheckedOutTo") };
+            }
+            ListItem item = ReadItem(list, f, file.ItemIfMade);
+            item.File = file;
+            item["FileLeafRef"] = file.Name;
+            item["FileRef"] = url;
+            file.ListItemAllFields = item;
+        }
+
+        private static ListItem ReadItem(List list, XElement x, ListItem asked = null)
         {
             ListItem item = list.AddItem(new ListItemCreationInformation());
+            if (asked != null)
+            {
+                // the item asked for while the model lacked its file becomes the server's
+                item.RemoveFromParent();
+                asked.Missing = false;
+                asked.MissingMessage = null;
+                asked.ParentList = list;
+                asked.ContentType = item.ContentType;
+                item = list.Items.AddItem(asked);
+            }
             item.Id = (int)x.Attribute("ItemId");
+            item["ContentTypeId"] = item.ContentType?.StringId;
             foreach (XElement field in x.Elements("Field"))
             {
                 item[(string)field.Attribute("Name")] = field.Value;
@@ -186,7 +238,7 @@ namespace Microsoft.SharePoint.Client
                     new XAttribute("BaseTemplate", l.BaseTemplate), FolderState(l.RootFolder))),
                 web.Webs.AsEnumerable().Select(WebState));
             IEnumerable<XElement> Fields(ListItem item) => (item?.FieldValuesAsText.FieldValues ?? new Dictionary<string, string>())
-                .Where(v => v.Key != "FileLeafRef" && v.Key != "FileRef").Select(v => new XElement("Field", new XAttribute("Name", v.Key), v.Value));
+                .Where(v => v.Key != "FileLeafRef" && v.Key != "FileRef" && v.Key != "ContentTypeId").Select(v => new XElement("Field", new XAttribute("Name", v.Key), v.Value));
             IEnumerable<XElement> FolderState(Folder folder) => folder.Folders.AsEnumerable().Select(f => new XElement("Folder", new XAttribute("Name", f.Name), new XAttribute("UniqueId", f.UniqueId),
                     new XAttribute("ItemId", f.ItemIfMade?.Id ?? 0), Fields(f.ItemIfMade), FolderState(f)))
                 .Concat(folder.Files.AsEnumerable().Select(f => new XElement("File", new XAttribute("Name", f.Name), new XAttribute("UniqueId", f.UniqueId), new XAttribute("ItemId", f.ItemIfMade?.Id ?? 0),
