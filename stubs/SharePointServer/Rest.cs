@@ -1,7 +1,7 @@
 // Part of the stand-in for a SharePoint server with the vendor's server add-on (see Program.cs): SharePoint's REST API
 // (<web>/_api/...) as the local service's jobs use it on the non-lite path, answered as odata=nometadata JSON from the data
 // folder: the form digest (contextinfo), the site and web, a library (Lists(guid'..'), GetList(@v)) with its views, fields,
-// root folder and RenderListDataAsStream rows (column values, a folder's items; the view's scope and collapsed group-by),
+// root folder and RenderListDataAsStream rows (column values, a folder's items; the view's scope, CAML Where and collapsed group-by),
 // a file or folder by path (GetFileByServerRelativePath / ...Url, GetFolderBy...) with its list item, ValidateUpdateListItem (column values;
 // FileLeafRef renames), Recycle() (into the library's _recycle) and UndoCheckout(), folders/addUsingPath, the web's libraries
 // and sub-webs (Lists, WebInfos), the current user (the farm's one), regional settings (en-US) and HubSites (none).
@@ -191,7 +191,8 @@ namespace SharePointServer
             string scope = (string)view.Attribute("Scope") ?? "";
             var rows = library.Items.Where(i => scope.StartsWith("Recursive") ? folder == "" || Farm.Within((string)i.Attribute("file"), folder) && (string)i.Attribute("file") != folder
                     : Library.Parent((string)i.Attribute("file")) == folder).Where(i => scope != "Recursive" && scope != "FilesOnly" || !library.IsFolder(i))
-                .OrderBy(i => library.IsFolder(i) ? 0 : 1).ThenBy(i => (string)i.Attribute("file"), StringComparer.OrdinalIgnoreCase).Select(i => Row(library, i)).ToList();
+                .OrderBy(i => library.IsFolder(i) ? 0 : 1).ThenBy(i => (string)i.Attribute("file"), StringComparer.OrdinalIgnoreCase).Select(i => Row(library, i))
+                .Where(r => Meets(view.Element("Query")?.Element("Where")?.Elements().FirstOrDefault(), r)).ToList();
             // a collapsed group-by (as filter choices ask for it): one row per value of the field
             string group = (string)view.Descendants("GroupBy").FirstOrDefault(g => (string)g.Attribute("Collapse") == "TRUE")?.Element("FieldRef")?.Attribute("Name");
             if (group != null)
@@ -201,6 +202,32 @@ namespace SharePointServer
                 ["ListData"] = new Dictionary<string, object> { ["Row"] = rows, ["FirstRow"] = 1, ["LastRow"] = rows.Count, ["RowLimit"] = Math.Max(rows.Count, 1), ["NextHref"] = "", ["PrevHref"] = "" },
                 ["AllowCreateFolder"] = true,
             };
+        }
+
+        /// <summary>Whether a row meets the view's CAML condition (And, Or, Eq, Neq, Lt, Leq, Gt, Geq, Contains, BeginsWith, IsNull,
+        /// IsNotNull; numbers compared as numbers); no condition, or one of another kind, keeps the row.</summary>
+        private static bool Meets(XElement condition, Dictionary<string, object> row)
+        {
+            string op = condition?.Name.LocalName;
+            if (op == "And" || op == "Or")
+                return op == "And" ? condition.Elements().All(c => Meets(c, row)) : condition.Elements().Any(c => Meets(c, row));
+            string name = (string)condition?.Element("FieldRef")?.Attribute("Name") ?? "", wanted = (string)condition?.Element("Value") ?? "";
+            string value = row.TryGetValue(name, out object v) ? v as string ?? (v == null ? null : Json.Serialize(v)) : null;
+            int order = double.TryParse(value, out double a) && double.TryParse(wanted, out double b) ? a.CompareTo(b) : string.Compare(value, wanted, StringComparison.OrdinalIgnoreCase);
+            switch (op)
+            {
+                case "Eq": return value != null && order == 0;
+                case "Neq": return order != 0;
+                case "Lt": return value != null && order < 0;
+                case "Leq": return value != null && order <= 0;
+                case "Gt": return value != null && order > 0;
+                case "Geq": return value != null && order >= 0;
+                case "Contains": return value?.IndexOf(wanted, StringComparison.OrdinalIgnoreCase) >= 0;
+                case "BeginsWith": return value?.StartsWith(wanted, StringComparison.OrdinalIgnoreCase) == true;
+                case "IsNull": return string.IsNullOrEmpty(value);
+                case "IsNotNull": return !string.IsNullOrEmpty(value);
+                default: return true;
+            }
         }
 
         /// <summary>An item's field values as RenderListDataAsStream and ListItemAllFields give them (strings; folders without file fields).</summary>
