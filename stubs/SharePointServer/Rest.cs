@@ -1,12 +1,13 @@
 // Part of the stand-in for a SharePoint server with the vendor's server add-on (see Program.cs): SharePoint's REST API
 // (<web>/_api/...) as the local service's jobs use it on the non-lite path, answered as odata=nometadata JSON from the data
-// folder: the form digest (contextinfo), the site and web, a library (Lists(guid'..'), GetList(@v)) with its views, fields,
+// folder: the form digest (contextinfo), the site and web, a library (Lists(guid'..'), GetList(@v); its schema and fields) with its views, fields,
 // root folder and RenderListDataAsStream rows (column values, a folder's items; the view's scope, CAML Where and collapsed group-by),
 // a file or folder by path (GetFileByServerRelativePath / ...Url, GetFolderBy...) with its list item, ValidateUpdateListItem (column values;
 // FileLeafRef renames), Recycle() (into the library's _recycle) and UndoCheckout(), folders/addUsingPath, the web's libraries
 // and sub-webs (Lists, WebInfos), the current user (the farm's one), regional settings (en-US) and HubSites (none).
 // A library's views are its _list.xml's <view title=".." fields="a,b" query=".." default="true"/>, else "All Documents";
 // its fields are the built-in ones and the columns its items hold. Any other resource gets 404, as a server answers it.
+// A request that accepts application/atom+xml gets the same answer as an ATOM entry (or feed).
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -15,6 +16,7 @@ using System.Net;
 using System.Text;
 using System.Text.RegularExpressions;
 using System.Web.Script.Serialization;
+using System.Xml;
 using System.Xml.Linq;
 
 namespace SharePointServer
@@ -50,11 +52,34 @@ namespace SharePointServer
                 answer = new Dictionary<string, object> { ["odata.error"] = new Dictionary<string, object> { ["code"] = "-1, Microsoft.SharePoint.Client.ResourceNotFoundException",
                     ["message"] = new Dictionary<string, object> { ["lang"] = "en-US", ["value"] = "Cannot find resource for the request " + api + "." } } };
             }
-            byte[] data = Encoding.UTF8.GetBytes(Json.Serialize(answer));
-            response.ContentType = "application/json;odata=nometadata;charset=utf-8";
+            bool atom = response.StatusCode != 404 && (context.Request.Headers["Accept"] ?? "").Contains("application/atom+xml");
+            byte[] data = Encoding.UTF8.GetBytes(atom ? Atom(answer).ToString(SaveOptions.DisableFormatting) : Json.Serialize(answer));
+            response.ContentType = atom ? "application/atom+xml;type=entry;charset=utf-8" : "application/json;odata=nometadata;charset=utf-8";
             response.ContentLength64 = data.Length;
             response.OutputStream.Write(data, 0, data.Length);
             return true;
+        }
+
+        private static readonly XNamespace AtomNs = "http://www.w3.org/2005/Atom", D = "http://schemas.microsoft.com/ado/2007/08/dataservices", M = D.NamespaceName + "/metadata";
+
+        /// <summary>An answer in the ATOM form a client asking for application/atom+xml reads: an entry whose simple values are
+        /// d: properties (first, so that they are the entry's first properties) and whose objects (lists of objects) are links
+        /// with an inline entry (feed); a "value" list is a feed.</summary>
+        private static XElement Atom(object answer)
+        {
+            bool Nested(object v) => v is Dictionary<string, object> || v is IEnumerable<Dictionary<string, object>>;
+            XElement Entry(Dictionary<string, object> values) => new XElement(AtomNs + "entry",
+                new XElement(AtomNs + "content", new XAttribute("type", "application/xml"), new XElement(M + "properties", values.Where(v => !Nested(v.Value)).Select(v =>
+                    new XElement(D + XmlConvert.EncodeLocalName(v.Key), v.Value is string || v.Value == null ? (string)v.Value : v.Value is bool b ? (b ? "true" : "false")
+                        : v.Value is System.Collections.IEnumerable e ? string.Join(",", e.Cast<object>()) : Convert.ToString(v.Value, System.Globalization.CultureInfo.InvariantCulture))))),
+                values.Where(v => Nested(v.Value)).Select(v => new XElement(AtomNs + "link", new XAttribute("rel", D.NamespaceName + "/related/" + v.Key), new XAttribute("title", v.Key),
+                    new XElement(M + "inline", v.Value is Dictionary<string, object> one ? Entry(one) : Feed((IEnumerable<Dictionary<string, object>>)v.Value)))));
+            XElement Feed(IEnumerable<Dictionary<string, object>> entries) => new XElement(AtomNs + "feed", entries.Select(Entry));
+            var dictionary = answer as Dictionary<string, object> ?? new Dictionary<string, object>();
+            XElement root = dictionary.Count == 1 && dictionary.TryGetValue("value", out object list) && list is IEnumerable<object> items
+                ? Feed(items.OfType<Dictionary<string, object>>()) : Entry(dictionary);
+            root.Add(new XAttribute(XNamespace.Xmlns + "d", D), new XAttribute(XNamespace.Xmlns + "m", M));
+            return root;
         }
 
         private static object Answer(Farm farm, Web web, string api, Func<string, string> arg, Dictionary<string, object> body)
@@ -151,6 +176,10 @@ namespace SharePointServer
                         ["ItemCount"] = library.Items.Count(), ["EnableFolderCreation"] = true, ["EnableVersioning"] = true, ["EnableMinorVersions"] = true, ["ForceCheckout"] = false,
                         ["Hidden"] = false, ["EffectiveBasePermissions"] = FullMask, ["CurrentChangeToken"] = Token(library.Id), ["DefaultView"] = defaultView,
                         ["DefaultViewUrl"] = defaultView["ServerRelativeUrl"], ["ParentWeb"] = Web(farm, library.Web), ["RootFolder"] = RootFolder(library),
+                        ["Fields"] = new Dictionary<string, object> { ["results"] = Fields(library) },
+                        ["SchemaXml"] = new XElement("List", new XAttribute("ID", library.Id.ToString("B")), new XAttribute("Title", library.Title), new XAttribute("ServerTemplate", 101),
+                            new XElement("Fields", Fields(library).Select(f => new XElement("Field", new XAttribute("ID", ((Guid)f["Id"]).ToString("B")), new XAttribute("Name", f["InternalName"]),
+                                new XAttribute("StaticName", f["StaticName"]), new XAttribute("DisplayName", f["Title"]), new XAttribute("Type", f["TypeAsString"]))))).ToString(SaveOptions.DisableFormatting),
                     };
                 case "/views":
                     return new Dictionary<string, object> { ["value"] = views };
