@@ -108,13 +108,13 @@ namespace DMF.Tests
         public async Task ACsomSearchFindsAFileByAWordInItsTitle()
         {
             if (!Unix) return;
-            Upload("/sites/team/Shared Documents/Plans/2024/", "Minutes.txt", "Minutes of the meeting", "Zeppelin minutes");
+            Upload("/sites/team/Shared Documents/Plans/2024/", "Meeting.txt", "Minutes of the meeting", "Zeppelin minutes");
             var dmf = _service.Channel<IDMFServiceAsync>("PipeDMFServiceAsyncProxy");
 
             var found = Assert.Single(await dmf.SearchTreeAsync(Url("/sites/team"), "zeppelin", "/sites/team", 50, null));
             var none = await dmf.SearchTreeAsync(Url("/sites/team"), "quixotic", "/sites/team", 50, null);
 
-            Assert.Equal(("Zeppelin minutes", Url("/sites/team/Shared Documents/Plans/2024/Minutes.txt")), (found.Title, found.Path));
+            Assert.Equal(("Zeppelin minutes", Url("/sites/team/Shared Documents/Plans/2024/Meeting.txt")), (found.Title, found.Path));
             Assert.Empty(none);
         }
 
