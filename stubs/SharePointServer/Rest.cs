@@ -1,13 +1,14 @@
 // Part of the stand-in for a SharePoint server with the vendor's server add-on (see Program.cs): SharePoint's REST API
 // (<web>/_api/...) as the local service's jobs use it on the non-lite path, answered as odata=nometadata JSON from the data
-// folder: the form digest (contextinfo), the site and web, a library (Lists(guid'..'), GetList(@v)) with its views, fields,
-// root folder and RenderListDataAsStream rows (column values, a folder's items; the view's scope and collapsed group-by),
+// folder: the form digest (contextinfo), the site and web, a library (Lists(guid'..'), GetList(@v); its schema and fields) with its views, fields,
+// root folder and RenderListDataAsStream rows (column values, a folder's items; the view's scope, CAML Where and collapsed group-by),
 // a file or folder by path (GetFileByServerRelativePath / ...Url, GetFolderBy...) with its list item, ValidateUpdateListItem (column values;
 // FileLeafRef renames), Recycle() (into the library's _recycle) and UndoCheckout(), folders/addUsingPath, the web's libraries
 // and sub-webs (Lists, WebInfos), search/query over sites, webs and libraries, the current user (the farm's one), regional
 // settings (en-US) and HubSites (none).
 // A library's views are its _list.xml's <view title=".." fields="a,b" query=".." default="true"/>, else "All Documents";
 // its fields are the built-in ones and the columns its items hold. Any other resource gets 404, as a server answers it.
+// A request that accepts application/atom+xml gets the same answer as an ATOM entry (or feed).
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -16,6 +17,7 @@ using System.Net;
 using System.Text;
 using System.Text.RegularExpressions;
 using System.Web.Script.Serialization;
+using System.Xml;
 using System.Xml.Linq;
 
 namespace SharePointServer
@@ -51,11 +53,34 @@ namespace SharePointServer
                 answer = new Dictionary<string, object> { ["odata.error"] = new Dictionary<string, object> { ["code"] = "-1, Microsoft.SharePoint.Client.ResourceNotFoundException",
                     ["message"] = new Dictionary<string, object> { ["lang"] = "en-US", ["value"] = "Cannot find resource for the request " + api + "." } } };
             }
-            byte[] data = Encoding.UTF8.GetBytes(Json.Serialize(answer));
-            response.ContentType = "application/json;odata=nometadata;charset=utf-8";
+            bool atom = response.StatusCode != 404 && (context.Request.Headers["Accept"] ?? "").Contains("application/atom+xml");
+            byte[] data = Encoding.UTF8.GetBytes(atom ? Atom(answer).ToString(SaveOptions.DisableFormatting) : Json.Serialize(answer));
+            response.ContentType = atom ? "application/atom+xml;type=entry;charset=utf-8" : "application/json;odata=nometadata;charset=utf-8";
             response.ContentLength64 = data.Length;
             response.OutputStream.Write(data, 0, data.Length);
             return true;
+        }
+
+        private static readonly XNamespace AtomNs = "http://www.w3.org/2005/Atom", D = "http://schemas.microsoft.com/ado/2007/08/dataservices", M = D.NamespaceName + "/metadata";
+
+        /// <summary>An answer in the ATOM form a client asking for application/atom+xml reads: an entry whose simple values are
+        /// d: properties (first, so that they are the entry's first properties) and whose objects (lists of objects) are links
+        /// with an inline entry (feed); a "value" list is a feed.</summary>
+        private static XElement Atom(object answer)
+        {
+            bool Nested(object v) => v is Dictionary<string, object> || v is IEnumerable<Dictionary<string, object>>;
+            XElement Entry(Dictionary<string, object> values) => new XElement(AtomNs + "entry",
+                new XElement(AtomNs + "content", new XAttribute("type", "application/xml"), new XElement(M + "properties", values.Where(v => !Nested(v.Value)).Select(v =>
+                    new XElement(D + XmlConvert.EncodeLocalName(v.Key), v.Value is string || v.Value == null ? (string)v.Value : v.Value is bool b ? (b ? "true" : "false")
+                        : v.Value is System.Collections.IEnumerable e ? string.Join(",", e.Cast<object>()) : Convert.ToString(v.Value, System.Globalization.CultureInfo.InvariantCulture))))),
+                values.Where(v => Nested(v.Value)).Select(v => new XElement(AtomNs + "link", new XAttribute("rel", D.NamespaceName + "/related/" + v.Key), new XAttribute("title", v.Key),
+                    new XElement(M + "inline", v.Value is Dictionary<string, object> one ? Entry(one) : Feed((IEnumerable<Dictionary<string, object>>)v.Value)))));
+            XElement Feed(IEnumerable<Dictionary<string, object>> entries) => new XElement(AtomNs + "feed", entries.Select(Entry));
+            var dictionary = answer as Dictionary<string, object> ?? new Dictionary<string, object>();
+            XElement root = dictionary.Count == 1 && dictionary.TryGetValue("value", out object list) && list is IEnumerable<object> items
+                ? Feed(items.OfType<Dictionary<string, object>>()) : Entry(dictionary);
+            root.Add(new XAttribute(XNamespace.Xmlns + "d", D), new XAttribute(XNamespace.Xmlns + "m", M));
+            return root;
         }
 
         private static object Answer(Farm farm, Web web, string api, Func<string, string> arg, Dictionary<string, object> body)
@@ -190,6 +215,10 @@ namespace SharePointServer
                         ["ItemCount"] = library.Items.Count(), ["EnableFolderCreation"] = true, ["EnableVersioning"] = true, ["EnableMinorVersions"] = true, ["ForceCheckout"] = false,
                         ["Hidden"] = false, ["EffectiveBasePermissions"] = FullMask, ["CurrentChangeToken"] = Token(library.Id), ["DefaultView"] = defaultView,
                         ["DefaultViewUrl"] = defaultView["ServerRelativeUrl"], ["ParentWeb"] = Web(farm, library.Web), ["RootFolder"] = RootFolder(library),
+                        ["Fields"] = new Dictionary<string, object> { ["results"] = Fields(library) },
+                        ["SchemaXml"] = new XElement("List", new XAttribute("ID", library.Id.ToString("B")), new XAttribute("Title", library.Title), new XAttribute("ServerTemplate", 101),
+                            new XElement("Fields", Fields(library).Select(f => new XElement("Field", new XAttribute("ID", ((Guid)f["Id"]).ToString("B")), new XAttribute("Name", f["InternalName"]),
+                                new XAttribute("StaticName", f["StaticName"]), new XAttribute("DisplayName", f["Title"]), new XAttribute("Type", f["TypeAsString"]))))).ToString(SaveOptions.DisableFormatting),
                     };
                 case "/views":
                     return new Dictionary<string, object> { ["value"] = views };
@@ -230,7 +259,8 @@ namespace SharePointServer
             string scope = (string)view.Attribute("Scope") ?? "";
             var rows = library.Items.Where(i => scope.StartsWith("Recursive") ? folder == "" || Farm.Within((string)i.Attribute("file"), folder) && (string)i.Attribute("file") != folder
                     : Library.Parent((string)i.Attribute("file")) == folder).Where(i => scope != "Recursive" && scope != "FilesOnly" || !library.IsFolder(i))
-                .OrderBy(i => library.IsFolder(i) ? 0 : 1).ThenBy(i => (string)i.Attribute("file"), StringComparer.OrdinalIgnoreCase).Select(i => Row(library, i)).ToList();
+                .OrderBy(i => library.IsFolder(i) ? 0 : 1).ThenBy(i => (string)i.Attribute("file"), StringComparer.OrdinalIgnoreCase).Select(i => Row(library, i))
+                .Where(r => Meets(view.Element("Query")?.Element("Where")?.Elements().FirstOrDefault(), r)).ToList();
             // a collapsed group-by (as filter choices ask for it): one row per value of the field
             string group = (string)view.Descendants("GroupBy").FirstOrDefault(g => (string)g.Attribute("Collapse") == "TRUE")?.Element("FieldRef")?.Attribute("Name");
             if (group != null)
@@ -240,6 +270,32 @@ namespace SharePointServer
                 ["ListData"] = new Dictionary<string, object> { ["Row"] = rows, ["FirstRow"] = 1, ["LastRow"] = rows.Count, ["RowLimit"] = Math.Max(rows.Count, 1), ["NextHref"] = "", ["PrevHref"] = "" },
                 ["AllowCreateFolder"] = true,
             };
+        }
+
+        /// <summary>Whether a row meets the view's CAML condition (And, Or, Eq, Neq, Lt, Leq, Gt, Geq, Contains, BeginsWith, IsNull,
+        /// IsNotNull; numbers compared as numbers); no condition, or one of another kind, keeps the row.</summary>
+        private static bool Meets(XElement condition, Dictionary<string, object> row)
+        {
+            string op = condition?.Name.LocalName;
+            if (op == "And" || op == "Or")
+                return op == "And" ? condition.Elements().All(c => Meets(c, row)) : condition.Elements().Any(c => Meets(c, row));
+            string name = (string)condition?.Element("FieldRef")?.Attribute("Name") ?? "", wanted = (string)condition?.Element("Value") ?? "";
+            string value = row.TryGetValue(name, out object v) ? v as string ?? (v == null ? null : Json.Serialize(v)) : null;
+            int order = double.TryParse(value, out double a) && double.TryParse(wanted, out double b) ? a.CompareTo(b) : string.Compare(value, wanted, StringComparison.OrdinalIgnoreCase);
+            switch (op)
+            {
+                case "Eq": return value != null && order == 0;
+                case "Neq": return order != 0;
+                case "Lt": return value != null && order < 0;
+                case "Leq": return value != null && order <= 0;
+                case "Gt": return value != null && order > 0;
+                case "Geq": return value != null && order >= 0;
+                case "Contains": return value?.IndexOf(wanted, StringComparison.OrdinalIgnoreCase) >= 0;
+                case "BeginsWith": return value?.StartsWith(wanted, StringComparison.OrdinalIgnoreCase) == true;
+                case "IsNull": return string.IsNullOrEmpty(value);
+                case "IsNotNull": return !string.IsNullOrEmpty(value);
+                default: return true;
+            }
         }
 
         /// <summary>An item's field values as RenderListDataAsStream and ListItemAllFields give them (strings; folders without file fields).</summary>
