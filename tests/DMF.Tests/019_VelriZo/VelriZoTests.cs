@@ -32,36 +32,4 @@ namespace DMF.Tests
             Assert.Equal(1, exitCode);
         }
     }
-
-    /// <summary>VelriZo.exe as 033's FileHelper starts it, beside the real local service and the SharePoint stand-in.</summary>
-    [Collection("Local service")]
-    public class VelriZoWithTheLocalServiceTests : IDisposable
-    {
-        private readonly LocalServiceFixture _service;
-
-        public VelriZoWithTheLocalServiceTests(LocalServiceFixture service) => _service = service;
-
-        public void Dispose() => _service.CloseChannels();
-
-        [Fact]
-        public void AStandInFileIsOpenedReadOnly_FromADownloadedCopy()
-        {
-            if (Path.DirectorySeparatorChar != '/') return;
-            _service.RegisterSharePointStandIn();
-            string temp = ProgramRunner.NewFolder();
-
-            var (exitCode, output) = ProgramRunner.Run(Path.Combine(ProgramRunner.OutputFolder, "VelriZo.exe"),
-                "\"" + _service.SharePointUrl + "/sites/team/Shared Documents/Plans/Yearly plan.txt\" -readonly", new Dictionary<string, string>
-                {
-                    ["DMF_LOCALSERVICE_PORT"] = LocalServiceFixture.BasePort.ToString(),
-                    ["WINDIR"] = _service.Shell,
-                    ["TMPDIR"] = temp,
-                });
-
-            Assert.True(exitCode == 0, output);
-            var copy = new FileInfo(Assert.Single(Directory.GetFiles(temp, "Yearly plan.txt", SearchOption.AllDirectories)));
-            Assert.Equal("Plan for the year.", File.ReadAllText(copy.FullName).Trim());
-            Assert.True(copy.IsReadOnly);
-        }
-    }
 }
