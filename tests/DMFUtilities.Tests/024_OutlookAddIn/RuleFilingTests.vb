@@ -97,21 +97,32 @@ Public Class RuleFilingTests
         Return addIn
     End Function
 
+    ''' <summary>The user's rules: one enabled rule of the scope that files mails whose subject holds "contract" to the library.</summary>
+    Private Function ContractRule(scope As String, library As String) As String
+        Dim rules As New OutgoingWorkflowRules()
+        rules.Rules.Add(New OutgoingWorkflowRule("Contracts", library, _farm.SharePointUrl) With {
+            .Scope = scope, .RuleEnabled = True,
+            .Expressions = New List(Of IWorkflowExpression) From {New WorkflowExpression With {.MailProperty = New ExpressionProperty("Subject", "Subject"), .Keywords = "contract"}}})
+        Return rules.SerializeWorkflowRulesToString(rules)
+    End Function
+
+    ''' <summary>What the add-in reports of its saves, in order.</summary>
+    Private Shared Function Saves(addIn As RallaVik.DMF.Outlook.AddinModule) As Concurrent.ConcurrentQueue(Of String)
+        Dim reported As New Concurrent.ConcurrentQueue(Of String)
+        AddHandler CType(addIn, RallaVik.DMF.OutlookShared.IDmfAddInModule).BackstageEvents.FileSaved, Sub(s, e) reported.Enqueue("saved: " & e.Error)
+        AddHandler CType(addIn, RallaVik.DMF.OutlookShared.IDmfAddInModule).BackstageEvents.FileSaving, Sub(s, e) reported.Enqueue("saving: " & e.ConfigurationInformationText)
+        Return reported
+    End Function
+
     <Fact>
     Public Sub AReceivedMail_IsFiledWhereThePredictiveFilingPredicts_WithoutAPredictionTheUserIsTold()
-        Dim rules As New OutgoingWorkflowRules()
-        rules.Rules.Add(New OutgoingWorkflowRule("Contracts", _farm.SharePointUrl & "/sites/team/Shared Documents", _farm.SharePointUrl) With {
-            .Scope = "Incoming", .RuleEnabled = True,
-            .Expressions = New List(Of IWorkflowExpression) From {New WorkflowExpression With {.MailProperty = New ExpressionProperty("Subject", "Subject"), .Keywords = "contract"}}})
         Dim options = DMFUtilities.DMFSettings.Current
         options.EnableIncomingRules.Value = True
-        options.IncomingRules.Value = rules.SerializeWorkflowRulesToString(rules)
+        options.IncomingRules.Value = ContractRule("Incoming", _farm.SharePointUrl & "/sites/team/Shared Documents")
         Try
             Dim outlook As New ApplicationClass()
             Dim addIn = Connect(outlook)
-            Dim saves As New Concurrent.ConcurrentQueue(Of String)
-            AddHandler CType(addIn, RallaVik.DMF.OutlookShared.IDmfAddInModule).BackstageEvents.FileSaved, Sub(s, e) saves.Enqueue("saved: " & e.Error)
-            AddHandler CType(addIn, RallaVik.DMF.OutlookShared.IDmfAddInModule).BackstageEvents.FileSaving, Sub(s, e) saves.Enqueue("saving: " & e.ConfigurationInformationText)
+            Dim saves = RuleFilingTests.Saves(addIn)
             Dim mail = CType(outlook.CreateItem(OlItemType.olMailItem), MailItemClass)
             mail.Subject = "Contract 19 for review"
             mail.SenderEmailAddress = "ann@example.com"
@@ -132,19 +143,13 @@ Public Class RuleFilingTests
     <Fact>
     Public Sub ASentMailMatchingAnOutgoingRule_IsUploadedToTheRulesLibraryAfterSend()
         Dim library = _farm.SharePointUrl & "/sites/team/Shared Documents"
-        Dim rules As New OutgoingWorkflowRules()
-        rules.Rules.Add(New OutgoingWorkflowRule("Contracts", library, _farm.SharePointUrl) With {
-            .Scope = "Outgoing", .RuleEnabled = True,
-            .Expressions = New List(Of IWorkflowExpression) From {New WorkflowExpression With {.MailProperty = New ExpressionProperty("Subject", "Subject"), .Keywords = "contract"}}})
         Dim options = DMFUtilities.DMFSettings.Current
         options.SaveOnSend.Value = True
-        options.SaveOnSendRules.Value = rules.SerializeWorkflowRulesToString(rules)
+        options.SaveOnSendRules.Value = ContractRule("Outgoing", library)
         Try
             Dim outlook As New ApplicationClass()
             Dim addIn = Connect(outlook)
-            Dim saves As New Concurrent.ConcurrentQueue(Of String)
-            AddHandler CType(addIn, RallaVik.DMF.OutlookShared.IDmfAddInModule).BackstageEvents.FileSaved, Sub(s, e) saves.Enqueue("saved: " & e.Error)
-            AddHandler CType(addIn, RallaVik.DMF.OutlookShared.IDmfAddInModule).BackstageEvents.FileSaving, Sub(s, e) saves.Enqueue("saving: " & e.ConfigurationInformationText)
+            Dim saves = RuleFilingTests.Saves(addIn)
             Dim mail = CType(outlook.CreateItem(OlItemType.olMailItem), MailItemClass)
             mail.Subject = "Contract 17 signed"
             mail.To = "bob@example.com"
