@@ -37,8 +37,8 @@ namespace Microsoft.Office.Interop.Word
         public CommandBars CommandBars => _commandBars;
         public COMAddIns COMAddIns { get; } = new COMAddInsClass();
 
-        /// <summary>The stand-in holds no text, shows no dialogs and keeps no recent-file list.</summary>
-        public Selection Selection => null;
+        /// <summary>The active window's insertion point. The stand-in shows no dialogs and keeps no recent-file list.</summary>
+        public Selection Selection => ActiveWindow?.Selection;
         public Dialogs Dialogs => null;
         public RecentFiles RecentFiles => null;
 
@@ -118,6 +118,7 @@ namespace Microsoft.Office.Interop.Word
             public string Caption => _doc.Name + (_doc.ReadOnly ? " [Read-Only]" : "");
             public int Hwnd => 0;
             public WdWindowState WindowState { get; set; }
+            public Selection Selection => ((DocumentClass)_doc).SelectionObject;
 
             public void SetFocus() => ((ApplicationClass)_doc.Application).Activate((DocumentClass)_doc);
         }
@@ -172,6 +173,9 @@ namespace Microsoft.Office.Interop.Word
         {
             _app = app;
             ActiveWindow = new ApplicationClass.WindowClass(this);
+            SelectionObject = new SelectionClass(this);
+            HyperlinksObject = new HyperlinksClass(this);
+            InlineShapesObject = new InlineShapesClass(this);
         }
 
         public Application Application => _app;
@@ -189,8 +193,13 @@ namespace Microsoft.Office.Interop.Word
         CustomXMLParts Document.CustomXMLParts => CustomXMLParts;
         public WdProtectionType ProtectionType => WdProtectionType.wdNoProtection;
 
-        /// <summary>The stand-in holds no text and so no links.</summary>
-        public Hyperlinks Hyperlinks => null;
+        /// <summary>What was put at the insertion point (see SelectionClass).</summary>
+        public string Text { get; internal set; } = string.Empty;
+        public SelectionClass SelectionObject { get; }
+        public HyperlinksClass HyperlinksObject { get; }
+        public Hyperlinks Hyperlinks => HyperlinksObject;
+        public InlineShapesClass InlineShapesObject { get; }
+        public WindowsClass Windows => new WindowsClass(ActiveWindow);
 
         public bool CanCheckin() => CanCheckIn();
 

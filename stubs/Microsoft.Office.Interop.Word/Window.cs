@@ -6,6 +6,7 @@ namespace Microsoft.Office.Interop.Word
         string Caption { get; }
         int Hwnd { get; }
         WdWindowState WindowState { get; set; }
+        Selection Selection { get; }
         void SetFocus();
     }
 

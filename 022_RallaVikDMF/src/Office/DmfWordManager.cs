@@ -123,29 +123,40 @@ namespace RallaVik.DMF.Office
         {
             if (_Application.Documents.Count == 0 || _Application.ActiveDocument.ProtectionType != WdProtectionType.wdNoProtection)
             {
-                MessageBox.Show(DMFLanguageCentre.P171_AnOpenDocumentIsRequiredForThisOperation(), System.Windows.Application.Current.Resources["_DMF_BrandNameLong"].ToString(), MessageBoxButton.OK, MessageBoxImage.Asterisk);
+                ShowOpenDocumentRequired();
                 return;
             }
 
             WPFExtensions.DMFApplication.Current.EnsureSynchronizationContext();
 
-            var dlg = new InsertDialog(insertLink);
             try
             {
-                dlg.ShowDialog();
-                var selectedItems = new List<FileListItem>(dlg.SelectedListItems);
-                bool asLink = dlg.AsLink;
-                dlg.Close();
-                dlg = null;
+                var selectedItems = ChooseFiles(insertLink, out bool asLink);
                 insert(selectedItems, asLink);
             }
             catch (Exception ex)
             {
                 Trace.WriteWarning("Error inserting into the document. " + ex.Message);
             }
+        }
+
+        private static void ShowOpenDocumentRequired() =>
+            MessageBox.Show(DMFLanguageCentre.P171_AnOpenDocumentIsRequiredForThisOperation(), System.Windows.Application.Current.Resources["_DMF_BrandNameLong"].ToString(), MessageBoxButton.OK, MessageBoxImage.Asterisk);
+
+        /// <summary>The files the user picks in the Insert dialog, closed before they are inserted. WPF (this dialog, the
+        /// message box above) stays out of Insert, so that Insert compiles where WPF is missing.</summary>
+        private static List<FileListItem> ChooseFiles(bool insertLink, out bool asLink)
+        {
+            var dlg = new InsertDialog(insertLink);
+            try
+            {
+                dlg.ShowDialog();
+                asLink = dlg.AsLink;
+                return new List<FileListItem>(dlg.SelectedListItems);
+            }
             finally
             {
-                dlg?.Close();
+                dlg.Close();
             }
         }
 

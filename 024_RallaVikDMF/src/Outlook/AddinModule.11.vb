@@ -28,9 +28,7 @@ Partial Public Class AddinModule
     Private Sub InsertLinkToLocation(ByVal isInlineResponse As Boolean)
         Try
             'Let the user select the location.
-            Dim selectLocationDialog As New SelectLocation()
-            selectLocationDialog.ShowDialog()
-            Dim treeItemToInsertLink As TreeItemVM = selectLocationDialog.SelectedLocation
+            Dim treeItemToInsertLink As TreeItemVM = SelectLocationToInsertLink()
             'If there is no location selected we skip inserting the link
             If IsNothing(treeItemToInsertLink) Then
                 DMFUtilities.Trace.WriteInformation("Selected location is null. Skipping inserting link to location.")
@@ -51,6 +49,14 @@ Partial Public Class AddinModule
             DMFUtilities.DMFMessageBox.ShowError()
         End Try
     End Sub
+
+    ''' <summary>The location the user selects (the WPF dialog stays out of InsertLinkToLocation, whose Try then also
+    ''' catches a dialog that cannot be shown).</summary>
+    Private Shared Function SelectLocationToInsertLink() As TreeItemVM
+        Dim selectLocationDialog As New SelectLocation()
+        selectLocationDialog.ShowDialog()
+        Return selectLocationDialog.SelectedLocation
+    End Function
 
 
 #End Region
