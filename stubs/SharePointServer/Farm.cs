@@ -1,6 +1,6 @@
 // Part of the stand-in for a SharePoint server with the vendor's server add-on (see Program.cs): the farm it holds, read
 // from its data folder at each request. A directory holding _web.xml (<web title=".." description=".." />) is a web; the
-// first web on a path is the root web of a site collection; the other directories of a web are its libraries, whose
+// first web on a path is the root web of a site collection (hub="true" in its _web.xml makes it a hub site); the other directories of a web are its libraries, whose
 // directories and files are folders and files. A library's _list.xml keeps its title, the items' ids, column values,
 // versions and check-outs (made for the files found without it). Names starting with '_' or '.' are not content.
 using System;
@@ -16,6 +16,7 @@ namespace SharePointServer
     internal sealed class Web
     {
         public string Dir, Path, Title, Description; // Path: server-relative, "" for the root web
+        public bool Hub;
         public Web Parent;
         public Web Site => Parent?.Site ?? this;
         public Guid Id => Farm.IdOf("web" + Path);
@@ -175,7 +176,8 @@ namespace SharePointServer
             if (File.Exists(marker))
             {
                 var xml = XElement.Load(marker);
-                parent = new Web { Dir = dir, Path = path, Parent = parent, Title = (string)xml.Attribute("title") ?? Path.GetFileName(dir), Description = (string)xml.Attribute("description") ?? "" };
+                parent = new Web { Dir = dir, Path = path, Parent = parent, Title = (string)xml.Attribute("title") ?? Path.GetFileName(dir), Description = (string)xml.Attribute("description") ?? "",
+                    Hub = parent == null && ((bool?)xml.Attribute("hub") ?? false) };
                 webs.Add(parent);
             }
             // below a web, only webs are walked: its other directories are its libraries

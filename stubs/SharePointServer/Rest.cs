@@ -1,11 +1,11 @@
 // Part of the stand-in for a SharePoint server with the vendor's server add-on (see Program.cs): SharePoint's REST API
 // (<web>/_api/...) as the local service's jobs use it on the non-lite path, answered as odata=nometadata JSON from the data
 // folder: the form digest (contextinfo), the site and web, a library (Lists(guid'..'), GetList(@v); its schema and fields) with its views, fields,
-// root folder and RenderListDataAsStream rows (column values, a folder's items; the view's scope, CAML Where and collapsed group-by),
+// root folder and RenderListDataAsStream rows (column values, a folder's items; the view's scope, CAML Where, group-by counts and drill-down),
 // a file or folder by path (GetFileByServerRelativePath / ...Url, GetFolderBy...) with its list item, ValidateUpdateListItem (column values;
 // FileLeafRef renames), Recycle() (into the library's _recycle) and UndoCheckout(), folders/addUsingPath, the web's libraries
 // and sub-webs (Lists, WebInfos), search/query over sites, webs and libraries, the current user (the farm's one), regional
-// settings (en-US) and HubSites (none).
+// settings (en-US) and HubSites (the site collections marked hub, by $filter).
 // A library's views are its _list.xml's <view title=".." fields="a,b" query=".." default="true"/>, else "All Documents";
 // its fields are the built-in ones and the columns its items hold. Any other resource gets 404, as a server answers it.
 // A request that accepts application/atom+xml gets the same answer as an ATOM entry (or feed).
@@ -86,15 +86,22 @@ namespace SharePointServer
         private static object Answer(Farm farm, Web web, string api, Func<string, string> arg, Dictionary<string, object> body)
         {
             Match m;
-            if (api.Equals("search/query", StringComparison.OrdinalIgnoreCase)) // also at the root, where no web is
+            if (api.Equals("search/query", StringComparison.OrdinalIgnoreCase)) // these two also at the root, where no web is
                 return Search(farm, arg("querytext"), int.TryParse(arg("rowlimit"), out int limit) ? limit : 500, int.TryParse(arg("startRow"), out int start) ? start : 0);
+            if (api.Equals("HubSites", StringComparison.OrdinalIgnoreCase) || api.Equals("HubSites/GetById", StringComparison.OrdinalIgnoreCase))
+            {
+                var hubs = farm.Webs().Where(w => w.Hub).Select(w => new Dictionary<string, object> { ["ID"] = w.Id, ["ParentHubSiteId"] = Guid.Empty, ["SiteId"] = w.Id.ToString(),
+                    ["SiteUrl"] = farm.Abs(w.Path), ["Title"] = w.Title, ["Description"] = w.Description }).Where(h => MeetsFilter(arg("$filter"), h)).ToList();
+                return api.Contains("/") ? hubs.FirstOrDefault(h => h["ID"].ToString() == arg("hubSiteId")) : new Dictionary<string, object> { ["value"] = hubs };
+            }
             if (web == null)
                 return null;
             if (api.Equals("contextinfo", StringComparison.OrdinalIgnoreCase) && body != null)
                 return new Dictionary<string, object> { ["FormDigestTimeoutSeconds"] = 1800, ["FormDigestValue"] = "0x" + Guid.NewGuid().ToString("N").ToUpperInvariant() + "," + DateTime.UtcNow.ToString("dd MMM yyyy HH:mm:ss") + " -0000",
                     ["LibraryVersion"] = "16.0.0.0", ["SiteFullUrl"] = farm.Abs(web.Site.Path), ["WebFullUrl"] = farm.Abs(web.Path) };
             if (api.Equals("site", StringComparison.OrdinalIgnoreCase))
-                return new Dictionary<string, object> { ["Id"] = web.Site.Id, ["Url"] = farm.Abs(web.Site.Path), ["CurrentChangeToken"] = Token(web.Site.Id), ["RootWeb"] = Web(farm, web.Site) };
+                return new Dictionary<string, object> { ["Id"] = web.Site.Id, ["Url"] = farm.Abs(web.Site.Path), ["HubSiteId"] = web.Site.Hub ? web.Site.Id : Guid.Empty,
+                    ["CurrentChangeToken"] = Token(web.Site.Id), ["RootWeb"] = Web(farm, web.Site) };
             if (api.Equals("web", StringComparison.OrdinalIgnoreCase))
                 return Web(farm, web);
             if (api.Equals("web/currentuser", StringComparison.OrdinalIgnoreCase))
@@ -105,8 +112,6 @@ namespace SharePointServer
                 return new Dictionary<string, object> { ["value"] = farm.Libraries(web).Select(l => ListPart(farm, l, "", arg, null)) };
             if (api.Equals("web/WebInfos", StringComparison.OrdinalIgnoreCase) || api.Equals("web/webs", StringComparison.OrdinalIgnoreCase))
                 return new Dictionary<string, object> { ["value"] = farm.Webs().Where(w => w.Parent?.Path == web.Path).Select(w => Web(farm, w)) };
-            if (api.Equals("HubSites", StringComparison.OrdinalIgnoreCase))
-                return new Dictionary<string, object> { ["value"] = new object[0] };
             if ((m = Regex.Match(api, @"^web/(?:lists\(guid'(?<id>[^']+)'\)|getlist\(@v\)|getlistusingpath\(decodedurl=@v\))(?<rest>/.*)?$", RegexOptions.IgnoreCase)).Success)
             {
                 var library = m.Groups["id"].Success ? farm.Libraries(web).FirstOrDefault(l => l.Is(m.Groups["id"].Value)) : farm.LibraryOf(Farm.PathOf(arg("@v")));
@@ -164,6 +169,19 @@ namespace SharePointServer
             var rows = found.Skip(start).Take(limit).Select(d => new Dictionary<string, object> { ["Cells"] = d.Select(p => new Dictionary<string, object> { ["Key"] = p.Key, ["Value"] = p.Value, ["ValueType"] = "Edm.String" }) });
             return new Dictionary<string, object> { ["ElapsedTime"] = 0, ["PrimaryQueryResult"] = new Dictionary<string, object> { ["RelevantResults"] = new Dictionary<string, object>
                 { ["TotalRows"] = found.Count, ["TotalRowsIncludingDuplicates"] = found.Count, ["RowCount"] = rows.Count(), ["Table"] = new Dictionary<string, object> { ["Rows"] = rows } } } };
+        }
+
+        /// <summary>Whether an entry meets an OData $filter of the forms the service sends: bracketed parts joined by "and", each met
+        /// by one of its terms (Name eq guid'..', substringof('..',Name) eq true); no filter keeps it.</summary>
+        private static bool MeetsFilter(string filter, Dictionary<string, object> entry)
+        {
+            string Value(string name) => entry.TryGetValue(name, out object v) ? Convert.ToString(v) : "";
+            return Regex.Split(filter, @"\)\s+and\s+\(").All(part =>
+            {
+                var terms = Regex.Matches(part, @"(\w+) eq guid'([^']*)'|substringof\('((?:[^']|'')*)',(\w+)\)").Cast<Match>().ToList();
+                return terms.Count == 0 || terms.Any(t => t.Groups[1].Success ? Value(t.Groups[1].Value).Equals(t.Groups[2].Value, StringComparison.OrdinalIgnoreCase)
+                    : Value(t.Groups[4].Value).IndexOf(t.Groups[3].Value.Replace("''", "'"), StringComparison.OrdinalIgnoreCase) >= 0);
+            });
         }
 
         private static Dictionary<string, object> Token(Guid id) => new Dictionary<string, object> { ["StringValue"] = "1;1;" + id + ";" + DateTime.UtcNow.Ticks + ";1" };
@@ -261,10 +279,24 @@ namespace SharePointServer
                     : Library.Parent((string)i.Attribute("file")) == folder).Where(i => scope != "Recursive" && scope != "FilesOnly" || !library.IsFolder(i))
                 .OrderBy(i => library.IsFolder(i) ? 0 : 1).ThenBy(i => (string)i.Attribute("file"), StringComparer.OrdinalIgnoreCase).Select(i => Row(library, i))
                 .Where(r => Meets(view.Element("Query")?.Element("Where")?.Elements().FirstOrDefault(), r)).ToList();
-            // a collapsed group-by (as filter choices ask for it): one row per value of the field
-            string group = (string)view.Descendants("GroupBy").FirstOrDefault(g => (string)g.Attribute("Collapse") == "TRUE")?.Element("FieldRef")?.Attribute("Name");
-            if (group != null)
-                rows = rows.GroupBy(r => r.TryGetValue(group, out object v) ? v as string ?? Json.Serialize(v) : "").Select(g => g.First()).ToList();
+            // a group-by: a drill-down (GroupString=;#value;# or ;#outer;#inner;#) keeps the rows of that group; a collapsed one gives one row
+            // per group with the counts of its outer group (<field>.COUNT.group) and of itself (<inner field>.COUNT.group2), as group headers
+            // and filter choices ask for them
+            var groupBy = view.Descendants("GroupBy").FirstOrDefault();
+            var names = groupBy?.Elements("FieldRef").Select(r => (string)r.Attribute("Name")).ToList() ?? new List<string>();
+            string Value(Dictionary<string, object> r, string name) => r.TryGetValue(name, out object v) ? v as string ?? Json.Serialize(v) : "";
+            string Key(Dictionary<string, object> r) => string.Join(";#", names.Select(n => Value(r, n)));
+            var all = rows;
+            if (names.Count > 0 && arg("GroupString") != "")
+                rows = rows.Where(r => Key(r) == Regex.Replace(arg("GroupString"), "^;#|;#$", "")).ToList();
+            else if (names.Count > 0 && (string)groupBy.Attribute("Collapse") == "TRUE")
+                rows = rows.GroupBy(Key).Select(g =>
+                {
+                    g.First()[names[0] + ".COUNT.group"] = all.Count(r => Value(r, names[0]) == Value(g.First(), names[0])).ToString();
+                    if (names.Count > 1)
+                        g.First()[names[1] + ".COUNT.group2"] = g.Count().ToString();
+                    return g.First();
+                }).ToList();
             return new Dictionary<string, object>
             {
                 ["ListData"] = new Dictionary<string, object> { ["Row"] = rows, ["FirstRow"] = 1, ["LastRow"] = rows.Count, ["RowLimit"] = Math.Max(rows.Count, 1), ["NextHref"] = "", ["PrevHref"] = "" },

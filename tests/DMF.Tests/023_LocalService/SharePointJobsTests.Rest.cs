@@ -41,7 +41,23 @@ namespace DMF.Tests
             var folders = items.TakeWhile(i => i.IsFolder).Select(i => i.FileName).ToList(); // folders first (other tests may add some)
             Assert.Equal(new[] { "Plans", "Reports" }, folders.Intersect(new[] { "Plans", "Reports" }));
             Assert.Equal("Weekly agenda", items.Single(i => i.FileName == "Agenda.txt").Fields["Title"].Value);
-            Assert.Equal("All Documents", Assert.Single(views).Title);
+            Assert.Equal(new[] { "All Documents", "By Title" }, views.Select(v => v.Title));
+        }
+
+        [Fact]
+        public void AGroupedViewsGroupsAreCountedAndAGroupsItemsListed()
+        {
+            if (!Unix) return;
+            Upload("/sites/team/Shared Documents/", "Minutes March.txt", "March", "Minutes");
+            Upload("/sites/team/Shared Documents/", "Minutes April.txt", "April", "Minutes");
+            var filter = new SPListFilter(new ListVM(Documents())) { PageSize = 100, ViewName = "By Title" }; // the example's view grouped by Title
+
+            var items = Cache.GetLiteListItems(filter, false);
+            var minutes = Assert.Single(items.GroupBy.GroupByItems, g => g.Name == "Minutes");
+            items = Cache.GetLiteListItemsByGroupByName(items, filter, minutes, 1, false, true);
+
+            Assert.Equal("2", minutes.ItemCount);
+            Assert.Equal(new[] { "Minutes April.txt", "Minutes March.txt" }, items.ItemsCollection.OfType<SPFileItem>().Select(i => i.FileName).OrderBy(n => n));
         }
 
         [Fact]
@@ -55,6 +71,29 @@ namespace DMF.Tests
 
             Assert.Contains("Yearly plan", choices); // Plans/Yearly plan.txt
             Assert.Equal(choices.Distinct(), choices);
+        }
+
+        [Fact]
+        public async Task FilterChoicesInTheOtherColumnsFiltersAreMarked()
+        {
+            if (!Unix) return;
+            var title = new RallaVik.SharePoint.Types.miveRenField { InternalName = "Title", DisplayName = "Title", Type = "Text" };
+            var name = new RallaVik.SharePoint.Types.miveRenField { InternalName = "FileLeafRef", DisplayName = "Name", Type = "File" };
+            var filter = new SPListFilter(new ListVM(Documents())) { PageSize = 100, ColumnFilters = { new ColumnFilter("FileLeafRef", "Yearly") } };
+
+            var choices = await Cache.GetFilterChoicesAsync(title, new[] { title, name }, filter, RallaVik.DMF.ServiceTypes.Rest.ViewScope.RecursiveAll);
+
+            Assert.Contains(choices, c => !c.IsInFilteredResults); // the folders' empty Title at least
+            Assert.Equal(new[] { "Yearly plan" }, choices.Where(c => c.IsInFilteredResults).Select(c => c.Value));
+        }
+
+        [Fact]
+        public void TheHubSitesAreTheSiteCollectionsMarkedHub()
+        {
+            if (!Unix) return;
+            var hub = Assert.Single(Cache.GetHubSites(_service.SharePointUrl, Guid.Empty, "", true));
+
+            Assert.Equal(("Team Site", Url("/sites/team")), (hub.Title, hub.SiteUrl));
         }
 
         [Fact]
