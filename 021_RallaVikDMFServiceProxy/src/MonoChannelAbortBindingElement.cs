@@ -1,8 +1,7 @@
 using System;
-using System.Net.Sockets;
 using System.ServiceModel;
-using System.Threading.Tasks;
 using System.ServiceModel.Channels;
+using System.Threading.Tasks;
 
 namespace RallaVik.DMF.ServiceProxy
 {
@@ -12,11 +11,9 @@ namespace RallaVik.DMF.ServiceProxy
     /// disposed for good. On Windows an abort ends only that channel. Under Mono this element, outermost in the
     /// local service's binding, gives clients a factory whose Abort leaves it and its other channels open (each
     /// channel still aborts itself); Close closes it as before. Hosts are not touched.
-    /// Mono 6.8's TCP channel listener can miss the wake-up of a connection accepted while its accept loop is between
-    /// finding no queued connection and starting to wait; that client then waits for ever on the preamble ack (the
-    /// listener waits up to the receive timeout, which is unbounded here). While a channel of this factory is still
-    /// opening after a few seconds, a bare connection to the same port wakes the listener, which takes the queued
-    /// client first and drops the bare one.
+    /// Mono 6.8's TCP channel listener now and then loses a connection it accepted, and Mono's client then waits for
+    /// ever on the preamble ack; a channel of this factory still opening after ten seconds is aborted, so that its Open
+    /// fails with an IOException and the caller's retry (ServiceProxy.RunOnChannel) opens a new one.
     /// </summary>
     internal class MonoChannelAbortBindingElement : BindingElement
     {
@@ -42,28 +39,17 @@ namespace RallaVik.DMF.ServiceProxy
             public TChannel CreateChannel(EndpointAddress to, Uri via)
             {
                 var channel = _inner.CreateChannel(to, via);
-                ((ICommunicationObject)channel).Opening += (sender, e) => Task.Run(() => WakeListenerWhileOpening((ICommunicationObject)sender, via));
+                ((ICommunicationObject)channel).Opening += (sender, e) => Task.Run(() => AbortIfStillOpening((ICommunicationObject)sender));
                 return channel;
             }
 
-            private static async Task WakeListenerWhileOpening(ICommunicationObject channel, Uri via)
+            private static async Task AbortIfStillOpening(ICommunicationObject channel)
             {
-                for (int attempt = 0; attempt < 10; attempt++)
-                {
-                    await Task.Delay(TimeSpan.FromSeconds(3)).ConfigureAwait(false);
-                    if (channel.State != CommunicationState.Opening)
-                        return;
-                    try
-                    {
-                        using (var wake = new TcpClient())
-                            wake.Connect(via.Host, via.Port);
-                    }
-                    catch (SocketException)
-                    {
-                        return;
-                    }
-                }
+                await Task.Delay(TimeSpan.FromSeconds(10)).ConfigureAwait(false);
+                if (channel.State == CommunicationState.Opening)
+                    channel.Abort();
             }
+
             public T GetProperty<T>() where T : class => _inner.GetProperty<T>();
             public CommunicationState State => _inner.State;
 
