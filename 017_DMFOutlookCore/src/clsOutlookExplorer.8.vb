@@ -32,7 +32,6 @@ Partial Public Class clsOutlookExplorer
     Dim isMultipleReplaceOrSave As Boolean = False
     Dim emailListUploader As EmailListFileUploader = Nothing
 
-    Dim emailSaveDialog As SaveDialog = Nothing
     Dim itemsWithTagList As IList(Of IOutlookData) = Nothing
     Dim itemDataToSave As New List(Of IOutlookData)
     Dim cls As clsOutlookExplorer
@@ -63,18 +62,11 @@ Partial Public Class clsOutlookExplorer
     If String.IsNullOrEmpty(exactFileName) Then
       If IsNothing(outlookItems.SupportedSuggestedLocationProviders) OrElse (Not IsNothing(outlookItems.SupportedSuggestedLocationProviders) AndAlso outlookItems.SupportedSuggestedLocationProviders.Count = 0) Then
         If IsNothing(sourceEmailUploader) Then
-          emailSaveDialog = New SaveDialog(fileName, canChangeFileType, fileTypes, outlookItems.ItemData(0), Nothing, Nothing)
-          emailSaveDialog.ShowDialog()
-          ' An empty list URL is treated as a cancelled dialog.
-          If String.IsNullOrEmpty(emailSaveDialog.ListFullURL) Then
+          emailListUploader = ShowEmailSaveDialog(fileName, canChangeFileType, fileTypes, outlookItems.ItemData(0), Nothing, outlookItems)
+          If IsNothing(emailListUploader) Then
             Return Nothing
           End If
-          ' File names must take the dialog's chosen format before the dialog closes.
-          UpdateFileExtensionInFileNames(outlookItems, emailSaveDialog)
-
-          emailListUploader = New EmailListFileUploader(emailSaveDialog.ListFullURL, emailSaveDialog.ListName, emailSaveDialog.UrlDisplayName, emailSaveDialog.Server)
           emailListUploader.args = outlookItems
-          emailSaveDialog.Close()
         Else
           sourceEmailUploader.args = outlookItems
         End If
@@ -263,17 +255,11 @@ skippedSaveDialog:
           outlookItems.ItemData(0).EmailProperties.SetMvTrackingTagColumn(exactFileName, DMFSettings.Current.PredictiveEmailFilingType.Value.ToString, outlookItems.ItemData(0).ExistingTagId)
         Else
           Dim uri As Uri = UrlUtility.CreateUri(dictionary.Key)
-          emailSaveDialog = New SaveDialog(fileName, canChangeFileType, fileTypes, outlookItems.ItemData.Item(0), Nothing, uri)
-          emailSaveDialog.ShowDialog()
-          If String.IsNullOrEmpty(emailSaveDialog.ListFullURL) Then
+          emailListUploader = ShowEmailSaveDialog(fileName, canChangeFileType, fileTypes, outlookItems.ItemData.Item(0), uri, outlookItems)
+          If IsNothing(emailListUploader) Then
             Return Nothing
 
           End If
-          UpdateFileExtensionInFileNames(outlookItems, emailSaveDialog)
-
-          emailListUploader = New EmailListFileUploader(emailSaveDialog.ListFullURL, emailSaveDialog.ListName, emailSaveDialog.UrlDisplayName, emailSaveDialog.Server)
-          emailSaveDialog.Close()
-          emailSaveDialog = Nothing
         End If
         ' The comparison is case-insensitive. If the user picked a different location than the
         ' tagged one, the items are queued again so they get renamed and tagged for the new
@@ -347,20 +333,12 @@ skippedSaveDialog:
 
       If isMultipleReplaceOrSave OrElse IsNothing(sourceEmailUploader) Then
         Dim locationUri As Uri = UrlUtility.CreateUri(location)
-        emailSaveDialog = New SaveDialog(fileName, canChangeFileType, fileTypes, itemDataToSave.Item(0), Nothing, locationUri)
-        emailSaveDialog.ShowDialog()
+        emailListUploader = ShowEmailSaveDialog(fileName, canChangeFileType, fileTypes, itemDataToSave.Item(0), locationUri, outlookItems)
 
-        If String.IsNullOrEmpty(emailSaveDialog.ListFullURL) Then
+        If IsNothing(emailListUploader) Then
           Return Nothing
 
         End If
-
-        UpdateFileExtensionInFileNames(outlookItems, emailSaveDialog)
-
-        emailListUploader = New EmailListFileUploader(emailSaveDialog.ListFullURL, emailSaveDialog.ListName, emailSaveDialog.UrlDisplayName, emailSaveDialog.Server)
-        emailSaveDialog.Close()
-
-        emailSaveDialog = Nothing
 
       Else
         emailListUploader = sourceEmailUploader
@@ -483,6 +461,26 @@ skippedSaveDialog:
 
     End If
 
+    Return emailListUploader
+  End Function
+
+  ''' <summary>
+  ''' The save dialog (018's WPF SaveDialog) for the item, starting at the location: returns the uploader for the library the user
+  ''' picked, with the items' file names in the chosen format, or Nothing when the dialog is cancelled (an empty list URL). A
+  ''' method of its own, so that ProcessEmailAsync's paths without the dialog load no WPF type.
+  ''' </summary>
+  <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+  Private Shared Function ShowEmailSaveDialog(fileName As String, canChangeFileType As Boolean, fileTypes As List(Of String), outlookData As IOutlookData,
+                                              location As Uri, outlookItems As IOutlookItems) As EmailListFileUploader
+    Dim emailSaveDialog As New SaveDialog(fileName, canChangeFileType, fileTypes, outlookData, Nothing, location)
+    emailSaveDialog.ShowDialog()
+    If String.IsNullOrEmpty(emailSaveDialog.ListFullURL) Then
+      Return Nothing
+    End If
+    ' File names must take the dialog's chosen format before the dialog closes.
+    UpdateFileExtensionInFileNames(outlookItems, emailSaveDialog)
+    Dim emailListUploader As New EmailListFileUploader(emailSaveDialog.ListFullURL, emailSaveDialog.ListName, emailSaveDialog.UrlDisplayName, emailSaveDialog.Server)
+    emailSaveDialog.Close()
     Return emailListUploader
   End Function
 
