@@ -574,9 +574,10 @@ Public Class FavoritesSynchronizer
         Dim newFolder As Object = Nothing
         Dim s As String
         Dim theFilter As SPListFilter = Nothing
-        ' Lists and folders get a folder, and so do groups with at least one non-group
-        ' descendant. Other item types, and groups holding only groups, are skipped.
-        If (TypeOf favItem Is ListVM OrElse TypeOf favItem Is FolderVM OrElse TypeOf favItem Is FavouriteGroupVM) AndAlso Not (TypeOf favItem Is FavouriteGroupVM AndAlso Not HasAnyValidChildren(favItem)) Then
+        ' Lists and folders (also as the service's favourites give them: lite nodes of a name and
+        ' URL) get a folder, and so do groups with at least one non-group descendant. Other item
+        ' types, and groups holding only groups, are skipped.
+        If (TypeOf favItem Is ListVM OrElse TypeOf favItem Is FolderVM OrElse TypeOf favItem Is LiteFavouriteListVM OrElse TypeOf favItem Is LiteFavouriteFolderVM OrElse TypeOf favItem Is FavouriteGroupVM) AndAlso Not (TypeOf favItem Is FavouriteGroupVM AndAlso Not HasAnyValidChildren(favItem)) Then
             If Not TypeOf favItem Is FavouriteGroupVM Then
                 s = favItem.Name
             Else
@@ -590,6 +591,9 @@ Public Class FavoritesSynchronizer
                     theFilter.UpdateGuid = g
                 ElseIf TypeOf favItem Is FolderVM Then
                     theFilter = New SPListFilter(CType(favItem, FolderVM))
+                    theFilter.UpdateGuid = g
+                ElseIf TypeOf favItem Is LiteFavouriteListVM OrElse TypeOf favItem Is LiteFavouriteFolderVM Then
+                    theFilter = New SPListFilter(favItem)
                     theFilter.UpdateGuid = g
                 End If
             Catch ex As NullReferenceException

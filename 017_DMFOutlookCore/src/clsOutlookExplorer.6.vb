@@ -185,7 +185,7 @@ Partial Public Class clsOutlookExplorer
                     fitem.Arg = itmData.EntryId
 
                     newChild.delete()
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(newChild)
+                    Marshal.ReleaseComObject(newChild)
 
                     'remove the array object from the outlook data object so that we dont try to save with the normal prepare object
                     '(which wont work for the draft email
@@ -196,7 +196,7 @@ Partial Public Class clsOutlookExplorer
 
                 ' Each item is released per iteration so COM references do not build up across the
                 ' loop.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(objItem)
+                Marshal.ReleaseComObject(objItem)
             Next
 
             ' Entries in the clone are removed from outlookItems by EntryId, so ProcessEmailAsync
@@ -315,7 +315,7 @@ Partial Public Class clsOutlookExplorer
                     FilesToSave.Add(fitem)
 
                     newChild.delete()
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(newChild)
+                    Marshal.ReleaseComObject(newChild)
                 Next
 
                 lfu = New ListFileUploader(sLocationUriString, CStr(parsedDoc.Descendants("list").First.Attribute("name")), DMFUtilities.ServerCollection.Current(oListFilter.WebAppUrl))

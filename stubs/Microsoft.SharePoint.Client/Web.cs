@@ -163,9 +163,12 @@ namespace Microsoft.SharePoint.Client
 
         public Folder GetFolderByServerRelativePath(ResourcePath serverRelativePath) => GetFolderByServerRelativeUrl(serverRelativePath.DecodedUrl);
 
-        public File GetFileByServerRelativePath(ResourcePath serverRelativePath) => GetFileByServerRelativeUrl(serverRelativePath.DecodedUrl);
+        public File GetFileByServerRelativePath(ResourcePath serverRelativePath) => FileAt(serverRelativePath.DecodedUrl);
 
-        public File GetFileByServerRelativeUrl(string serverRelativeUrl)
+        /// <summary>As SharePoint takes it: %-escapes in the URL are decoded (a name holding % or # needs the path form).</summary>
+        public File GetFileByServerRelativeUrl(string serverRelativeUrl) => FileAt(Uri.UnescapeDataString(serverRelativeUrl));
+
+        private File FileAt(string serverRelativeUrl)
         {
             string wanted = serverRelativeUrl.StartsWith("/") ? serverRelativeUrl : ServerRelativeUrl.TrimEnd('/') + "/" + serverRelativeUrl;
             // A missing file fails when it is loaded or used (File.Loaded), so that its Exists can be asked.
@@ -176,7 +179,7 @@ namespace Microsoft.SharePoint.Client
         public File GetFileById(Guid uniqueId) => AllFiles().FirstOrDefault(f => f.UniqueId == uniqueId) ?? new File(Context) { Missing = true, ServerRelativeUrl = string.Empty };
 
         /// <summary>The file at an absolute or server-relative URL.</summary>
-        public File GetFileByUrl(string fileUrl) => GetFileByServerRelativeUrl(Uri.TryCreate(fileUrl, UriKind.Absolute, out Uri uri) ? Uri.UnescapeDataString(uri.AbsolutePath) : fileUrl);
+        public File GetFileByUrl(string fileUrl) => FileAt(Uri.TryCreate(fileUrl, UriKind.Absolute, out Uri uri) ? Uri.UnescapeDataString(uri.AbsolutePath) : fileUrl);
 
         /// <summary>The list whose root folder holds the (absolute or server-relative) URL.</summary>
         public List GetList(string strUrl)

@@ -25,8 +25,9 @@ Namespace Outlook
 
             WPFExtensions.DMFApplication.Current.EnsureSynchronizationContext()
             ' Captured on the constructing thread so the worker can run Outlook COM calls back on
-            ' it through Send.
-            context = Threading.SynchronizationContext.Current
+            ' it through Send. A thread without one (the favourites sync's, whose completion
+            ' connects the handlers) gives the default context, whose Send runs on the worker.
+            context = If(Threading.SynchronizationContext.Current, New Threading.SynchronizationContext())
 
             DMFAddinInstance = DirectCast(ADXModule, AddinModule)
 
