@@ -54,6 +54,11 @@ Partial Public Class RuleFilingTests
             Assert.NotNull(item)
             Assert.EndsWith(".msg", item.@file)
             Assert.Contains("Site minutes", Text.Encoding.Unicode.GetString(IO.File.ReadAllBytes(Path.Combine(library, item.@file))))
+            ' Once uploaded, the mail leaves the folder.
+            While folder.Items.Count > 0 AndAlso DateTime.Now < deadline
+                Threading.Thread.Sleep(200)
+            End While
+            Assert.Equal(0, folder.Items.Count)
         Finally
             options.CreateMapiFolder.Value = False
             If favourite IsNot Nothing Then LocalServiceClient.LocalServiceNoCallback.RunOnChannel(Sub(service) service.RemoveFavoriteItemOrGroupAsync(root, favourite).Wait())

@@ -794,7 +794,7 @@ namespace RallaVik.DMF.ServiceTypes.ServiceContracts
         void ApplyServerDetails();
 
         [OperationContract]
-        XmlDocument CheckPefLicense();
+        XmlDocumentData CheckPefLicense();
 
         [OperationContract]
         string GetClientExactFileName();
@@ -809,7 +809,7 @@ namespace RallaVik.DMF.ServiceTypes.ServiceContracts
         string GetNewEmailIdentifier();
 
         [OperationContract]
-        XmlDocument GetPEFLicenseDetails();
+        XmlDocumentData GetPEFLicenseDetails();
 
         [OperationContract]
         string GetPredictedFilingRuleFilePath(string machineName);

@@ -10,6 +10,7 @@ using RallaVik.DMF.LocalService.Utilities;
 using ConfigurationUtility = RallaVik.DMF.WPFExtensions.Utilities.ConfigurationUtility;
 using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.ServiceTypes.DataContracts;
+using RallaVik.DMF.ServiceTypes.ServiceContracts;
 using RallaVik.DMF.SharePointArtifacts;
 using RallaVik.DMF.Types;
 using RallaVik.DMF.WPFExtensions;
@@ -56,15 +57,15 @@ namespace RallaVik.DMF.LocalService.Service
             PublishLatestServers();
         }
 
-        public XmlDocument CheckPefLicense() => GetPEFLicenseDetails();
+        public XmlDocumentData CheckPefLicense() => GetPEFLicenseDetails();
 
-        public string GetPEFLicenceDetails() => GetPEFLicenseDetails().OuterXml;
+        public string GetPEFLicenceDetails() => GetPEFLicenseDetails().Xml;
 
         /// <summary>
         /// The predictive email filing server's licence as a Licence element (HasLicence, LicenceStatus, LicenceExpiryDate,
         /// ServerName), asked of the server once and then kept in the cache.
         /// </summary>
-        public XmlDocument GetPEFLicenseDetails()
+        public XmlDocumentData GetPEFLicenseDetails()
         {
             var cached = GetShellCacheItem(PefLicenceDetailsKey);
             if (cached != null)
