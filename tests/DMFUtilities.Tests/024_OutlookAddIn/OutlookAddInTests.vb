@@ -20,6 +20,7 @@ Public Interface ILocalServiceStandIn
     <OperationContract> Function IsServiceRunning() As Boolean
     <OperationContract> Function GetCorporateEmailFilingConfig() As String
     <OperationContract> Function GetPEFServerUrl() As String
+    <OperationContract> Function GetClientExactFileName() As String
     <OperationContract> Function IsEntryIdInCache(entryId As String, subject As String, sentTime As DateTime) As String
     <OperationContract> Sub UpdateEntryIdToCache(entryId As String, subject As String, sentTime As DateTime, operation As String, saveOnSendOperation As String)
 End Interface
@@ -67,6 +68,12 @@ Public NotInheritable Class LocalServiceStandIn
 
     Public Function GetPEFServerUrl() As String Implements ILocalServiceStandIn.GetPEFServerUrl
         Calls.Enqueue(NameOf(GetPEFServerUrl))
+        Return String.Empty
+    End Function
+
+    ''' <summary>No exact file name (the PEF naming) is configured.</summary>
+    Public Function GetClientExactFileName() As String Implements ILocalServiceStandIn.GetClientExactFileName
+        Calls.Enqueue(NameOf(GetClientExactFileName))
         Return String.Empty
     End Function
 
@@ -169,12 +176,13 @@ Public Class OutlookAddInTests
         Dim before = _service.Calls.Count
 
         ' The button's handler hands the selection to 016's MessageHelper.SaveSelectedAsync, which asks the local service
-        ' for the predictive filing server and passes the mail to 017's BulkEmailSave_DMFPipeAsync. Under Mono its next
-        ' step (clsOutlookExplorer.ProcessEmailAsync) cannot be compiled: it holds the WPF save dialog, whose window
-        ' classes Mono cannot load; the pipeline reports a failed save in a message box.
+        ' for the predictive filing server and passes the mail to 017's BulkEmailSave_DMFPipeAsync. Its next step,
+        ' clsOutlookExplorer.ProcessEmailAsync, asks for the exact file name; without one the user picks the library in the
+        ' WPF save dialog, whose window classes Mono cannot load; the pipeline reports a failed save in a message box.
         Dim messages = RunClosingMessageBoxes(Sub() save.Click(outlook.ActiveExplorer().Selection), 1)
 
         Assert.Contains("GetPEFServerUrl", _service.Calls.Skip(before))
+        Assert.Contains("GetClientExactFileName", _service.Calls.Skip(before))
         Assert.Equal(1, messages)
     End Sub
 
