@@ -22,6 +22,7 @@ namespace DMF.Tests
     {
         [OperationContract] bool CheckReady();
         [OperationContract] string GetPEFServerUrl();
+        [OperationContract] string GetClientExactFileName();
         [OperationContract] string IsEntryIdInCache(string entryId, string subject, DateTime sentTime);
         [OperationContract] void UpdateEntryIdToCache(string entryId, string subject, DateTime sentTime, string operation, string saveOnSendOperation);
     }
@@ -47,6 +48,7 @@ namespace DMF.Tests
 
         public bool CheckReady() => true;
         public string GetPEFServerUrl() => TrackingServer;
+        public string GetClientExactFileName() => null;
         public string IsEntryIdInCache(string entryId, string subject, DateTime sentTime) => SendCache.TryGetValue(entryId, out string operation) ? operation : null;
 
         public void UpdateEntryIdToCache(string entryId, string subject, DateTime sentTime, string operation, string saveOnSendOperation)
@@ -126,8 +128,8 @@ namespace DMF.Tests
             outlook.ActiveExplorerObject.Select(first, second);
             var items = new OutlookItems();
 
-            // Under Mono the Outlook core's next step (clsOutlookExplorer.ProcessEmailAsync) cannot be compiled: it holds the
-            // WPF save dialog, whose window classes Mono cannot load. BulkEmailSave_DMFPipeAsync reports it as a failed save.
+            // With no exact file name configured, the Outlook core (clsOutlookExplorer.ProcessEmailAsync) asks for the location
+            // in the WPF save dialog, whose window classes Mono cannot load. BulkEmailSave_DMFPipeAsync reports it as a failed save.
             int messages = RunClosingMessageBoxes(() => MessageHelper.SaveSelectedAsync(outlook, null, null, items, new ClsOutlookExplorerExtension()));
 
             Assert.Equal(new[] { first.EntryID, second.EntryID }, items.ItemData.Select(d => d.EntryId));
