@@ -25,7 +25,7 @@ Partial Public Class RuleFilingTests
         DMFUtilities.DMFRegistryInterface.SetFavoritesRequireUpdateOn()
         Try
             Dim outlook As New ApplicationClass()
-            Connect(outlook)
+            OutlookAddInTests.Connect(outlook)
 
             ' The favourite appears as an Outlook folder, in the favourites folder beside the Inbox.
             Dim mailbox = CType(outlook.Session.GetDefaultFolder(OlDefaultFolders.olFolderInbox).Parent, MAPIFolder)

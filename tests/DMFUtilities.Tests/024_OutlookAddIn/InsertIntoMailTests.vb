@@ -19,8 +19,7 @@ Public Class InsertIntoMailTests
     <Fact>
     Public Sub ALinkToALibraryFile_IsInsertedAtTheCursorOfTheMailsWordEditor()
         Dim outlook As New ApplicationClass()
-        Dim comAddIn As New Microsoft.Office.Core.COMAddInClass("RallaVik.DMF.Outlook.AddinModule", New RallaVik.DMF.Outlook.AddinModule(), outlook)
-        comAddIn.Connect = True
+        OutlookAddInTests.Connect(outlook)
         Dim mail = CType(outlook.CreateItem(OlItemType.olMailItem), MailItemClass)
         mail.Display()
         Dim site = _farm.SharePointUrl & "/sites/team"

@@ -108,7 +108,8 @@ Public Class OutlookAddInTests
         _service = service
     End Sub
 
-    Private Shared Function Connect(outlook As ApplicationClass) As RallaVik.DMF.Outlook.AddinModule
+    ''' <summary>Connects the add-in to the stand-in Outlook as Outlook does (also for the other add-in test classes).</summary>
+    Friend Shared Function Connect(outlook As ApplicationClass) As RallaVik.DMF.Outlook.AddinModule
         Dim addIn As New RallaVik.DMF.Outlook.AddinModule()
         Dim comAddIn As New COMAddInClass("RallaVik.DMF.Outlook.AddinModule", addIn, outlook)
         comAddIn.Connect = True

@@ -90,13 +90,6 @@ Public Class RuleFilingTests
         _farm = farm
     End Sub
 
-    Private Shared Function Connect(outlook As ApplicationClass) As RallaVik.DMF.Outlook.AddinModule
-        Dim addIn As New RallaVik.DMF.Outlook.AddinModule()
-        Dim comAddIn As New Microsoft.Office.Core.COMAddInClass("RallaVik.DMF.Outlook.AddinModule", addIn, outlook)
-        comAddIn.Connect = True
-        Return addIn
-    End Function
-
     ''' <summary>The user's rules: one enabled rule of the scope that files mails whose subject holds "contract" to the library.</summary>
     Private Function ContractRule(scope As String, library As String) As String
         Dim rules As New OutgoingWorkflowRules()
@@ -121,7 +114,7 @@ Public Class RuleFilingTests
         options.IncomingRules.Value = ContractRule("Incoming", _farm.SharePointUrl & "/sites/team/Shared Documents")
         Try
             Dim outlook As New ApplicationClass()
-            Dim addIn = Connect(outlook)
+            Dim addIn = OutlookAddInTests.Connect(outlook)
             Dim saves = RuleFilingTests.Saves(addIn)
             Dim mail = CType(outlook.CreateItem(OlItemType.olMailItem), MailItemClass)
             mail.Subject = "Contract 19 for review"
@@ -148,7 +141,7 @@ Public Class RuleFilingTests
         options.SaveOnSendRules.Value = ContractRule("Outgoing", library)
         Try
             Dim outlook As New ApplicationClass()
-            Dim addIn = Connect(outlook)
+            Dim addIn = OutlookAddInTests.Connect(outlook)
             Dim saves = RuleFilingTests.Saves(addIn)
             Dim mail = CType(outlook.CreateItem(OlItemType.olMailItem), MailItemClass)
             mail.Subject = "Contract 17 signed"
