@@ -27,7 +27,16 @@ namespace Microsoft.SharePoint.Client
 
         public int Size => Content?.Length ?? 0;
 
-        internal byte[] Content { get; set; }
+        private byte[] _content;
+
+        /// <summary>The content; a version read from a server (ServerFarm) fetches it on first use.</summary>
+        internal byte[] Content
+        {
+            get => _content ?? (_content = ContentSource?.Invoke());
+            set => _content = value;
+        }
+
+        internal Func<byte[]> ContentSource { get; set; }
 
         public ClientResult<System.IO.Stream> OpenBinaryStream() => new ClientResult<System.IO.Stream>(new System.IO.MemoryStream(Content ?? new byte[0], false));
     }

@@ -3,8 +3,8 @@
 // digest and sign-in of ExecutingWebRequest): a <Request> is answered with the server's state (<Farm>: site collections,
 // webs, libraries, folders and files with their ids, versions, check-outs and column values); a <Farm> is that state as
 // the context changed it, which the server takes: new contents included, the folders and files the context did not change
-// marked Unchanged, those it removed listed as <Removed>, so that what others wrote meanwhile stays. A file's content is
-// read by GET on first use.
+// marked Unchanged, those it removed listed as <Removed>, so that what others wrote meanwhile stays. A file's content, and
+// an earlier version's, is read by GET on first use.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -182,6 +182,19 @@ namespace Microsoft.SharePoint.Client
             file.MinorVersion = int.Parse(version[1]);
             file.ServerLength = (long)f.Attribute("Length");
             file.ContentSource = () => Download(url);
+            foreach (XElement v in f.Elements("Version"))
+            {
+                // an earlier version, read from <web>/_vti_history/<major * 512 + minor>/<file below the web> on first use
+                string[] number = ((string)v.Attribute("Label")).Split('.');
+                int id = int.Parse(number[0]) * 512 + int.Parse(number[1]);
+                string web = list.ParentWeb.ServerRelativeUrl.TrimEnd('/'), history = "_vti_history/" + id + url.Substring(web.Length);
+                file.Versions.AddItem(new FileVersion(_context)
+                {
+                    ID = id, VersionLabel = (string)v.Attribute("Label"), Url = history, Created = (DateTime)v.Attribute("Created"),
+                    CreatedBy = new User(_context) { LoginName = (string)v.Attribute("By"), Title = (string)v.Attribute("By") }, CheckInComment = (string)v.Attribute("Comment"),
+                    ContentSource = () => Download(web + "/" + history),
+                });
+            }
             folder.Files.AddItem(file);
             if (f.Attribute("CheckedOutTo") != null)
             {

@@ -2,6 +2,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Text.RegularExpressions;
 
 namespace Microsoft.SharePoint.Client
 {
@@ -165,8 +166,13 @@ namespace Microsoft.SharePoint.Client
 
         public File GetFileByServerRelativePath(ResourcePath serverRelativePath) => FileAt(serverRelativePath.DecodedUrl);
 
-        /// <summary>As SharePoint takes it: %-escapes in the URL are decoded (a name holding % or # needs the path form).</summary>
-        public File GetFileByServerRelativeUrl(string serverRelativeUrl) => FileAt(Uri.UnescapeDataString(serverRelativeUrl));
+        /// <summary>As SharePoint takes it: %-escapes in the URL are decoded (a name holding % or # needs the path form); a full URL
+        /// names the file at its path, a version's URL (&lt;web&gt;/_vti_history/&lt;version id&gt;/&lt;file below the web&gt;) the file the version belongs to.</summary>
+        public File GetFileByServerRelativeUrl(string serverRelativeUrl)
+        {
+            string url = Regex.Replace(serverRelativeUrl, "/_vti_history/[0-9]+/", "/");
+            return url.Contains("://") ? GetFileByUrl(url) : FileAt(Uri.UnescapeDataString(url));
+        }
 
         private File FileAt(string serverRelativeUrl)
         {

@@ -1,9 +1,10 @@
 // Part of the stand-in for a SharePoint server with the vendor's server add-on (see Program.cs): what the CSOM stand-in
 // (stubs/Microsoft.SharePoint.Client, ServerFarm) sends. sites.asmx GetUpdatedFormDigestInformation gives a request digest;
 // _vti_bin/client.svc/ProcessQuery answers a <Request> with the farm's state (<Farm>: site collections, webs, libraries,
-// folders and files with ids, versions, check-outs and column values) and takes a posted <Farm>, the state as the client
-// changed it: moved, new and removed (<Removed>) folders and files, new contents (a new version), column values, check-outs
-// and version labels, and new libraries, written to the data folder. What the client marks Unchanged is left as it is here.
+// folders and files with ids, versions (the earlier ones as <Version>), check-outs and column values) and takes a posted
+// <Farm>, the state as the client changed it: moved, new and removed (<Removed>) folders and files, new contents (a new
+// version), column values, check-outs and version labels, and new libraries, written to the data folder. What the client
+// marks Unchanged is left as it is here.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -76,7 +77,9 @@ namespace SharePointServer
                     return new XElement("File", new XAttribute("Name", Path.GetFileName((string)i.Attribute("file"))), new XAttribute("UniqueId", (string)i.Attribute("uniqueId")),
                         new XAttribute("ItemId", (int)i.Attribute("id")), new XAttribute("Length", new FileInfo(library.Local((string)i.Attribute("file"))).Length),
                         new XAttribute("Version", (string)version?.Attribute("label") ?? "1.0"), new XAttribute("Comment", (string)version?.Attribute("comments") ?? ""),
-                        i.Attribute("checkedOutTo") == null ? null : new XAttribute("CheckedOutTo", (string)i.Attribute("checkedOutTo")), Fields(i));
+                        i.Attribute("checkedOutTo") == null ? null : new XAttribute("CheckedOutTo", (string)i.Attribute("checkedOutTo")), Fields(i),
+                        i.Elements("version").Where(v => v != version).Select(v => new XElement("Version", new XAttribute("Label", (string)v.Attribute("label")),
+                            new XAttribute("Created", (string)v.Attribute("created")), new XAttribute("By", (string)v.Attribute("by")), new XAttribute("Comment", (string)v.Attribute("comments") ?? ""))));
                 }));
         }
 

@@ -118,6 +118,20 @@ namespace DMF.Tests
             Assert.Empty(none);
         }
 
+        [Fact]
+        public async Task AnOlderVersionIsWrittenFromTheFilesFullUrl()
+        {
+            if (!Unix) return;
+            string local = Path.Combine(ProgramRunner.NewFolder(), "Itinerary.txt");
+            Upload("/sites/team/Shared Documents/Plans/", "Itinerary.txt", "First itinerary", "Itinerary");
+            Upload("/sites/team/Shared Documents/Plans/", "Itinerary.txt", "Second itinerary", "Itinerary");
+
+            // as ListFileDownloader.DownloadVersion asks for it: the web, the file's full URL and the version's label
+            await _service.Channel<IDMFServiceAsync>("PipeDMFServiceAsyncProxy").DownloadFileVersion(Url("/sites/team"), Url("/sites/team/Shared Documents/Plans/Itinerary.txt"), local, "1.0", Guid.NewGuid());
+
+            Assert.Equal("First itinerary", File.ReadAllText(local));
+        }
+
         public class ProgressCallbacks : IDMFServiceCallbacks
         {
             public readonly ConcurrentQueue<FileProgressNotification> Progress = new ConcurrentQueue<FileProgressNotification>();
