@@ -170,10 +170,9 @@ namespace RallaVik.DMF.OutlookShared
 
         private async Task FileEmailWithPEFAsync(object item, bool isIncomingEmail)
         {
-            // Outgoing mail switches to Personal rules only when bit 1 of the provider flags is
-            // set. Incoming mail always takes the PEF branch below, even when reached through
-            // FileIncomingEmailWithPersonalRulesAsync.
-            var rulesProvider = !isIncomingEmail && ((int)_rulesProvider & 1) == 1 ? RulesProvider.Personal : RulesProvider.PEF;
+            // Incoming and outgoing mail switch to Personal rules when bit 1 of the provider flags
+            // is set; otherwise they take the PEF branch below.
+            var rulesProvider = ((int)_rulesProvider & 1) == 1 ? RulesProvider.Personal : RulesProvider.PEF;
             var rulesInformationText = !isIncomingEmail && rulesProvider == RulesProvider.Personal ? "Saving Outgoing Email with Personal Rules..." : "Saving Email with PEF...";
 
             _addIn.BackstageEvents.OnFileSaving(new SaveCompleteEventArgs() { ConfigurationInformationText = rulesInformationText });

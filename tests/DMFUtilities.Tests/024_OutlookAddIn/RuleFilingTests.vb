@@ -90,12 +90,14 @@ Public Class RuleFilingTests
         _farm = farm
     End Sub
 
-    ''' <summary>The user's rules: one enabled rule of the scope that files mails whose subject holds "contract" to the library.</summary>
+    ''' <summary>The user's rules of the scope (incoming or outgoing rules): one enabled rule that files mails whose subject holds "contract" to the library.</summary>
     Private Function ContractRule(scope As String, library As String) As String
-        Dim rules As New OutgoingWorkflowRules()
-        rules.Rules.Add(New OutgoingWorkflowRule("Contracts", library, _farm.SharePointUrl) With {
-            .Scope = scope, .RuleEnabled = True,
-            .Expressions = New List(Of IWorkflowExpression) From {New WorkflowExpression With {.MailProperty = New ExpressionProperty("Subject", "Subject"), .Keywords = "contract"}}})
+        Dim rules As IWorkflowRules = If(scope = "Incoming", New IncomingWorkflowRules(), CType(New OutgoingWorkflowRules(), IWorkflowRules))
+        Dim rule As WorkflowRule = If(scope = "Incoming", New IncomingWorkflowRule("Contracts", library, _farm.SharePointUrl), CType(New OutgoingWorkflowRule("Contracts", library, _farm.SharePointUrl), WorkflowRule))
+        rule.Scope = scope
+        rule.RuleEnabled = True
+        rule.Expressions = New List(Of IWorkflowExpression) From {New WorkflowExpression With {.MailProperty = New ExpressionProperty("Subject", "Subject"), .Keywords = "contract"}}
+        rules.Rules.Add(rule)
         Return rules.SerializeWorkflowRulesToString(rules)
     End Function
 
@@ -108,25 +110,39 @@ Public Class RuleFilingTests
     End Function
 
     <Fact>
-    Public Sub AReceivedMail_IsFiledWhereThePredictiveFilingPredicts_WithoutAPredictionTheUserIsTold()
+    Public Sub AReceivedMailMatchingAnIncomingRule_IsUploadedToTheRulesLibrary()
+        Dim library = _farm.SharePointUrl & "/sites/team/Shared Documents"
         Dim options = DMFUtilities.DMFSettings.Current
         options.EnableIncomingRules.Value = True
-        options.IncomingRules.Value = ContractRule("Incoming", _farm.SharePointUrl & "/sites/team/Shared Documents")
+        options.IncomingRules.Value = ContractRule("Incoming", library)
         Try
             Dim outlook As New ApplicationClass()
             Dim addIn = OutlookAddInTests.Connect(outlook)
             Dim saves = RuleFilingTests.Saves(addIn)
             Dim mail = CType(outlook.CreateItem(OlItemType.olMailItem), MailItemClass)
-            mail.Subject = "Contract 19 for review"
+            mail.Subject = "Contract 19 review"
             mail.SenderEmailAddress = "ann@example.com"
+            mail.To = "test.user@example.com"
+            mail.Sent = True
+            mail.SentOn = DateTime.Now
 
-            ' Received mail is filed by predictive filing (the add-in's DMFService); the user has no tracking server, so
-            ' there is no prediction: nothing is filed and the user is told.
+            ' The Inbox is monitored; the mail that arrives there matches the user's incoming rule, so no message is shown.
             Dim inbox = CType(outlook.Session.GetDefaultFolder(OlDefaultFolders.olFolderInbox), FolderClass)
-            Dim messages = OutlookAddInTests.RunClosingMessageBoxes(Sub() inbox.ItemsObject.Insert(mail), 1)
+            Assert.Equal(0, OutlookAddInTests.RunClosingMessageBoxes(Sub() inbox.ItemsObject.Insert(mail), 0))
 
-            Assert.Equal(1, messages)
-            Assert.Equal({"saving: Saving Email with PEF..."}, saves)
+            ' The rule's library is read through the local service from the SharePoint stand-in; the mail is uploaded there
+            ' without a prompt (automatic filing), as its message file, through the local service's upload job.
+            Dim deadline = DateTime.Now.AddSeconds(60)
+            While Not saves.Any(Function(x) x.StartsWith("saved: ")) AndAlso DateTime.Now < deadline
+                Threading.Thread.Sleep(200)
+            End While
+            Assert.Equal("saved: ", saves.Last())
+            Dim filed = Directory.GetFiles(Path.Combine(_farm.Data, "sites", "team", "Shared Documents"), "*Contract 19 review.eml")
+            Assert.Contains("Contract 19 review", Text.Encoding.Unicode.GetString(IO.File.ReadAllBytes(Assert.Single(filed))))
+            ' Its item has the mail's subject as Title; the mail is marked as saved there (its categories).
+            Dim list = XDocument.Load(Path.Combine(_farm.Data, "sites", "team", "Shared Documents", "_list.xml"))
+            Assert.Equal("Contract 19 review", list.Root.Elements("item").Single(Function(i) i.@file = Path.GetFileName(filed(0))).Elements("field").Single(Function(f) f.@name = "Title").Value)
+            Assert.Equal({DMFUtilities.DMFLanguageCentre._SavedToSharePoint(), library}, mail.Categories.Split(","c).Where(Function(c) c.Trim() <> "").Select(Function(c) c.Trim()))
         Finally
             options.EnableIncomingRules.Value = False
             options.IncomingRules.Value = String.Empty
