@@ -109,6 +109,23 @@ Public Class RuleFilingTests
         Return reported
     End Function
 
+    ''' <summary>
+    ''' Waits for the add-in's save report, then checks that the mail landed in the library of the SharePoint stand-in as its
+    ''' message file (the subject in it), its item titled with the subject, and that the mail is marked as saved there.
+    ''' </summary>
+    Private Sub AssertFiled(saves As Concurrent.ConcurrentQueue(Of String), mail As MailItemClass, library As String)
+        Dim deadline = DateTime.Now.AddSeconds(60)
+        While Not saves.Any(Function(x) x.StartsWith("saved: ")) AndAlso DateTime.Now < deadline
+            Threading.Thread.Sleep(200)
+        End While
+        Assert.Equal("saved: ", saves.Last())
+        Dim filed = Directory.GetFiles(Path.Combine(_farm.Data, "sites", "team", "Shared Documents"), "*" & mail.Subject & ".eml")
+        Assert.Contains(mail.Subject, Text.Encoding.Unicode.GetString(IO.File.ReadAllBytes(Assert.Single(filed))))
+        Dim list = XDocument.Load(Path.Combine(_farm.Data, "sites", "team", "Shared Documents", "_list.xml"))
+        Assert.Equal(mail.Subject, list.Root.Elements("item").Single(Function(i) i.@file = Path.GetFileName(filed(0))).Elements("field").Single(Function(f) f.@name = "Title").Value)
+        Assert.Equal({DMFUtilities.DMFLanguageCentre._SavedToSharePoint(), library}, mail.Categories.Split(","c).Where(Function(c) c.Trim() <> "").Select(Function(c) c.Trim()))
+    End Sub
+
     <Fact>
     Public Sub AReceivedMailMatchingAnIncomingRule_IsUploadedToTheRulesLibrary()
         Dim library = _farm.SharePointUrl & "/sites/team/Shared Documents"
@@ -132,17 +149,7 @@ Public Class RuleFilingTests
 
             ' The rule's library is read through the local service from the SharePoint stand-in; the mail is uploaded there
             ' without a prompt (automatic filing), as its message file, through the local service's upload job.
-            Dim deadline = DateTime.Now.AddSeconds(60)
-            While Not saves.Any(Function(x) x.StartsWith("saved: ")) AndAlso DateTime.Now < deadline
-                Threading.Thread.Sleep(200)
-            End While
-            Assert.Equal("saved: ", saves.Last())
-            Dim filed = Directory.GetFiles(Path.Combine(_farm.Data, "sites", "team", "Shared Documents"), "*Contract 19 review.eml")
-            Assert.Contains("Contract 19 review", Text.Encoding.Unicode.GetString(IO.File.ReadAllBytes(Assert.Single(filed))))
-            ' Its item has the mail's subject as Title; the mail is marked as saved there (its categories).
-            Dim list = XDocument.Load(Path.Combine(_farm.Data, "sites", "team", "Shared Documents", "_list.xml"))
-            Assert.Equal("Contract 19 review", list.Root.Elements("item").Single(Function(i) i.@file = Path.GetFileName(filed(0))).Elements("field").Single(Function(f) f.@name = "Title").Value)
-            Assert.Equal({DMFUtilities.DMFLanguageCentre._SavedToSharePoint(), library}, mail.Categories.Split(","c).Where(Function(c) c.Trim() <> "").Select(Function(c) c.Trim()))
+            AssertFiled(saves, mail, library)
         Finally
             options.EnableIncomingRules.Value = False
             options.IncomingRules.Value = String.Empty
@@ -171,17 +178,8 @@ Public Class RuleFilingTests
             ' The rule's library is read through the local service from the SharePoint stand-in; the mail is uploaded there
             ' without a properties prompt (automatic filing), as its message file (the subject in it), through the local service's
             ' upload job (its CSOM context sees the file PUT after it read the library).
-            Dim deadline = DateTime.Now.AddSeconds(60)
-            While Not saves.Any(Function(x) x.StartsWith("saved: ")) AndAlso DateTime.Now < deadline
-                Threading.Thread.Sleep(200)
-            End While
+            AssertFiled(saves, mail, library)
             Assert.Equal({"saving: Saving Outgoing Email with Personal Rules...", "saving: ", "saved: "}, saves)
-            Dim filed = Directory.GetFiles(Path.Combine(_farm.Data, "sites", "team", "Shared Documents"), "*Contract 17 signed.eml")
-            Assert.Contains("Contract 17 signed", Text.Encoding.Unicode.GetString(IO.File.ReadAllBytes(Assert.Single(filed))))
-            ' Its item has the mail's subject as Title; the mail is marked as saved there (its categories).
-            Dim list = XDocument.Load(Path.Combine(_farm.Data, "sites", "team", "Shared Documents", "_list.xml"))
-            Assert.Equal("Contract 17 signed", list.Root.Elements("item").Single(Function(i) i.@file = Path.GetFileName(filed(0))).Elements("field").Single(Function(f) f.@name = "Title").Value)
-            Assert.Equal({DMFUtilities.DMFLanguageCentre._SavedToSharePoint(), library}, mail.Categories.Split(","c).Where(Function(c) c.Trim() <> "").Select(Function(c) c.Trim()))
         Finally
             options.SaveOnSend.Value = False
             options.SaveOnSendRules.Value = String.Empty
