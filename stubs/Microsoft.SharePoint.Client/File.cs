@@ -380,8 +380,11 @@ namespace Microsoft.SharePoint.Client
         private FileVersion Snapshot() => new FileVersion(Context)
         {
             ID = UIVersion, VersionLabel = UIVersionLabel, Content = Content, Created = TimeLastModified, CreatedBy = ModifiedBy, CheckInComment = CheckInComment,
-            Url = "_vti_history/" + UIVersion + ServerRelativeUrl.Substring((ParentFolder?.ParentList?.ParentWeb?.ServerRelativeUrl.TrimEnd('/') ?? string.Empty).Length),
+            Url = HistoryUrl(UIVersion),
         };
+
+        /// <summary>The URL below the web of the file's version with the id (major * 512 + minor): _vti_history/&lt;id&gt;/&lt;file below the web&gt;.</summary>
+        internal string HistoryUrl(int versionId) => "_vti_history/" + versionId + ServerRelativeUrl.Substring((ParentFolder?.ParentList?.ParentWeb?.ServerRelativeUrl.TrimEnd('/') ?? string.Empty).Length);
 
         private void KeepVersion(FileVersion version)
         {

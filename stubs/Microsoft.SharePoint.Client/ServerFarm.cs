@@ -184,15 +184,15 @@ namespace Microsoft.SharePoint.Client
             file.ContentSource = () => Download(url);
             foreach (XElement v in f.Elements("Version"))
             {
-                // an earlier version, read from <web>/_vti_history/<major * 512 + minor>/<file below the web> on first use
+                // an earlier version, read from its URL below the web on first use
                 string[] number = ((string)v.Attribute("Label")).Split('.');
                 int id = int.Parse(number[0]) * 512 + int.Parse(number[1]);
-                string web = list.ParentWeb.ServerRelativeUrl.TrimEnd('/'), history = "_vti_history/" + id + url.Substring(web.Length);
+                string history = file.HistoryUrl(id);
                 file.Versions.AddItem(new FileVersion(_context)
                 {
                     ID = id, VersionLabel = (string)v.Attribute("Label"), Url = history, Created = (DateTime)v.Attribute("Created"),
                     CreatedBy = new User(_context) { LoginName = (string)v.Attribute("By"), Title = (string)v.Attribute("By") }, CheckInComment = (string)v.Attribute("Comment"),
-                    ContentSource = () => Download(web + "/" + history),
+                    ContentSource = () => Download(list.ParentWeb.ServerRelativeUrl.TrimEnd('/') + "/" + history),
                 });
             }
             folder.Files.AddItem(file);
