@@ -23,6 +23,10 @@ namespace RallaVik.DMF.LocalService
         [STAThread]
         private static void Main()
         {
+            // Under Mono the hosts' calls hold pool threads (LocalServiceTray.Open); Mono's pool takes a raised minimum only as
+            // work items complete, which they no longer do once the hosts' listeners block its threads, so it is raised first.
+            if (ServiceProxy.LocalServiceChannel.UseTcp)
+                LocalServiceTray.RaiseThreadPoolMinimum(LocalServiceTray.MaxConcurrentCalls);
             try
             {
                 var commandLineArgs = Environment.GetCommandLineArgs();

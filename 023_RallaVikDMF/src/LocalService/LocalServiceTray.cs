@@ -51,6 +51,9 @@ namespace RallaVik.DMF.LocalService
 
         public static AadProvider AadProvider => s_aadProvider.Value;
 
+        /// <summary>The calls that each host's throttle admits under Mono (net.tcp); each may hold a pool thread.</summary>
+        internal static int MaxConcurrentCalls { get; } = 16 * Environment.ProcessorCount;
+
         public NotifyIcon NotifyIcon { get; }
 
         public bool CachesLoaded { get; private set; }
@@ -159,16 +162,25 @@ namespace RallaVik.DMF.LocalService
                 if (LocalServiceChannel.UseTcp)
                     host.Description.Behaviors.Add(new System.ServiceModel.Description.ServiceThrottlingBehavior
                     {
-                        MaxConcurrentSessions = 100 * Environment.ProcessorCount, MaxConcurrentCalls = 16 * Environment.ProcessorCount,
+                        MaxConcurrentSessions = 100 * Environment.ProcessorCount, MaxConcurrentCalls = MaxConcurrentCalls,
                         MaxConcurrentInstances = 116 * Environment.ProcessorCount
                     });
                 host.Open();
                 _hosts.Add(host);
+                // under Mono each net.tcp listener holds a pool thread blocked in its accept (named pipes hold none)
+                if (LocalServiceChannel.UseTcp)
+                    RaiseThreadPoolMinimum(host.ChannelDispatchers.Count);
             }
             catch (Exception ex)
             {
                 Trace.WriteError($"Could not host {service.GetType().Name}: {ex}");
             }
+        }
+
+        internal static void RaiseThreadPoolMinimum(int blockedThreads)
+        {
+            System.Threading.ThreadPool.GetMinThreads(out int worker, out int io);
+            System.Threading.ThreadPool.SetMinThreads(worker + blockedThreads, io + blockedThreads);
         }
 
         #endregion
