@@ -52,7 +52,7 @@ namespace RallaVik.DMF.LocalService
         public static AadProvider AadProvider => s_aadProvider.Value;
 
         /// <summary>The calls that each host's throttle admits under Mono (net.tcp); each may hold a pool thread.</summary>
-        internal static int MaxConcurrentCalls { get; } = 16 * Environment.ProcessorCount;
+        internal static int MaxConcurrentCalls => 16 * Environment.ProcessorCount;
 
         public NotifyIcon NotifyIcon { get; }
 
