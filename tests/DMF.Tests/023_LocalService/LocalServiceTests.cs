@@ -94,15 +94,30 @@ namespace DMF.Tests
             Assert.Equal(0, result.ExitCode);
         }
 
-        /// <summary>A channel to one of the service's endpoints, on the fixture's ports; with callbacks, a duplex one.</summary>
+        /// <summary>A channel to one of the service's endpoints, on the fixture's ports; with callbacks, a duplex one. The channel is
+        /// opened here: where Mono's listener leaves a connection unread, the 10-s open watchdog aborts it and the open ends in an
+        /// IOException, and then that channel is aborted and a new one opened from the same factory, three attempts at most.
+        /// Only the open is repeated, no call.</summary>
         public T Channel<T>(string name, object callbacks = null)
         {
             var binding = LocalServiceChannel.CreateBinding(BindingNamespace);
             var factory = callbacks == null ? new ChannelFactory<T>(binding, Address(name)) : new DuplexChannelFactory<T>(callbacks, binding, Address(name));
             LocalServiceChannel.SupportTaskOperations(factory.Endpoint);
-            var channel = factory.CreateChannel();
-            lock (_channels) _channels.Add((ICommunicationObject)channel);
-            return channel;
+            for (var attempt = 1; ; attempt++)
+            {
+                var channel = factory.CreateChannel();
+                var communication = (ICommunicationObject)channel;
+                lock (_channels) _channels.Add(communication);
+                try
+                {
+                    communication.Open();
+                    return channel;
+                }
+                catch (IOException) when (attempt < 3)
+                {
+                    communication.Abort();
+                }
+            }
         }
 
         /// <summary>Ends the channels opened so far: each holds a session, and Mono's service host serves ten at once.</summary>
