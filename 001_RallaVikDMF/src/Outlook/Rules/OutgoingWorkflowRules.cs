@@ -127,7 +127,7 @@ namespace RallaVik.DMF.Outlook.Rules
                 // NullReferenceException, which is not caught here. A null xmlString also fails:
                 // Contains throws, and then XDocument.Parse throws.
                 OutgoingWorkflowRules parsedRules = new OutgoingWorkflowRules();
-                XDocument.Parse(xmlString).Descendants("OutgoingWorkflowRule").ToList().ForEach(ruleElement =>
+                ParseWithoutNamespaces(xmlString).Descendants("OutgoingWorkflowRule").ToList().ForEach(ruleElement =>
                 {
                     List<IWorkflowExpression> expressions = new List<IWorkflowExpression>();
                     ruleElement.Descendants("WorkflowExpression").ToList().ForEach(expressionElement =>
@@ -160,6 +160,23 @@ namespace RallaVik.DMF.Outlook.Rules
             }
 
             return output;
+        }
+
+        /// <summary>
+        /// Parses the XML with element names reduced to their local names. Interface-typed list
+        /// items are named after the type given in their type attribute.
+        /// </summary>
+        private static XDocument ParseWithoutNamespaces(string xmlString)
+        {
+            XDocument document = XDocument.Parse(xmlString);
+            foreach (XElement element in document.Descendants().ToList())
+            {
+                XAttribute typeAttribute = element.Attributes().FirstOrDefault(a => a.Name.LocalName == "type");
+                element.Name = (element.Name.LocalName == "anyType" && typeAttribute != null)
+                    ? typeAttribute.Value.Substring(typeAttribute.Value.IndexOf(':') + 1)
+                    : element.Name.LocalName;
+            }
+            return document;
         }
 
         /// <summary>
