@@ -445,7 +445,7 @@ namespace RallaVik.DMF.Outlook.Rules.Utility
 
 
 
-            if (!selectedPath.StartsWith(pathSegments[0], StringComparison.OrdinalIgnoreCase))
+            if (pathSegments.Length == 0 || !selectedPath.StartsWith(pathSegments[0], StringComparison.OrdinalIgnoreCase))
 
             {
 
@@ -587,6 +587,14 @@ namespace RallaVik.DMF.Outlook.Rules.Utility
                 {
 
                     var match = keywordsGroupNameRegex.Match(workingString);
+
+                    if (!match.Success)
+
+                    {
+
+                        break;
+
+                    }
 
                     var fullGroupName = match.Groups["groupName"].Value;
 
