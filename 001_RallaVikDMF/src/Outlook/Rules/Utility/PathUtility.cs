@@ -120,7 +120,9 @@ namespace RallaVik.DMF.Outlook.Rules.Utility
 
 
 
-            var levelsAsString = subPath.Substring(0, subPath.IndexOf("/", StringComparison.OrdinalIgnoreCase));
+            var slashIndex = subPath.IndexOf("/", StringComparison.OrdinalIgnoreCase);
+
+            var levelsAsString = slashIndex < 0 ? string.Empty : subPath.Substring(0, slashIndex);
 
             int.TryParse(levelsAsString, out levels);
 
