@@ -50,7 +50,7 @@ namespace RallaVik.DMF.Outlook.Rules.Utility
 
 
         /// <summary>
-        /// Known types are resolved first. Only if that throws is the assembly named in the
+        /// Known types are resolved first. Only if that finds nothing or throws is the assembly named in the
         /// namespace loaded, first by the text before the first comma, then by the whole string. A
         /// type found that way is returned only if it equals Type.GetType for that name and
         /// assembly; otherwise null.
@@ -70,6 +70,8 @@ namespace RallaVik.DMF.Outlook.Rules.Utility
                     return knownTypeResolver.ResolveName(typeName, typeNamespace, declaredType, null);
 
                 }
+
+                throw new SerializationException();
 
             }
 
@@ -109,19 +111,17 @@ namespace RallaVik.DMF.Outlook.Rules.Utility
 
                 }
 
-                if (assembly != null && knownTypeResolver.ResolveName(typeName, assembly.FullName, declaredType, null) == Type.GetType(typeName + ", " + assembly.FullName))
+                if (assembly != null && assembly.GetType(typeName) == Type.GetType(typeName + ", " + assembly.FullName))
 
                 {
 
-                    return knownTypeResolver.ResolveName(typeName, assembly.FullName, declaredType, null);
+                    return assembly.GetType(typeName);
 
                 }
 
                 return null;
 
             }
-
-            return null;
 
         }
 
