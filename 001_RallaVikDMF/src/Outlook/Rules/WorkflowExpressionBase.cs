@@ -130,7 +130,7 @@ namespace RallaVik.DMF.Outlook.Rules
             var expressions = new LinkedList<CodeExpression>();
             LinkedListNode<CodeExpression> node = null;
 
-            foreach (var keyword in Keywords.Split(Convert.ToChar(" ")))
+            foreach (var keyword in Keywords.Split(new[] { Convert.ToChar(" ") }, StringSplitOptions.RemoveEmptyEntries))
             {                
                 if (node == null)
                 {
