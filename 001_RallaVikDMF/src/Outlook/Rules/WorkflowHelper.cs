@@ -79,12 +79,12 @@ namespace RallaVik.DMF.Outlook.Rules
         }
 
         /// <summary>
-        /// True when this.&lt;property&gt;.Equals(null) is false, that is, when the value is not
+        /// True when Object.Equals(this.&lt;property&gt;, null) is false, that is, when the value is not
         /// null.
         /// </summary>
         public static CodeExpression CreateMailPropertyEqualsNullExpression(string property)
         {
-            return new CodeBinaryOperatorExpression(new CodeMethodInvokeExpression(new CodePropertyReferenceExpression(new CodeThisReferenceExpression(), property), "Equals", new CodePrimitiveExpression(null)), CodeBinaryOperatorType.ValueEquality, new CodePrimitiveExpression(false));
+            return new CodeBinaryOperatorExpression(new CodeMethodInvokeExpression(new CodeTypeReferenceExpression(typeof(object)), "Equals", new CodePropertyReferenceExpression(new CodeThisReferenceExpression(), property), new CodePrimitiveExpression(null)), CodeBinaryOperatorType.ValueEquality, new CodePrimitiveExpression(false));
         }
 
         public static CodeExpression CreateAndExpression(CodeExpression left, CodeExpression right)          
