@@ -213,7 +213,7 @@ namespace RallaVik.DMF.Outlook.Rules
             LinkedListNode<System.CodeDom.CodeExpression> current = null;
             foreach (RallaVik.DMF.Outlook.Rules.WorkflowExpression workflowExpression in Expressions)
             {
-                if (workflowExpression.KeywordMatchType != RuleMatchType.Regex)
+                if (workflowExpression.KeywordMatchType != RuleMatchType.Regex && workflowExpression.GetWorkflowExpression() != null)
                 {
                     if (current == null)
                     {
@@ -264,7 +264,7 @@ namespace RallaVik.DMF.Outlook.Rules
             System.Workflow.Activities.Rules.Rule rule = new System.Workflow.Activities.Rules.Rule(Name);
             System.CodeDom.CodeThisReferenceExpression thisExpression = new System.CodeDom.CodeThisReferenceExpression();
             System.CodeDom.CodeAssignStatement assignStatement = new System.CodeDom.CodeAssignStatement(new System.CodeDom.CodePropertyReferenceExpression(thisExpression, "Location"), new System.CodeDom.CodePrimitiveExpression(SavePath));
-            rule.Condition = new System.Workflow.Activities.Rules.RuleExpressionCondition(GetWorkflowExpression());
+            rule.Condition = new System.Workflow.Activities.Rules.RuleExpressionCondition(GetWorkflowExpression() ?? new System.CodeDom.CodePrimitiveExpression(false));
             rule.ThenActions.Add(new System.Workflow.Activities.Rules.RuleStatementAction(assignStatement));
             System.CodeDom.CodeAssignStatement assignStatementForWebApp = new System.CodeDom.CodeAssignStatement(new System.CodeDom.CodePropertyReferenceExpression(thisExpression, "WebAppUrl"), new System.CodeDom.CodePrimitiveExpression(SaveWebAppPath));
             rule.ThenActions.Add(new System.Workflow.Activities.Rules.RuleStatementAction(assignStatementForWebApp));
