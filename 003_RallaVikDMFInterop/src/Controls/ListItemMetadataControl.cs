@@ -107,7 +107,12 @@ namespace RallaVik.DMF.Interop.Controls
                 return;
             }
 
-            var prompter = await ListItemMetadataPrompter.CreateAsync(Location);
+            var location = Location;
+            var prompter = await ListItemMetadataPrompter.CreateAsync(location);
+            if (!ReferenceEquals(location, Location))
+            {
+                return;
+            }
 
             // Fires before Content is replaced, so handlers run while the previous prompter, if
             // any, is still on screen.
