@@ -77,10 +77,13 @@ namespace RallaVik.DMF.Interop
         /// </summary>
         private void InitContext()
         {
-            // Only the Validating handler is removed here, while Submitted is added again on each
+            // Both handlers are removed from the previous value here, and are added again on each
             // context that is a FieldValue.
             if (_ContextFieldValue != null)
+            {
+                _ContextFieldValue.Submitted -= ContextFieldValue_Submitted;
                 _ContextFieldValue.Validating -= ContextFieldValue_Validating;
+            }
 
             _ContextFieldValue = null;
             _ContextPropertyDiscovery = null;
