@@ -119,6 +119,14 @@ namespace RallaVik.DMF.FirstRun.UI
                 catch (Exception ex)
                 {
                     Logging.LogError(ex);
+                    if (this._supportsWebView2 != false)
+                    {
+                        if (this._webView2 != null)
+                            this._webView2.CoreWebView2InitializationCompleted -= this.WebView2_InitializationCompleted;
+                        _supportsWebView2 = false;
+                        this._initializing = false;
+                        this.NavigateToString(this._initializeHtml);
+                    }
                 }
             }));
         }
