@@ -30,7 +30,7 @@ namespace RallaVik.DMF.FirstRun
         private static T GetValue<T>(string valueName)
         {
             // The user key is read only when the policy read returns null.
-            object value = Registry.GetValue(PolicyOptionsKey, valueName, default(T));
+            object value = Registry.GetValue(PolicyOptionsKey, valueName, null);
             if (value == null)
             {
                 // Check the user options path
