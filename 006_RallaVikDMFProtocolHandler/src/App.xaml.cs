@@ -236,7 +236,7 @@ namespace RallaVik.DMF.ProtocolHandler
                 {
                     //server may be null - may work if relative path
                     //access denied is not interpreted - Open will attempt to navigate to the next valid folder
-                    if (server.IsLiteServer && FilePropertiesHelper.IsDocRedirectionUrl(path))
+                    if (server != null && server.IsLiteServer && FilePropertiesHelper.IsDocRedirectionUrl(path))
                     {
                         OpenPathWithProcessStartMethod(path);
                         return true;
@@ -293,7 +293,7 @@ namespace RallaVik.DMF.ProtocolHandler
                 Trace.WriteInformation("Trying path with Process.Start method. OpenUrl:" + url);
                 var process = new Process
                 {
-                    StartInfo = { FileName = url }
+                    StartInfo = { FileName = target, UseShellExecute = true }
                 };
                 process.Start();
                 return;
