@@ -26,7 +26,7 @@ namespace RallaVik.SharePoint.Types
                     // Uses the caption when it is not empty and otherwise looks up the mapped
                     // secondary name. Note that the stored display name is always the caption.
                     string disp = dc.Caption != "" ? dc.Caption : GetWssName(dc.ColumnName);
-                    if (disp != "")
+                    if ((show != "" || GetWssName(dc.ColumnName) != "") && disp != "")
                         show = disp;
 
                     if (show != "")
