@@ -176,7 +176,7 @@ namespace RallaVik.SharePoint.Types
                     {
                         SchemaXml = "<Field " +
                             "Type=\"" + Type + "\" " +
-                            "DisplayName=\"" + XmlConvert.EncodeLocalName(DisplayName) + "\" " +
+                            "DisplayName=\"" + System.Security.SecurityElement.Escape(DisplayName) + "\" " +
                             string.Format("ID=\"{0}\" ", Id) +
                             "StaticName=\"" + StaticName + "\" " +
                             "Name=\"" + Name + "\" " +
