@@ -37,6 +37,7 @@ namespace RallaVik.SharePoint.Types
             string createdBy, string comments, string size, bool isLatest)
         {
             Number = versionNumber;
+            IsLatestVersion = isLatest;
             if (Number.Contains("@"))
             {
                 IsLatestVersion = true;
