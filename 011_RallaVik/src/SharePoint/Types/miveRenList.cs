@@ -229,7 +229,9 @@ namespace RallaVik.SharePoint.Types
         {
             // The display name goes through ToXPathLiteral so quotes inside it cannot break the
             // XPath expression.
-            if (!(_listXml.SelectSingleNode($"Fields/Field[@DisplayName={ToXPathLiteral(displayName)}]/@Name") is XmlAttribute sourceNameAttribute)) 
+            var ns = new XmlNamespaceManager(new NameTable());
+            ns.AddNamespace("ns", _listXml.GetNamespaceOfPrefix(string.Empty));
+            if (!(_listXml.SelectSingleNode($"ns:Fields/ns:Field[@DisplayName={ToXPathLiteral(displayName)}]/@Name", ns) is XmlAttribute sourceNameAttribute)) 
                 throw new InvalidOperationException(
                     $"This list does not contain a field with a DisplayName of '{displayName}'.");
 
