@@ -62,10 +62,10 @@ namespace RallaVik.SharePoint.Types
                 var adName = loginName.Substring(7);
 
                 // To identify all instances of a user who has more than one identities in a search result.
-                return this.Where(p => (p.LoginName.ToLowerInvariant() == adName.ToLowerInvariant() || p.LoginName.ToLowerInvariant() == loginName.ToLowerInvariant()));
+                return this.Where(p => p.LoginName != null && (p.LoginName.ToLowerInvariant() == adName.ToLowerInvariant() || p.LoginName.ToLowerInvariant() == loginName.ToLowerInvariant()));
             }
 
-            return this.Where(p => (p.LoginName.ToLowerInvariant().EndsWith(loginName.ToLowerInvariant()) || p.LoginName.ToLowerInvariant() == loginName));
+            return this.Where(p => p.LoginName != null && (p.LoginName.ToLowerInvariant().EndsWith(loginName.ToLowerInvariant()) || p.LoginName.ToLowerInvariant() == loginName));
         }
     }
 }
