@@ -127,9 +127,9 @@ namespace RallaVik.DMF.ServiceTypes
             // When a registry key is missing or fails to convert, Values shares the default
             // dictionary instance, so later merges replace it instead of editing it.
             Values = GetTypeConvertedOrDefaultValues(RegistryUtils.GetDictionarySettings(_registryKeyName));
-            // Policy values are copied into a new dictionary. That copy uses the default comparer,
-            // so lookups here are case-sensitive, unlike Values.
-            PolicyValues = new Dictionary<string, T>(GetTypeConvertedOrDefaultValues(RegistryUtils.GetPolicyDictionarySettings(_registryKeyName)));
+            // Policy values are copied into a new dictionary. That copy ignores case in its keys,
+            // like Values.
+            PolicyValues = new Dictionary<string, T>(GetTypeConvertedOrDefaultValues(RegistryUtils.GetPolicyDictionarySettings(_registryKeyName)), StringComparer.OrdinalIgnoreCase);
         }
 
         private Dictionary<string, T> GetTypeConvertedOrDefaultValues(IDictionary<string, object> settingValues)
