@@ -842,6 +842,11 @@ namespace RallaVik.DMF.ServiceTypes.Rest
                 // never null, so callers can enumerate without a check.
                 var rr = res?.results ?? new List<T>();
                 r.results = rr;
+                if ( ( object )r is Results<T> target && res is Results<T> source )
+                {
+                    target.__next = source.__next;
+                    target.__metadata = source.__metadata;
+                }
 
                 return r;
             }
