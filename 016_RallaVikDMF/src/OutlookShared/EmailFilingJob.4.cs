@@ -53,7 +53,7 @@ namespace RallaVik.DMF.OutlookShared
                     PredictiveEmailFilingCondition.ConversationId.ToString(),
                     this._pefServer.Value,
                     retainExistingPEFLocationStringBool,
-                    compressAttachmentsOnDisk: true);
+                    isAutomaticFiling: true);
 
                 // No tagged conversation item means there is nothing to predict from, so the
                 // method returns without flagging the email.
@@ -71,7 +71,7 @@ namespace RallaVik.DMF.OutlookShared
                 // When the prediction carries no web application URL, the authority of the saved
                 // location is used in its place.
                 string WebAppUrl = String.IsNullOrEmpty(itemsWithTagList.First().WebAppUrl) ? DMFUtilities.DMFStringProcessing.GetPathAuthority(listFullUrl) : itemsWithTagList.First().WebAppUrl;
-                string WebAppName = String.IsNullOrWhiteSpace(WebAppUrl) ? DMFUtilities.ServerCollection.Current[DMFUtilities.DMFStringProcessing.GetPathAuthority(listFullUrl)] : DMFUtilities.ServerCollection.Current[listFullUrl];
+                string WebAppName = String.IsNullOrWhiteSpace(WebAppUrl) ? DMFUtilities.ServerCollection.Current[DMFUtilities.DMFStringProcessing.GetPathAuthority(listFullUrl)] : DMFUtilities.ServerCollection.Current[WebAppUrl];
                 (_, string listId, string listName) = GetListInfosFromSavePath(WebAppName, listFullUrl);
 
                 bool? hasFilingPermissions = null;
