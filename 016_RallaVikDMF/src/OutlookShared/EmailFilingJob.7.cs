@@ -71,8 +71,8 @@ public partial class EmailFilingJob
     private async Task ProcessEmailPropertiesAsync(dynamic item, IOutlookItems outlookItems,
         EmailListFileUploader emailUploader, string fieldCondition, bool skipSaveDialogPrompt, bool isAutomaticFiling)
     {
-        await ProcessEmailPropertiesAsync(item, outlookItems, emailUploader, fieldCondition, skipSaveDialogPrompt,
-            isAutomaticFiling, null);
+        await ProcessEmailPropertiesAsync(item, outlookItems, null, emailUploader, fieldCondition, skipSaveDialogPrompt,
+            isAutomaticFiling);
     }
 
     private async Task ProcessEmailPropertiesAsync(dynamic item, IOutlookItems outlookItems,
