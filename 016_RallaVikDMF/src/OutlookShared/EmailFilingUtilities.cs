@@ -163,6 +163,11 @@ namespace RallaVik.DMF.OutlookShared
 		{
 			var addedDuplicates = new List<EmailFilingTag>();
 			var corporateEmailFilingRules = GetCorporateFilingRules();
+			if (corporateEmailFilingRules == null)
+			{
+				addedDuplicates.Add(new EmailFilingTag(string.Empty, Application.Current.Resources["_DMF_NoCorporateEmailFilingTagFound"].ToString(), string.Empty));
+				return addedDuplicates;
+			}
 			var filingrule = ((CorporateWorkflowRules)corporateEmailFilingRules).GetWorkflowRulesetContainingSubjectExpression();
 			var filingTags = corporateEmailFilingRules.GetMatchedRuleLocations(filingrule, mailItem, RuleScope.Both, DMFUtilities.DMFSettings.Current.StopCorporateRuleEvaluationAfterFirstMatch.Value);
 			foreach (var matchedRule in filingTags)
