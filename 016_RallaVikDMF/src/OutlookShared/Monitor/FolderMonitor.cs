@@ -63,12 +63,13 @@ namespace RallaVik.DMF.OutlookShared.Monitor
         /// </summary>
         private async void FolderItemAddHandler(object mailItem)
         {
+            var acquired = false;
             try
             {
                 DMFApplication.Current.EnsureSynchronizationContext();
-                // Waited on inside the try, so if the wait itself throws, the finally still
-                // releases a slot that was never taken.
+                // Waited on inside the try; the finally releases only a slot that was taken.
                 await s_folderMonitorSemaphore.WaitAsync();
+                acquired = true;
                 if (_processCurrentItemOnly)
                 {
                     Trace.WriteInformation($"{nameof(FolderItemAddHandler)}: Processing current mail item only due to _processCurrentItemOnly flag being enabled for folder {_monitoredFolder.Name}. Monitored Property: {_monitoredProperty}.");
@@ -106,7 +107,7 @@ namespace RallaVik.DMF.OutlookShared.Monitor
             }
             finally
             {
-                s_folderMonitorSemaphore.Release();
+                if (acquired) { s_folderMonitorSemaphore.Release(); }
             }
         }
         private void ProcessMailItem(dynamic mailItem)
