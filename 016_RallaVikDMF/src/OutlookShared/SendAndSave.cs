@@ -126,6 +126,7 @@ namespace RallaVik.DMF.OutlookShared
                     // Saving first makes sure the item exists in the store, which the cache lookup
                     // and message identifier later depend on.
                     _outlookItem.Save();
+                    entryId = _outlookItem.EntryID;
 
                     // Check if Outlook message class is in the skip list (e.g., voicemail, fax emails)
                     // These emails should not trigger the save dialog for Save on Send
@@ -552,11 +553,11 @@ namespace RallaVik.DMF.OutlookShared
                 return mailItem.Sent;
             }
 
-            // PostItem has no Sent property, so an unset SentOn (DateTime.MinValue) is taken to
-            // mean not sent.
+            // PostItem has no Sent property, so an unset SentOn (DateTime.MinValue or a far-future
+            // placeholder) is taken to mean not sent.
             if (item is PostItem postItem)
             {
-                return postItem.SentOn != DateTime.MinValue;
+                return postItem.SentOn != DateTime.MinValue && postItem.SentOn <= DateTime.Now;
             }
 
             // Every other item type counts as not sent.
