@@ -32,6 +32,8 @@ public partial class UrlControl
             if (VisualHelper.TryGetParent<FileList>(this, out var fileList))
                 link = fileList.ListUri?.GetLeftPart(UriPartial.Authority) + link;
 
+        if (!Uri.TryCreate(link, UriKind.Absolute, out var uri) || uri.IsFile) return;
+
         OpenUrlInBrowser(link);
     }
 
@@ -41,7 +43,8 @@ public partial class UrlControl
         {
             var ps = new ProcessStartInfo
             {
-                FileName = url
+                FileName = url,
+                UseShellExecute = true
             };
             var p = new Process
             {
