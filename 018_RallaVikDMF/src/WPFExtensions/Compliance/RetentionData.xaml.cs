@@ -263,7 +263,7 @@ namespace RallaVik.DMF.WPFExtensions.Compliance
         {
             // In place record that can be undeclared
             if (Item.IsInPlaceRecord
-                && _complianceData.ComplianceDetails.complianceDetails.canUndeclare
+                && _complianceData.ComplianceDetails?.complianceDetails?.canUndeclare == true
                 && !DMFRegistryInterface.IsFunctionDisabled(UnDeclareRecordCommand.Name))
             {
                 btnDeclare.Content = DMFLanguageCentre._ComplianceUnRecordButton();
@@ -292,12 +292,12 @@ namespace RallaVik.DMF.WPFExtensions.Compliance
             // Branch order matters: an exempt file that canExempt is offered removal, and a
             // non-exempt file that canExempt is offered exemption. Without canExempt, the button
             // is disabled whatever isExempt says.
-            if (_complianceData.ComplianceDetails.complianceDetails.isExempt && _complianceData.ComplianceDetails.complianceDetails.canExempt)
+            if (_complianceData.ComplianceDetails?.complianceDetails?.isExempt == true && _complianceData.ComplianceDetails.complianceDetails.canExempt)
             {
                 btnExempt.Content = DMFLanguageCentre._ComplianceRemoveExemption();
                 btnExempt.Style = (Style)FindResource("LinkButton");
             }
-            else if (_complianceData.ComplianceDetails.complianceDetails.canExempt)
+            else if (_complianceData.ComplianceDetails?.complianceDetails?.canExempt == true)
             {
                 btnExempt.Content = DMFLanguageCentre._ComplianceExemptButton();
                 btnExempt.Style = (Style)FindResource("LinkButton");
@@ -315,13 +315,6 @@ namespace RallaVik.DMF.WPFExtensions.Compliance
         private void SetStagesStyle()
         {
             List<RetentionPolicyStage> stages = _complianceData.GetRetentionPolicyStages();
-            // With no stages the method returns before touching the list. lvStages and NoPolicies
-            // keep whatever items and visibility they already had.
-            if (!stages.Any())
-            {
-                return;
-            }
-
             AllPolicyStages = new System.Collections.ObjectModel.ObservableCollection<RetentionPolicyStage>(stages);
             lvStages.ItemsSource = AllPolicyStages;
 
