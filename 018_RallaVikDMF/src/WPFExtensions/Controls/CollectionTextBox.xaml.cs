@@ -66,6 +66,7 @@ namespace RallaVik.DMF.WPFExtensions.Controls
 
         public CollectionTextBox()
         {
+            SetCurrentValue(ValuesProperty, new ObservableCollection<object>());
             InitializeComponent();
         }
 
