@@ -252,8 +252,8 @@ namespace RallaVik.DMF.WPFExtensions.Controls
         }
 
         /// <summary>
-        /// Local maps to AssumeLocal, Utc maps to AssumeUniversal, and Unspecified adds nothing
-        /// beyond AllowWhiteSpaces.
+        /// Local maps to AssumeLocal, Utc maps to AssumeUniversal with AdjustToUniversal, and
+        /// Unspecified adds nothing beyond AllowWhiteSpaces.
         /// </summary>
         private DateTimeStyles TextBoxParseDateTimeStyle
         {
@@ -266,7 +266,7 @@ namespace RallaVik.DMF.WPFExtensions.Controls
                         result |= System.Globalization.DateTimeStyles.AssumeLocal;
                         break;
                     case DateTimeKind.Utc:
-                        result |= System.Globalization.DateTimeStyles.AssumeUniversal;
+                        result |= System.Globalization.DateTimeStyles.AssumeUniversal | System.Globalization.DateTimeStyles.AdjustToUniversal;
                         break;
                     case DateTimeKind.Unspecified:
                         break;
@@ -510,8 +510,8 @@ namespace RallaVik.DMF.WPFExtensions.Controls
         }
 
         /// <summary>
-        /// Runs on every IsDateSelected change. An existing date is cleared; when there is none,
-        /// the previous date is restored, or the current local time if there never was one.
+        /// Runs on every IsDateSelected change. Unticking clears the date; ticking without a date
+        /// restores the previous date, or the current local time if there never was one.
         /// </summary>
         private void ToggleCheckbox()
         {
@@ -522,7 +522,7 @@ namespace RallaVik.DMF.WPFExtensions.Controls
                     return;
                 }
 
-                if (this.DateValue != null)
+                if (!this.IsDateSelected)
                 {
                     this.ClearDateValue();
                     return;
@@ -704,7 +704,8 @@ namespace RallaVik.DMF.WPFExtensions.Controls
 
         /// <summary>
         /// Inbound ISO value. Blank or unparsable text clears the date. Parsing uses the current
-        /// culture with default styles, and DateValue then applies TimeZoneKind.
+        /// culture; a UTC marker keeps its clock time unless TimeZoneKind is Local, and DateValue
+        /// then applies TimeZoneKind.
         /// </summary>
         private void ISO8601ValuePropertyChanged()
         {
@@ -718,7 +719,7 @@ namespace RallaVik.DMF.WPFExtensions.Controls
 
             this._dateValueText = string.IsNullOrWhiteSpace(isoValue) ? string.Empty : this.DateTimeToString(this.DateValue);
 
-            if (!(!string.IsNullOrWhiteSpace(isoValue) && DateTime.TryParse(isoValue, out DateTime pDate)))
+            if (!(!string.IsNullOrWhiteSpace(isoValue) && DateTime.TryParse(isoValue, CultureInfo.CurrentCulture, this.TimeZoneKind == DateTimeKind.Local ? DateTimeStyles.None : DateTimeStyles.RoundtripKind, out DateTime pDate)))
             {
                 this.DateValue = null;
                 return;
