@@ -269,7 +269,7 @@ namespace RallaVik.DMF.WPFExtensions.Controls.ModeSelector
         {
             // Captured before ModeItems is replaced, so the previous mode can be reselected by
             // identifier afterwards.
-            var selectedMode = ModeItems[SelectedIndex].ModeIdentifier;
+            var selectedMode = ModeItems.ElementAtOrDefault(SelectedIndex)?.ModeIdentifier ?? ViewMode.Browse;
             var modeSelectorOptions = new ModeSelectorOptions(ModeItems.ToList(), DefaultModes, _isConfigurationFileApplied, _isCompactNavigationEnabled);
 
             // Set dialog owner
