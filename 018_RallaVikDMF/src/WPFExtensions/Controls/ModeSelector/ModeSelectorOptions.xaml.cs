@@ -168,9 +168,9 @@ namespace RallaVik.DMF.WPFExtensions.Controls.ModeSelector
         private void AddHiddenModeItems(List<ModeItem> availableModeItems)
         {
             var excludedModeIdentifiers = new HashSet<ViewMode>(availableModeItems.Select(p => p.ModeIdentifier));
-            // Hidden items keep the order of the supported list. The supported instances
-            // themselves are marked hidden and added.
-            var hiddenItems = _supportedModeItems.Where(p => !excludedModeIdentifiers.Contains(p.ModeIdentifier)).ToList();
+            // Hidden items keep the order of the supported list. Copies of the supported items
+            // are marked hidden and added.
+            var hiddenItems = _supportedModeItems.Where(p => !excludedModeIdentifiers.Contains(p.ModeIdentifier)).Select(p => p.ShallowCopy()).ToList();
             foreach (var modeItem in hiddenItems)
             {
                 modeItem.IsAvailable = false;
