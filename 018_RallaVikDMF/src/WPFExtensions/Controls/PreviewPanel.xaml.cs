@@ -409,11 +409,13 @@ public sealed partial class PreviewPanel : INotifyPropertyChanged, IDisposable
             
             Task.Run(async () =>
             {
+                var acquired = false;
                 try
                 {
                     // Waits for any earlier load to finish, so only one load runs at a time. A
                     // cancellation while waiting is ignored below.
                     await _semaphore.WaitAsync(cancelToken);
+                    acquired = true;
                     // Stored for attachment downloads, which use these URLs when CurrentItem is
                     // null.
                     _webUrl = webUrl;
@@ -430,7 +432,8 @@ public sealed partial class PreviewPanel : INotifyPropertyChanged, IDisposable
                 }
                 finally
                 {
-                    _semaphore.Release();
+                    if (acquired)
+                        _semaphore.Release();
                 }
             }, cancelToken);
         }
@@ -1240,11 +1243,13 @@ public sealed partial class PreviewPanel : INotifyPropertyChanged, IDisposable
 
     private async Task LoadPreview(FileListItem previewItem, int page, CancellationToken cancelToken)
     {
+        var acquired = false;
         try
         {
             // Loads run one at a time. A cancelled wait throws OperationCanceledException, which
             // the catch below swallows.
             await _semaphore.WaitAsync(cancelToken);
+            acquired = true;
             
             // Refreshes a wrapped SharePoint item and marks it as gone if needed. For anything
             // else, including null, it does nothing, so the null check can follow it.
@@ -1335,7 +1340,8 @@ public sealed partial class PreviewPanel : INotifyPropertyChanged, IDisposable
         }
         finally
         {
-            _semaphore.Release();
+            if (acquired)
+                _semaphore.Release();
         }
     }
 
