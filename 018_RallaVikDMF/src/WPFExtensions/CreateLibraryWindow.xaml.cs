@@ -138,7 +138,6 @@ namespace RallaVik.DMF.WPFExtensions
 
         private void buttonOK_Click(object sender, RoutedEventArgs e)
         {
-            IsCancelled = false;
             // The name is trimmed in place, so callers read the trimmed value, and a name of only
             // whitespace counts as empty.
             txtDocLibName.Text = txtDocLibName.Text.Trim();
