@@ -414,7 +414,7 @@ namespace RallaVik.DMF.WPFExtensions.Dialogs
             {
                 // True when another page follows the current one. With 100 per page, start 0 and
                 // 150 total gives true. Start 100 and 150 total gives 200 < 150, which is false.
-                if ((CurrentStartRow == 0 && CurrentTotalRows > NumberOfSearchResultsPerPage) || CurrentStartRow + NumberOfSearchResultsPerPage < CurrentTotalRows)
+                if (!_searchWorker.IsBusy && ((CurrentStartRow == 0 && CurrentTotalRows > NumberOfSearchResultsPerPage) || CurrentStartRow + NumberOfSearchResultsPerPage < CurrentTotalRows))
                 {
                     e.CanExecute = true;
                 }
@@ -900,7 +900,7 @@ namespace RallaVik.DMF.WPFExtensions.Dialogs
                                         DMFUtilities.DMFSettings.Current.CustomTitleManagedProperty.Value) &&
                                         CurrentServer.ServerType.Id == ServiceTypes.ServerType.GetServerType(6).Id)
                                     {
-                                        if (CurrentServer.IsLite.Value)
+                                        if (CurrentServer.IsLite.GetValueOrDefault())
                                         {
                                             areaQuery.Add(chkSearchSubset.IsChecked.GetValueOrDefault()
                                                 ? DMFUtilities.DMFSettings.Current.CustomTitleManagedProperty.Value +
@@ -931,7 +931,7 @@ namespace RallaVik.DMF.WPFExtensions.Dialogs
                                     DMFUtilities.DMFSettings.Current.CustomTitleManagedProperty.Value) &&
                                     CurrentServer.ServerType.Id == ServiceTypes.ServerType.GetServerType(6).Id)
                                 {
-                                    if (CurrentServer.IsLite.Value)
+                                    if (CurrentServer.IsLite.GetValueOrDefault())
                                     {
                                         if (chkSearchSubset.IsChecked.GetValueOrDefault())
                                         {
@@ -988,7 +988,7 @@ namespace RallaVik.DMF.WPFExtensions.Dialogs
                                     DMFUtilities.DMFSettings.Current.CustomTitleManagedProperty.Value) &&
                                     CurrentServer.ServerType.Id == ServiceTypes.ServerType.GetServerType(6).Id)
                                 {
-                                    if (CurrentServer.IsLite.Value)
+                                    if (CurrentServer.IsLite.GetValueOrDefault())
                                     {
                                         areaQuery.Add(chkSearchSubset.IsChecked.GetValueOrDefault()
                                             ? DMFUtilities.DMFSettings.Current.CustomTitleManagedProperty.Value +
@@ -1012,7 +1012,7 @@ namespace RallaVik.DMF.WPFExtensions.Dialogs
                                 DMFUtilities.DMFSettings.Current.CustomTitleManagedProperty.Value) &&
                                 CurrentServer.ServerType.Id == ServiceTypes.ServerType.GetServerType(6).Id)
                             {
-                                if (CurrentServer.IsLite.Value)
+                                if (CurrentServer.IsLite.GetValueOrDefault())
                                 {
                                     searchString = chkSearchSubset.IsChecked.GetValueOrDefault()
                                         ? "(" + DMFUtilities.DMFSettings.Current.CustomTitleManagedProperty.Value +
@@ -1045,7 +1045,7 @@ namespace RallaVik.DMF.WPFExtensions.Dialogs
                     // Paging reuses this stored query, so Next and Previous keep the last search
                     // even if the text box or options have changed since.
                     this.CurrentQueryText = searchString;
-                    _searchWorker.RunWorkerAsync(new SearchEventArgs(_site, searchString, false, CurrentStartRow));
+                    _searchWorker.RunWorkerAsync(new SearchEventArgs(_server, searchString, false, CurrentStartRow));
                 }
                 else
                 {
