@@ -386,6 +386,7 @@ namespace RallaVik.DMF.WPFExtensions.EDLS
 			catch (Exception ex)
 			{
 				Trace.WriteError(ex);
+				DMFMessageBox.ShowError(ex.Message);
 			}
 		}
 
@@ -577,28 +578,42 @@ namespace RallaVik.DMF.WPFExtensions.EDLS
 				return;
 			}
 
-			// Compared with the state before this click. UpdatePermissions replaces Permissions,
-			// so the new value is read afterwards.
+			// Compared with the state before this click. Once the service call succeeds the item
+			// inherits, even if reloading Permissions afterwards fails.
 			var isInheriting = Permissions.InheritsPermissions;
 
-			await Task.Run(
-				() => EdlsServiceClient.SetPermissionsInheritance(
-					_webUrl, _itemUrl, true, _isFolderOrDocSet));
-			await UpdatePermissions();
-
-			InheritanceChanged = isInheriting != Permissions.InheritsPermissions;
+			try
+			{
+				await Task.Run(
+					() => EdlsServiceClient.SetPermissionsInheritance(
+						_webUrl, _itemUrl, true, _isFolderOrDocSet));
+				InheritanceChanged = isInheriting != true;
+				await UpdatePermissions();
+			}
+			catch (Exception ex)
+			{
+				Trace.WriteError(ex);
+				DMFMessageBox.ShowError(ex.Message);
+			}
 		}
 
 		async void StopInheritingPermissions_Click(object sender, RoutedEventArgs e)
 		{
 			var isInheriting = Permissions.InheritsPermissions;
 
-			await Task.Run(
-				() => EdlsServiceClient.SetPermissionsInheritance(
-					_webUrl, _itemUrl, false, _isFolderOrDocSet));
-			await UpdatePermissions();
-
-			InheritanceChanged = isInheriting != Permissions.InheritsPermissions;
+			try
+			{
+				await Task.Run(
+					() => EdlsServiceClient.SetPermissionsInheritance(
+						_webUrl, _itemUrl, false, _isFolderOrDocSet));
+				InheritanceChanged = isInheriting != false;
+				await UpdatePermissions();
+			}
+			catch (Exception ex)
+			{
+				Trace.WriteError(ex);
+				DMFMessageBox.ShowError(ex.Message);
+			}
 		}
 
 		void OfficeDialog_PreviewKeyDown(object? sender, System.Windows.Input.KeyEventArgs e)
