@@ -105,7 +105,7 @@ namespace RallaVik.DMF.WPFExtensions
             {
                 foreach (var duplicate in duplicates)
                 {
-                    DuplicateLocations.Items.Add(duplicate.ListPath + " (" + duplicate.FileName + ")");
+                    DuplicateLocations.Items.Add(new ListBoxItem { Content = duplicate.ListPath + " (" + duplicate.FileName + ")", Tag = duplicate.ListPath });
                 }
 
                 // The open-on-double-click handler is attached only when there are entries.
@@ -137,12 +137,12 @@ namespace RallaVik.DMF.WPFExtensions
         void DuplicateLocations_MouseDoubleClick(object sender, MouseButtonEventArgs e)
         {
             var duplicateList = sender as ListBox;
-            if (duplicateList?.SelectedValue != null)
+            var selectedItem = duplicateList?.SelectedItem as ListBoxItem;
+            if (selectedItem?.Tag != null)
             {
-                var text = duplicateList.SelectedValue.ToString();
-                // Entries are built as "path (file name)", so the path is the text before the
-                // first "(", trimmed and opened with the shell.
-                var path = text.Substring(0, text.IndexOf('('));
+                // Entries are shown as "path (file name)" and keep the path in their Tag,
+                // which is trimmed and opened with the shell.
+                var path = selectedItem.Tag.ToString();
                 Process.Start(path.Trim());
             }
         }
