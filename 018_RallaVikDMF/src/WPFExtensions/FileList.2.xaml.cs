@@ -443,7 +443,7 @@ namespace RallaVik.DMF.WPFExtensions
                             {
                                 // When the anchor is the last item, index + 1 equals Count, so Add
                                 // is used instead of Insert.
-                                if (index + 1 == FileItemMenu.Items.Count)
+                                if (index + 1 >= FileItemMenu.Items.Count)
                                     FileItemMenu.Items.Add(mnuItem);
                                 else
                                     FileItemMenu.Items.Insert(index + 1, mnuItem);
@@ -453,7 +453,7 @@ namespace RallaVik.DMF.WPFExtensions
                                 // The item is not inserted when the entry just above already
                                 // carries the same command. This prevents each selected item that
                                 // offers the command from adding another copy.
-                                if (isSameCommand && (index == 0 || (FileItemMenu.Items.GetItemAt(index - 1) as MenuItem).Command != mnuItem.Command))
+                                if (isSameCommand && (index == 0 || (FileItemMenu.Items.GetItemAt(index - 1) as MenuItem)?.Command != mnuItem.Command))
                                     FileItemMenu.Items.Insert(index, mnuItem);
                             }
 
@@ -642,15 +642,15 @@ namespace RallaVik.DMF.WPFExtensions
 
                         if (cmd.InsertPosition == InsertPosition.After)
                         {
-                            if (index + 1 == FileItemMenu.Items.Count)
+                            if (index + 1 == FileItemMenu.Items.Count || index + 1 >= currentItem.Items.Count)
                                 currentItem.Items.Add(mnuItem);
                             else
                                 currentItem.Items.Insert(index + 1, mnuItem);
                         }
                         else
                         {
-                            if ((FileItemMenu.Items.GetItemAt(index - 1) as MenuItem).Command != mnuItem.Command)
-                                currentItem.Items.Insert(index, mnuItem);
+                            if (index == 0 || (FileItemMenu.Items.GetItemAt(index - 1) as MenuItem)?.Command != mnuItem.Command)
+                                currentItem.Items.Insert(Math.Min(index, currentItem.Items.Count), mnuItem);
                         }
                     }
                     else
