@@ -58,7 +58,7 @@ namespace RallaVik.DMF.WPFExtensions
                 var sortedItemsWithoutNull = (
                     from p in ItemData.Items.ItemsCollection
                     where double.TryParse(p.Fields[keyToSortOn]?.Value, NumberStyles.Any, CultureInfo.InvariantCulture, out _)
-                    orderby Convert.ToDouble(p.Fields[keyToSortOn].Value)
+                    orderby double.Parse(p.Fields[keyToSortOn].Value, NumberStyles.Any, CultureInfo.InvariantCulture)
                     select p);
 
                 returnValue = sortedItemsWithNull.ToList();
@@ -103,7 +103,7 @@ namespace RallaVik.DMF.WPFExtensions
             {
                 returnValue = (from p in ItemData.Items.ItemsCollection
                                where double.TryParse(p.Fields[keyToSortOn]?.Value, NumberStyles.Any, CultureInfo.InvariantCulture, out _)
-                               orderby Convert.ToDouble(p.Fields[keyToSortOn].Value)
+                               orderby double.Parse(p.Fields[keyToSortOn].Value, NumberStyles.Any, CultureInfo.InvariantCulture)
                                descending
                                select p).ToList();
                 returnValue.AddRange(sortedItemsWithNull.ToList());
