@@ -547,18 +547,25 @@ namespace RallaVik.DMF.WPFExtensions
 
         private async void DeleteView_OnClick(object sender, RoutedEventArgs e)
         {
-            if (ItemData.CurrentItemFilter is SPListFilter filter)
+            try
             {
-                var hasDeletedView = false;
-                await ServiceClient.LocalServiceAsync.RunOnChannelAsync(async proxy =>
+                if (ItemData.CurrentItemFilter is SPListFilter filter)
                 {
-                    hasDeletedView = await proxy.DeleteViewAsync(SelectedView?.Title, filter.WebUrl, ItemData.Items.List.Id);
-                });
+                    var hasDeletedView = false;
+                    await ServiceClient.LocalServiceAsync.RunOnChannelAsync(async proxy =>
+                    {
+                        hasDeletedView = await proxy.DeleteViewAsync(SelectedView?.Title, filter.WebUrl, ItemData.Items.List.Id);
+                    });
 
-                if (hasDeletedView)
-                {
-                    ItemData.RefreshFilesWithoutCache();
+                    if (hasDeletedView)
+                    {
+                        ItemData.RefreshFilesWithoutCache();
+                    }
                 }
+            }
+            catch (Exception ex)
+            {
+                DMFUtilities.Trace.WriteError(ex);
             }
         }
 
