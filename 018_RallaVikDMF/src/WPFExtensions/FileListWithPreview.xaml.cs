@@ -286,7 +286,7 @@ namespace RallaVik.DMF.WPFExtensions
             if (fileListHeight < MinFileListContentSize)
             {
                 fileListHeight = MinFileListContentSize;
-                previewHeightTarget = outerHeight - surrogateHeight - fileListHeight;
+                previewHeightTarget = Math.Max(0, outerHeight - surrogateHeight - fileListHeight);
             }
 
             // Star units make these values a ratio, not pixels. A 355* to 240* split keeps that
@@ -314,7 +314,7 @@ namespace RallaVik.DMF.WPFExtensions
             if (fileListWidth < MinFileListContentSize)
             {
                 fileListWidth = MinFileListContentSize;
-                previewWidthTarget = outerWidth - surrogateWidth - fileListWidth;
+                previewWidthTarget = Math.Max(0, outerWidth - surrogateWidth - fileListWidth);
             }
 
             fileListColumn.Width = new GridLength(fileListWidth, GridUnitType.Star);
