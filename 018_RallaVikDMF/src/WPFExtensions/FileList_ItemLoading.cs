@@ -523,13 +523,14 @@ namespace RallaVik.DMF.WPFExtensions
                                         AddColumnToGridView(defaultGridView, gvColumn);
                                     }
 
-                                    // Every header gets SortClick here, including static headers
-                                    // that were given it above.
+                                    // Every header ends up with SortClick exactly once, including
+                                    // headers that were given it above.
                                     foreach (GridViewColumn item in defaultGridView.Columns)
                                     {
                                         var header = item.Header as GridViewColumnHeader;
                                         if (header != null)
                                         {
+                                            header.Click -= SortClick;
                                             header.Click += SortClick;
                                         }
 
