@@ -201,9 +201,10 @@ namespace RallaVik.DMF.WPFExtensions.Models
 
         private static async Task AddNewWebAppsAsync(IEnumerable<Server> serversToAdd, ICollection<WebAppVM> webAppsCollection)
         {
-            // The loop runs on a thread-pool thread, so the collection is changed off the calling
-            // thread. One failing server is logged, and the rest are still added, each after
+            // The loop runs on a thread-pool thread; the collection is changed on the calling
+            // thread once it completes. One failing server is logged, and the rest are still added, each after
             // Update.
+            var newWebApps = new List<WebAppVM>();
             await Task.Run(() => 
             {
                 foreach (var server in serversToAdd)
@@ -217,7 +218,7 @@ namespace RallaVik.DMF.WPFExtensions.Models
                             FullPathString = server.path.ToString()
                         });
                         newWebApp.Update();
-                        webAppsCollection.Add(newWebApp);
+                        newWebApps.Add(newWebApp);
                     }
                     catch (Exception e)
                     {
@@ -225,6 +226,10 @@ namespace RallaVik.DMF.WPFExtensions.Models
                     }
                 }
             });             
+            foreach (var newWebApp in newWebApps)
+            {
+                webAppsCollection.Add(newWebApp);
+            }
         }
 
         /// <summary>
