@@ -596,7 +596,7 @@ namespace RallaVik.DMF.WPFExtensions.Models
 
             if (!string.IsNullOrEmpty(parent.WebUrl))
             {
-                _webUrl = parent.WebAppUrl;
+                _webUrl = parent.WebUrl;
             }
 
             // Seeding the server address here means later WebUrl or Path assignments leave it
