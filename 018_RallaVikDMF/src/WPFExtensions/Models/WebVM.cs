@@ -496,7 +496,7 @@ namespace RallaVik.DMF.WPFExtensions.Models
         /// </summary>
         private void AddChildren(ICollection<miveRenArtifact> children)
         {
-            if (children.Count > 0)
+            if (children.Count > 0 && !Children.OfType<RecycleBinVM>().Any())
             {
                 if (!Convert.ToBoolean(DMFUtilities.DMFSettings.Current.DisableRecycleBin?.Value))
                 {
