@@ -242,7 +242,7 @@ namespace RallaVik.DMF.WPFExtensions
                         bool canExecuteGetSuggestedLocations = false;
                         if (isAutomaticFiling)
                         {
-                            itemData.TakeWhile(x => canExecuteGetSuggestedLocations == false).ToList().ForEach(x => { canExecuteGetSuggestedLocations = x.CanExecuteGetSuggestedLocations(trackingServer); });
+                            canExecuteGetSuggestedLocations = itemData.Any(x => x.CanExecuteGetSuggestedLocations(trackingServer));
                         }
                         else
                         {
