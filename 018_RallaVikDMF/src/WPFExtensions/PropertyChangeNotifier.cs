@@ -69,8 +69,8 @@ namespace RallaVik.DMF.WPFExtensions
             // OnPropertyChanged whenever the source property changes.
             Binding binding = new Binding();
             binding.Path = property ?? throw new ArgumentNullException("property");
-            // TwoWay, so setting Value writes back into the watched property.
-            binding.Mode = BindingMode.TwoWay;
+            // OneWay, so read-only properties such as actual sizes can be watched too.
+            binding.Mode = BindingMode.OneWay;
             binding.Source = propertySource;
             // attach the binding (real binding on a local property)
             BindingOperations.SetBinding(this, PropertyChangeNotifier.ValueProperty, binding);
