@@ -73,6 +73,20 @@ namespace RallaVik.DMF.WPFExtensions
             this.Title = DMFLanguageCentre._SentEmailRules();
         }
 
+        /// <summary>
+        /// Makes the sorted order shown the list order and clears the column sort.
+        /// </summary>
+        private void commitViewOrder()
+        {
+            if (_CurSortCol == null) return;
+            List<IWorkflowRule> shown = listviewDMFWorkflowRules.Items.Cast<IWorkflowRule>().ToList();
+            AdornerLayer.GetAdornerLayer(_CurSortCol).Remove(_CurAdorner);
+            listviewDMFWorkflowRules.Items.SortDescriptions.Clear();
+            _CurSortCol = null;
+            for (int i = 0; i < shown.Count; i++)
+                collectionRules.Move(collectionRules.IndexOf(shown[i]), i);
+        }
+
         #endregion
         public RulesWindow()
         {
@@ -243,6 +257,7 @@ namespace RallaVik.DMF.WPFExtensions
 
         private void buttonMoveRuleDown_Click(object sender, RoutedEventArgs e)
         {
+            commitViewOrder();
             IWorkflowRule selectedRule = listviewDMFWorkflowRules.SelectedItem as IWorkflowRule;
             if (selectedRule == null) return;
             int index = collectionRules.IndexOf(selectedRule);
@@ -264,6 +279,7 @@ namespace RallaVik.DMF.WPFExtensions
 
         private void buttonMoveRuleUp_Click(object sender, RoutedEventArgs e)
         {
+            commitViewOrder();
             IWorkflowRule selectedRule = listviewDMFWorkflowRules.SelectedItem as IWorkflowRule;
             if (selectedRule == null) return;
             int index = collectionRules.IndexOf(selectedRule);
@@ -286,6 +302,7 @@ namespace RallaVik.DMF.WPFExtensions
         /// </summary>
         private void buttonOK_Click(object sender, RoutedEventArgs e)
         {
+            commitViewOrder();
             this.rulesObject.Rules = collectionRules.ToList<IWorkflowRule>();
             this.userOptionsObject.SaveOnSendRules.Value = this.rulesObject.SerializeWorkflowRulesToString(this.rulesObject);
             this.Close();
