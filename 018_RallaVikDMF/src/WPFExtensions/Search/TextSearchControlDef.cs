@@ -73,7 +73,9 @@ namespace RallaVik.DMF.WPFExtensions.Search
                 return "";
             string val = Value.Replace("'", "''");
 
-            string[] stringArray = val.Split(' ');
+            string[] stringArray = val.Split(new char[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
+            if (stringArray.Length == 0)
+                return "";
 
             if (SearchPredicate != null && SearchPredicate.Equals("FreeText", StringComparison.InvariantCultureIgnoreCase))
             {
