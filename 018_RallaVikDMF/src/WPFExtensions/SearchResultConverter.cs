@@ -162,14 +162,14 @@ namespace RallaVik.DMF.WPFExtensions
             // Matches two different keyword formats:
             // 1. GP0|#7389bb15-b9a1-40f6-80cf-a982a0764368;L0|#076d450f81d245a4ae8df26520353a01-dd6c8548-0567-42ca-94d5-fa1d1b1a7759|Keyword Three;
             // 2. 93;#L0|#0c88f1514ed24bc8b74f67f470598e19-21350a6d-8f92-4c88-807f-abe09ca7bb32|Test Keyword;#32|80b1db4e-90ea-48a8-86f9-cc2f370b1b74
-            var matchRegex = new Regex(@"GP0\|#[0-9A-Za-z\-]{30,40};L0\|#[0-9A-Za-z\-]{30,40}\|(.*?);");
+            var matchRegex = new Regex(@"GP0\|#[0-9A-Za-z\-]{30,40};L0\|#[0-9A-Za-z\-]{30,}\|(.*?);");
             var matches = matchRegex.Matches(sb);
 
             // The second format is tried only when the first finds nothing. If neither matches,
             // the normalized string is returned, not the input.
             if (matches.Count <= 0)
             {
-                var matchRegex2 = new Regex(@"[\d]+;#(.*?)\|[a-zA-Z\d-]{30,40}");
+                var matchRegex2 = new Regex(@"[\d]+;#(?:L\d+\|#[a-zA-Z\d-]{30,}\|)?(.*?)(?:;#\d+)?\|[a-zA-Z\d-]{30,40}");
                 matches = matchRegex2.Matches(sb);
                 if (matches.Count <= 0)
                 {
