@@ -26,8 +26,8 @@ namespace RallaVik.DMF.WPFExtensions
     class SearchResultsData : FileData
     {
         /// <summary>
-        /// These locks are static, so every SearchResultsData instance shares them. A search
-        /// running in one instance holds ItemsLock against all others, including their Dispose.
+        /// These locks are static, so every SearchResultsData instance shares them. ItemsLock is
+        /// held only briefly, not for the length of a search request.
         /// </summary>
         static readonly object searchStatusLock = new object();
         static readonly object completeLock = new object();
@@ -166,14 +166,15 @@ namespace RallaVik.DMF.WPFExtensions
                 lock (ItemsLock)
                 {
                     Status.FilesLoaded = false;
-                    FileWorkerArgs args = (FileWorkerArgs)e.Argument;
-                    var op = args.Operation;
-                    var currentFilter = args.Filter;
+                }
 
-                    if (op == FileOperation.RefreshWithoutCache)
-                    {
-                        e.Result = IssueSearchRequest(currentFilter, currentFilter.Mask.StartRow, currentFilter.PageSize);
-                    }
+                FileWorkerArgs args = (FileWorkerArgs)e.Argument;
+                var op = args.Operation;
+                var currentFilter = args.Filter;
+
+                if (op == FileOperation.RefreshWithoutCache)
+                {
+                    e.Result = IssueSearchRequest(currentFilter, currentFilter.Mask.StartRow, currentFilter.PageSize);
                 }
             }
             catch (Exception ex)
@@ -240,6 +241,12 @@ namespace RallaVik.DMF.WPFExtensions
 
                 lock (searchStatusLock)
                 {
+                    // A worker that has been replaced by a newer search is ignored.
+                    if (!ReferenceEquals(sender, bw))
+                    {
+                        return;
+                    }
+
                     try
                     {
                         // The status flags are reset before rethrowing so the UI is not left busy.
@@ -560,8 +567,8 @@ namespace RallaVik.DMF.WPFExtensions
                 {
                     try
                     {
-                        // This waits at most one second for the shared ItemsLock. If a search is
-                        // still running, managed cleanup and handler removal are skipped, but
+                        // This waits at most one second for the shared ItemsLock. If it cannot be
+                        // taken, managed cleanup and handler removal are skipped, but
                         // base.Dispose still runs.
                         if (Monitor.TryEnter(ItemsLock, 1000))
                         {
