@@ -435,7 +435,7 @@ namespace RallaVik.DMF.WPFExtensions.TreeView
                 pastLocations.Push(((TreeItemVM)SelectedItem).Path);
             }
 
-            if (futureLocations.Count > 0)
+            if (next != null)
             {
                 // These flags match the ones used by back navigation. Keep the two calls in step
                 // so both directions behave the same.
@@ -469,7 +469,7 @@ namespace RallaVik.DMF.WPFExtensions.TreeView
                 futureLocations.Push(((TreeItemVM)SelectedItem).Path);
             }
 
-            if (pastLocations.Count > 0)
+            if (previous != null)
             {
                 await NavigateToUrlAsync(previous, false, false, true, false);
             }
