@@ -151,9 +151,11 @@ namespace RallaVik.DMF.WPFExtensions
                     var uniqueVal = uniqueFieldVal.value;
                     if (uniqueFieldVal.fieldType == "Number" || uniqueFieldVal.fieldType == "Currency")
                     {
-                        Regex nonDigitsOrDecimal = new Regex(@"[^\d+\.]");
+                        Regex nonDigitsOrDecimal = new Regex(@"[^\d+\-\.]");
                         uniqueVal = nonDigitsOrDecimal.Replace(uniqueVal, "");
-                        uniqueVal = (Convert.ToDouble(uniqueVal)).ToString();
+                        double uniqueNumber;
+                        if (double.TryParse(uniqueVal, out uniqueNumber))
+                            uniqueVal = uniqueNumber.ToString();
                     }
 
                     var dmfValidationItem = new DMF.validateItem();
@@ -171,9 +173,11 @@ namespace RallaVik.DMF.WPFExtensions
                                 continue;
                             if (upFieldValue.Field.Type == "Number" || upFieldValue.Field.Type == "Currency")
                             {
-                                Regex nonDigitsOrDecimal = new Regex(@"[^\d+\.]");
+                                Regex nonDigitsOrDecimal = new Regex(@"[^\d+\-\.]");
                                 comparisonFieldValue = nonDigitsOrDecimal.Replace(comparisonFieldValue, "");
-                                comparisonFieldValue = (Convert.ToDouble(comparisonFieldValue)).ToString();
+                                double comparisonNumber;
+                                if (double.TryParse(comparisonFieldValue, out comparisonNumber))
+                                    comparisonFieldValue = comparisonNumber.ToString();
                             }
 
                             // Queued fields carry the "ows_"-prefixed reformatted name, so the
