@@ -189,9 +189,10 @@ namespace RallaVik.DMF.CommandExtensions.ContentApproval.ViewModel
             }
             catch (Exception ex)
             {
-                // Errors are logged and swallowed here, so the caller still clears the cache and
-                // closes the window even when the save failed.
+                // Errors are logged and passed on, so the caller does not clear the cache or
+                // close the window when the save failed.
                 Logging.LogError(string.Format("Exception occurred while trying to set moderation status for file '{0}': {1}", _serverRelativeFileUrl, ex));
+                throw;
             }
         }
     }
