@@ -106,6 +106,7 @@ namespace RallaVik.DMF.CommandExtensions.CopyAsPdf.Internal
 			}
 			// This second round trip also loads the list item's field values referenced through
 			// the file, so they are available to CreateFileProperties.
+			context.Load(listItem);
 			await context.ExecuteQueryAsync();
 			return result;
 		}
