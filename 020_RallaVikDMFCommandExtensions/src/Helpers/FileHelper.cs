@@ -623,7 +623,10 @@ namespace RallaVik.DMF.CommandExtensions.Helpers
             try
             {
                 if (!System.IO.File.Exists(oldFilePath))
+                {
                     Logging.LogError($"Failed to rename file '{oldFilePath}' as it does not exist.");
+                    return;
+                }
 
                 FileHelper.DeleteFile(newFilePath);
                 System.IO.File.Move(oldFilePath, newFilePath);
