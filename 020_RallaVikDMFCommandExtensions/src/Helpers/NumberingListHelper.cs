@@ -54,8 +54,8 @@ namespace RallaVik.DMF.CommandExtensions.Helpers
                 Logging.LogInformation("Could not retrieve last valid item without batch. Attempting to Batch find.");
                 // Steps back so the batch search covers the window ending at the last ID. For
                 // example, last ID 12000 gives a start of 7001 and the single window 7001–12000. A
-                // last ID of 4999 or less stops here with null.
-                lastListItemId -= 4999;
+                // last ID of 4999 or less starts the window at 1.
+                lastListItemId = Math.Max(lastListItemId - 4999, 1);
                 if (lastListItemId <= 0)
                 {
                     Logging.LogError("Could not find valid last item");
