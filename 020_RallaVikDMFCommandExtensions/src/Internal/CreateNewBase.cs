@@ -165,7 +165,7 @@ namespace RallaVik.DMF.CommandExtensions.Internal
         {
             if (listItem != null && listItem.FieldValues.TryGetValue(fieldName, out object value))
             {
-                return value.ToString();
+                return value?.ToString();
             }
 
             return null;
