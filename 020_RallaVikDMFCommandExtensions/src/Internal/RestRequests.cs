@@ -184,8 +184,8 @@ namespace RallaVik.DMF.CommandExtensions.Internal
                 // be server-relative rather than web-relative.
                 var siteCollectionUri = GetSiteCollectionUrl(url);
                 // Single quotes are doubled because the path becomes a quoted OData alias value;
-                // the leading slash is removed before insertion.
-                var serverRelativeUrl = DMFUrlUtility.GetServerRelativeUrl(listUrl).Replace("'", "''").TrimStart('/');
+                // the leading slash is kept so the path stays server-relative.
+                var serverRelativeUrl = DMFUrlUtility.GetServerRelativeUrl(listUrl).Replace("'", "''");
 
                 var endpointUri = $"{siteCollectionUri}/_api/web/GetFolderByServerRelativeUrl(@v)/Properties?@v='{serverRelativeUrl}'";
 
