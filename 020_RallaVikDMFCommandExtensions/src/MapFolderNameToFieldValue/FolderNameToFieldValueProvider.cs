@@ -34,18 +34,18 @@ namespace RallaVik.DMF.CommandExtensions.MapFolderNameToFieldValue
             try
             {
                 Logging.LogInformation("FolderNameToFieldValue Initializing");
-                if (!PrerequisiteCheck(prompter))
-                {
-                    Logging.LogInformation("Failed PrerequisiteCheck.");
-                    return;
-                }
-
                 // Settings are rebuilt only when the configuration file changed; otherwise the
                 // cached static settings are reused.
                 if (DMFConfigurationUtility.IsConfigUpdated(s_extension))
                 {
                     Logging.LogInformation("Updating config.");
                     ReloadConfiguration();
+                }
+
+                if (!PrerequisiteCheck(prompter))
+                {
+                    Logging.LogInformation("Failed PrerequisiteCheck.");
+                    return;
                 }
                 ApplyMetadata(prompter);
             }
@@ -749,7 +749,7 @@ namespace RallaVik.DMF.CommandExtensions.MapFolderNameToFieldValue
 
             // Single quotes are doubled so a folder name containing ' stays inside the OData
             // string literal.
-            var query = $"{lookupInfo.ShowField} eq '{nameToMatch.Replace("'", "''")}'";
+            var query = $"{lookupInfo.ShowField} eq '{DMFUrlUtility.EscapeAndEncodeUrlComponent(nameToMatch)}'";
             var select = $"Id,{lookupInfo.ShowField}";
             apiUrl += $"lists('{lookupInfo.ListId}')/items?$filter={query}&$select={select}";
 
