@@ -69,6 +69,7 @@ namespace RallaVik.DMF.CommandExtensions.NewLibrary.Web
             try
             {
                 list = context.Web.Lists.GetByTitle(libraryName);
+                context.Load(list);
                 context.ExecuteQuery();
                 return true;
             }
