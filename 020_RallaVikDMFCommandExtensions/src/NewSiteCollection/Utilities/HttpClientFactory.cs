@@ -17,12 +17,12 @@ namespace RallaVik.DMF.CommandExtensions.NewSiteCollection.Utilities
         {
             HttpClient client = new HttpClient();
 
-            AuthenticationResult authResult = AsyncHelper.RunSync(() => 
+            AuthenticationResult authResult = AsyncHelper.RunSync(async () => 
             {
                 using var authManager = new AuthenticationManager();
                 // The ".default" scope asks for every Graph permission already consented for the
                 // app, and no interactive prompt is shown.
-                return authManager.AcquireTokenSilentAsync(url, new[] { "https://graph.microsoft.com/.default" });
+                return await authManager.AcquireTokenSilentAsync(url, new[] { "https://graph.microsoft.com/.default" });
             });
 
             string accessToken = authResult.AccessToken;
