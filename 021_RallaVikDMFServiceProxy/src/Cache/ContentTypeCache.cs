@@ -64,7 +64,7 @@ namespace RallaVik.DMF.ServiceProxy.Cache
         public async Task<List<miveRenContentType>> GetContentTypesAsync(ImvSpList list, List<string> contentTypeIDs, string servicePath, int timeout, Server server)
         {
             //Add/update the cache from the service
-            await LoadAndAddContentTypesAsync(list.ParentWebURL, list, server);
+            await LoadAndAddContentTypesAsync(servicePath, list, server);
 
             //Get the content type objects from the cache
             List<miveRenContentType> cts = new List<miveRenContentType>();
