@@ -36,7 +36,7 @@ namespace RallaVik.DMF.ServiceProxy
 
         /// <summary>
         /// Runs one operation at a time. The semaphore is released even if the operation throws,
-        /// and the returned task then completes normally, so failures are not reported to the
+        /// and the returned task then faults with that exception, so failures are reported to the
         /// caller.
         /// </summary>
         public Task RunOnChannelAsync(Action<T> operation)
@@ -71,7 +71,8 @@ namespace RallaVik.DMF.ServiceProxy
                 .Unwrap()
                 .ContinueWith(t =>
                 {
-                    return _channelSemaphore.Release();
+                    _channelSemaphore.Release();
+                    t.GetAwaiter().GetResult();
                 });
         }
 
