@@ -76,9 +76,9 @@ namespace RallaVik.DMF.ServiceProxy
 
         /// <summary>
         /// Tries up to 30 times to get a channel that passes the ready check, starting the launcher
-        /// when no local service process exists in this session. A failure is rethrown only once
-        /// the ready check has been running for more than 15 seconds; if every attempt fails
-        /// quickly, default(T) is returned.
+        /// when no local service process exists in this session. A failure is rethrown once
+        /// the ready check has been running for more than 15 seconds, or when the last attempt
+        /// fails.
         /// </summary>
         protected T GetChannelWithServiceStart(bool useChannelCache, out bool cachedChannel)
         {
@@ -110,7 +110,7 @@ namespace RallaVik.DMF.ServiceProxy
                 }
                 catch
                 {
-                    if (sw.ElapsedMilliseconds > 15000)
+                    if (sw.ElapsedMilliseconds > 15000 || retryCount == maxStartServiceRetries - 1)
                     {
                         throw;
                     }
