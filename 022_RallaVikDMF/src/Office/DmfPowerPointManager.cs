@@ -454,11 +454,11 @@ namespace RallaVik.DMF.Office
                             //create a new thread to carry out the slowest part of the operation
                             Task.Factory.StartNew(async () =>
                             {
-                                // The download inserts every selected item, not only the current
-                                // one.
-                                ListFileDownloader lfd = new ListFileDownloader(selectedItems.Count, true);
+                                // The download inserts only the current item.
+                                List<FileListItem> itemToInsert = new List<FileListItem> { item };
+                                ListFileDownloader lfd = new ListFileDownloader(itemToInsert.Count, true);
 
-                                await lfd.Download(selectedItems)
+                                await lfd.Download(itemToInsert)
                                     .ContinueWith((t) =>
                                     {
                                         foreach (string localFilePath in t.Result)
