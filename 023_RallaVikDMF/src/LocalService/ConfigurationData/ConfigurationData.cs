@@ -23,6 +23,8 @@ namespace RallaVik.DMF.LocalService.ConfigurationData
 
         static string s_lastChangeToken = string.Empty;
 
+        static bool s_lastDownloadSucceeded;
+
         static string LastChangeTokenFilePath => Path.Combine(StoreLocation, "ConfigurationDataChangeToken.bin");
 
         /// <summary>
@@ -78,8 +80,8 @@ namespace RallaVik.DMF.LocalService.ConfigurationData
             await DownloadConfigurationFilesFromCentralLocationAsync(isUpdateAvailable);
 
             // The token is saved only after the download call returns. That call catches its own
-            // exceptions, so a failed download still advances the token.
-            if (isUpdateAvailable)
+            // exceptions, so the token is advanced only when the download succeeded.
+            if (isUpdateAvailable && s_lastDownloadSucceeded)
             {
                 PersistUpdatedChangeToken(lastChangeToken);
             }
@@ -124,6 +126,7 @@ namespace RallaVik.DMF.LocalService.ConfigurationData
 
         static async Task DownloadConfigurationFilesFromCentralLocationAsync(bool isUpdateAvailable)
         {
+            s_lastDownloadSucceeded = true;
             try
             {
                 foreach (var relativeFileOrFolderPath in DataToBeDownloaded)
@@ -144,6 +147,7 @@ namespace RallaVik.DMF.LocalService.ConfigurationData
             }
             catch (Exception ex)
             {
+                s_lastDownloadSucceeded = false;
                 Trace.WriteWarning(
                     $"Exception occurred while trying to download configuration files from central location: {CentralConfigurationLocation} - {ex}");
             }
