@@ -320,6 +320,8 @@ namespace RallaVik.DMF.LocalService.FileTransfer
                         throw new HttpException(401, "401 - Access denied");
                     }
 
+                    task.Result.EnsureSuccessStatusCode();
+
                     return;
                 }
 
