@@ -69,7 +69,12 @@ namespace RallaVik.DMF.LocalService.Search
 
             // This runs before the closing quote is appended, so the replaced name ends up inside
             // querytext.
-            sqlWhere = ExchangePlaceholderWithUserName(siteUrl, sqlWhere);
+            if (sqlWhere.Contains("\"[Me]\""))
+            {
+                string userPhrase = ExchangePlaceholderWithUserName(siteUrl, "\"[Me]\"");
+                string userName = userPhrase.Substring(1, userPhrase.Length - 2);
+                sqlWhere = sqlWhere.Replace("\"[Me]\"", "\"" + userName.Replace("%", "%25").Replace("'", "''").Replace("&", "%26").Replace("#", "%23").Replace("+", "%2B") + "\"");
+            }
 
             sqlWhere += "'";
 
@@ -305,9 +310,9 @@ namespace RallaVik.DMF.LocalService.Search
             {
                 var departmentString = $"DepartmentId:\"{{{departmentId}}}\"";
                 // Joins the child department IDs with "OR". Example: two IDs give
-                // DepartmentId:"{a}"OR DepartmentId:"{b}". If there are no IDs this returns an
+                // DepartmentId:"{a}" OR DepartmentId:"{b}". If there are no IDs this returns an
                 // empty string, and the caller then adds "()".
-                sb.Append(sb.Length > 0 ? "OR " + departmentString : departmentString);
+                sb.Append(sb.Length > 0 ? " OR " + departmentString : departmentString);
             }
 
             return sb.ToString();
