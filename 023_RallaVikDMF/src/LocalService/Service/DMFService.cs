@@ -1280,8 +1280,9 @@ namespace RallaVik.DMF.LocalService.Service
                 if (ServiceUtils.Is365Server(sourceWeb) && (ServiceUtils.Is365Server(destWebUrl)))
                 {
                     // The existing destination is overwritten by the else branch's streamed save;
-                    // on the 365 pair this copy is made with overwrite set to false.
-                    sourceFile.CopyToUsingPath(ResourcePath.FromDecodedUrl(fullDestinationUrl), overwrite: false);
+                    // on the 365 pair this copy is made with overwrite set to true.
+                    sourceFile.CopyToUsingPath(ResourcePath.FromDecodedUrl(fullDestinationUrl), overwrite: true);
+                    context.ExecuteQuery();
                 }
                 else
                 {
