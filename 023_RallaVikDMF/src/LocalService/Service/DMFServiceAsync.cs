@@ -166,6 +166,7 @@ namespace RallaVik.DMF.LocalService.Service
 
             using (response)
             {
+                response.EnsureSuccessStatusCode();
                 using var responseStream = await response.Content.ReadAsStreamAsync();
                 using var writeStream = System.IO.File.Open(localFilePath, FileMode.Create);
                 // 81920 bytes is the same buffer size as Stream.CopyTo's default. The token is
@@ -242,6 +243,7 @@ namespace RallaVik.DMF.LocalService.Service
                 if (version.VersionLabel == versionLabel)
                 {
                     using var data = version.OpenBinaryStream();
+                    await context.ExecuteQueryAsync();
                     using var writeStream = System.IO.File.Open(localSavePath, FileMode.Create);
                     await data.Value.CopyToAsync(writeStream);
                     break;
@@ -605,7 +607,7 @@ namespace RallaVik.DMF.LocalService.Service
                     emailContentTypes.Add("0x01005C0130DE17ED7042A6BC84CEE94BCF8800108903");
                 }
 
-                var list = context.Web.GetList($"{webUrl}/Lists/{listId}");
+                var list = context.Web.Lists.GetById(listId);
 
                 context.Load(list, x => x.ContentTypes);
 
