@@ -427,14 +427,14 @@ namespace RallaVik.DMF.LocalService.Service
                 ((result as HTTP200)?.info("Successfully got sharing information.", DateTime.Now)).Log("Get Sharing Information", StatusLog.Status.Success);
 
 
-                var returnValue = (HTTP200)result;
+                var returnValue = result as HTTP200;
 
                 // A 200 whose value is not a LinkInfo result set is treated as a failure, the same
                 // as an error response.
                 var results = returnValue?.Value as Rest.Results<Rest.Sharing.LinkInfo>;
                 if (results == null)
                 {
-                    ((HTTP400)result)?.info("Failed to get sharing information. " + "An error has occurred while trying to request item's sharing information", DateTime.Now).Log("Get Sharing Information", StatusLog.Status.Error);
+                    (result as HTTP400)?.info("Failed to get sharing information. " + "An error has occurred while trying to request item's sharing information", DateTime.Now).Log("Get Sharing Information", StatusLog.Status.Error);
 
                     DMFUtilities.MessageReporting.Report(Error.FailedToGetSharingInformation, itemPath);
                     return null;
@@ -780,9 +780,8 @@ namespace RallaVik.DMF.LocalService.Service
                     item.Parent.RemoveChild(item.Parent.AllChildItems.Except(new List<WpfTreeItemVM> { item }).ToList()); // Remove other nodes except the current found item
                     item = item.Parent; // Then target item should be parent, after transfer the item tree
                 }
-                // The root's children other than the top of the kept branch are added to the
-                // result.
-                foundItems.AddChild(cache.AllChildItems.Except(new List<WpfTreeItemVM> { item }));
+                // The top of the kept branch is added to the result.
+                foundItems.AddChild(new List<WpfTreeItemVM> { item });
             }
 
             return foundItems;
@@ -949,7 +948,7 @@ namespace RallaVik.DMF.LocalService.Service
                 var checkReq = WebRequest.Create(tenantUrl + LDMFGlobal.ArtifactStorageWSDLUrlType.ADFS.DescriptionAttributes()[0].Description) as HttpWebRequest;
                 checkReq.CookieContainer = new CookieContainer();
                 checkReq.CookieContainer.Add(cookies);
-                checkReq.Credentials = LocalServiceApplication.Current.ADFSSettings.UserCredential;
+                checkReq.Credentials = LocalServiceApplication.Current.ADFSSettings?.UserCredential;
                 checkReq.Method = "GET";
 
                 try
