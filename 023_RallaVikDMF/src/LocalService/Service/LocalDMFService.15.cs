@@ -56,7 +56,7 @@ namespace RallaVik.DMF.LocalService.Service
                             // Sorting newest-first and taking Last picks the least recently
                             // accessed entry. rec was just stamped with DateTime.Now, so it is
                             // normally not the one removed.
-                            SearchVM lastSearchRecord = recentSearches.RecentSearches.OrderByDescending(item => item.LastAccessed).Last();
+                            SearchVM lastSearchRecord = recentSearches.RecentSearches.Where(item => item.GetType() == typeof(SearchVM)).OrderByDescending(item => item.LastAccessed).Last();
                             recentSearches.RecentSearches.Remove(lastSearchRecord);
                             ProcessCallbacks(LocalServiceCallbackSubscribers, callback =>
                                 callback.PublishDeleteRecentSearch(lastSearchRecord));
