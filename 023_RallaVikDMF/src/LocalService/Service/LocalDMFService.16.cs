@@ -574,11 +574,11 @@ namespace RallaVik.DMF.LocalService.Service
                 // The server type is worked out from the url here, not from a Server flag.
                 if (ServiceUtils.Is365Server(webUrl))
                 {
-                    item = web.GetFileByServerRelativePath(Microsoft.SharePoint.Client.ResourcePath.FromDecodedUrl(serverRelativeFolderUrl)).ListItemAllFields;
+                    item = web.GetFolderByServerRelativePath(Microsoft.SharePoint.Client.ResourcePath.FromDecodedUrl(serverRelativeFolderUrl)).ListItemAllFields;
                 }
                 else
                 {
-                    item = web.GetFileByServerRelativeUrl(serverRelativeFolderUrl).ListItemAllFields;
+                    item = web.GetFolderByServerRelativeUrl(serverRelativeFolderUrl).ListItemAllFields;
                 }
                 
 
