@@ -97,13 +97,19 @@ namespace RallaVik.DMF.LocalService.Service
                     DMFUtilities.Trace.WriteInformation("Starting Zipfile creation due to Housekeeping...");
 
                     // The watcher is paused while the zip is built so that the snapshot does not
-                    // raise store-change handling. If CreateRecycleItemsSnapShotZipFile throws,
-                    // IsDisabled is never reset to false, because no finally surrounds the call.
+                    // raise store-change handling. IsDisabled is reset to false in a finally, so it
+                    // is restored even if CreateRecycleItemsSnapShotZipFile throws.
                     RecycledItemsStoreWatcher.IsDisabled = true;
-                    var result = CreateRecycleItemsSnapShotZipFile(itemstodelete, zipfilename);
-                    // The result of the zip call is not checked, so the purge below runs whatever
-                    // the archive outcome.
-                    RecycledItemsStoreWatcher.IsDisabled = false;
+                    try
+                    {
+                        var result = CreateRecycleItemsSnapShotZipFile(itemstodelete, zipfilename);
+                        // The result of the zip call is not checked, so the purge below runs whatever
+                        // the archive outcome.
+                    }
+                    finally
+                    {
+                        RecycledItemsStoreWatcher.IsDisabled = false;
+                    }
 
                     DMFUtilities.Trace.WriteInformation("Completed Zipfile creation due to Housekeeping...");
 
