@@ -253,7 +253,11 @@ namespace RallaVik.DMF.LocalService.Service
                 // status is returned as the result rather than treated as a failure.
                 if (ex is WebException wex)
                 {
-                    if (wex.Response is HttpWebResponse response) return response.StatusCode;
+                    if (wex.Response is HttpWebResponse response)
+                    {
+                        using (response) return response.StatusCode;
+                    }
+                    wex.Response?.Dispose();
                 }
 
                 // With no HTTP response to read, the exception message is searched for known text
