@@ -111,9 +111,9 @@ namespace RallaVik.DMF.LocalService.Service
                     if (res != null)
                     {
                         // An exclusion entry matches when the result URL ends with it. An entry
-                        // longer than the URL makes Substring throw, and an empty entry (for
-                        // example from a trailing ';') matches every result.
-                        var urlsExcludedFromTreeResults = urlsExcludedFromTree.Where(s => s == res.URL.Substring(res.URL.Length - s.Length));
+                        // longer than the URL never matches, and an empty entry (for example
+                        // from a trailing ';') is ignored.
+                        var urlsExcludedFromTreeResults = urlsExcludedFromTree.Where(s => s.Length > 0 && res.URL.EndsWith(s, StringComparison.Ordinal));
                         // Library exclusions compare against the result title, case-sensitively,
                         // not the URL.
                         if (!librariesExcludedFromTree.Contains(res.Title) && !urlsExcludedFromTreeResults.Any())
