@@ -285,11 +285,11 @@ namespace RallaVik.DMF.LocalService.Service
                     var web = ctx.Web;
                     var relativeUrl = LiteServerUtils.GetServerRelativeURLForLiteServer(webUrl, url);
                     Folder folder=null ;
-                    // Online servers take the path form, which accepts the decoded url; others
-                    // take a url-decoded server-relative url.
+                    // The server-relative url is decoded first; online servers then take the
+                    // path form.
                     if (ServiceUtils.Is365Server(webUrl))
                     {
-                        folder = web.GetFolderByServerRelativePath(ResourcePath.FromDecodedUrl(relativeUrl));
+                        folder = web.GetFolderByServerRelativePath(ResourcePath.FromDecodedUrl(Uri.UnescapeDataString(relativeUrl)));
                     }
                     else
                     {
