@@ -138,7 +138,9 @@ namespace RallaVik.DMF.LocalService.Service
                 {
                     throw new SerializationException("Only Type " + _typeFullName + " is allowed!");
                 }
-                var type = Assembly.Load(assemblyName).GetType(typeName);
+                var type = AppDomain.CurrentDomain.GetAssemblies()
+                    .FirstOrDefault(a => string.Equals(a.FullName, assemblyName, StringComparison.Ordinal))
+                    ?.GetType(typeName);
                 if (type == null || !typeof(Exception).IsAssignableFrom(type))
                 {
                     throw new SerializationException("Only exception types are allowed!");
