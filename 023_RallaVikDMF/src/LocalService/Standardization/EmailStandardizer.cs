@@ -376,9 +376,10 @@ namespace RallaVik.DMF.LocalService.Standardization
                     context.Load(file);
                     await context.ExecuteQueryAsync();
 
-                    // The stream is copied from the server's position. Its own position is not
+                    // The stream is copied from the server's position. Its own position is
                     // reset before Load reads it.
                     await data.Value.CopyToAsync(memoryStream);
+                    memoryStream.Position = 0;
                     using (var message = isEmlMessage
                                             ? MailMessage.Load(memoryStream, new EmlLoadOptions())
                                             : MailMessage.Load(memoryStream, new MsgLoadOptions()))
