@@ -79,13 +79,14 @@ namespace RallaVik.DMF.LocalService.Sync
         {
             // Merges local and remote favorites and results in the union of these favorites.
             // Assumes that the remote path is already existing.
+            List<FavoriteItem> localFavoritesList = null;
             try
             {
                 EnsureCorrectRemotePath(remoteSyncLocation);
                 // The local list must be read before the local file is deleted, and the ETag reset
                 // forces the following remote read to fetch the file instead of relying on cached
                 // state.
-                var localFavoritesList = await GetFavoritesListAsync(false).ConfigureAwait(false);
+                localFavoritesList = await GetFavoritesListAsync(false).ConfigureAwait(false);
                 await s_syncResource.DeleteLocalFileAsync().ConfigureAwait(false);
                 s_syncResource.ResetETag();
                 var remoteFavoritesList = await GetFavoritesListAsync(true).ConfigureAwait(false);
@@ -103,6 +104,18 @@ namespace RallaVik.DMF.LocalService.Sync
             {
                 DMFUtilities.Trace.WriteError(
                     $"Exception occurred while trying to merge local and remote favorites: {ex}");
+                if (localFavoritesList != null)
+                {
+                    try
+                    {
+                        await s_syncResource.UpdateFavoritesAsync(localFavoritesList, false).ConfigureAwait(false);
+                    }
+                    catch (Exception restoreEx)
+                    {
+                        DMFUtilities.Trace.WriteError(
+                            $"Exception occurred while trying to restore local favorites: {restoreEx}");
+                    }
+                }
                 return false;
             }
         }
@@ -628,7 +641,7 @@ namespace RallaVik.DMF.LocalService.Sync
             if (nodesToDelete.Count > 0)
             {
                 parentGroup.Children = new System.Collections.ObjectModel.ObservableCollection<TreeItemVM>(
-                    cachedFavorites);
+                    parentGroup.Children.Where(c => !nodesToDelete.Contains(c)));
             }
 
             if (syncedFavorites.Count > 0)
