@@ -320,7 +320,7 @@ namespace RallaVik.DMF.LocalService.Sync
                 return;
             }
 
-            client.Headers["If-None-Match"] = ETag;
+            client.Headers["If-Match"] = ETag;
         }
 
         private async Task<FileStream> GetFileWithETagAsync()
