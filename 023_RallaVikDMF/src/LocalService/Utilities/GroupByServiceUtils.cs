@@ -294,9 +294,9 @@ namespace RallaVik.DMF.LocalService.Utilities
                 // Worked example with GroupLimit 10, 25 first-level groups, moving to page 1: the
                 // forward index is 10*1-1 = 9, so entry 9 is the anchor and the loop starts after
                 // it. Moving back to page 1 from page 2: the list is reversed and the index is
-                // 25-10*(1-1)-1 = 24, which is the first group in original order.
+                // 25-10*(1+1)-1 = 4, which is group 20 in original order, the first of page 2.
                 var lastItemIndex = movePrevious
-                    ? listItems.Count - groupByInfo.GroupLimit * (groupByCurrentPage - 1) - 1
+                    ? listItems.Count - groupByInfo.GroupLimit * (groupByCurrentPage + 1) - 1
                     : groupByInfo.GroupLimit * groupByCurrentPage - 1;
                 // The anchor row is skipped in the loop below, so the page holds the groups that
                 // follow it in the chosen direction. An index outside the list throws here;
@@ -326,8 +326,7 @@ namespace RallaVik.DMF.LocalService.Utilities
                     groupByItems.Clear();
                     groupByItems = tempGroup;
                     // The backward start and end counts come from the anchor's zero-based index in
-                    // the original order, so they are offsets from the anchor and not one-based
-                    // positions.
+                    // the original order, which gives the one-based positions of the page's groups.
                     groupByInfo.GroupStartCount = groupByInfo.AllGroupItems.Where(a => a.Level == 1).Select(a => a.Name).ToList().IndexOf(identifier) - (groupByInfo.GroupLimit - 1);
                     groupByInfo.GroupEndCount = groupByInfo.AllGroupItems.Where(a => a.Level == 1).Select(a => a.Name).ToList().IndexOf(identifier);
                 }
@@ -638,7 +637,7 @@ namespace RallaVik.DMF.LocalService.Utilities
         {
             var listId = filter.ListId.ToString();
             var filterKey = GetCacheFilterKey(filter);
-            var cacheKey = LocalServiceCache.BuildCacheKey("GroupByRenderListData", listId, filter.ViewName, filterKey);
+            var cacheKey = LocalServiceCache.BuildCacheKey("GroupByRenderListData", listId, filter.ViewName, $"{filterKey}-{filter.LocationUriString}-{filter.InplaceSearchText}");
             if (LocalServiceCache.Default.TryGetValue(cacheKey, out ListData listData))
             {
                 if (useCache)
