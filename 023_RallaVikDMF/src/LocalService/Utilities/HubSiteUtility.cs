@@ -126,9 +126,13 @@ namespace RallaVik.DMF.LocalService.Utilities
                 var returnData = new List<HubSite>();
                 foreach (var id in hubSiteIds)
                 {
-                    // First throws when a requested id is missing from the response; the catch
-                    // then turns the whole call into an empty list rather than a partial one.
-                    var result = results.First(h => h.ID == id);
+                    // A requested id missing from the response is skipped, so the hubs that were
+                    // found are still returned.
+                    var result = results.FirstOrDefault(h => h.ID == id);
+                    if (result == null)
+                    {
+                        continue;
+                    }
                     returnData.Add(result);
                 }
 
