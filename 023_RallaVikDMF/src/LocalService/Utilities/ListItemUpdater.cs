@@ -302,17 +302,37 @@ namespace RallaVik.DMF.LocalService.Utilities
             // the check-in.
             bool checkInAfterUpdate = CheckoutFileIfRequired();
 
-            SetFieldValues();
-           
-            DMFUtilities.Trace.WriteInformation($"Executing Item updates RequestId:{RequestId}");
-            // First round trip: the field values set directly, plus the content type id.
-            Item.Update();
-            Context.ExecuteQuery();
+            try
+            {
+                SetFieldValues();
 
-            // Runs only after the first ExecuteQuery, because values queued here go through
-            // Field.ValidateSetValue on fields whose internal name collides with a ListItem
-            // property, and they need the item already saved.
-            SetSecondRoundFieldValues();
+                DMFUtilities.Trace.WriteInformation($"Executing Item updates RequestId:{RequestId}");
+                // First round trip: the field values set directly, plus the content type id.
+                Item.Update();
+                Context.ExecuteQuery();
+
+                // Runs only after the first ExecuteQuery, because values queued here go through
+                // Field.ValidateSetValue on fields whose internal name collides with a ListItem
+                // property, and they need the item already saved.
+                SetSecondRoundFieldValues();
+            }
+            catch
+            {
+                if (checkInAfterUpdate)
+                {
+                    try
+                    {
+                        File!.UndoCheckOut();
+                        Context.ExecuteQuery();
+                    }
+                    catch (Exception undoException)
+                    {
+                        DMFUtilities.Trace.WriteError($"Could not undo checkout RequestId:{RequestId} Exception Message:{undoException.Message}");
+                    }
+                }
+
+                throw;
+            }
 
             if (checkInAfterUpdate)
             {
@@ -344,7 +364,7 @@ namespace RallaVik.DMF.LocalService.Utilities
         {
             // An explicit ContentTypeId value in the XML wins. Next comes a lookup by content type
             // name, and last the item's current value, which costs one extra round trip.
-            ContentTypeId = _itemPropertiesCollection.Descendants("property").Where(el => el.Attribute("name")?.Value == SharePointConstants.ContentTypeId).FirstOrDefault()?.Value;
+            ContentTypeId = _itemPropertiesCollection.Where(el => el.Attribute("name")?.Value == SharePointConstants.ContentTypeId).FirstOrDefault()?.Value;
 
             if (!string.IsNullOrWhiteSpace(ContentTypeId))
             {
@@ -727,7 +747,7 @@ namespace RallaVik.DMF.LocalService.Utilities
 
             percentageProperty = property.Attribute("percentage");
             if (percentageProperty != null && bool.TryParse(percentageProperty.Value, out bool isPercentage)
-                && isPercentage && double.TryParse(value, out double valueNumber))
+                && isPercentage && double.TryParse(value, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double valueNumber))
             {
                 // Only on the ValidateSetValue path, where a percentage is entered in display
                 // form: 0.25 becomes "25". The indexer path above stores the raw fraction.
@@ -777,9 +797,9 @@ namespace RallaVik.DMF.LocalService.Utilities
                         continue;
                     }
 
-                    // The display name from the term store is used, joined with the id from the
-                    // parsed input value, in the "Label|Guid;" form.
-                    values.Add(term.Name + "|" + tv.Id + ";");
+                    // The display name from the term store is used, joined with the ensured
+                    // term's id, in the "Label|Guid;" form.
+                    values.Add(term.Name + "|" + term.Id + ";");
                 }
                 catch (Exception exception)
                 {
@@ -977,7 +997,7 @@ namespace RallaVik.DMF.LocalService.Utilities
                 results.Add(string.Join(" or ", filterSegments));
             }
 
-            return results.Select(f => $"{webUrl}/_api/web/SiteUserInfoList/Items?$select=Id,Name&$orderBy=Id&$top=&40&$filter={f}");
+            return results.Select(f => $"{webUrl}/_api/web/SiteUserInfoList/Items?$select=Id,Name&$orderBy=Id&$top=40&$filter={f}");
         }
 
         private static IDictionary<int, string> GetUserNamesFromResults(ICollection<int> requestedUserIds, IEnumerable<RallaVik.DMF.ServiceTypes.Rest.ListItem> items)
