@@ -90,10 +90,11 @@ namespace RallaVik.DMF.LocalService.Utilities
                         permissions.Set(PermissionKind.ManagePermissions);
                         bool hasFullControl = false;
                         // Managing permissions is taken as the admin flag written below;
-                        // DoesUserHavePermissions is only resolved by the request that loaded
-                        // items, so with an empty recycle bin this value has not been fetched when
-                        // read.
-                        if (Convert.ToBoolean(site.DoesUserHavePermissions(permissions)
+                        // DoesUserHavePermissions is resolved by its own request before the value
+                        // is read.
+                        var hasPermissionsResult = site.DoesUserHavePermissions(permissions);
+                        mvCtx.ExecuteQuery();
+                        if (Convert.ToBoolean(hasPermissionsResult
                                                   .Value)) hasFullControl = true;
 
                         XmlAttribute recycleBinEnabledAttribute = root.OwnerDocument.CreateAttribute("recyclebinenabled");
@@ -136,8 +137,8 @@ namespace RallaVik.DMF.LocalService.Utilities
             node.SetAttribute("author", item.Author.LoginName.ToString());
             node.SetAttribute("authoremail", item.Author.Email);
             node.SetAttribute("authorname", item.Author.Title);
-            node.SetAttribute("deletedby", item.DeletedBy.ToString());
-            node.SetAttribute("deletedbyemail", item.DeletedBy.LoginName);
+            node.SetAttribute("deletedby", item.DeletedBy.LoginName);
+            node.SetAttribute("deletedbyemail", item.DeletedBy.Email);
             node.SetAttribute("deletedbyid", item.DeletedBy.Id.ToString());
             node.SetAttribute("deletedbyname", item.DeletedBy.Title);
             // The deleted date is converted to the local machine's time before formatting.
