@@ -264,8 +264,8 @@ namespace RallaVik.DMF.LocalService.Utilities
                     // upper word and OR'd with Low. Example: High=1, Low=2 gives
                     // 0x0000000100000002.
                     var basePermissionsMask =
-                        (ulong)
-                            (uint.Parse(
+                        ((ulong)
+                            uint.Parse(
                                  permissions.Descendants(d + "EffectiveBasePermissions").FirstOrDefault().Descendants(d + "High")
                                      .FirstOrDefault().Value) << 32) |
                         uint.Parse(
@@ -374,6 +374,11 @@ namespace RallaVik.DMF.LocalService.Utilities
             }
 
             listData = SharePointRESTData.GetListAndFieldData(webUrl, listId);
+            if (listData == null)
+            {
+                DMFUtilities.Trace.WriteWarning($"Could not retrieve List & Field Data for web \"{webUrl}\" and ListId \"{listId}\"");
+                return null;
+            }
             CacheListFieldData(listData, cacheKey);
             return listData;
         }
