@@ -438,11 +438,11 @@ namespace RallaVik.DMF.LocalService.Utilities
         {
             var webChildrenCollection = new System.Collections.Generic.List<miveRenArtifact>();
 
-            // Search rows are capped at 500. A NodestoTrigger of zero or below passes through here
-            // unchanged.
+            // Search rows are capped at 500. A NodestoTrigger of zero or below means no trigger
+            // limit, so the cap is used.
             var maxSearchRows = DMFUtilities.DMFSettings.Current.NodestoTrigger.Value;
 
-            maxSearchRows = maxSearchRows > 500 ? 500 : maxSearchRows; //SP limit
+            maxSearchRows = (maxSearchRows <= 0 || maxSearchRows > 500) ? 500 : maxSearchRows; //SP limit
 
             //if content Class not specified use STS_Web and STS_List_*
             contentClassFilters = contentClassFilters != null && contentClassFilters.Any()
