@@ -126,7 +126,7 @@ namespace RallaVik.DMF.LocalService.Utilities
                 .GroupBy(x => x is FavouriteGroupVM).OrderByDescending(g => g.Key)
                 .SelectMany(x => x).ToList();
 
-            foreach (var item in itemsToInsert)
+            foreach (var item in itemsToInsert.OrderBy(x => fullList.IndexOf(x)).ToList())
             {
                 var insertIndex = fullList.IndexOf(item);
                 // Inserting in fullList order means earlier new items are already placed, so an
