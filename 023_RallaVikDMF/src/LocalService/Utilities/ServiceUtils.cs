@@ -294,8 +294,8 @@ namespace RallaVik.DMF.LocalService.Utilities
             cStream.Write(inputBytes, 0, inputBytes.Length);
             cStream.Close();
             ms.Position = 0;
-            byte[] ret = new byte[ms.Length - 1];
-            ms.Read(ret, 0, Convert.ToInt32(ms.Length) - 1);
+            byte[] ret = new byte[ms.Length];
+            ms.Read(ret, 0, Convert.ToInt32(ms.Length));
             return ret;
         }
 
