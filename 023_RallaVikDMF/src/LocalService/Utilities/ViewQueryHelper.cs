@@ -667,7 +667,7 @@ namespace RallaVik.DMF.LocalService.Utilities
 
             // A missing or non-"True" Ascending value counts as descending.
             var ascending =
-                TryGetElementAttributeValue(orderByViewQueryElement, "Ascending", out var ascString) &&
+                TryGetElementAttributeValue(firstFieldRefEl, "Ascending", out var ascString) &&
                 ascString.Equals(@"True", StringComparison.OrdinalIgnoreCase);
 
             return (TryGetFieldRefElementFieldName(firstFieldRefEl, out var fieldName) ? fieldName : string.Empty, ascending);
