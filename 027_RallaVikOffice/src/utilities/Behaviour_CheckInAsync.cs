@@ -113,13 +113,13 @@ namespace rallavik.office.utilities
             if (log.IsInfoEnabled) { log.Info(MethodBase.GetCurrentMethod().Name); }
 
             // The first attempt always runs. After a failed attempt, another one follows every 100
-            // ms while IsCheckedOut returns false. The loop ends once it returns true, and the
+            // ms while IsCheckedOut returns true. The loop ends once it returns false, and the
             // number of attempts has no limit.
             bool? firstTime = true;
 
             // Office objects are queried through the dispatcher because DoWork runs on a pool
             // thread.
-            while (DispatcherUtility.Invoke(() => !this.file.IsCheckedOut()) || firstTime.Value)
+            while (DispatcherUtility.Invoke(() => this.file.IsCheckedOut()) || firstTime.Value)
             {
                 firstTime = false;
                 try
