@@ -108,7 +108,7 @@ namespace rallavik.office.utilities
 
         public override object OpenFile(string name) => Application.Workbooks.Open(name);
 
-        public override object RunMacro(string macro) => RunMacro(macro, null);
+        public override object RunMacro(string macro) => RunMacro(macro, Type.Missing);
 
         [DebuggerStepThrough]
         public override object RunMacro(string macro, object arg1)
