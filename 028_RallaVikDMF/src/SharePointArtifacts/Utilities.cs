@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Xml;
 using System.Xml.Serialization;
@@ -7,6 +8,22 @@ namespace RallaVik.DMF.SharePointArtifacts
 {
 	public class Utilities
 	{
+		private static readonly Dictionary<string, XmlSerializer> serializerCache = new Dictionary<string, XmlSerializer>();
+
+		private static XmlSerializer GetCachedSerializer(Type type, Type[] othertypes)
+		{
+			string key = type.AssemblyQualifiedName + "|" + string.Join("|", Array.ConvertAll(othertypes, t => t == null ? string.Empty : t.AssemblyQualifiedName));
+			lock (serializerCache)
+			{
+				XmlSerializer serializer;
+				if (!serializerCache.TryGetValue(key, out serializer))
+				{
+					serializer = new XmlSerializer(type, othertypes);
+					serializerCache[key] = serializer;
+				}
+				return serializer;
+			}
+		}
 		/// <summary>
 		/// Serializes objects (including custom serializable objects) to XML and then returns it as a string
 		/// </summary>
@@ -28,7 +45,7 @@ namespace RallaVik.DMF.SharePointArtifacts
 				}
 				else
 				{
-					xs = new XmlSerializer(objectToSerialize.GetType(), othertypes);
+					xs = GetCachedSerializer(objectToSerialize.GetType(), othertypes);
 				}
 				xs.Serialize(memoryStream, objectToSerialize);
 				XmlDocument xd = new XmlDocument();
