@@ -183,8 +183,7 @@ namespace RallaVik.DMF.SharePointArtifacts
 		}//End Constructor
 
 		/// <summary>
-		/// IsKeywords and FieldName are not copied here, so a copy always starts with IsKeywords
-		/// false and FieldName null.
+		/// Copies the values of the given term set, including IsKeywords and FieldName.
 		/// </summary>
 		public LocalTaxonomyTermSet(TaxonomyTermSet termset)
 		{
@@ -198,14 +197,18 @@ namespace RallaVik.DMF.SharePointArtifacts
 			this.RootTerm = termset.RootTerm;
 			this.StoreID = termset.StoreID;
 			this.TermSetID = termset.TermSetID;
+			this.IsKeywords = termset.IsKeywords;
+			this.FieldName = termset.FieldName;
+			this.ChildCountBeforeExpand = termset.ChildCountBeforeExpand;
 		}
 
 		/// <summary>
-		/// The name argument is never assigned, so Name stays null after this constructor.
+		/// The name argument is assigned to Name.
 		/// </summary>
 		public LocalTaxonomyTermSet(Guid id, Guid storeid, bool available, bool open, bool allowfillin, int count, DateTime modifieddate, string name)
 		{
 			this.ID = id;
+			this.Name = name;
 			this.StoreID = storeid;
 			this.Available = available;
 			this.Open = open;
@@ -215,11 +218,12 @@ namespace RallaVik.DMF.SharePointArtifacts
 		}//End Constructor
 
 		/// <summary>
-		/// The name argument is not assigned here either, so Name stays null.
+		/// The name argument is assigned to Name here as well.
 		/// </summary>
 		public LocalTaxonomyTermSet(Guid id, Guid storeid, bool available, bool open, bool allowfillin, int count, DateTime modifieddate, string name, string contextserver, string contextsite)
 		{
 			this.ID = id;
+			this.Name = name;
 			this.StoreID = storeid;
 			this.Available = available;
 			this.Open = open;
