@@ -51,10 +51,10 @@ namespace RallaVik.DMF.SharePointArtifacts
 			return new miveRenLiteList(new Guid(listXml.GetAttribute("webid")),new Guid(listXml.GetAttribute("siteid")),webUrl,listXml.GetAttribute("name"),new Guid(listXml.GetAttribute("id")),listXml.GetAttribute("description"),fullPath,101,SPBasePermissions.EmptyMask)
 			         {
 			         	Children = 1,
-						EnableFolderCreation = Convert.ToBoolean(listXml.GetAttribute("enablefoldercreation")),
-						EnableMinorVersion = Convert.ToBoolean(listXml.GetAttribute("enableminorversions")),
-						EnableModeration = Convert.ToBoolean(listXml.GetAttribute("enablemoderation")),
-						EnableVersioning = Convert.ToBoolean(listXml.GetAttribute("enableversioning")),
+						EnableFolderCreation = listXml.HasAttribute("enablefoldercreation") && Convert.ToBoolean(listXml.GetAttribute("enablefoldercreation")),
+						EnableMinorVersion = listXml.HasAttribute("enableminorversions") && Convert.ToBoolean(listXml.GetAttribute("enableminorversions")),
+						EnableModeration = listXml.HasAttribute("enablemoderation") && Convert.ToBoolean(listXml.GetAttribute("enablemoderation")),
+						EnableVersioning = listXml.HasAttribute("enableversioning") && Convert.ToBoolean(listXml.GetAttribute("enableversioning")),
 						DefaultViewTitle = listXml.GetAttribute("defaultview"),
 						EffectiveBasePermissionsRaw = ulong.TryParse(listXml.GetAttribute("effectivepermissions"), out perms) ? perms : 0
 			         };
