@@ -53,6 +53,9 @@ namespace RallaVik.DMF.PnpCore.CrossAppDomains
         private readonly IClientContextFactory _factory;
         private readonly string[] _directories;
 
+        [ThreadStatic]
+        private static bool _resolvingAssembly;
+
         /// <summary>
         /// Initialises the cross app domain pnp loader.
         /// </summary>
@@ -326,7 +329,7 @@ namespace RallaVik.DMF.PnpCore.CrossAppDomains
         private Assembly CurrentDomain_AssemblyResolve(object sender, ResolveEventArgs args)
         {
 
-            if (args.Name == null || args.Name.IndexOf("rallavik.dmf.pnpcore", StringComparison.OrdinalIgnoreCase) < 0)
+            if (args.Name == null || args.Name.IndexOf("rallavik.dmf.pnpcore", StringComparison.OrdinalIgnoreCase) < 0 || _resolvingAssembly)
             {
                 return null;
             }
@@ -335,7 +338,16 @@ namespace RallaVik.DMF.PnpCore.CrossAppDomains
             {
                 // May raise the event again for the same name; any exception falls through to the
                 // file lookup.
-                Assembly foundAssembly = Assembly.Load(args.Name);
+                Assembly foundAssembly;
+                _resolvingAssembly = true;
+                try
+                {
+                    foundAssembly = Assembly.Load(args.Name);
+                }
+                finally
+                {
+                    _resolvingAssembly = false;
+                }
 
                 if (foundAssembly != null)
                 {
