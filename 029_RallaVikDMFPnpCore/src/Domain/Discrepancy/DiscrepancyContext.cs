@@ -33,8 +33,8 @@ namespace RallaVik.DMF.PnpCore.Domain.Discrepancy
                 // Existing columns are looked up by ID and by name hash, and both sets of results
                 // are kept. One Xml column can match several existing fields, or the same field
                 // twice.
-                if (existingData.SiteColumnsHashedById.ContainsKey(siteColumn.ID))
-                    matchingSiteColumns.Add(existingData.SiteColumnsHashedById[siteColumn.ID]);
+                if (existingData.SiteColumnsHashedById.ContainsKey(siteColumn.GetIdMinusBraces()))
+                    matchingSiteColumns.Add(existingData.SiteColumnsHashedById[siteColumn.GetIdMinusBraces()]);
                 if (existingData.SiteColumnsHashedByName.ContainsKey(siteColumn.Name_HashCode))
                     matchingSiteColumns.AddRange(existingData.SiteColumnsHashedByName[siteColumn.Name_HashCode]);
 
