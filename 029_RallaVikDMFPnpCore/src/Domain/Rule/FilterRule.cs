@@ -169,15 +169,15 @@ namespace RallaVik.DMF.PnpCore.Domain.Rule
         {
             var isModified = false;
 
-            // Throws if this rule's FilterValue is blank, since the getter then returns null; the
-            // same goes for SubFilterValue below.
-            if (!string.IsNullOrWhiteSpace(customFilterRule.FilterValue) && !this.FilterValue.Equals(customFilterRule.FilterValue))
+            // If this rule's FilterValue is blank, the getter returns null, which compares as
+            // different; the same goes for SubFilterValue below.
+            if (!string.IsNullOrWhiteSpace(customFilterRule.FilterValue) && !string.Equals(this.FilterValue, customFilterRule.FilterValue))
             {
                 this.FilterValue = customFilterRule.FilterValue;
                 isModified = true;
             }
 
-            if (!string.IsNullOrWhiteSpace(customFilterRule.SubFilterValue) && !this.SubFilterValue.Equals(customFilterRule.SubFilterValue))
+            if (!string.IsNullOrWhiteSpace(customFilterRule.SubFilterValue) && !string.Equals(this.SubFilterValue, customFilterRule.SubFilterValue))
             {
                 this.SubFilterValue = customFilterRule.SubFilterValue;
                 isModified = true;
