@@ -311,9 +311,9 @@ namespace RallaVik.DMF.PnpCore.Domain.UI
                 isModified = true;
             }
 
-            // Throws NullReferenceException if this option's PackageKey is blank, because the
-            // getter then returns null.
-            if (!string.IsNullOrWhiteSpace(customOption.PackageKey) && !this.PackageKey.Equals(customOption.PackageKey))
+            // This option's PackageKey is null when blank, because the getter then returns null,
+            // so the static comparison is used.
+            if (!string.IsNullOrWhiteSpace(customOption.PackageKey) && !string.Equals(this.PackageKey, customOption.PackageKey))
             {
                 this.PackageKey = customOption.PackageKey;
                 isModified = true;
