@@ -460,7 +460,7 @@ namespace RallaVik.DMF.PnpCore.Helpers
                     context.ExecuteQuery();
 
                     // Let's create a searchable dictionary of existing views. Super fast right?
-                    var dictionaryOfViews = theList.Views.ToDictionary(view => view.Title.ToUpper(), v => v);
+                    var dictionaryOfViews = theList.Views.GroupBy(view => view.Title.ToUpper()).ToDictionary(g => g.Key, g => g.First());
 
                     foreach (var view in deleteViews.Views)
                     {
