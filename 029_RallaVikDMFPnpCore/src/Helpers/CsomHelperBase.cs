@@ -50,7 +50,7 @@ namespace RallaVik.DMF.PnpCore.Helpers
                 { return LoadListByTitleWithRetry(context, expectedList.Title, true); }
             }
 
-            if (requiresCategory && !siteList.HasSpListCategory())
+            if (requiresCategory && siteList.HasSpListCategory())
             {
                 if (siteList.SpListCategory.Value != SpListCategory.DefaultDocumentLibrary)
                 { return null; }
