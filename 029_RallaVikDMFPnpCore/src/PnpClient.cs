@@ -70,9 +70,9 @@ namespace RallaVik.DMF.PnpCore
                 {
                     foreach (TemplateDefinition templateDefinition in eachLoader.TemplateDefinitions)
                     {
-                        // The whole definition is passed each time, not the current template
-                        // definition, so the loader runs once per template definition in the list.
-                        pnpLoader.ApplyTemplate(eachLoader);
+                        // Only the current template definition is passed, so each template is
+                        // applied once.
+                        pnpLoader.ApplyTemplate(new ApplyTemplateDefinition(eachLoader.FullWebUrl, new List<TemplateDefinition>() { templateDefinition }));
                     }
                 }
             }
