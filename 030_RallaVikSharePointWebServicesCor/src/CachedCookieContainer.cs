@@ -34,8 +34,8 @@ namespace RallaVik.SharePoint.WebServices.Core
             };
 
         /// <summary>
-        /// Checks the service client's cookies, yet on success re-assigns this instance's own
-        /// container, which resets the snapshot used by HasChanged.
+        /// Checks the service client's cookies and on success adopts that container, which retakes
+        /// the snapshot used by HasChanged.
         /// </summary>
         public bool CheckIsAuthenticated(string path, IServiceClient serviceClient)
         {
@@ -45,7 +45,7 @@ namespace RallaVik.SharePoint.WebServices.Core
                 serviceClient.CookieContainer,
                 null))
             {
-                Container = _Container;
+                Container = serviceClient.CookieContainer;
                 return true;
             }
             return false;
