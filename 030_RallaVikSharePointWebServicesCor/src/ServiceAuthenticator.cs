@@ -223,9 +223,10 @@ namespace RallaVik.SharePoint.WebServices.Core
                 responseNon200.Close();
                 return false;
             }
-            catch
+            catch (Exception ex)
             {
                 // non-200 response that isn't unauthorized
+                (ex as WebException)?.Response?.Close();
             }
             finally
             {
@@ -248,8 +249,9 @@ namespace RallaVik.SharePoint.WebServices.Core
                 response = (HttpWebResponse)request.GetResponse();
                 return response.StatusCode == HttpStatusCode.OK;
             }
-            catch
+            catch (Exception ex)
             {
+                (ex as WebException)?.Response?.Close();
                 return false;
             }
             finally
@@ -273,7 +275,7 @@ namespace RallaVik.SharePoint.WebServices.Core
             {
                 try
                 {
-                    var response = CreateOptionsRequest(path.ToString()).GetResponse() as HttpWebResponse;
+                    using var response = CreateOptionsRequest(path.ToString()).GetResponse() as HttpWebResponse;
 
                     if (response != null && IsAadAppProxyAuthResponse(response, out var proxyInfo))
                     {
@@ -310,20 +312,20 @@ namespace RallaVik.SharePoint.WebServices.Core
         {
             try
             {
-                CreateOptionsRequest(path).GetResponse();
+                CreateOptionsRequest(path).GetResponse().Close();
                 return HttpClientCredentialType.None;
             }
             catch (WebException ex)
             {
-                var webResponse = ex.Response as HttpWebResponse;
+                using var webResponse = ex.Response as HttpWebResponse;
 
                 if (webResponse == null || webResponse.StatusCode != HttpStatusCode.Unauthorized)
                 {
                     return HttpClientCredentialType.None;
                 }
 
-                // Matches whole header values only, so a value carrying parameters such as "Basic
-                // realm=..." is not found by Contains.
+                // Negotiate and NTLM match whole header values only; Basic matches by its leading
+                // scheme name, since it usually carries parameters such as "realm=...".
                 var authSchemes = webResponse.Headers.GetValues("WWW-Authenticate");
 
                 if (authSchemes == null)
@@ -338,7 +340,7 @@ namespace RallaVik.SharePoint.WebServices.Core
                 {
                     return HttpClientCredentialType.Ntlm;
                 }
-                else if (authSchemes.Contains("Basic"))
+                else if (authSchemes.Any(s => s.StartsWith("Basic", StringComparison.OrdinalIgnoreCase)))
                 {
                     return HttpClientCredentialType.Basic;
                 }
