@@ -24,6 +24,8 @@ namespace RallaVik.SharePoint.WebServices.Core
                 {
                     if (task.IsFaulted)
                         tcs.SetException(task.Exception.InnerException);
+                    else if (task.IsCanceled)
+                        tcs.SetCanceled();
                     else
                         tcs.SetResult(null);
                 }, TaskScheduler.Default);
@@ -67,9 +69,13 @@ namespace RallaVik.SharePoint.WebServices.Core
                             }
                         }
                     }
-                    // The whole AggregateException is stored, so awaiting callers see the inner
+                    // The inner exceptions are stored, so awaiting callers see the inner
                     // exception and ContinueWith callers see it wrapped.
-                    tcs.SetException(task.Exception);
+                    tcs.SetException(task.Exception.InnerExceptions);
+                }
+                else if (task.IsCanceled)
+                {
+                    tcs.SetCanceled();
                 }
                 else
                 {
