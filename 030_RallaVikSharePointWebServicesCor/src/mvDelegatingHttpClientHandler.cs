@@ -20,6 +20,7 @@ namespace RallaVik.SharePoint.WebServices.Core
         private readonly string _webPath;
         private volatile bool _operationStarted;
         private volatile bool _disposed;
+        private readonly object _sendLock = new object();
 
         internal mvDelegatingHttpClientHandler(string webPath = null)
         {
@@ -40,30 +41,36 @@ namespace RallaVik.SharePoint.WebServices.Core
             return ServiceExecutor.ExecuteAsync(path, this, 
                 () =>
                 {
-                    ServiceAuthenticator.EnsureAuthenticated(path, this, pathIsWebPath);
-
-                    // HttpClientHandler properties cannot be changed after its first request, so a
-                    // fresh handler is built on every send after the first.
-                    if (InnerHandler == null || _operationStarted)
+                    mvHttpClientHandler handler;
+                    lock (_sendLock)
                     {
-                        InnerHandler?.Dispose();
-                        InnerHandler = CreateHandler();
-                        if (!string.IsNullOrWhiteSpace(AuthorizationHeader))
-                        {
-                            // Removed first because TryAddWithoutValidation would otherwise append
-                            // a second Authorization value.
-                            if (request.Headers.Contains("Authorization"))
-                            {
-                                request.Headers.Remove("Authorization");
-                            }
-                            request.Headers.TryAddWithoutValidation("Authorization", AuthorizationHeader);
-                        }
-                    }
+                        Url = request.RequestUri;
+                        ServiceAuthenticator.EnsureAuthenticated(path, this, pathIsWebPath);
 
-                    SetOperationStarted();
-                    // The cast relies on InnerHandler having been set by CreateHandler; SendAsync
-                    // on it is reached through the internal wrapper.
-                    return ((mvHttpClientHandler)InnerHandler).SendAsync(request, cancellationToken);
+                        // HttpClientHandler properties cannot be changed after its first request, so a
+                        // fresh handler is built on every send after the first. A previous handler may
+                        // still serve another request, so it is left to the garbage collector.
+                        if (InnerHandler == null || _operationStarted)
+                        {
+                            InnerHandler = CreateHandler();
+                            if (!string.IsNullOrWhiteSpace(AuthorizationHeader))
+                            {
+                                // Removed first because TryAddWithoutValidation would otherwise append
+                                // a second Authorization value.
+                                if (request.Headers.Contains("Authorization"))
+                                {
+                                    request.Headers.Remove("Authorization");
+                                }
+                                request.Headers.TryAddWithoutValidation("Authorization", AuthorizationHeader);
+                            }
+                        }
+
+                        SetOperationStarted();
+                        // The cast relies on InnerHandler having been set by CreateHandler; SendAsync
+                        // on it is reached through the internal wrapper.
+                        handler = (mvHttpClientHandler)InnerHandler;
+                    }
+                    return handler.SendAsync(request, cancellationToken);
                 }, pathIsWebPath);
         }
 
