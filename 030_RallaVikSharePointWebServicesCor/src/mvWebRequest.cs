@@ -213,6 +213,7 @@ namespace RallaVik.SharePoint.WebServices.Core
                     // body, since the previous copy left the position at the end.
                     _requestStream.Position = 0;
                     _requestStream.CopyTo(stream);
+                    stream.Close();
                 }
 
                 return _request.GetResponse();
