@@ -295,9 +295,9 @@ namespace RallaVik.DMF.PushFavorites.Internal
 			Parallel.ForEach(children, grp =>
 			{
 				var existingGrp = groups.GetOrAdd(grp.Name, grp);
-				// The check is on the existing group's children. A newly inserted group is the
-				// incoming one, so its children are then merged into themselves.
-				if (existingGrp.Groups.Any())
+				// The check is on the incoming group's children. A newly inserted group is the
+				// incoming one, so its children are already in place and are not merged.
+				if (!ReferenceEquals(existingGrp, grp) && grp.Groups.Any())
 					Merge(existingGrp, grp.Groups.Values);
 			});
 		}
