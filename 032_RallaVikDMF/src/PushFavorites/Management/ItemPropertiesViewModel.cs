@@ -161,6 +161,8 @@ namespace RallaVik.DMF.PushFavorites.Management
                 // clears errors and refreshes the shown fields.
                 if (_contentTypes != null && _contentTypes.List?.ContentTypesEnabled == true)
                     SelectedContentType = _contentTypes.FirstOrDefault();
+                else
+                    OnPropertyChanged("SelectedFields");
             }
         }
 
