@@ -3,7 +3,7 @@ using System;
 namespace LogicNP.EZNamespaceExtensions
 {
 	/// <summary>
-	/// CMIC_MASK_PTINVOKE and CMIC_MASK_CONTROL_DOWN share 0x20000000, so a set bit cannot tell
+	/// CMIC_MASK_PTINVOKE (0x20000000) and CMIC_MASK_CONTROL_DOWN (0x40000000) use distinct bits, so a set bit tells
 	/// these two apart.
 	/// </summary>
 	[Flags]
@@ -18,6 +18,6 @@ namespace LogicNP.EZNamespaceExtensions
 		CMIC_MASK_ASYNCOK = 0x00100000,
 		CMIC_MASK_PTINVOKE = 0x20000000,
 		CMIC_MASK_SHIFT_DOWN = 0x10000000,
-		CMIC_MASK_CONTROL_DOWN = 0x20000000
+		CMIC_MASK_CONTROL_DOWN = 0x40000000
 	}
 }
