@@ -138,7 +138,7 @@ namespace LogicNP.EZNamespaceExtensions
 				if (padding != 0)
 					padding = 4 - (length % 4);
 
-				pidl = allocator.Alloc(SHITEMID_HEADER_SIZE + length + padding);
+				pidl = allocator.Alloc(SHITEMID_HEADER_SIZE + SHITEMID_HEADER_SIZE + length + padding);
 
 				IntPtr pointer = NativeMethods.AddOffset(pidl, SHITEMID_HEADER_SIZE);
 
