@@ -17,10 +17,10 @@ namespace RallaVik.Solutions.Provisioning.Domain
         {
             var webApplicationUrl = treeView.SelectedItem.WebAppUrl;
 
-            // The key holds only the web application URL, so the answer for the first item type
-            // selected under that URL is reused for every item type and user there while it stays
+            // The key holds the web application URL and the selected item type, so the answer for
+            // an item type under that URL is reused for every user there while it stays
             // cached.
-            var hashkey = string.Format("{0}|CanProvisionExecute", string.Join("|", new[] { webApplicationUrl }));
+            var hashkey = string.Format("{0}|CanProvisionExecute", string.Join("|", new[] { webApplicationUrl, treeView.SelectedItem.BaseItemType.ToString() }));
             var ret = cache.AddOrGetExisting(hashkey, () =>  //Func<bool>
             {
                 foreach (var child in children)
