@@ -521,6 +521,7 @@ namespace RallaVik.DMF.OutlookShared
 			if (targetLocation == null) return false;
 
 			var corporateEmailFilingRules = GetCorporateFilingRules();
+			if (corporateEmailFilingRules == null) return false;
 			var treeLocation = targetLocation.GetLocationOfTreeItem();
 			if (treeLocation == null) return false;
 			if (!InsertTagUtility.IsLocationValidForCorporateEmailFiling(treeLocation, corporateEmailFilingRules, out var filingTag, out var corporateWorkflowRule)) return false;
