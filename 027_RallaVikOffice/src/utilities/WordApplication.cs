@@ -63,9 +63,9 @@ namespace rallavik.office.utilities
 
         public override object OpenFile(string name) => Application.Documents.Open(name);
 
-        public override object RunMacro(string macro) => RunMacro(macro, null, null, null);
+        public override object RunMacro(string macro) => RunMacro(macro, Type.Missing, Type.Missing, Type.Missing);
 
-        public override object RunMacro(string macro, object arg1) => RunMacro(macro, arg1, null, null);
+        public override object RunMacro(string macro, object arg1) => RunMacro(macro, arg1, Type.Missing, Type.Missing);
 
         public override object RunMacro(string macro, object arg1, object arg2, object arg3)
         {
