@@ -19,10 +19,6 @@ namespace RallaVik.DMF.SharePointArtifacts
 		{
 		}//End Constructor
 
-		/// <summary>
-		/// IsKeywords and ChildCountBeforeExpand are not copied, so a new instance keeps IsKeywords
-		/// false and ChildCountBeforeExpand 0.
-		/// </summary>
 		public miveRenTermSet(TaxonomyTermSet termset, Guid fieldid, string fieldname, ImvSPList list)
 			: base()
 		{
@@ -39,6 +35,8 @@ namespace RallaVik.DMF.SharePointArtifacts
 			this.RootTerm = termset.RootTerm;
 			this.StoreID = termset.StoreID;
 			this.TermSetID = termset.TermSetID;
+			this.IsKeywords = termset.IsKeywords;
+			this.ChildCountBeforeExpand = termset.ChildCountBeforeExpand;
 		}
 
 	}//End Class
