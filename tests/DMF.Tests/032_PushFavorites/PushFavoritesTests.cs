@@ -69,5 +69,39 @@ namespace DMF.Tests.PushFavorites
             var alpha = Assert.Single(projectGroup.LiteFavorites.Values);
             Assert.Equal(("Alpha matter", "http://push.test/sites/alpha/Documents", FavoriteType.Library), (alpha.Name, alpha.Path, alpha.Type));
         }
+
+        [Fact]
+        public void GetFavorites_SameRootGroupOnTwoServers_KeepsTheGroupsOfTheSecondServer()
+        {
+            List Subscriptions(string url)
+            {
+                Site site = InMemoryFarm.AddSite(url, "Home", "STS#3");
+                return site.RootWeb.Lists.Add(new ListCreationInformation { Title = "Subscriptions", TemplateType = 100 });
+            }
+            void Subscribe(List list, string title, string url, Term group)
+            {
+                ListItem item = list.AddItem(new ListItemCreationInformation());
+                item["Title"] = title;
+                item["mvSubscriptionUrl"] = new FieldUrlValue { Url = url, Description = title };
+                item["mvFavoriteType"] = "Site";
+                item["mvFavoriteGroup"] = group == null ? null : new TaxonomyFieldValue { Label = group.Name, TermGuid = group.Id.ToString() };
+                item.Update();
+            }
+            Subscribe(Subscriptions("http://push-a.test"), "Intranet", "http://push-a.test/sites/intranet", null);
+            List second = Subscriptions("http://push-b.test");
+            Term projects = TaxonomySession.GetTaxonomySession(new ClientContext("http://push-b.test")).GetDefaultSiteCollectionTermStore()
+                .CreateGroup("Favourites", Guid.NewGuid()).CreateTermSet("Favourite groups", Guid.NewGuid(), 1033).CreateTerm("Projects", 1033, Guid.NewGuid());
+            Subscribe(second, "Beta matter", "http://push-b.test/sites/beta", projects);
+
+            var servers = new ServerCollection();
+            servers.Add(new RallaVik.DMF.ServiceTypes.Server { Title = "Push A", path = new Uri("http://push-a.test"), IsLite = true, Subscriptions = true });
+            servers.Add(new RallaVik.DMF.ServiceTypes.Server { Title = "Push B", path = new Uri("http://push-b.test"), IsLite = true, Subscriptions = true });
+            ServerCollection.Current = servers;
+
+            var mine = Assert.Single(new Favorites().GetFavorites(true).Cast<Group>());
+            Assert.Equal("Intranet", Assert.Single(mine.LiteFavorites.Values).Name);
+            var projectGroup = Assert.Single(mine.Groups.Values);
+            Assert.Equal(("Projects", "Beta matter"), (projectGroup.Name, Assert.Single(projectGroup.LiteFavorites.Values).Name));
+        }
     }
 }
