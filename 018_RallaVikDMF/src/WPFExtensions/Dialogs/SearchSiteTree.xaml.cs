@@ -435,8 +435,8 @@ namespace RallaVik.DMF.WPFExtensions.Dialogs
         {
             try
             {
-                // Previous is offered whenever the window is past the first page.
-                e.CanExecute = CurrentStartRow != 0;
+                // Previous is offered whenever the window is past the first page and no search runs.
+                e.CanExecute = !_searchWorker.IsBusy && CurrentStartRow != 0;
             }
             catch (Exception ex)
             {
