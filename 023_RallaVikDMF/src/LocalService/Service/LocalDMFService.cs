@@ -218,7 +218,7 @@ namespace RallaVik.DMF.LocalService.Service
 				}
 				else if (siteSearchResult.Type == ResultType.Document || (siteSearchResult.Type == ResultType.Site && Convert.ToBoolean(currentServer.isServer2010)))
 				{
-					if (currentServer.IsLite.Value)
+					if (Convert.ToBoolean(currentServer.IsLite))
 					{
 						// The REST call asks only for the fields read below. The web URL derived
 						// from the result URL serves as both the request URL and its second
