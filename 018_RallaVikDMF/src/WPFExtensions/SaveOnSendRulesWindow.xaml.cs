@@ -90,8 +90,8 @@ namespace RallaVik.DMF.WPFExtensions
 
 		/// <summary>
 		/// Clicking the header that is already sorted ascending switches it to descending. Any
-		/// other click sorts ascending. This sorts only the view; collectionRules, whose order OK
-		/// saves, keeps its order.
+		/// other click sorts ascending. This sorts only the view; OK and the move buttons first
+		/// make the order shown the order of collectionRules.
 		/// </summary>
 		void SortClick(object sender, RoutedEventArgs e)
 		{
@@ -117,6 +117,20 @@ namespace RallaVik.DMF.WPFExtensions
 			listviewSaveOnSendRules.Items.SortDescriptions.Add(
 					  new SortDescription(sortBy, sortDirection));
 
+		}
+
+		/// <summary>
+		/// Makes the sorted order shown the list order and clears the column sort.
+		/// </summary>
+		private void commitViewOrder()
+		{
+			if (_CurSortCol == null) return;
+			var shown = listviewSaveOnSendRules.Items.Cast<IWorkflowRule>().ToList();
+			AdornerLayer.GetAdornerLayer(_CurSortCol).Remove(_CurAdorner);
+			listviewSaveOnSendRules.Items.SortDescriptions.Clear();
+			_CurSortCol = null;
+			for (int i = 0; i < shown.Count; i++)
+				collectionRules.Move(collectionRules.IndexOf(shown[i]), i);
 		}
 		#endregion
 		#region Private Methods
@@ -216,6 +230,7 @@ namespace RallaVik.DMF.WPFExtensions
 
 		private void buttonMoveRuleDown_Click(object sender, RoutedEventArgs e)
 		{
+			commitViewOrder();
 			var rule = listviewSaveOnSendRules.SelectedItem as OutgoingWorkflowRule;
 			if (rule == null) return;
 			var prio = collectionRules.IndexOf(rule);
@@ -232,6 +247,7 @@ namespace RallaVik.DMF.WPFExtensions
 
 		private void buttonMoveRuleUp_Click(object sender, RoutedEventArgs e)
 		{
+			commitViewOrder();
 			var rule = listviewSaveOnSendRules.SelectedItem as OutgoingWorkflowRule;
 			if (rule == null) return;
 			var prio = collectionRules.IndexOf(rule);
@@ -243,6 +259,7 @@ namespace RallaVik.DMF.WPFExtensions
 
 		private void buttonOK_Click(object sender, RoutedEventArgs e)
 		{
+			commitViewOrder();
 			// This is the only place where list changes are written back to the options.
 			this.rulesObject.Rules = collectionRules.ToList();
 			userOptionsObject.SaveOnSendRules.Value = rulesObject.SerializeWorkflowRulesToString(rulesObject);
