@@ -884,13 +884,13 @@ namespace RallaVik.DMF.WPFExtensions.Dialogs
                         }
                         else
                         {
-                            // Any word splits on single spaces and ORs one title term per word.
+                            // Any word splits on spaces and ORs one title term per word.
                             // Otherwise the whole text is one term.
                             if (chkSearchAnyWord.IsChecked.GetValueOrDefault())
                             {
                                 // Separate with OR
                                 List<string> areaQuery = new List<string>();
-                                foreach (string query in Query.Text.Trim().Split(' '))
+                                foreach (string query in Query.Text.Trim().Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries))
                                 {
                                     // The custom title property replaces Title only when the
                                     // setting is non-empty and the server is a lite server of the
@@ -982,7 +982,7 @@ namespace RallaVik.DMF.WPFExtensions.Dialogs
                         {
                             // Separate with OR
                             List<string> areaQuery = new List<string>();
-                            foreach (string query in Query.Text.Trim().Split(' '))
+                            foreach (string query in Query.Text.Trim().Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries))
                             {
                                 if (!string.IsNullOrEmpty(
                                     DMFUtilities.DMFSettings.Current.CustomTitleManagedProperty.Value) &&
