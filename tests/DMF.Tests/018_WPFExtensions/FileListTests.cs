@@ -88,6 +88,21 @@ namespace DMF.Tests
         }
 
         [Fact]
+        public void SearchMask_ExtraSpacesInATextField_AddNoEmptyTerms()
+        {
+            var title = new TextSearchControlDef { Name = "Title" };
+            title.SetDefaultValue(" annual  report ");
+            var author = new TextSearchControlDef { Name = "Author", SearchPredicate = "Like" };
+            author.SetDefaultValue("  ");
+
+            string sql = QueryText(QueryProcessing.ToSQL("https://contoso.example", CreateMask(title, author)));
+
+            Assert.Contains("( CONTAINS(Title, '\"annual\"') AND CONTAINS(Title, '\"report\"'))", sql);
+            Assert.DoesNotContain("'\"\"'", sql);
+            Assert.DoesNotContain("'%%'", sql);
+        }
+
+        [Fact]
         public void ApplicationKeywordQuery_RestrictsFileTypesUnlessIgnored()
         {
             var types = new List<string> { ".docx", "msg" };
