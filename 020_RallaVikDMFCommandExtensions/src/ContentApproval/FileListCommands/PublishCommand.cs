@@ -64,12 +64,12 @@ namespace RallaVik.DMF.CommandExtensions.ContentApproval.FileListCommands
             try
             {
                 var selectedItem = (args.Source as IDMFFileList)?.SelectedItems?.FirstOrDefault();
-                // Results are cached under the file path for 10 seconds sliding. A null selection
+                // Results are cached under the file path for 10 seconds. A null selection
                 // throws on FullFilePath, which is logged, and CanExecute stays false.
                 args.CanExecute = CanExecuteWithCache(
                     selectedItem.FullFilePath,
                     () => CommandUtility.CanPublish(selectedItem),
-                    new CacheItemPolicy() { SlidingExpiration = TimeSpan.FromSeconds(10) });
+                    new CacheItemPolicy() { AbsoluteExpiration = DateTimeOffset.Now.AddSeconds(10) });
             }
             catch (Exception ex)
             {
