@@ -70,7 +70,7 @@ namespace RallaVik.DMF.CommandExtensions.ContentApproval.FileListCommands
                 args.CanExecute = CanExecuteWithCache(
                     selectedItem.FullFilePath,
                     () => CommandUtility.CanUnpublish(selectedItem),
-                    new CacheItemPolicy() { SlidingExpiration = TimeSpan.FromSeconds(10) });
+                    new CacheItemPolicy() { AbsoluteExpiration = DateTimeOffset.Now.AddSeconds(10) });
             }
             catch (Exception ex)
             {
