@@ -102,7 +102,7 @@ namespace RallaVik.DMF.CommandExtensions.ContentApproval.FileListCommands
                 args.CanExecute = CanExecuteWithCache(
                     selectedItem.FullFilePath,
                     () => CommandUtility.CanApproveContent(selectedItem),
-                    new CacheItemPolicy() { SlidingExpiration = TimeSpan.FromSeconds(10) });
+                    new CacheItemPolicy() { AbsoluteExpiration = DateTimeOffset.Now.AddSeconds(10) });
             }
             catch (Exception ex)
             {
