@@ -65,8 +65,9 @@ namespace RallaVik.DMF.PnpCore.Domain.Discrepancy
                     if (!siteColumnsHashedById.ContainsKey(siteListFieldRef.ID) && !siteColumnsHashedByName.ContainsKey(siteListFieldRef.NameHashCode))
                     {
                         var matchingSiteColumns = new List<CsomField>();
-                        if (existingData.SiteColumnsHashedById.ContainsKey(siteListFieldRef.ID))
-                            matchingSiteColumns.Add(existingData.SiteColumnsHashedById[siteListFieldRef.ID]);
+                        var fieldRefIdMinusBraces = siteListFieldRef.ID.Replace("{", string.Empty).Replace("}", string.Empty);
+                        if (existingData.SiteColumnsHashedById.ContainsKey(fieldRefIdMinusBraces))
+                            matchingSiteColumns.Add(existingData.SiteColumnsHashedById[fieldRefIdMinusBraces]);
                         if (existingData.SiteColumnsHashedByName.ContainsKey(siteListFieldRef.NameHashCode))
                             matchingSiteColumns.AddRange(existingData.SiteColumnsHashedByName[siteListFieldRef.NameHashCode]);
 
