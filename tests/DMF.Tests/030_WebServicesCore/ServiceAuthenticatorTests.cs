@@ -1,4 +1,8 @@
+using System;
+using System.Net;
 using System.ServiceModel;
+using System.Threading;
+using System.Threading.Tasks;
 using RallaVik.SharePoint.WebServices.Core;
 using Xunit;
 
@@ -6,6 +10,25 @@ namespace DMF.Tests.WebServicesCore
 {
     public class ServiceAuthenticatorTests
     {
+        private sealed class Client : IServiceClient
+        {
+            public Uri Url { get; } = new Uri("http://localhost/sites/a");
+            public ICredentials Credentials { get; set; }
+            public CookieContainer CookieContainer { get; set; }
+            public string AuthorizationHeader { get; set; }
+            public void Dispose() { }
+        }
+
+        [Fact]
+        public async Task ExecuteAsync_ACanceledCall_EndsCanceled()
+        {
+            var client = new Client();
+            Task<string> call = ServiceExecutor.ExecuteAsync(client.Url.ToString(), client, () => Task.FromCanceled<string>(new CancellationToken(true)));
+
+            Assert.Same(call, await Task.WhenAny(call, Task.Delay(5000)));
+            Assert.True(call.IsCanceled);
+        }
+
         [Fact]
         public void GetClientCredentialType_ReadsTheSchemeOfTheChallenge()
         {
