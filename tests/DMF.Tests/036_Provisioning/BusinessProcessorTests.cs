@@ -93,6 +93,20 @@ namespace DMF.Tests.Provisioning
         }
 
         [Fact]
+        public void MenuResponse_TakesTheCustomPackageKeyOfAnOptionThatHasNone()
+        {
+            System.IO.File.WriteAllText(_folder + "ui_FilePath.xml", ProvisioningTestKey.Sign(Menus.Replace("<Option Key=\"NEWS\" PackageKey=\"TEST\"", "<Option Key=\"NEWS\"")));
+            System.IO.File.WriteAllText(_folder + "custom_ui_FilePath.xml", ProvisioningTestKey.Sign(
+                "<Menus><Menu Key=\"ADD_SITE_FEATURES\"><Option Key=\"NEWS\" PackageKey=\"TEST\" /></Menu></Menus>"));
+            var site = new SpItem(SpScope.Site, _department.Url, _department.Url, "http://sp.test");
+
+            var response = BusinessProcessor.GetMenuResponse(new UIMenuContext(MenuKeys.AddSiteFeatures, UIOptionType.Provision, SpScope.Site, "Add Site Components", "AddSite"), site);
+
+            Assert.True(response.Successful, response.ErrorMessage);
+            Assert.Equal("TEST", response.MenuItem.Options.Single(option => option.Key == "NEWS").PackageKey);
+        }
+
+        [Fact]
         public void MenuResponse_ForAKeyUIXmlLacks_IsAnErrorWithTheFallbackTitle()
         {
             var response = BusinessProcessor.GetMenuResponse(new UIMenuContext(MenuKeys.CreateTeam, UIOptionType.Command, SpScope.WebApplication, "New Team", "NewTeam"));
