@@ -140,12 +140,12 @@ namespace RallaVik.DMF.LocalService.Service
                         // servers use the older by-url call.
                         if (ServiceUtils.Is365Server(webUrl))
                         {
-                            item = web.GetFileByServerRelativePath(ResourcePath.FromDecodedUrl(serverRelativeFolderUrl))
+                            item = web.GetFolderByServerRelativePath(ResourcePath.FromDecodedUrl(serverRelativeFolderUrl))
                                 .ListItemAllFields;
                         }
                         else
                         {
-                            item = web.GetFileByServerRelativeUrl(serverRelativeFolderUrl).ListItemAllFields;
+                            item = web.GetFolderByServerRelativeUrl(serverRelativeFolderUrl).ListItemAllFields;
                         }
                         context.Load(item);
                         context.ExecuteQuery();
