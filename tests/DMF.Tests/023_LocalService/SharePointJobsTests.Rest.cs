@@ -161,6 +161,18 @@ namespace DMF.Tests
         }
 
         [Fact]
+        public async Task DownloadingWhatTheServerDoesNotHoldFailsAndKeepsTheLocalFile()
+        {
+            if (!Unix) return;
+            string local = Path.Combine(ProgramRunner.NewFolder(), "Missing.txt");
+            File.WriteAllText(local, "Local text");
+
+            await Assert.ThrowsAnyAsync<Exception>(() => _service.Channel<IDMFServiceAsync>("PipeDMFServiceAsyncProxy")
+                .DownloadFile(Url("/sites/team/Shared Documents/Plans/Missing.txt"), local, Guid.NewGuid()));
+            Assert.Equal("Local text", File.ReadAllText(local));
+        }
+
+        [Fact]
         public void DeletingWhatTheServerDoesNotHoldFails()
         {
             if (!Unix) return;
