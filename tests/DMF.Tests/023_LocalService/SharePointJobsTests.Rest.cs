@@ -173,6 +173,17 @@ namespace DMF.Tests
         }
 
         [Fact]
+        public void AFoldersItemIsReadFromItsPath()
+        {
+            if (!Unix) return;
+            var server = _service.Registry().GetServers().Single();
+
+            var folder = Cache.CreateFolderFromPath(Url("/sites/team/Shared Documents/Plans"), server, Documents().ID.ToString(), null);
+
+            Assert.NotNull(folder);
+        }
+
+        [Fact]
         public void DeletingWhatTheServerDoesNotHoldFails()
         {
             if (!Unix) return;
