@@ -1,5 +1,6 @@
 // Part of the SharePoint stand-in (see Program.cs): a file PUT to its address, as Office saves a document into a library.
-// The file is written (a new version, unless it is checked out) and, as SharePoint promotes an Office file's properties,
+// The file is written (a new version, unless it is checked out; refused with 412 where its If-Match / If-None-Match
+// condition fails) and, as SharePoint promotes an Office file's properties,
 // its Title and the columns in its properties part (<p:properties><documentManagement>) become the item's column values.
 using System;
 using System.Collections.Generic;
@@ -23,11 +24,22 @@ namespace SharePointServer
                 context.Response.StatusCode = 404;
                 return;
             }
+            // as SharePoint: If-Match must name the file's current ETag (or "*" an existing file), If-None-Match must not
+            var item = library.Item(library.Rel(Farm.PathOf(path)));
+            string current = item == null || library.IsFolder(item) ? null : Library.ETag(item);
+            string ifMatch = context.Request.Headers["If-Match"], ifNoneMatch = context.Request.Headers["If-None-Match"];
+            if (!string.IsNullOrEmpty(ifMatch) && (current == null || ifMatch != "*" && ifMatch != current) ||
+                !string.IsNullOrEmpty(ifNoneMatch) && current != null && (ifNoneMatch == "*" || ifNoneMatch == current))
+            {
+                context.Response.StatusCode = 412;
+                return;
+            }
             var data = new MemoryStream();
             context.Request.InputStream.CopyTo(data);
             try
             {
-                library.Upload(library.Rel(Farm.PathOf(path)), data.ToArray(), Promoted(data));
+                item = library.Upload(library.Rel(Farm.PathOf(path)), data.ToArray(), Promoted(data));
+                context.Response.Headers["ETag"] = Library.ETag(item);
                 context.Response.StatusCode = 201;
             }
             catch (SoapFault fault)

@@ -52,6 +52,13 @@ namespace SharePointServer
         public string FullPath(XElement item) => Path + "/" + (string)item.Attribute("file");
         public bool IsFolder(XElement item) => Directory.Exists(Local((string)item.Attribute("file")));
         public XElement Item(string rel) => Items.FirstOrDefault(i => string.Equals((string)i.Attribute("file"), rel, StringComparison.OrdinalIgnoreCase));
+
+        /// <summary>A file's ETag as SharePoint sends it: "{unique id},version", the version major * 512 + minor (as CSOM's File.ETag).</summary>
+        public static string ETag(XElement item)
+        {
+            string[] label = ((string)item.Elements("version").LastOrDefault()?.Attribute("label") ?? "1.0").Split('.');
+            return "\"{" + ((string)item.Attribute("uniqueId")).ToUpperInvariant() + "}," + (int.Parse(label[0]) * 512 + int.Parse(label[1])) + "\"";
+        }
         public static string Parent(string rel) => rel.Contains('/') ? rel.Substring(0, rel.LastIndexOf('/')) : "";
 
         /// <summary>An item for every file and folder on disk (a file's first version from its date and size); none for the gone.</summary>

@@ -4,7 +4,7 @@
 // the SOAP 1.1 calls (document/literal) that the local service's SharePoint jobs send on the non-lite path: the DMF
 // server service (_vti_bin/lornelorservice.asmx, LorneLorServiceMOSS.asmx: DMF.MessageServiceMOSS), SharePoint's
 // authentication, Webs, Lists and Versions services (the operations beyond browsing, check-out / in and upload in
-// SharePointSoap.cs), SharePoint's REST API (_api, Rest.cs), plain GETs of files and their earlier versions (_vti_history), and
+// SharePointSoap.cs), SharePoint's REST API (_api, Rest.cs), plain GETs of files (with their ETag) and their earlier versions (_vti_history), and
 // PUTs of files (DocumentPut.cs). Callers are taken as signed in (Windows). The farm-licence operations always refuse; any other
 // operation gets ASP.NET's answer for an unknown SOAPAction, any other REST resource 404 and any other non-GET request 405.
 // Run: mono SharePointServer.exe <data folder> [port]   (or the port in SHAREPOINT_STANDIN_PORT; default 53500)
@@ -81,7 +81,15 @@ namespace SharePointServer
                         if (history.Success && library?.Item(rel) != null)
                             rel = SharePointSoap.VersionFile(library, library.Item(rel), int.Parse(history.Groups[2].Value) / 512 + "." + int.Parse(history.Groups[2].Value) % 512).Substring(library.Dir.Length + 1);
                         if (rel != null && File.Exists(library.Local(rel)) && (history.Success || rel.Split('/').All(Farm.Visible)))
-                            Write(response, "application/octet-stream", File.ReadAllBytes(library.Local(rel)));
+                        {
+                            // the current file with its ETag, and "not modified" to a request that names that ETag
+                            if (!history.Success)
+                                response.Headers["ETag"] = Library.ETag(library.Item(rel));
+                            if (!history.Success && context.Request.Headers["If-None-Match"] == response.Headers["ETag"])
+                                response.StatusCode = 304;
+                            else
+                                Write(response, "application/octet-stream", File.ReadAllBytes(library.Local(rel)));
+                        }
                         else
                             response.StatusCode = 404;
                     }
