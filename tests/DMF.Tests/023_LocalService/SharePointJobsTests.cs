@@ -14,6 +14,7 @@ using RallaVik.DMF.ServiceTypes;
 using RallaVik.DMF.ServiceTypes.ServiceContracts;
 using RallaVik.DMF.Types;
 using RallaVik.DMF.WPFExtensions;
+using RallaVik.DMF.WPFExtensions.Models;
 using RallaVik.DMF.WPFExtensions.Search;
 using miveRenFileVersions = RallaVik.SharePoint.Types.miveRenFileVersions;
 using Xunit;
@@ -155,6 +156,21 @@ namespace DMF.Tests
             var recent = Assert.Single(await client.Added.Task);
             Assert.Equal("Yearly plan.txt", Assert.IsType<SPFileItem>(recent.ActualItem).FileName);
             Assert.Equal(AccessTypes.Available, recent.AccessType);
+        }
+
+        /// <summary>The user's favourites merged into the favourites file kept in a library: it is read, then written back under its ETag.</summary>
+        [Fact]
+        public async Task TheLocalFavouritesAreMergedIntoTheLibrarysFavouritesFile()
+        {
+            if (!Unix) return;
+            Upload("/sites/team/Shared Documents/", "favorites.json.data", "[]", "Favourites");
+            var cache = _service.Channel<ILocalDMFServiceNoCallBack>("PipeDMFCache");
+            var root = Assert.Single(cache.GetFavorites(false).Children.OfType<FavouriteGroupVM>(), g => g.IsRootNode);
+            Assert.True(await cache.AddFavoriteItemOrGroupAsync(root, new FavouriteGroupVM("Board papers", false) { ID = Guid.NewGuid() }));
+
+            Assert.True(await _service.Channel<IDMFServiceAsync>("PipeDMFServiceAsyncProxy").MergeLocalAndRemoteFavoritesAsync(Url("/sites/team/Shared Documents")));
+
+            Assert.Contains("Board papers", new WebClient().DownloadString(Url("/sites/team/Shared Documents/favorites.json.data")));
         }
 
         [Fact]
