@@ -177,9 +177,9 @@ namespace RallaVik.DMF.Outlook.Rules
                 // The fallback path is not guarded. Every element read below must exist, or the
                 // NullReferenceException from .Value leaves this method.
                 var newRules = new RallaVik.DMF.Outlook.Rules.IncomingWorkflowRules();
-                var doc = System.Xml.Linq.XDocument.Parse(xmlString);
-                // Descendants finds rule elements at any depth. The plain string name matches
-                // elements in no namespace.
+                var doc = OutgoingWorkflowRules.ParseWithoutNamespaces(xmlString);
+                // Descendants finds rule elements at any depth. Element names are reduced to
+                // their local names, so the plain string name matches.
                 var xnList = doc.Descendants("IncomingWorkflowRule").ToList();
                 
                 foreach (var node in xnList)

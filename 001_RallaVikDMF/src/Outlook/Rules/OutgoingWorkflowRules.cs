@@ -166,7 +166,7 @@ namespace RallaVik.DMF.Outlook.Rules
         /// Parses the XML with element names reduced to their local names. Interface-typed list
         /// items are named after the type given in their type attribute.
         /// </summary>
-        private static XDocument ParseWithoutNamespaces(string xmlString)
+        internal static XDocument ParseWithoutNamespaces(string xmlString)
         {
             XDocument document = XDocument.Parse(xmlString);
             foreach (XElement element in document.Descendants().ToList())
