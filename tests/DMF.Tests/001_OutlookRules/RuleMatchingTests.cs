@@ -61,5 +61,16 @@ namespace DMF.Tests.OutlookRules
             Assert.Null(Match("report q1").SavePath);
             Assert.Null(Match("bill", "Draft copy").RuleName);
         }
+
+        [Fact]
+        public void KeywordsSeparatedByMoreThanOneSpace_MatchOnlyMailHoldingAKeyword()
+        {
+            var rules = new OutgoingWorkflowRules();
+            rules.Rules.Add(Rule("Invoices", Exp("Subject", "invoice  bill", RuleMatchType.Any)));
+            var ruleSet = rules.GetWorkflowRuleset();
+
+            Assert.Null(rules.GetMatchedRuleLocation(ruleSet, new Mail { Subject = "Lunch" }, RuleScope.Outgoing).RuleName);
+            Assert.Equal("Invoices", rules.GetMatchedRuleLocation(ruleSet, new Mail { Subject = "Your bill" }, RuleScope.Outgoing).RuleName);
+        }
     }
 }
