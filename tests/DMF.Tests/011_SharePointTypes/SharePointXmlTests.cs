@@ -57,6 +57,12 @@ namespace DMF.Tests.SharePointTypes
         }
 
         [Fact]
+        public void GetList_FieldIsFoundByItsDisplayName()
+        {
+            Assert.Equal("ows_Amount", new miveRenList(ListXml, "http://host/sites/a/Shared Documents", 0).GetInternalFieldName("Amount"));
+        }
+
+        [Fact]
         public void Folder_IsAListWithItsFolderAndSiteRelativeUrl()
         {
             var folder = new miveRenFolder(Load(ListXml), "http://host/sites/a/Shared Documents/Sub", "http://host/sites/a/");
