@@ -51,5 +51,12 @@ namespace DMF.Tests.ServiceTypes
             Assert.True(new UploadJobInfo { State = UploadJobState.None }.IsCompleted);
             Assert.True(new UploadJobInfo { State = UploadJobState.Cancelled }.IsCanceled);
         }
+
+        [Fact]
+        public void PagedRestCollection_KeepsItsNextPageLink()
+        {
+            var lists = Newtonsoft.Json.JsonConvert.DeserializeObject<RallaVik.DMF.ServiceTypes.Rest.Lists>("{\"results\":[{\"Title\":\"Documents\"}],\"__next\":\"https://t.example/_api/web/lists?$skiptoken=1\"}");
+            Assert.Equal("https://t.example/_api/web/lists?$skiptoken=1", lists.__next);
+        }
     }
 }
