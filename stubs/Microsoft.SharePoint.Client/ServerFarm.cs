@@ -143,6 +143,9 @@ namespace Microsoft.SharePoint.Client
                 List list = web.Lists.Add(new ListCreationInformation { Title = (string)l.Attribute("Title"), Url = url.Substring(url.LastIndexOf('/') + 1), TemplateType = (int)l.Attribute("BaseTemplate") });
                 list.Id = (Guid)l.Attribute("Id");
                 list.RootFolder.Properties["vti_listname"] = list.Id.ToString("B");
+                // the list's own content type has the id the server gives it: its parent's id, "00" and the list's id
+                ContentType own = list.ContentTypes.Items[0];
+                own.Id = new ContentTypeId(own.StringId.Substring(0, own.StringId.Length - 32) + list.Id.ToString("N").ToUpperInvariant());
                 ReadFolder(list, list.RootFolder, l);
             }
             foreach (XElement w in x.Elements("Web"))
