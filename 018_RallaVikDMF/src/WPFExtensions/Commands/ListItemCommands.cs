@@ -14,7 +14,7 @@ namespace RallaVik.DMF.WPFExtensions.Commands
         public static readonly RoutedCommand UnDeclareRecordCommand = new RoutedCommand(CommandNames.UnDeclareRecordCommand, typeof(ListItemCommands));
         public static readonly RoutedCommand OpenCommand = Item(CommandNames.OpenCommand);
         public static readonly ICommand RefreshCommand = new RoutedCommand(CommandNames.RefreshCommand, typeof(ListItemCommands));
-        // The file context commands the file list binds (FileList.7.xaml.cs).
+        // The file context commands the file list binds (FileList.CommandBindings.cs).
         public static readonly RoutedCommand OpenWithCommand = Item(CommandNames.OpenWithCommand);
         public static readonly RoutedCommand OpenReadOnlyCommand = Item(CommandNames.OpenReadOnlyCommand);
         public static readonly RoutedCommand OpenLocationCommand = Item(CommandNames.OpenLocationCommand);
