@@ -516,8 +516,6 @@ namespace RallaVik.DMF.WPFExtensions
             // on this refresh.
             if (this.ItemData.CurrentItemFilter is SPListFilter listFilter)
             {
-                //  #666   Prefs Dialog - Item Count changes default rows in res / fav panel 
-                //    allows us to adjust the list returns requirement, in case we changed returns in prefs
                 listFilter.PageSize = DMFUtilities.DMFSettings.Current.FileListReturnRows.Value;
             }
 
