@@ -434,9 +434,7 @@ namespace RallaVik.DMF.WPFExtensions
                                     isSameCommand = false;
                                     break;
                                 }
-                                var sci = commandDefinitionList.Any(d => d.Command == cmd.Command);
-
-                                isSameCommand = sci;
+                                isSameCommand = commandDefinitionList.Any(d => d.Command == cmd.Command);
                             }
 
                             if (cmd.InsertPosition == InsertPosition.After)
