@@ -51,8 +51,7 @@ namespace RallaVik.DMF.WPFExtensions.CreateNewDocument.Helpers
         {
             try
             {
-                var window = app.ActiveWindow;
-                return window;
+                return app.ActiveWindow;
             }
             catch
             {
