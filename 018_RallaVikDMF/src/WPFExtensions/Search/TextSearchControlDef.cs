@@ -96,8 +96,7 @@ namespace RallaVik.DMF.WPFExtensions.Search
             else
             {
                 var fieldName = Name;
-                var whereClause = breakDownQueryFieldName(fieldName, stringArray, "AND");
-                return whereClause;
+                return breakDownQueryFieldName(fieldName, stringArray, "AND");
             }
         }
 
