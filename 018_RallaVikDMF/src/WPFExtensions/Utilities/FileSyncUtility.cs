@@ -149,8 +149,7 @@ namespace RallaVik.DMF.WPFExtensions.Utilities
                 folderPath = @"/" + GrooveUrlEncode(rootFolderUrl) + @"?OPENFOLDER";
             }
 
-            var uri = new Uri($"grvopen://{GrooveUrlEncode(source.List.FullPathString)}/{GrooveUrlEncode(source.List.ID.ToString())}/{101}{folderPath}");
-            return uri;
+            return new Uri($"grvopen://{GrooveUrlEncode(source.List.FullPathString)}/{GrooveUrlEncode(source.List.ID.ToString())}/{101}{folderPath}");
         }
 
         private static Uri CreateOneDriveUri(SyncSource source)
@@ -177,8 +176,7 @@ namespace RallaVik.DMF.WPFExtensions.Utilities
                 uriBuilder.folderUrl = source.Folder.FullPathString;
             }
 
-            var uri = uriBuilder.Uri;
-            return uri;
+            return uriBuilder.Uri;
         }
 
         private static SPLiteUser GetCurrentUser(SyncSource source)
