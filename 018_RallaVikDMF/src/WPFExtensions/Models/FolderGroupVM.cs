@@ -180,8 +180,7 @@ namespace RallaVik.DMF.WPFExtensions.Models
 
         protected override void BackgroundWorker_DoWork(object sender, DoWorkEventArgs e)
         {
-            var obj = e.Argument;
-            if (!(obj is BackgroundWorkerArgs<ImvSPList> arg))
+            if (!(e.Argument is BackgroundWorkerArgs<ImvSPList> arg))
             {
                 return;
             }
