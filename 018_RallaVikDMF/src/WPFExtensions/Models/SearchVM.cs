@@ -68,12 +68,12 @@ namespace RallaVik.DMF.WPFExtensions.Models
         /// </summary>
         public override object Clone()
         {
-            var tmp = new SearchVM(Mask, Name)
+            var clone = new SearchVM(Mask, Name)
             {
                 ID = ID
             };
-            this.ReflectionCopyProperties(tmp);
-            return tmp;
+            this.ReflectionCopyProperties(clone);
+            return clone;
         }
 
         /// <summary>
