@@ -447,17 +447,17 @@ namespace RallaVik.DMF.WPFExtensions
             {
                 try
                 {
-                    var proxytmp = new DMFServiceClient((items[0] as SlimListItem).ActualItem.ContainerPath, DMFUtilities.ServerCollection.Current[(items[0] as SlimListItem).WebAppURL]);
-                    var xDocument = proxytmp.GetListDetailsFromURL((SelectedItems[0] as SlimListItem).ActualItem.ContainerPath, true);
+                    var client = new DMFServiceClient((items[0] as SlimListItem).ActualItem.ContainerPath, DMFUtilities.ServerCollection.Current[(items[0] as SlimListItem).WebAppURL]);
+                    var listDetails = client.GetListDetailsFromURL((SelectedItems[0] as SlimListItem).ActualItem.ContainerPath, true);
 
                     // A missing attribute, or any failure in the fetch, leaves the flag false.
-                    if (xDocument.FirstChild.Attributes.GetNamedItem("requirecheckout") != null)
+                    if (listDetails.FirstChild.Attributes.GetNamedItem("requirecheckout") != null)
                     {
-                        checkout = Convert.ToBoolean(xDocument.FirstChild.Attributes.GetNamedItem("requirecheckout").Value);
+                        checkout = Convert.ToBoolean(listDetails.FirstChild.Attributes.GetNamedItem("requirecheckout").Value);
                     }
-                    if (xDocument.FirstChild.Attributes.GetNamedItem("enableminorversions") != null)
+                    if (listDetails.FirstChild.Attributes.GetNamedItem("enableminorversions") != null)
                     {
-                        minor = Convert.ToBoolean(xDocument.FirstChild.Attributes.GetNamedItem("enableminorversions").Value);
+                        minor = Convert.ToBoolean(listDetails.FirstChild.Attributes.GetNamedItem("enableminorversions").Value);
                     }
                 }
                 catch (Exception ex)
