@@ -183,14 +183,14 @@ namespace RallaVik.DMF.WPFExtensions
             string url = txtRuleSavePath.Text;
             try
             {
-                System.Xml.XmlNode spServer = new RallaVik.DMF.ServiceProxy.DMFServiceClient(url, ServerCollection.Current[new Uri(url).GetLeftPart(UriPartial.Authority)]).GetListDetailsFromURL(url, true);
+                System.Xml.XmlNode listDetails = new RallaVik.DMF.ServiceProxy.DMFServiceClient(url, ServerCollection.Current[new Uri(url).GetLeftPart(UriPartial.Authority)]).GetListDetailsFromURL(url, true);
                 // The list's "cansave" attribute decides: "false" means inaccessible, "true" means
                 // usable. Any other value is reported as not existing. The comparison is exact and
                 // case-sensitive.
-                System.Xml.XmlNode selectSingleNode = spServer.SelectSingleNode("//list").Attributes["cansave"];
-                if (selectSingleNode.Value.Equals("false"))
+                System.Xml.XmlNode canSaveAttribute = listDetails.SelectSingleNode("//list").Attributes["cansave"];
+                if (canSaveAttribute.Value.Equals("false"))
                     DMFUtilities.DMFMessageBox.ShowMessage(DMFUtilities.DMFLanguageCentre._ValidateSaveOnSendInaccessible());
-                else if (selectSingleNode.Value.Equals("true"))
+                else if (canSaveAttribute.Value.Equals("true"))
                 {
                     DMFUtilities.DMFMessageBox.ShowMessage(DMFUtilities.DMFLanguageCentre._ValidateSaveOnSendSuccessful());
                     return true;
@@ -217,11 +217,11 @@ namespace RallaVik.DMF.WPFExtensions
             string url = txtRuleSavePath.Text;
             try
             {
-                System.Xml.XmlNode spServer = new RallaVik.DMF.ServiceProxy.DMFServiceClient(url, ServerCollection.Current[new Uri(url).GetLeftPart(UriPartial.Authority)]).GetListDetailsFromURL(url, true);
-                System.Xml.XmlNode selectSingleNode = spServer.SelectSingleNode("//list").Attributes["cansave"];
-                if (selectSingleNode.Value.Equals("false"))
+                System.Xml.XmlNode listDetails = new RallaVik.DMF.ServiceProxy.DMFServiceClient(url, ServerCollection.Current[new Uri(url).GetLeftPart(UriPartial.Authority)]).GetListDetailsFromURL(url, true);
+                System.Xml.XmlNode canSaveAttribute = listDetails.SelectSingleNode("//list").Attributes["cansave"];
+                if (canSaveAttribute.Value.Equals("false"))
                     DMFUtilities.DMFMessageBox.ShowMessage(DMFUtilities.DMFLanguageCentre._ValidateSaveOnSendInaccessible());
-                else if (selectSingleNode.Value.Equals("true"))
+                else if (canSaveAttribute.Value.Equals("true"))
                     return true;
                 else
                     DMFUtilities.DMFMessageBox.ShowMessage(DMFUtilities.DMFLanguageCentre._ValidateSaveOnSendDoesNotExist());
