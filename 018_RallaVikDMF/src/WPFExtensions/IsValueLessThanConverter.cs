@@ -20,11 +20,11 @@ namespace RallaVik.DMF.WPFExtensions
             {
                 try
                 {
-                    double a = (double)value;
+                    double number = (double)value;
                     if (parameter is not null)
                     {
-                        var b = double.Parse((string)parameter);
-                        return a < b;
+                        var limit = double.Parse((string)parameter);
+                        return number < limit;
                     }
                 }
                 catch (Exception ex)
