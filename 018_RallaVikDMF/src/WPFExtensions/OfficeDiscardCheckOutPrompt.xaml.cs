@@ -64,15 +64,15 @@ namespace RallaVik.DMF.WPFExtensions
         /// <returns> True for Successful DiscardCheckOut, False for Failure.</returns>
         public static bool DiscardCheckOut(string fileUrl)
         {
-            var bRet = false;
+            var discarded = false;
             // Returns false unless the proxy call inside the delegate sets the result.
             LocalServiceClient.LocalServiceNoCallback.RunOnChannel((proxy) =>
             {
                 // The web URL is resolved from the file URL because DiscardCheckout takes both.
                 var webUrl = proxy.GetWebUrlFromUrl(fileUrl);
-                bRet = proxy.DiscardCheckout(webUrl, fileUrl);
+                discarded = proxy.DiscardCheckout(webUrl, fileUrl);
             });
-            return bRet;
+            return discarded;
         }
 
         public static DialogResult PromptToDiscardCheckOut(string oldFullName, string newFullName)
