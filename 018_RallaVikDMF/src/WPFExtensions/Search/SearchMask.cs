@@ -242,7 +242,7 @@ namespace RallaVik.DMF.WPFExtensions.Search
         {
             this.isLite = islite;
 
-            // [#44] Since v9.1, SiteCollectionUrl attribute has been obsoleted.
+            // Since v9.1, SiteCollectionUrl attribute has been obsoleted.
             // Read the value of ServerLocation from the Selector
             if (maskData.Attribute("SiteCollectionUrl") == null)
                 this.ServerLocation = serverlocation;
