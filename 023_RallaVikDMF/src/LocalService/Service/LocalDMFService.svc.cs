@@ -348,35 +348,35 @@ namespace RallaVik.DMF.LocalService.Service
 				// Groups sort by name ahead of items, each group is sorted recursively, and the
 				// children are rewritten only when the order changed to avoid needless collection
 				// change events.
-				List<TreeItemVM> list = (from c in parentFavGroupVM.Children
+				List<TreeItemVM> groups = (from c in parentFavGroupVM.Children
 					where c is FavouriteGroupVM
 					select c into f
 					orderby f.Name
 					select f).ToList();
-				List<TreeItemVM> list2 = (from c in parentFavGroupVM.Children
+				List<TreeItemVM> items = (from c in parentFavGroupVM.Children
 					where !(c is FavouriteGroupVM)
 					orderby c.Name
 					select c).ToList();
-				if (list == null)
+				if (groups == null)
 				{
-					list = new List<TreeItemVM>();
+					groups = new List<TreeItemVM>();
 				}
 				else
 				{
-					foreach (TreeItemVM item in list)
+					foreach (TreeItemVM item in groups)
 					{
 						recurseFavouriteGroupVMOrder(item as FavouriteGroupVM);
 					}
 				}
-				if (list2 == null)
+				if (items == null)
 				{
-					list2 = new List<TreeItemVM>();
+					items = new List<TreeItemVM>();
 				}
-				list.AddRange(list2);
-				if (!parentFavGroupVM.Children.ToList().SequenceEqual(list))
+				groups.AddRange(items);
+				if (!parentFavGroupVM.Children.ToList().SequenceEqual(groups))
 				{
 					parentFavGroupVM.Children.Clear();
-					list.ForEach(delegate(TreeItemVM c)
+					groups.ForEach(delegate(TreeItemVM c)
 					{
 						parentFavGroupVM.Children.Add(c);
 					});
