@@ -430,7 +430,6 @@ namespace RallaVik.DMF.LocalService.Service
 				DMFUtilities.DMFLanguageCentre.SetLanguageForCurrentThread();
 				DMFServiceWrapper dmfServiceWrapper = new DMFServiceWrapper(filter.Location.OriginalString);
 				IDMFItemsCollection dMFItemsCollection = new DMFItemsCollection();
-				IDMFItemsCollection iDMFItemsCollection = dMFItemsCollection;
 				// The change token returned with every page is "1;3;<siteId>;<current ticks>;-1",
 				// so it marks the moment of this read, not a position in the bin; e.g. site 0000…
 				// at 638000000000000000 ticks gives "1;3;<guid>;638000000000000000;-1".
@@ -440,7 +439,7 @@ namespace RallaVik.DMF.LocalService.Service
 				obj[2] = ";";
 				obj[3] = DateTime.Now.Ticks.ToString();
 				obj[4] = ";-1";
-				iDMFItemsCollection.ChangeToken = string.Concat(obj);
+				dMFItemsCollection.ChangeToken = string.Concat(obj);
 				string value = string.Empty;
 				filter.PageInfo = filter.PageInfo ?? string.Empty;
 				// The site is accepted when its authority matches a registered server's authority,
