@@ -429,18 +429,18 @@ namespace RallaVik.DMF.LocalService.Service
 			{
 				DMFUtilities.DMFLanguageCentre.SetLanguageForCurrentThread();
 				DMFServiceWrapper dmfServiceWrapper = new DMFServiceWrapper(filter.Location.OriginalString);
-				IDMFItemsCollection dMFItemsCollection = new DMFItemsCollection();
+				IDMFItemsCollection itemsCollection = new DMFItemsCollection();
 				// The change token returned with every page is "1;3;<siteId>;<current ticks>;-1",
 				// so it marks the moment of this read, not a position in the bin; e.g. site 0000…
 				// at 638000000000000000 ticks gives "1;3;<guid>;638000000000000000;-1".
-				string[] obj = new string[5] { "1;3;", null, null, null, null };
+				string[] changeTokenParts = new string[5] { "1;3;", null, null, null, null };
 				Guid siteId = filter.SiteId;
-				obj[1] = siteId.ToString();
-				obj[2] = ";";
-				obj[3] = DateTime.Now.Ticks.ToString();
-				obj[4] = ";-1";
-				dMFItemsCollection.ChangeToken = string.Concat(obj);
-				string value = string.Empty;
+				changeTokenParts[1] = siteId.ToString();
+				changeTokenParts[2] = ";";
+				changeTokenParts[3] = DateTime.Now.Ticks.ToString();
+				changeTokenParts[4] = ";-1";
+				itemsCollection.ChangeToken = string.Concat(changeTokenParts);
+				string recycleBinXml = string.Empty;
 				filter.PageInfo = filter.PageInfo ?? string.Empty;
 				// The site is accepted when its authority matches a registered server's authority,
 				// compared case-insensitively, either through Location or through WebAppUrl when
@@ -452,56 +452,56 @@ namespace RallaVik.DMF.LocalService.Service
 					// with that check.
 					throw new Exception("Server does not exist");
 				}
-				string text = string.Empty;
+				string recycleBinView = string.Empty;
 				// An empty view name or the localised general recycle bin name both map to
 				// "RecycleBin"; a view name matching none of the three localised names leaves the
 				// stage empty.
 				if (string.IsNullOrEmpty(filter.ViewName) || filter.ViewName == DMFUtilities.DMFLanguageCentre._RecycleBin())
 				{
-					text = "RecycleBin";
+					recycleBinView = "RecycleBin";
 				}
 				else if (filter.ViewName == DMFUtilities.DMFLanguageCentre._FirstStageRecycleBinItems())
 				{
-					text = "FirstStageRecycleBin";
+					recycleBinView = "FirstStageRecycleBin";
 				}
 				else if (filter.ViewName == DMFUtilities.DMFLanguageCentre._SecondStageRecycleBinItems())
 				{
-					text = "SecondStageRecycleBin";
+					recycleBinView = "SecondStageRecycleBin";
 				}
 				// Lite servers return an empty collection before any web service call, yet still
 				// after the registration check, so an unregistered lite site still faults.
 				if (RallaVik.DMF.LocalService.Utilities.ServiceUtils.IsLiteServer(DMFUtilities.DMFStringProcessing.GetPathAuthority(filter.WebAppUrl)))
 				{
-					dMFItemsCollection.ItemsCollection.Clear();
-					return dMFItemsCollection;
+					itemsCollection.ItemsCollection.Clear();
+					return itemsCollection;
 				}
-				value = dmfServiceWrapper.GetRecycleBinItems(filter.Location.OriginalString, filter.PageSize.ToString(), filter.PageInfo.ToString(), filter.OrderBy.ToString(), filter.SortAscending.ToString(), text);
+				recycleBinXml = dmfServiceWrapper.GetRecycleBinItems(filter.Location.OriginalString, filter.PageSize.ToString(), filter.PageInfo.ToString(), filter.OrderBy.ToString(), filter.SortAscending.ToString(), recycleBinView);
 				// Threshold and disabled-bin responses come back as text in place of XML, so they
 				// are raised here before parsing would fail on them.
-				if (RallaVik.DMF.WPFExtensions.Utilities.StringResourceUtility.IsListViewThresholdException(value))
+				if (RallaVik.DMF.WPFExtensions.Utilities.StringResourceUtility.IsListViewThresholdException(recycleBinXml))
 				{
-					throw new Exception(value);
+					throw new Exception(recycleBinXml);
 				}
-				if (value.Contains("Recycle Bin is disabled"))
+				if (recycleBinXml.Contains("Recycle Bin is disabled"))
 				{
-					throw new Exception(value);
+					throw new Exception(recycleBinXml);
 				}
 				// The LCID comes from the server entry keyed by WebAppUrl and is copied onto every
 				// item so dates and sizes format in the site's culture.
-				int lCID = filter.Location.OriginalString.GetCultureInfo(DMFUtilities.ServerCollection.Current[filter.WebAppUrl]).LCID;
-				if (!string.IsNullOrEmpty(value))
+				int lcid = filter.Location.OriginalString.GetCultureInfo(DMFUtilities.ServerCollection.Current[filter.WebAppUrl]).LCID;
+				if (!string.IsNullOrEmpty(recycleBinXml))
 				{
-					new XmlDocument().LoadXml(value);
-					new XmlDocument().LoadXml(value);
-					XDocument xDocument = XDocument.Parse(value);
+					new XmlDocument().LoadXml(recycleBinXml);
+					new XmlDocument().LoadXml(recycleBinXml);
+					XDocument xDocument = XDocument.Parse(recycleBinXml);
 					_ = new RecycleBinVM();
-					XElement xElement = xDocument.Descendants("items").FirstOrDefault();
+					XElement itemsElement = xDocument.Descendants("items").FirstOrDefault();
 					// Every listed attribute must be present on each item; a missing one throws
 					// NullReferenceException, which reaches the catch block and shows the error
 					// balloon.
-					foreach (XElement item in xElement.Descendants("item"))
+					foreach (XElement item in itemsElement.Descendants("item"))
 					{
-						RecycledFileItem item2 = new RecycledFileItem(new Dictionary<string, string>
+						RecycledFileItem recycledFileItem = new RecycledFileItem(new Dictionary<string, string>
 						{
 							{
 								"authoremail",
@@ -565,44 +565,44 @@ namespace RallaVik.DMF.LocalService.Service
 							},
 							{
 								"lcid",
-								lCID.ToString()
+								lcid.ToString()
 							}
-						}, lCID);
-						dMFItemsCollection.ItemsCollection.Add(item2);
+						}, lcid);
+						itemsCollection.ItemsCollection.Add(recycledFileItem);
 					}
-					if (xElement.Attribute("datetimeformat") != null)
+					if (itemsElement.Attribute("datetimeformat") != null)
 					{
-						dMFItemsCollection.DateTimeFormat = xElement.Attribute("datetimeformat").Value;
+						itemsCollection.DateTimeFormat = itemsElement.Attribute("datetimeformat").Value;
 					}
-					if (xElement.Attribute("dateonlyformat") != null)
+					if (itemsElement.Attribute("dateonlyformat") != null)
 					{
-						dMFItemsCollection.DateOnlyFormat = xElement.Attribute("dateonlyformat").Value;
+						itemsCollection.DateOnlyFormat = itemsElement.Attribute("dateonlyformat").Value;
 					}
 					// An empty nextPageInfo tells the caller this is the last page; a missing or
 					// empty attribute both become string.Empty so the caller can test one value.
-					if (xElement.Attribute("nextpageinfo") != null && !string.IsNullOrEmpty(xElement.Attribute("nextpageinfo").Value))
+					if (itemsElement.Attribute("nextpageinfo") != null && !string.IsNullOrEmpty(itemsElement.Attribute("nextpageinfo").Value))
 					{
-						dMFItemsCollection.nextPageInfo = xElement.Attribute("nextpageinfo").Value;
+						itemsCollection.nextPageInfo = itemsElement.Attribute("nextpageinfo").Value;
 					}
 					else
 					{
-						dMFItemsCollection.nextPageInfo = string.Empty;
+						itemsCollection.nextPageInfo = string.Empty;
 					}
-					dMFItemsCollection.ViewName = filter.ViewName;
-					dMFItemsCollection.ListSchema = value;
-					dMFItemsCollection.CorrelationId = filter.CorrelationId;
+					itemsCollection.ViewName = filter.ViewName;
+					itemsCollection.ListSchema = recycleBinXml;
+					itemsCollection.CorrelationId = filter.CorrelationId;
 					// The public overload passes "" rather than null, so every public call also
 					// starts a background publish to subscribers; the returned task is not
 					// awaited.
 					if (lastchangetoken != null)
 					{
 						_ = PublishRecycleBinItemsAsync(filter, null);
-						return dMFItemsCollection;
+						return itemsCollection;
 					}
-					return dMFItemsCollection;
+					return itemsCollection;
 				}
-				dMFItemsCollection.ItemsCollection.Clear();
-				return dMFItemsCollection;
+				itemsCollection.ItemsCollection.Clear();
+				return itemsCollection;
 			}
 			catch (Exception ex)
 			{
