@@ -48,22 +48,22 @@ namespace RallaVik.DMF.LocalService.Service
 			DMFServiceWrapper dmfServiceWrapper = new DMFServiceWrapper(miveRenList.WebUrl, currentServer);
 			XmlNode folderItemDetails = dmfServiceWrapper.GetFolderItemDetails(fullUrl);
 			XmlAttributeCollection attributes = folderItemDetails.Attributes;
-			XmlNode namedItem = attributes.GetNamedItem("ows_ContentTypeId");
-			if (namedItem != null && !string.IsNullOrWhiteSpace(namedItem.Value))
+			XmlNode contentTypeIdAttribute = attributes.GetNamedItem("ows_ContentTypeId");
+			if (contentTypeIdAttribute != null && !string.IsNullOrWhiteSpace(contentTypeIdAttribute.Value))
 			{
 				// Document set content type IDs begin with 0x0120D5; the value is lowered first so
 				// the prefix test ignores case.
-				miveRenFolder.ISDocSet = namedItem.Value.ToLowerInvariant().StartsWith("0x0120d5");
+				miveRenFolder.ISDocSet = contentTypeIdAttribute.Value.ToLowerInvariant().StartsWith("0x0120d5");
 			}
-			string text = ((attributes.GetNamedItem("ows_FolderChildCount") != null) ? attributes.GetNamedItem("ows_FolderChildCount").Value : "0");
+			string folderChildCount = ((attributes.GetNamedItem("ows_FolderChildCount") != null) ? attributes.GetNamedItem("ows_FolderChildCount").Value : "0");
 			// Child count may arrive as "id;#count"; splitting on '#' takes the part after ";#",
 			// e.g. "7;#12" gives 12. A missing attribute counts as 0.
-			miveRenFolder.Children = (text.Contains(";#") ? Convert.ToInt32(text.Split('#')[1]) : Convert.ToInt32(text));
-			XmlNode namedItem2 = attributes.GetNamedItem("ows_UniqueId");
-			if (namedItem2 != null)
+			miveRenFolder.Children = (folderChildCount.Contains(";#") ? Convert.ToInt32(folderChildCount.Split('#')[1]) : Convert.ToInt32(folderChildCount));
+			XmlNode uniqueIdAttribute = attributes.GetNamedItem("ows_UniqueId");
+			if (uniqueIdAttribute != null)
 			{
 				// Unique IDs in the "id;#guid" form keep only the text after ";#" before parsing.
-				miveRenFolder.ID = (namedItem2.Value.Contains(";#") ? new Guid(namedItem2.Value.Substring(namedItem2.Value.IndexOf(";#") + 2)) : new Guid(namedItem2.Value));
+				miveRenFolder.ID = (uniqueIdAttribute.Value.Contains(";#") ? new Guid(uniqueIdAttribute.Value.Substring(uniqueIdAttribute.Value.IndexOf(";#") + 2)) : new Guid(uniqueIdAttribute.Value));
 			}
 			if (attributes.GetNamedItem("ows_Id") != null)
 			{
