@@ -81,9 +81,9 @@ namespace RallaVik.DMF.LocalService.Service
 				miveRenWebApp.DisplayText = list.WebUrl;
 				miveRenWebApp.FullPathString = currentServer.path.ToString();
 				WebAppVM webApp = new WebAppVM(miveRenWebApp);
-				string text = new RallaVik.SharePoint.WebServices.DMF.WebsService(list.WebUrl).GetWeb(siteUrl).Attributes["Title"].Value;
-				siteVM = new SiteVM(new miveRenSite(siteUrl, text), webApp);
-				siteVM.Name = text;
+				string siteTitle = new RallaVik.SharePoint.WebServices.DMF.WebsService(list.WebUrl).GetWeb(siteUrl).Attributes["Title"].Value;
+				siteVM = new SiteVM(new miveRenSite(siteUrl, siteTitle), webApp);
+				siteVM.Name = siteTitle;
 			}
 			catch (Exception value)
 			{
