@@ -85,9 +85,9 @@ namespace RallaVik.DMF.LocalService.Service
 				siteVM = new SiteVM(new miveRenSite(siteUrl, siteTitle), webApp);
 				siteVM.Name = siteTitle;
 			}
-			catch (Exception value)
+			catch (Exception ex)
 			{
-				DMFUtilities.Trace.WriteError(value);
+				DMFUtilities.Trace.WriteError(ex);
 			}
 			// The list's WebUrl is overwritten with the site URL even when the site lookup above
 			// failed, so the list always points at the site it was opened from.
@@ -197,9 +197,9 @@ namespace RallaVik.DMF.LocalService.Service
 					LocalServiceCache.Default.Set("LastSearch", rec, null);
 					PersistLastSearch();
 				}
-				catch (Exception value)
+				catch (Exception ex)
 				{
-					DMFUtilities.Trace.WriteError(value);
+					DMFUtilities.Trace.WriteError(ex);
 				}
 			});
 		}
@@ -411,9 +411,9 @@ namespace RallaVik.DMF.LocalService.Service
 					});
 					PersistQAT();
 				}
-				catch (Exception value)
+				catch (Exception ex)
 				{
-					DMFUtilities.Trace.WriteError(value.ToString());
+					DMFUtilities.Trace.WriteError(ex.ToString());
 				}
 			});
 		}
