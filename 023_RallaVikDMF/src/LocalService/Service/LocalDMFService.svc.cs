@@ -214,29 +214,29 @@ namespace RallaVik.DMF.LocalService.Service
 				{
 					return;
 				}
-				List<SearchVM> list = ((recentSearches == null) ? new List<SearchVM>() : recentSearches.ToList());
+				List<SearchVM> searches = ((recentSearches == null) ? new List<SearchVM>() : recentSearches.ToList());
 				// A search with the same mask replaces the stored one only when it is newer;
 				// otherwise the list is left unchanged but still saved and published.
-				if (list.Any() && list.Select((SearchVM s) => s.Mask).Contains(rec.Mask))
+				if (searches.Any() && searches.Select((SearchVM s) => s.Mask).Contains(rec.Mask))
 				{
-					int num = list.Select((SearchVM s) => s.Mask).ToList().IndexOf(rec.Mask);
-					if (list[num].LastAccessed < rec.LastAccessed)
+					int matchIndex = searches.Select((SearchVM s) => s.Mask).ToList().IndexOf(rec.Mask);
+					if (searches[matchIndex].LastAccessed < rec.LastAccessed)
 					{
-						list.RemoveAt(num);
-						list.Insert(0, rec);
+						searches.RemoveAt(matchIndex);
+						searches.Insert(0, rec);
 					}
 				}
 				else
 				{
-					list.Insert(0, rec);
+					searches.Insert(0, rec);
 					// The list is capped at 100 entries by dropping the oldest after inserting at
 					// the front.
-					if (list.Count() > 100)
+					if (searches.Count() > 100)
 					{
-						list.RemoveAt(100);
+						searches.RemoveAt(100);
 					}
 				}
-				recents.RecentSearches = list.ToArray();
+				recents.RecentSearches = searches.ToArray();
 				UpdateCache("Recents", recents);
 				ProcessCallbacks(LocalServiceCallbackSubscribers, delegate(IMessageCallbacks callback)
 				{
@@ -250,32 +250,32 @@ namespace RallaVik.DMF.LocalService.Service
 			Task.Run(delegate
 			{
 				RecentRootVM recents = GetRecents();
-				List<SearchVM> list = ((recents.RecentSearches == null) ? new List<SearchVM>() : recents.RecentSearches.ToList());
+				List<SearchVM> searches = ((recents.RecentSearches == null) ? new List<SearchVM>() : recents.RecentSearches.ToList());
 				Guid maskId = rec.MaskId;
 				Guid folderId = rec.FolderId;
 				Guid listId = rec.ListId;
 				// Starting one above Count forces the first pass; the loop stops when a pass
 				// removes nothing, removing one mask, folder and list match per pass, but stops at
 				// once after an exact match.
-				int num = list.Count + 1;
-				while (list.Count > 0 && list.Count != num)
+				int previousCount = searches.Count + 1;
+				while (searches.Count > 0 && searches.Count != previousCount)
 				{
-					num = list.Count;
-					if (list.Contains(rec))
+					previousCount = searches.Count;
+					if (searches.Contains(rec))
 					{
-						list.Remove(rec);
+						searches.Remove(rec);
 						break;
 					}
-					for (int i = 0; i < list.Count; i++)
+					for (int i = 0; i < searches.Count; i++)
 					{
-						if (list[i].MaskId == maskId && list[i].FolderId == folderId && list[i].ListId == listId)
+						if (searches[i].MaskId == maskId && searches[i].FolderId == folderId && searches[i].ListId == listId)
 						{
-							list.Remove(list[i]);
+							searches.Remove(searches[i]);
 							break;
 						}
 					}
 				}
-				recents.RecentSearches = list.ToArray();
+				recents.RecentSearches = searches.ToArray();
 				recents.LastAccessed = DateTime.Now;
 				UpdateCache("Recents", recents);
 				ProcessCallbacks(LocalServiceCallbackSubscribers, delegate(IMessageCallbacks callback)
