@@ -315,14 +315,14 @@ namespace RallaVik.DMF.LocalService.Service
 		{
 			Task.Run(delegate
 			{
-				DateTime? dateTime = null;
+				DateTime? registryLastAccessed = null;
 				if (Microsoft.Win32.Registry.CurrentUser.OpenSubKey(DMFUtilities.RegistryLocations.softwareRoot)?.OpenSubKey("Favourites") != null)
 				{
-					dateTime = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(DMFUtilities.RegistryLocations.softwareRoot).OpenSubKey("Favourites").GetValue("LastAccessed") as DateTime?;
+					registryLastAccessed = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(DMFUtilities.RegistryLocations.softwareRoot).OpenSubKey("Favourites").GetValue("LastAccessed") as DateTime?;
 				}
 				// Favourites are reloaded when a save is forced, no data was passed, no saved time
 				// exists, or the registry copy is newer than the data supplied.
-				if (forceSave || favData == null || dateTime == null || (LocalServiceCache.Default.Contains("Favourites") && dateTime.HasValue && dateTime > favData.LastAccessed))
+				if (forceSave || favData == null || registryLastAccessed == null || (LocalServiceCache.Default.Contains("Favourites") && registryLastAccessed.HasValue && registryLastAccessed > favData.LastAccessed))
 				{
 					favData = GetFavourites();
 				}
