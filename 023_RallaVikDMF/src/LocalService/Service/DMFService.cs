@@ -675,8 +675,7 @@ namespace RallaVik.DMF.LocalService.Service
                     // On lite servers a check-out goes through the shared lite operation. The
                     // check-in type argument is not relevant to a check-out, so MinorCheckIn is
                     // only a placeholder value.
-                    var result = LiteServerUtils.PerformLiteOperation(URL, uniqueId, LiteOperationType.CheckOut, CheckinType.MinorCheckIn, string.Empty);
-                    return result;
+                    return LiteServerUtils.PerformLiteOperation(URL, uniqueId, LiteOperationType.CheckOut, CheckinType.MinorCheckIn, string.Empty);
                 }
                 catch (Exception ex)
                 {
@@ -696,8 +695,7 @@ namespace RallaVik.DMF.LocalService.Service
                 try
                 {
                     // A plain check-in on a lite server is always a minor check-in.
-                    var result = LiteServerUtils.PerformLiteOperation(URL, uniqueId, LiteOperationType.CheckIn, CheckinType.MinorCheckIn, Comment);
-                    return result;
+                    return LiteServerUtils.PerformLiteOperation(URL, uniqueId, LiteOperationType.CheckIn, CheckinType.MinorCheckIn, Comment);
                 }
                 catch (Exception ex)
                 {
@@ -718,8 +716,7 @@ namespace RallaVik.DMF.LocalService.Service
                 {
                     // The int is cast straight to CheckinType, so callers must send a value that
                     // exists in that enum.
-                    var result = LiteServerUtils.PerformLiteOperation(URL, uniqueId, LiteOperationType.CheckIn, (CheckinType)checkInType, Comment);
-                    return result;
+                    return LiteServerUtils.PerformLiteOperation(URL, uniqueId, LiteOperationType.CheckIn, (CheckinType)checkInType, Comment);
                 }
                 catch (Exception ex)
                 {
