@@ -175,8 +175,7 @@ namespace RallaVik.DMF.LocalService.Service
             using (var httpResponse = await webrequest.TryGetResponseAsync())
             using (Stream retVal = httpResponse.GetResponseStream())
             {
-                XDocument result = XDocument.Load(retVal);
-                return result;
+                return XDocument.Load(retVal);
             }
         }
 
