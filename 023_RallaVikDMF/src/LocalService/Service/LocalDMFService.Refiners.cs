@@ -173,9 +173,9 @@ namespace RallaVik.DMF.LocalService.Service
             webrequest.Headers.Add("odata-version", "3.0");
 
             using (var httpResponse = await webrequest.TryGetResponseAsync())
-            using (Stream retVal = httpResponse.GetResponseStream())
+            using (Stream responseStream = httpResponse.GetResponseStream())
             {
-                return XDocument.Load(retVal);
+                return XDocument.Load(responseStream);
             }
         }
 
