@@ -290,9 +290,9 @@ namespace RallaVik.DMF.LocalService.Service
                 // match is removed from the tracked list before its operation is returned, so each
                 // sent mail yields its operation once. For example, a mail sent 4 seconds ago with
                 // the same subject matches, and one sent 12 seconds ago does not.
-                SendAndSaveObject obj = sendAndSaveObjects.FirstOrDefault(s => s.Subject == subject && (DateTime.Now - s.SentTime).TotalSeconds < 10);
-                UpdateEntryIdToCache(obj.EntryId, obj.Subject, obj.SentTime, "Delete", obj.SaveOnSendOperation);
-                return obj.SaveOnSendOperation;
+                SendAndSaveObject sentMail = sendAndSaveObjects.FirstOrDefault(s => s.Subject == subject && (DateTime.Now - s.SentTime).TotalSeconds < 10);
+                UpdateEntryIdToCache(sentMail.EntryId, sentMail.Subject, sentMail.SentTime, "Delete", sentMail.SaveOnSendOperation);
+                return sentMail.SaveOnSendOperation;
             }
             return operation;
         }
