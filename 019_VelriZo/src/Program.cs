@@ -61,11 +61,11 @@ namespace VelriZo
 					Trace.WriteWarning("Could not find ActiveX Control \"SharePoint.OpenDocuments\"");
 					return false;
 				}
-				var d = FileHelper.EnsureUncPathAndCookies(path);
+				var uncPath = FileHelper.EnsureUncPathAndCookies(path);
 				// A missing file is only logged, never a reason to stop.
-				if (!System.IO.File.Exists(d))
+				if (!System.IO.File.Exists(uncPath))
 				{
-					Trace.WriteWarning("Couldn't determine whether '" + d + "' exists. Open with ActiveX control might not succeed.");
+					Trace.WriteWarning("Couldn't determine whether '" + uncPath + "' exists. Open with ActiveX control might not succeed.");
 				}
 				var openDocuments = Activator.CreateInstance(controlType);
 				// The original path is passed, not the resolved one; the resolution above only
