@@ -95,7 +95,7 @@ namespace RallaVik.DMF.LocalService.Service
                 // Each MetadataField must carry a FieldID attribute; First throws if it is absent.
                 var termSetXml = dmfServiceWrapper.GetTermSetForIDs(list.SiteID.ToString(), list.WebID.ToString(), list.ID.ToString(), metadataField.Attributes("FieldID").First().Value);
                 if (termSetXml == null) continue;
-                var termSet = (TaxonomyTermSet)(object)DMFUtilities.Serializer.DeSerializeObject(termSetXml, typeof(TaxonomyTermSet));
+                var termSet = (TaxonomyTermSet)DMFUtilities.Serializer.DeSerializeObject(termSetXml, typeof(TaxonomyTermSet));
                 var fieldId = new Guid(metadataField.Attributes("FieldID").First().Value);
                 var fieldName = metadataField.Attributes("CachedDisplayName").First().Value;
                 var miveRenTermSet = new miveRenTermSet(termSet, fieldId, fieldName, list);
@@ -114,7 +114,7 @@ namespace RallaVik.DMF.LocalService.Service
             var terms =
                 LiteServerUtils.GetChildTermsFromLocation(parentTermSet.List.WebUrl, termStore, parentTermSet.FieldName, ""); //putting in blank terms reference the termset level so does not get the children of a specific term.
             if (terms == null) return new List<miveRenTerm>();
-            var taxonomyTerms = (List<TaxonomyTerm>)(object)DMFUtilities.Serializer.DeSerializeObject(terms, typeof(List<TaxonomyTerm>));
+            var taxonomyTerms = (List<TaxonomyTerm>)DMFUtilities.Serializer.DeSerializeObject(terms, typeof(List<TaxonomyTerm>));
             // Sorting relies on the ordering that TaxonomyTerm defines for itself.
             taxonomyTerms.Sort();
             var navTerms = new List<miveRenTerm>();
@@ -131,7 +131,7 @@ namespace RallaVik.DMF.LocalService.Service
             // The parent must actually be a TaxonomyTerm; the cast throws for any other miveRenTerm.
             var terms = LiteServerUtils.GetChildTermsFromLocation(parentTermSet.List.WebUrl, termStore, parentTermSet.FieldName, ((TaxonomyTerm)parentTerm).ID.ToString());
             if (terms == null) return new List<miveRenTerm>();
-            var taxonomyTerms = (List<TaxonomyTerm>)(object)DMFUtilities.Serializer.DeSerializeObject(terms, typeof(List<TaxonomyTerm>));
+            var taxonomyTerms = (List<TaxonomyTerm>)DMFUtilities.Serializer.DeSerializeObject(terms, typeof(List<TaxonomyTerm>));
             taxonomyTerms.Sort();
             var navTerms = new List<miveRenTerm>();
             foreach (var term in taxonomyTerms)
