@@ -271,7 +271,7 @@ namespace RallaVik.DMF.LocalService.Service
             {
                 // Uses exact runtime-type matching, so subclasses of these view models do not
                 // count. Paths are compared after URL decoding and upper-casing.
-                return new[] { typeof(RallaVik.DMF.WPFExtensions.Models.ListVM), typeof(RallaVik.DMF.WPFExtensions.Models.FolderVM), typeof(RallaVik.DMF.WPFExtensions.Models.DocumentSetVM) }.Contains(((object)item).GetType()) &&
+                return new[] { typeof(RallaVik.DMF.WPFExtensions.Models.ListVM), typeof(RallaVik.DMF.WPFExtensions.Models.FolderVM), typeof(RallaVik.DMF.WPFExtensions.Models.DocumentSetVM) }.Contains(item.GetType()) &&
                        System.Web.HttpUtility.UrlDecode(item.Path).ToUpper() == System.Web.HttpUtility.UrlDecode(((RallaVik.DMF.Types.SlimListItem)recentFile).ActualItem.ContainerPath).ToUpper();
             }
 
