@@ -351,7 +351,7 @@ namespace RallaVik.DMF.LocalService.Utilities
             // the caller's catch returns an empty list.
             foreach (var hub in hubSites.results)
             {
-                // 1) Remove orphaned hub sites, i.e. the id is null due to the deleted site and/or null site url. #428
+                // 1) Remove orphaned hub sites, i.e. the id is null due to the deleted site and/or null site url.
                 if (hub.ID == Guid.Empty)
                 {
                     DMFUtilities.Trace.WriteInformation("Orphaned HubSite removed. HubTitle:" + hub.Title + " Url:" + hub.SiteUrl);
@@ -386,7 +386,7 @@ namespace RallaVik.DMF.LocalService.Utilities
             // caller's title sort.
             foreach (var id in searchHubIds)
             {
-                // 1) Remove orphaned hub sites, i.e. the id is null due to the deleted site and/or null site url. #428
+                // 1) Remove orphaned hub sites, i.e. the id is null due to the deleted site and/or null site url.
                 if (id == Guid.Empty)
                 {
                     continue;
