@@ -173,8 +173,8 @@ namespace RallaVik.DMF.LocalService.Service
 					folderList.WebUrl = webURL;
 					folderList.Children = ((string.IsNullOrEmpty(webURL) || !Convert.ToBoolean(currentServer.IsLite)) ? Convert.ToInt32(node.SelectSingleNode("//list").Attributes.GetNamedItem("children").Value) : 1);
 					ItemTypeUtils.SetMetadataNavigationFlags(node, folderList);
-					ListVM listVM2 = new ListVM(folderList);
-					listVM2.LastAccessed = DateTime.Now;
+					ListVM folderListVM = new ListVM(folderList);
+					folderListVM.LastAccessed = DateTime.Now;
 					if (miveRenFolder.ISDocSet)
 					{
 						DocumentSetVM documentSetVM = new DocumentSetVM(miveRenFolder);
@@ -189,7 +189,7 @@ namespace RallaVik.DMF.LocalService.Service
 						// List and Parent are set after the clean-up above, so the new ListVM
 						// keeps its own children.
 						documentSetVM.List = folderList;
-						documentSetVM.Parent = listVM2;
+						documentSetVM.Parent = folderListVM;
 						treeItemVM = (TreeItemVM)documentSetVM;
 					}
 					else
@@ -202,7 +202,7 @@ namespace RallaVik.DMF.LocalService.Service
 							folderVM.Parent.Parent = null;
 						}
 						folderVM.List = folderList;
-						folderVM.Parent = listVM2;
+						folderVM.Parent = folderListVM;
 						treeItemVM = (TreeItemVM)folderVM;
 					}
 				}
@@ -292,9 +292,9 @@ namespace RallaVik.DMF.LocalService.Service
 						serverWeb.SiteChangeToken = siteChangeToken;
 						serverWeb.EffectiveBasePermissions = effectivePermissions;
 						serverWeb.IsLite = Convert.ToBoolean(currentServer.IsLite);
-						WebVM webVM2 = new WebVM(serverWeb);
-						webVM2.Children.Add((TreeItemVM)new DummyVM());
-						treeItemVM = (TreeItemVM)webVM2;
+						WebVM serverWebVM = new WebVM(serverWeb);
+						serverWebVM.Children.Add((TreeItemVM)new DummyVM());
+						treeItemVM = (TreeItemVM)serverWebVM;
 					}
 				}
 			}
