@@ -99,7 +99,7 @@ namespace RallaVik.DMF.LocalService.Service
 					// up with no parent.
 					if (parent != null)
 					{
-						listVM.Parent = (TreeItemVM)parent;
+						listVM.Parent = parent;
 					}
 					if (listVM.Parent != null)
 					{
@@ -112,7 +112,7 @@ namespace RallaVik.DMF.LocalService.Service
 					{
 						listVM.Parent.Parent = null;
 					}
-					treeItemVM = (TreeItemVM)listVM;
+					treeItemVM = listVM;
 				}
 				else if (siteSearchResult.Type == ResultType.Folder || siteSearchResult.Type == ResultType.DocSet)
 				{
@@ -190,7 +190,7 @@ namespace RallaVik.DMF.LocalService.Service
 						// keeps its own children.
 						documentSetVM.List = folderList;
 						documentSetVM.Parent = folderListVM;
-						treeItemVM = (TreeItemVM)documentSetVM;
+						treeItemVM = documentSetVM;
 					}
 					else
 					{
@@ -203,7 +203,7 @@ namespace RallaVik.DMF.LocalService.Service
 						}
 						folderVM.List = folderList;
 						folderVM.Parent = folderListVM;
-						treeItemVM = (TreeItemVM)folderVM;
+						treeItemVM = folderVM;
 					}
 				}
 				else if ((siteSearchResult.Type == ResultType.Site || siteSearchResult.Type == ResultType.Web) && !Convert.ToBoolean(currentServer.isServer2010))
@@ -213,7 +213,7 @@ namespace RallaVik.DMF.LocalService.Service
 					{
 						// A DummyVM child makes the node expandable before its real children are
 						// loaded.
-						treeItemVM.Children.Add((TreeItemVM)new DummyVM());
+						treeItemVM.Children.Add(new DummyVM());
 					}
 				}
 				else if (siteSearchResult.Type == ResultType.Document || (siteSearchResult.Type == ResultType.Site && Convert.ToBoolean(currentServer.isServer2010)))
@@ -244,8 +244,8 @@ namespace RallaVik.DMF.LocalService.Service
 						liteWeb.EffectiveBasePermissions = (SPBasePermissions)long.MaxValue;
 						liteWeb.IsLite = true;
 						WebVM webVM = new WebVM(liteWeb);
-						webVM.Children.Add((TreeItemVM)new DummyVM());
-						treeItemVM = (TreeItemVM)webVM;
+						webVM.Children.Add(new DummyVM());
+						treeItemVM = webVM;
 					}
 					else
 					{
@@ -293,8 +293,8 @@ namespace RallaVik.DMF.LocalService.Service
 						serverWeb.EffectiveBasePermissions = effectivePermissions;
 						serverWeb.IsLite = Convert.ToBoolean(currentServer.IsLite);
 						WebVM serverWebVM = new WebVM(serverWeb);
-						serverWebVM.Children.Add((TreeItemVM)new DummyVM());
-						treeItemVM = (TreeItemVM)serverWebVM;
+						serverWebVM.Children.Add(new DummyVM());
+						treeItemVM = serverWebVM;
 					}
 				}
 			}
