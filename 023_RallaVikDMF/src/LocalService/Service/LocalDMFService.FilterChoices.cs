@@ -69,7 +69,7 @@ namespace RallaVik.DMF.LocalService.Service
 					: Guid.Empty
 			};
 
-			TreeItemVM treeItem = !isDocSet ? new FolderVM(miveRenFolder) : (TreeItemVM)new DocumentSetVM(miveRenFolder);
+			TreeItemVM treeItem = !isDocSet ? new FolderVM(miveRenFolder) : new DocumentSetVM(miveRenFolder);
 
 			sharedWithMeItems.Add(treeItem);
 		}
