@@ -471,7 +471,7 @@ namespace RallaVik.DMF.PnpCore.Domain.UI
                         }
                     }
 
-                    // Auto select filtering based on prerequisites - Site Columns and Term Sets used in this scenario #423
+                    // Auto select filtering based on prerequisites - Site Columns and Term Sets used in this scenario
                     if (packageSiteColumnsComponents.Count > 0 && packageTermSetsComponents.Count == 0)
                     {
                         // Collate Term Sets from package
@@ -580,7 +580,7 @@ namespace RallaVik.DMF.PnpCore.Domain.UI
                         }
                     }
 
-                    // Auto select filtering based on prerequisites - Site Lists #423
+                    // Auto select filtering based on prerequisites - Site Lists
                     if (packageSiteListsComponents.Count == 0 || totalComponentsIgnored > 0)
                     {
                         includedUIOptions.Add(option);
