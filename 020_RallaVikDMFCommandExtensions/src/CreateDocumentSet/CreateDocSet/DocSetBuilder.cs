@@ -233,10 +233,10 @@ internal partial class DocSetBuilder
 				await context.ExecuteQueryAsync();
 				if (item.FieldValues.ContainsKey(_matterNumberFieldName))
 				{
-					var x = item.FieldValues[_matterNumberFieldName];
-					if (x != null)
+					var matterNumberValue = item.FieldValues[_matterNumberFieldName];
+					if (matterNumberValue != null)
 					{
-						docSetNumber = x.ToString();
+						docSetNumber = matterNumberValue.ToString();
 						//clean string
 						string[] invalidTitleCharacters =
 							{ "~", "#", "%", "&", "*", "{", "}", @"\", ":", "<", ">", "?", "/", "+", "|" };
