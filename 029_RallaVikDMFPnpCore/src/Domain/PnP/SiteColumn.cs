@@ -161,8 +161,8 @@ namespace RallaVik.DMF.PnpCore.Domain.PnP
 				}
 				// Drops exactly the first and last character, so "#0;#Term|id#" (12 characters)
 				// becomes "0;#Term|id" (10 characters).
-				string padLeft = Default.Substring(startIndex: 1, length: Default.Length - 2);
-				return padLeft;
+				string defaultValueMinusHashTags = Default.Substring(startIndex: 1, length: Default.Length - 2);
+				return defaultValueMinusHashTags;
 			}
 			catch (Exception ex)
 			{
