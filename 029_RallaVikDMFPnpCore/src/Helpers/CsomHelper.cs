@@ -756,13 +756,13 @@ namespace RallaVik.DMF.PnpCore.Helpers
                 {
                     // EnsureUser adds the account to the site's user list if absent; it must be
                     // executed before the user can be bound to a role.
-                    User user1 = context.Web.EnsureUser(decodedLoginName);
+                    User user = context.Web.EnsureUser(decodedLoginName);
                     context.ExecuteQuery();
                     RoleDefinitionBindingCollection roleDefinitionBindings = new RoleDefinitionBindingCollection(context);
                     // Binds the built-in Administrator role type, which is Full Control, directly
                     // on the root web of the given site collection.
                     roleDefinitionBindings.Add(context.Web.RoleDefinitions.GetByType(RoleType.Administrator));
-                    context.Web.RoleAssignments.Add(user1, roleDefinitionBindings);
+                    context.Web.RoleAssignments.Add(user, roleDefinitionBindings);
                     context.ExecuteQuery();
                 }
             }
