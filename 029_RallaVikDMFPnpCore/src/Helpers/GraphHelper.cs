@@ -204,7 +204,7 @@ namespace RallaVik.DMF.PnpCore.Helpers
             // Thread.Sleep to resolve problem of Group was created but Team add failed because Group was not completed provisioned.
             Thread.Sleep(5000);
 
-            var team5 = new Team
+            var newTeam = new Team
             {
                 GuestSettings = new TeamGuestSettings
                 {
@@ -215,7 +215,7 @@ namespace RallaVik.DMF.PnpCore.Helpers
             };
             // ODataType is cleared on the team and its guest settings so no type annotation is
             // serialized into the PUT body.
-            team5.ODataType = null;
+            newTeam.ODataType = null;
             int maxRetries = 11;
             int retries = 0;
             // Up to 11 attempts; after failures 0 to 4 wait 10 s, 5 and 6 wait 20 s, 7 to 9 wait
@@ -225,7 +225,7 @@ namespace RallaVik.DMF.PnpCore.Helpers
                 try
                 {
                     context.DiagnosticsAppendLineIndented($"{MethodBase.GetCurrentMethod().Name};AddTeamToGroup;Retries={retries}");
-                    Team graphTeam = await SendGraphAsync<Team>(HttpMethod.Put, $"/groups/{graphGroup.Id}/team", team5);
+                    Team graphTeam = await SendGraphAsync<Team>(HttpMethod.Put, $"/groups/{graphGroup.Id}/team", newTeam);
                     // The returned team id equals the group id, since a team is put onto an
                     // existing group.
                     return graphTeam.Id;
