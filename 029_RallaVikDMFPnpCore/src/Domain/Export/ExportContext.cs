@@ -129,8 +129,8 @@ namespace RallaVik.DMF.PnpCore.Domain.Export
                 var logFileName = Path.Combine(_exportDirectory, "Export_" + _exportDateTimeString + "_Log.txt");
                 File.WriteAllText(logFileName, _exportLog.ToString());
 
-                var logFileName2 = Path.Combine(_exportFilesDirectory, "Export_" + _exportDateTimeString + "_Log.txt");
-                File.WriteAllText(logFileName2, _exportLog.ToString());
+                var exportFilesLogFileName = Path.Combine(_exportFilesDirectory, "Export_" + _exportDateTimeString + "_Log.txt");
+                File.WriteAllText(exportFilesLogFileName, _exportLog.ToString());
 
                 // ZIP Package definition
                 var zipPackageFile = new FileInfo(Path.Combine(_exportDirectory, "Export_" + _exportDateTimeString + ".zip"));
