@@ -168,7 +168,7 @@ namespace RallaVik.DMF.PnpCore.CrossAppDomains.Operations
                 }
 
 
-                using (ClientContext context2 = _factory.CreateClient(_fullWebUrl))
+                using (ClientContext context = _factory.CreateClient(_fullWebUrl))
                 {
                     // Passes run in list order, and each applies only the handlers in its own
                     // mask. Later passes run against the web as earlier passes left it.
@@ -177,7 +177,7 @@ namespace RallaVik.DMF.PnpCore.CrossAppDomains.Operations
                         pnpApplyingInformationType.GetProperty("HandlersToProcess").SetValue(applyingInformation, handlersToProcess);
 
                         object[] invokeArgs = { 
-                            context2.Web,
+                            context.Web,
                             webProvisioningMessage,
                             applyingInformation
                         };
