@@ -95,10 +95,10 @@ namespace RallaVik.DMF.CommandExtensions.MergeFiles.ExtensionCache
     {
         public override Type BindToType(string assemblyName, string typeName)
         {
-            string type1Assembly = typeof(List<LocalFile>).AssemblyQualifiedName;
-            string type2Assembly = typeof(LocalFile).AssemblyQualifiedName;
+            string localFileListTypeName = typeof(List<LocalFile>).AssemblyQualifiedName;
+            string localFileTypeName = typeof(LocalFile).AssemblyQualifiedName;
 
-            if (type1Assembly == null || type2Assembly == null)
+            if (localFileListTypeName == null || localFileTypeName == null)
             {
                 throw new SerializationException(
                     $"Type List or LocalFile cannot be resolved.");
@@ -106,8 +106,8 @@ namespace RallaVik.DMF.CommandExtensions.MergeFiles.ExtensionCache
 
             List<Type> allowedTypes = new List<Type>();
 
-            allowedTypes.Add(Type.GetType(type1Assembly, true));
-            allowedTypes.Add(Type.GetType(type2Assembly, true));
+            allowedTypes.Add(Type.GetType(localFileListTypeName, true));
+            allowedTypes.Add(Type.GetType(localFileTypeName, true));
             
             // The assembly name argument is ignored, and the type is resolved from typeName alone.
             // An unresolvable name throws here instead of reaching the allow-list check.
