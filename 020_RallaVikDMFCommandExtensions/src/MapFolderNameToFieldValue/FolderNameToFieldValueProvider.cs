@@ -121,9 +121,9 @@ namespace RallaVik.DMF.CommandExtensions.MapFolderNameToFieldValue
             var destinationUrl = prompter.DestinationUrl.TrimEnd('/');
             var webUrl = prompter.List.ParentWebURL.TrimEnd('/');
 
-            var parisListResult = CheckForRedundantUploadLocation(destinationUrl, webUrl, allPotentialFieldMaps);
-            var loadParentFolderContentType = parisListResult.Item1;
-            var couldPathContainCorrectSegmentCount = parisListResult.Item2;
+            var uploadLocationCheckResult = CheckForRedundantUploadLocation(destinationUrl, webUrl, allPotentialFieldMaps);
+            var loadParentFolderContentType = uploadLocationCheckResult.Item1;
+            var couldPathContainCorrectSegmentCount = uploadLocationCheckResult.Item2;
 
             if (!couldPathContainCorrectSegmentCount)
             {
