@@ -78,27 +78,27 @@ namespace RallaVik.DMF.PnpCore.CrossAppDomains.Operations
 
                     // PnP types are reached by reflection against the loaded _pnpAssembly so this
                     // code does not bind to one PnP Core version.
-                    ConstructorInfo pnpTCI_Ci =
+                    ConstructorInfo creationInformationCtor =
                               ReflectionHelper.GetConstructor(this._pnpAssembly, ofType_ProvisioningTemplateCreationInformation, 1);
 
-                    if (pnpTCI_Ci == null)
+                    if (creationInformationCtor == null)
                     {
                         throw new ApplicationException(
                             $"Unable to resolve the {ofType_ProvisioningTemplateCreationInformation} constructor");
                     }
 
                     // ReSharper disable once PossibleNullReferenceException
-                    object ci = pnpTCI_Ci.Invoke(new object[] { context.Web });
+                    object creationInformation = creationInformationCtor.Invoke(new object[] { context.Web });
                     // ReSharper disable once PossibleNullReferenceException
-                    Type t_ci = this._pnpAssembly.GetType(ofType_ProvisioningTemplateCreationInformation);
+                    Type pnpCreationInformationType = this._pnpAssembly.GetType(ofType_ProvisioningTemplateCreationInformation);
                     #endregion
 
                     #region Get Provisioning Template
                     const string methodName_GetProvisioningTemplate = "GetProvisioningTemplate";
                     // Two parameters: the Web and the creation information.
-                    MethodInfo get = ReflectionHelper.GetExtensionMethod(this._pnpAssembly, methodName_GetProvisioningTemplate, 2);
+                    MethodInfo getProvisioningTemplateExtensionMethod = ReflectionHelper.GetExtensionMethod(this._pnpAssembly, methodName_GetProvisioningTemplate, 2);
 
-                    if (get == null)
+                    if (getProvisioningTemplateExtensionMethod == null)
                     {
                         throw new ApplicationException(
                     $"Unable to resolve the {methodName_GetProvisioningTemplate} extension method");
@@ -108,26 +108,26 @@ namespace RallaVik.DMF.PnpCore.CrossAppDomains.Operations
                     #region File System Template Provider
                     const string ofType_XmlFileSystemtemplateProvider = "OfficeDevPnP.Core.Framework.Provisioning.Providers.Xml.XMLFileSystemTemplateProvider";
 
-                    ConstructorInfo pnpXMLFSTP_Ci =
+                    ConstructorInfo templateProviderCtor =
                               ReflectionHelper.GetConstructor(this._pnpAssembly, ofType_XmlFileSystemtemplateProvider, 2);
 
-                    if (pnpXMLFSTP_Ci == null)
+                    if (templateProviderCtor == null)
                     {
                         throw new ApplicationException(
                             $"Unable to resolve the {ofType_XmlFileSystemtemplateProvider} constructor");
                     }
 
                     // ReSharper disable once PossibleNullReferenceException
-                    object xmlfstp = pnpXMLFSTP_Ci.Invoke(new object[] { this._exportFilesDirectory, string.Empty });
+                    object templateProvider = templateProviderCtor.Invoke(new object[] { this._exportFilesDirectory, string.Empty });
 
                     const string methodName_SaveAs = "SaveAs";
                     // Matched by full signature to pick this overload among any other SaveAs
                     // methods.
                     const string methodSignature_SaveAs = "Void SaveAs(OfficeDevPnP.Core.Framework.Provisioning.Model.ProvisioningTemplate, System.String)";
-                    MethodInfo xmlfstp_SaveAsInfo = ReflectionHelper.GetMethodBySignature(
+                    MethodInfo saveAsMethod = ReflectionHelper.GetMethodBySignature(
                         this._pnpAssembly.GetType(ofType_XmlFileSystemtemplateProvider), methodName_SaveAs, true, 2, methodSignature_SaveAs);
 
-                    if (xmlfstp_SaveAsInfo == null)
+                    if (saveAsMethod == null)
                     {
                         throw new ApplicationException($"Unable to resolve the {methodName_SaveAs} method");
                     }
@@ -137,16 +137,16 @@ namespace RallaVik.DMF.PnpCore.CrossAppDomains.Operations
                     #region Configure Handlers and Get/Save Template
                     // Set after the creation information is built, because its constructor sets
                     // its own default handlers.
-                    t_ci.GetProperty("HandlersToProcess").SetValue(ci, this._handlersToProcess);
+                    pnpCreationInformationType.GetProperty("HandlersToProcess").SetValue(creationInformation, this._handlersToProcess);
 
-                    object[] args = new object[] { context.Web, ci };
+                    object[] args = new object[] { context.Web, creationInformation };
 
                     // ReSharper disable once PossibleNullReferenceException
-                    var template = get.Invoke(null, args);
+                    var template = getProvisioningTemplateExtensionMethod.Invoke(null, args);
 
                     // File name example: date string "20240101" and handlers 5 give
                     // "Export_PNP_20240101_Handlers_5.xml", saved under _exportFilesDirectory.
-                    xmlfstp_SaveAsInfo.Invoke(xmlfstp, new[]
+                    saveAsMethod.Invoke(templateProvider, new[]
                     {
                         template, $"Export_PNP_{this._exportDateTimeString}_Handlers_{this._handlersToProcess}.xml"
                     });
