@@ -683,7 +683,7 @@ namespace RallaVik.DMF.CommandExtensions.MapFolderNameToFieldValue
                 compareType = StringComparison.OrdinalIgnoreCase;
             }
 
-            var result = fieldChoicesElement.Elements().FirstOrDefault(c => c.Value.ToString().Equals(value, compareType));
+            var result = fieldChoicesElement.Elements().FirstOrDefault(c => c.Value.Equals(value, compareType));
             if (result != null)
             {
                 return result.Value;
