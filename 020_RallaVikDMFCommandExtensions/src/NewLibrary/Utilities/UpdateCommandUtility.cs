@@ -100,10 +100,10 @@ namespace RallaVik.DMF.CommandExtensions.NewLibrary.Utilities
                         libraryViews = null;
                         return false;
                     }
-                    var reviews = list.GetLibraryViews();
-                    if (reviews != null)
+                    var views = list.GetLibraryViews();
+                    if (views != null)
                     {
-                        libraryViews = reviews.Select(v => v.Title).ToList();
+                        libraryViews = views.Select(v => v.Title).ToList();
                         return true;
                     }
                     libraryViews = null;
