@@ -183,12 +183,12 @@ namespace RallaVik.DMF.PnpCore.Provision
                         graphHelper = new GraphHelper(packageProcessor.HttpClientFactory.CreateGraphClient(packgeContext.WebApplicationUrl));
 
                         packgeContext.DiagnosticsAppendLineIndented(string.Format("{0}(groupId='{1}';channelId='{2}'):Retries={3}", nameof(GraphHelper.GetChannelLibraryFolderUrl), teamId, channelId, r));
-                        string u = graphHelper.GetChannelLibraryFolderUrl(teamId, channelId);
+                        string channelFolderUrl = graphHelper.GetChannelLibraryFolderUrl(teamId, channelId);
                         // A null URL retries at once with no wait. The waits below apply only to
                         // exceptions: 3s after attempts 1 to 3, 5s after 4 and 5, and 10s after 6
                         // and 7, including after the final attempt.
-                        if (u == null) continue;
-                        packgeContext.SetCreatedChannelUrl(u);
+                        if (channelFolderUrl == null) continue;
+                        packgeContext.SetCreatedChannelUrl(channelFolderUrl);
                         break;
                     }
                     catch (Exception)
