@@ -28,8 +28,8 @@ namespace RallaVik.DMF.PnpCore.Helpers
 
             var pathTrimmed = path.TrimEnd(new[] { '/' });
 
-            var u = new Uri(pathTrimmed);
-            if (u.Segments.Count() > 1)
+            var uri = new Uri(pathTrimmed);
+            if (uri.Segments.Count() > 1)
             {
                 return pathTrimmed.Substring(0, pathTrimmed.LastIndexOf('/')).TrimEnd('/');
             }
