@@ -955,14 +955,14 @@ namespace RallaVik.DMF.CommandExtensions.MapFolderNameToFieldValue
             
             // Do the matching.
             var arrayCount = pathToMatch.Count;
-            var find = arrayCount - pathSegmentMatchCount;
+            var firstSegmentIndex = arrayCount - pathSegmentMatchCount;
 
-            if (find < 0) return string.Empty;
+            if (firstSegmentIndex < 0) return string.Empty;
 
             // Joins the last pathSegmentMatchCount folder names with ';' to compare against the
             // end of the term path; e.g. path [A,Europe,France] with count 2 gives
             // "Europe;France".
-            var path = string.Join(";", pathToMatch.ToArray(), find, arrayCount - find);
+            var path = string.Join(";", pathToMatch.ToArray(), firstSegmentIndex, arrayCount - firstSegmentIndex);
             if (!termPathOfTerm.EndsWith(path, compareType)) return string.Empty;
 
             return $"-1;#{label.Value}|{term.Id}";
