@@ -271,9 +271,9 @@ namespace RallaVik.DMF.CommandExtensions.NewLibrary.ViewModel
                 UpdateLibrary updateLibrary = new UpdateLibrary(WebUrl, LibraryName);
                 // LibraryViewOptions.ToList() hands the worker a snapshot, so the background
                 // update never enumerates the bound observable collection.
-                var execute = await Task.Run(() => updateLibrary.Execute(SelectedLibraryOption.Name, SelectedLibraryDefinition, LibraryViewOptions.ToList(), progress));
-                var completed = execute.OperationSuccessful;
-                var message = execute.CurrentAction;
+                var updateResult = await Task.Run(() => updateLibrary.Execute(SelectedLibraryOption.Name, SelectedLibraryDefinition, LibraryViewOptions.ToList(), progress));
+                var completed = updateResult.OperationSuccessful;
+                var message = updateResult.CurrentAction;
                 
                 if (completed)
                 {
