@@ -191,20 +191,20 @@ namespace RallaVik.DMF.PnpCore.CrossAppDomains.Operations
                 // Reflection wraps the real failure in TargetInvocationException, so its inner
                 // exception is the one reported. A ServerException whose message contains the GUID
                 // below gets a dedicated message naming that field.
-                var tie = ex as TargetInvocationException;
-                if (tie != null && tie.InnerException != null)
+                var invocationException = ex as TargetInvocationException;
+                if (invocationException != null && invocationException.InnerException != null)
                 {
-                    var cce = tie.InnerException as ServerException;
-                    if (cce != null && !String.IsNullOrWhiteSpace(cce.Message))
+                    var serverException = invocationException.InnerException as ServerException;
+                    if (serverException != null && !String.IsNullOrWhiteSpace(serverException.Message))
                     {
-                        if (cce.Message.IndexOf("ae3e2a36-125d-45d3-9051-744b513536a6", StringComparison.OrdinalIgnoreCase) >= 0)
+                        if (serverException.Message.IndexOf("ae3e2a36-125d-45d3-9051-744b513536a6", StringComparison.OrdinalIgnoreCase) >= 0)
                         {
-                            throw new AssemblyLoadException("ApplyTemplate Execution failed because the built-in '_dlc_DocId' ae3e2a36-125d-45d3-9051-744b513536a6 field is not configured correctly in the site collection. " + cce.Message);
+                            throw new AssemblyLoadException("ApplyTemplate Execution failed because the built-in '_dlc_DocId' ae3e2a36-125d-45d3-9051-744b513536a6 field is not configured correctly in the site collection. " + serverException.Message);
                         }
                     }
                     // This always throws, so the next line is reached only when there is no inner
                     // exception to unwrap.
-                    ThrowSerialisableException("ApplyTemplate Execution", tie.InnerException);
+                    ThrowSerialisableException("ApplyTemplate Execution", invocationException.InnerException);
                 }
                 ThrowSerialisableException("ApplyTemplate Execution", ex);
             }
