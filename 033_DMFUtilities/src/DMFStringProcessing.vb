@@ -83,9 +83,7 @@ Public Class DMFStringProcessing
             Return String.Empty
         End If
 
-        Dim result As String = New Uri(path).GetLeftPart(UriPartial.Authority)
-
-        Return result
+        Return New Uri(path).GetLeftPart(UriPartial.Authority)
     End Function
 
     ''' <summary>
@@ -100,8 +98,7 @@ Public Class DMFStringProcessing
     End Function
 
     Public Shared Function GetDecodedUrl(path As String) As String
-        Dim result As String = HttpUtility.UrlDecode(path)
-        Return result
+        Return HttpUtility.UrlDecode(path)
     End Function
 
     Private Shared Function GetRootServer(ByVal sSite As String) As String
