@@ -1327,8 +1327,7 @@ Public Class FileHelper
     ''' <returns>Returns a local UNC long path</returns>
     Public Shared Function EnsureValidLengthFilePath(fileName As String, directoryPath As String) As String
         Dim localPath As String = Path.Combine(directoryPath, fileName)
-        Dim trunctatedPath As String = If(localPath.Length > MaxPathLength, ConvertLocalPathToLocalUncPath(localPath), localPath)
-        Return trunctatedPath
+        Return If(localPath.Length > MaxPathLength, ConvertLocalPathToLocalUncPath(localPath), localPath)
     End Function
 
     ''' <summary>
