@@ -852,8 +852,7 @@ Public Class DMFRegistryInterface
     Public Shared Function GetColumnWidths(ByVal contextName As String) As String
         Dim columnWidthsRegistryPath As String = $"{RegistryLocations.softwareRoot}\ColumnWidths"
         ' The raw semicolon list is returned, and parsing it is left to the caller.
-        Dim columnWidths As String = GetRegistryKeyValue(columnWidthsRegistryPath, contextName)
-        Return columnWidths
+        Return GetRegistryKeyValue(columnWidthsRegistryPath, contextName)
     End Function
 
     Public Shared Function ShellTimeOut() As Integer
