@@ -48,8 +48,7 @@ Public Class Serializer
     Public Shared Function DataContractDeSerialize(ByVal data As String, ByVal type As Type) As Object
         Dim serializer As New Runtime.Serialization.DataContractSerializer(type, Nothing, Integer.MaxValue, False, False, Nothing, New SharedTypeResolver)
         ' The type must match the root element of the data, or ReadObject throws.
-        Dim result As Object = serializer.ReadObject(XmlReader.Create(New IO.StringReader(data)))
-        Return result
+        Return serializer.ReadObject(XmlReader.Create(New IO.StringReader(data)))
     End Function
     ''' <summary>
     ''' Gets the string from the stream.
