@@ -111,14 +111,11 @@ Public Class ShellDataObject
 
                 Next
 
-                Dim filestream As System.IO.MemoryStream = clsDragDropUtilities.FileListToShellIDListArray(rtnList)
-
-                Return filestream
+                Return clsDragDropUtilities.FileListToShellIDListArray(rtnList)
 
             Else
 
-                Dim rtnObject As Object = MyBase.GetData(format)
-                Return rtnObject
+                Return MyBase.GetData(format)
 
             End If
 
