@@ -278,14 +278,12 @@ Partial Public Class clsOutlook
                 If sSubject = "" Then sSubject = "(no subject)"
             End If
 
-            'HOTFIX - 3042 issue
             If Not String.IsNullOrEmpty(pefExistingTag) Then
                 pefExistingTag = "[" & pefExistingTag & "]"
                 If sSubject.LastIndexOf(pefExistingTag) <> -1 Then
                     sSubject = sSubject.Remove(sSubject.LastIndexOf(pefExistingTag), pefExistingTag.Length).Trim()
                 End If
             End If
-            'HOTFIX
             Dim bIsDraftItem As Boolean
             Try
                 If oThisEmail.Sent = True Then
@@ -310,7 +308,6 @@ Partial Public Class clsOutlook
             ' Remove invalid characters.
             sFilename = RemoveInvalidCharacters(sFilename)
 
-            'HOTFIX - 3042 issue
             If Not String.IsNullOrEmpty(pefExistingTag) Then
                 ' The tag is appended after the name, so the name is cut from its end to keep
                 ' name, space and tag within 124 characters. For example, a 120-character name and
@@ -325,7 +322,6 @@ Partial Public Class clsOutlook
                 End If
                 sFilename = sFilename & " " & pefExistingTag
             End If
-            'HOTFIX
 
             ' Remove leading and trailing spaces.
             sFilename = Trim(Microsoft.VisualBasic.Left(sFilename, 124))
