@@ -236,7 +236,7 @@ Partial Public Class clsOutlookExplorer
                     If Not IsNothing(fi.Error) OrElse fi.cancelled Then
                         Try
                             ' The error code is compared as a string.
-                            If fi.ErrorCode = "401" Then 'DMF-3103
+                            If fi.ErrorCode = "401" Then
                                 RemoveNotAutoFiledFlag(outlookItem, Nothing, GetUsedFilingRule(lfu))
                             End If
 
@@ -263,12 +263,12 @@ Partial Public Class clsOutlookExplorer
                                 If Not fi.cancelled AndAlso fi.Error Is Nothing AndAlso Not IsEmailFiledByRulesOrPEF(predictiveEmailFilingServer, outlookData) Then
                                     DeleteEmail(outlookItem)
                                 ElseIf Not fi.cancelled AndAlso fi.Error Is Nothing Then
-                                    clsOutlook.AddAddendum(outlookItem, e.Lfu.DestinationPath, fi.values) 'DMF-3366
+                                    clsOutlook.AddAddendum(outlookItem, e.Lfu.DestinationPath, fi.values)
                                 End If
                             Else
                                 ' When no delete is requested, a successful upload always gets the
                                 ' addendum.
-                                clsOutlook.AddAddendum(outlookItem, e.Lfu.DestinationPath, fi.values) 'DMF-3366
+                                clsOutlook.AddAddendum(outlookItem, e.Lfu.DestinationPath, fi.values)
                             End If
 
                         End If
