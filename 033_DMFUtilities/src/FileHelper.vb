@@ -1283,7 +1283,6 @@ Public Class FileHelper
     ''' <returns>True if a folder, false if not.</returns>
     Public Shared Function IsFolder(path As String, ByRef longPath As String) As Boolean
         Try
-            'Bug 886 : Very long local file paths cause renaming server file/folder to error
             'Return folder long path
             longPath = EnsureValidLengthPath(path)
             Return IsFolder(longPath)
@@ -1319,7 +1318,6 @@ Public Class FileHelper
     End Function
 
     ''' <summary>
-    ''' Bug 886 : Very long local file paths cause renaming server file/folder to error
     ''' Convert the local path to a local UNC long path
     ''' </summary>
     ''' <param name="fileName">File name</param>
@@ -1331,7 +1329,6 @@ Public Class FileHelper
     End Function
 
     ''' <summary>
-    ''' Bug 886 : Very long local file paths cause renaming server file/folder to error
     ''' Convert the local path to a local UNC long path
     ''' </summary>
     ''' <param name="path">Local path</param>
