@@ -980,7 +980,7 @@ Public Class DMFRegistryInterface
             Return PreviewPanelSizeMinPercentage
         End If
 
-        'MVEN-1377 fix issue with Word hiding buttons if preview is > 50% and < 90%
+        'Word hides buttons if the preview is > 50% and < 90%
         If size >= 100 Then
             Return 90
         End If
