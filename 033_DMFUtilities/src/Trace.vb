@@ -153,8 +153,6 @@ Partial Public Class Trace
 		s_logQueue.SendAsync(New LogQueueItem(message, GetStackFrames, TraceLevel.Exception))
 	End Sub
 
-	'Begin TFS#8083 - Develop the trace levels for the logs.
-
 	Public Shared Sub WriteWarning(ByVal message As String)
 		' TraceLevel is ordered Error=1, Warning=2, Info=3. Both the trace setting and the log4net
 		' logger level must allow the entry.
