@@ -9,7 +9,7 @@ Public Class DMFRegistryInterface
     ''' </summary>
     Private Const PreviewPanelSizeFallbackPercentage As Integer = 20
     ''' <summary>
-    ''' Lower bound on read. SavePreviewPanelSize clamps to the literal 5, so keep the two in step.
+    ''' Lower bound on read and on save (SavePreviewPanelSize).
     ''' </summary>
     Private Const PreviewPanelSizeMinPercentage As Integer = 5
 
@@ -998,7 +998,7 @@ Public Class DMFRegistryInterface
 
             'Make sure size is within the actual bounds 5 - 100%
             If size > 100 Then size = 100
-            If size < 5 Then size = 5
+            If size < PreviewPanelSizeMinPercentage Then size = PreviewPanelSizeMinPercentage
 
             Dim sSize As String = size.ToString(CultureInfo.InvariantCulture)
             subKeyHandle.SetValue(key, sSize)
