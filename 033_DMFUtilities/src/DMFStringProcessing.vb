@@ -381,16 +381,16 @@ Public Class DMFStringProcessing
         Try
             If islookup Then
                 Dim s() As String = Regex.Split(value, "#")
-                Dim value2 As String = String.Empty
+                Dim terms As String = String.Empty
                 If s.Count < 1 Then
                     For j As Integer = 0 To s.GetLength(0) - 1
-                        Dim value1 As String = s(j)
+                        Dim part As String = s(j)
                         'Terms use odd entries
                         If (j + 1) Mod 2 = 0 Then
-                            value2 &= Convert.ToString(" ") & value1
+                            terms &= Convert.ToString(" ") & part
                         End If
                     Next j
-                    Return value2
+                    Return terms
                 Else
                     Return value
                 End If
