@@ -241,16 +241,16 @@ Public Class UrlUtility
 			urlPathParts = url
 		End If
 
-		Dim temp As New List(Of String)
+		Dim characters As New List(Of String)
 		For i As Integer = 0 To urlPathParts.Length - 1
 			Dim iCharacter As String = urlPathParts.Substring(i, 1)
 			If _uriReservedCharSet.Any(Function(c) iCharacter = c) Then
 				iCharacter = Uri.EscapeDataString(iCharacter)
 			End If
-			temp.Add(iCharacter)
+			characters.Add(iCharacter)
 		Next
 
-		Dim result As String = String.Join("", temp)
+		Dim result As String = String.Join("", characters)
 
 		If Not String.IsNullOrWhiteSpace(protocol) Then
 			Return $"{protocol}{"://"}{result}"
