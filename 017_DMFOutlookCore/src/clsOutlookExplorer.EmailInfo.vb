@@ -312,12 +312,12 @@ CleanUp:
         Dim mvItem = CollectEmailInfo(oItem, currentUser)
 
         Try
-            Dim val As String = mvItem.Values.Item("OWS_SMTP_FROM").ToString
+            Dim senderAddress As String = mvItem.Values.Item("OWS_SMTP_FROM").ToString
 
-            If String.IsNullOrEmpty(val) Then
+            If String.IsNullOrEmpty(senderAddress) Then
 
-                val = CType(oOutlookApp.Session.CurrentUser.AddressEntry, Outlook.AddressEntry).GetExchangeUser.PrimarySmtpAddress.ToLowerInvariant
-                mvItem.Values.Item("OWS_SMTP_FROM") = val
+                senderAddress = CType(oOutlookApp.Session.CurrentUser.AddressEntry, Outlook.AddressEntry).GetExchangeUser.PrimarySmtpAddress.ToLowerInvariant
+                mvItem.Values.Item("OWS_SMTP_FROM") = senderAddress
 
             End If
 
