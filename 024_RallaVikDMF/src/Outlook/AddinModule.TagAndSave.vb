@@ -82,14 +82,14 @@ Namespace Outlook
         End Sub
 
         Private Async Function TagAndSaveSelectedEmailsAsync(selectedMails As Microsoft.Office.Interop.Outlook.Selection) As Task
-            Dim obj As Object = Nothing
+            Dim firstSelected As Object = Nothing
             ' Outlook's Selection is 1-based, so index 1 is the first selected item; an empty
             ' selection ends here without prompting.
             If Not (IsNothing(selectedMails)) AndAlso selectedMails.Count > 0 Then
-                obj = selectedMails(1)
+                firstSelected = selectedMails(1)
             End If
 
-            If IsNothing(obj) Then
+            If IsNothing(firstSelected) Then
                 Return
             End If
 
