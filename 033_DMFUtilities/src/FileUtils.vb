@@ -374,10 +374,10 @@ Public Class FileUtils
             GetShell32Namespace = objShell.NameSpace(Path.GetDirectoryName(sFile))
         Catch
             Dim t As Type = Type.GetTypeFromProgID("Shell.Application")
-            Dim obj As Object = Activator.CreateInstance(t)
+            Dim shell As Object = Activator.CreateInstance(t)
             GetShell32Namespace = CType(t.InvokeMember("NameSpace",
                                                  BindingFlags.InvokeMethod, Nothing,
-                                                 obj, New Object() {Path.GetDirectoryName(sFile)}), Shell32.Folder)
+                                                 shell, New Object() {Path.GetDirectoryName(sFile)}), Shell32.Folder)
         End Try
 
     End Function
