@@ -218,7 +218,7 @@ ItemSkip:
 
         ' Create brand settings from resources
         settings = New LorneLor.RallaVikSettings(
-            CStr(System.Windows.Application.Current.Resources("_DMF_BrandNameLong").ToString), _
+            System.Windows.Application.Current.Resources("_DMF_BrandNameLong").ToString, _
             "Outlook", "12", "[DMF]/[DMFPro]/[Message]")
 
         Return settings.GetBrandName <> ""
