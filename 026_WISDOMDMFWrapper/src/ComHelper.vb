@@ -128,11 +128,10 @@ Public Class ComHelper
                             End Function)
     End Sub
     Private Shared Function KnownSandBoxedApps() As IList(Of String)
-        Dim knownApps As List(Of String) = New List(Of String) From {
+        Return New List(Of String) From {
             "RallaVikPluginBroker",
             "RallaVikPluginBroker_x64"
         }
-        Return knownApps
     End Function
     ''' <summary>
     ''' True when the current process name matches a known broker name, ignoring case.
