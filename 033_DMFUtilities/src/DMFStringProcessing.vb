@@ -110,7 +110,7 @@ Public Class DMFStringProcessing
 
         sPosition = InStr(1, sSite, "//", CompareMethod.Text)
         sPosition = CShort(sPosition + 2)
-        sPosition = InStr(CInt(sPosition), sSite, "/", CompareMethod.Text)
+        sPosition = InStr(sPosition, sSite, "/", CompareMethod.Text)
 
         If sPosition = 0 Then
             Return sSite
