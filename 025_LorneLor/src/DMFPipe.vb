@@ -79,7 +79,7 @@ Public Class DMFPipe
             oSettings = objPipeHelper.RedefineActionXML("BeforeSingleOpenGetLocation", oSettings)
         End If
 
-        If oSettings.ActionXML.OuterXml = "<cancel />" Then
+        If oSettings.ActionXML.OuterXml = RallaVikSettings.ActionCancelled Then
 
             'return with no action
             Return oSettings
@@ -95,7 +95,7 @@ Public Class DMFPipe
         End If
 
         'check to see if we selected a file
-        If oSettings.ActionXML.OuterXml = "<cancel />" Then
+        If oSettings.ActionXML.OuterXml = RallaVikSettings.ActionCancelled Then
 
             'return with no action
             Return oSettings
@@ -111,7 +111,7 @@ Public Class DMFPipe
 
         End If
 
-        If oSettings.ActionXML.OuterXml = "<cancel />" Then
+        If oSettings.ActionXML.OuterXml = RallaVikSettings.ActionCancelled Then
 
             'return with no action
             Return oSettings
