@@ -321,7 +321,7 @@ ItemSkip:
                 Await Me.oExplorerCode.SaveFromOffline_DMFPipeAsync(Folder, strCurrentUser, New RallaVik.DMF.WPFExtensions.OutlookItems, New RallaVik.DMF.WPFExtensions.Outlook.ClsOutlookExplorerExtension)
                 ' An action document of exactly "<cancel />" is treated as a cancelled upload.
                 ' Every item without the offline marker in its subject is then deleted.
-                If oSettings.ActionXML.OuterXml = "<cancel />" Then
+                If oSettings.ActionXML.OuterXml = LorneLor.RallaVikSettings.ActionCancelled Then
                     For Each oItem In Folder.Items
 
                         Dim objTarget As Object = oItem
