@@ -34,9 +34,9 @@ Public Class PluginsHelper
             Dim dllFiles() As String = IO.Directory.GetFiles(pluginsPath, "*.dll")
             For Each file As String In dllFiles
                 Try
-                    Dim v As Assembly = Assembly.LoadFrom(file)
-                    If IsPluginAssembly(v) Then
-                        assemblies.Add(v)
+                    Dim candidate As Assembly = Assembly.LoadFrom(file)
+                    If IsPluginAssembly(candidate) Then
+                        assemblies.Add(candidate)
                     End If
                 Catch
                 End Try
