@@ -212,11 +212,11 @@ Public Class DMFRegistryInterface
             Using regKey As RegistryKey = Global.Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subKey, False)
 
                 If regKey Is Nothing Then Return String.Empty
-                Dim v As Object = regKey.GetValue(valueName)
-                If v Is Nothing Then Return String.Empty
+                Dim regValue As Object = regKey.GetValue(valueName)
+                If regValue Is Nothing Then Return String.Empty
 
                 'Guard against INT vs string value being set accidentally
-                Return Convert.ToString(v, CultureInfo.InvariantCulture)
+                Return Convert.ToString(regValue, CultureInfo.InvariantCulture)
             End Using
         Catch
             Return String.Empty
