@@ -71,10 +71,10 @@ Partial Public Class clsOutlookExplorer
             ' IsCategoryFlagSet matches whole entries, so the flag is not appended twice.
             If IsNothing(mi.Categories) OrElse Not IsCategoryFlagSet(mi, flagText) Then
                 'get the separator from the registry
-                Dim x As String = Utils.RetrieveEmailCategoryListSeparatorFromRegistry()
+                Dim separator As String = Utils.RetrieveEmailCategoryListSeparatorFromRegistry()
                 ' The separator is followed by a space, e.g. "Red" with separator "," becomes
                 ' "Red, Saved".
-                mi.Categories = mi.Categories & String.Format("{0} ", x) & flagText
+                mi.Categories = mi.Categories & String.Format("{0} ", separator) & flagText
                 mi.Save()
                 Trace.WriteInformation($"Saved flag category '{flagText}' with color '{flagColor}' was added successfully")
             End If
