@@ -522,8 +522,8 @@ Partial Public Class AddinModule
                 Return (False, False, False)
             End If
 
-            Dim b = folderPath.StartsWith(SharePointfolderPath, StringComparison.Ordinal)
-            Return (False, b, b)
+            Dim isBelowSharePointFolder = folderPath.StartsWith(SharePointfolderPath, StringComparison.Ordinal)
+            Return (False, isBelowSharePointFolder, isBelowSharePointFolder)
         Catch ex As Exception
             Trace.WriteError(ex)
             Return (False, False, False)
