@@ -23,10 +23,10 @@ Public Class OfficeBasedProcessing
         On Error Resume Next
 
         Dim rf = oApplication.RecentFiles
-        Dim c As Integer = rf.count
+        Dim recentFileCount As Integer = rf.count
         ' RecentFiles is 1-based. The loop does not stop at the first match; it only records
         ' whether one was seen.
-        For i = 1 To c
+        For i = 1 To recentFileCount
             If LCase(rf(i).Path & "/" & rf(i).Name) = LCase(sFilename) Then
                 found = True
             End If
