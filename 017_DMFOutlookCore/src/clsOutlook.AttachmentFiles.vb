@@ -41,11 +41,11 @@ Partial Public Class clsOutlook
                         If Path.HasExtension(.FileName) Then
                             Dim att As Outlook.Attachment = oThisEmail.Attachments.Item(iAttachmentIndex)
                             If att IsNot Nothing Then
-                                Dim flag = If(att.PropertyAccessor.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x37140003")?.ToString(), String.Empty)
+                                Dim attachFlags = If(att.PropertyAccessor.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x37140003")?.ToString(), String.Empty)
                                 ' Attachments whose flag reads "4" are left out of the picker;
                                 ' GetValidMapiAttachmentName applies the same value-4 check
                                 ' when counting attachments inside a saved .msg.
-                                If flag = "4" Then Continue For
+                                If attachFlags = "4" Then Continue For
                                 Dim originalFilename As String = att.FileName
                                 attachmentsDialog.Add(iAttachmentIndex, originalFilename)
                             End If
