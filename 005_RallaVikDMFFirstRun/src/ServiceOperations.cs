@@ -123,8 +123,7 @@ namespace RallaVik.DMF.FirstRun
         public async Task<bool> LibraryExistsAsync(Uri webUri, string libraryTitle)
         {
             string spoAdminUri = webUri.GetComponents(UriComponents.SchemeAndServer, UriFormat.SafeUnescaped);
-            var result = await AcquireTokenAsync(new[] { $"{spoAdminUri}/.default" });
-            var authResult = result;
+            var authResult = await AcquireTokenAsync(new[] { $"{spoAdminUri}/.default" });
             // CSOM calls block, so they run on a pool thread rather than the dispatcher thread.
             return await Task.Run(() =>
             {
@@ -144,8 +143,7 @@ namespace RallaVik.DMF.FirstRun
         {
             var spoAdminUri = webUri.GetComponents(UriComponents.SchemeAndServer, UriFormat.SafeUnescaped);
 
-            var result = await AcquireTokenAsync(new[] { $"{spoAdminUri}/.default" });
-            var authResult = result;
+            var authResult = await AcquireTokenAsync(new[] { $"{spoAdminUri}/.default" });
             await Task.Run(() =>
             {
                 using (var clientContext = new PnP.Framework.AuthenticationManager().GetAccessTokenContext(webUri.ToString(), authResult.AccessToken))
