@@ -15,7 +15,7 @@ namespace RallaVik.DMF.FirstRun.UI.Pages
         public DiscoveryPage(ExperienceViewModel experience)
         {
             this.InitializeComponent();
-            this.DataContext = (object)new DiscoveryPageViewModel(experience);
+            this.DataContext = new DiscoveryPageViewModel(experience);
         }
     }
 }

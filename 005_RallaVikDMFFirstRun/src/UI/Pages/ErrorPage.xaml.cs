@@ -15,7 +15,7 @@ namespace RallaVik.DMF.FirstRun.UI.Pages
         public ErrorPage(ExperienceViewModel experience, Exception ex)
         {
             this.InitializeComponent();
-            this.DataContext = (object)new ErrorPageViewModel(experience)
+            this.DataContext = new ErrorPageViewModel(experience)
             {
                 Error = ex
             };
