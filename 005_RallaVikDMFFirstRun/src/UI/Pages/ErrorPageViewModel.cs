@@ -26,13 +26,13 @@ namespace RallaVik.DMF.FirstRun.UI.Pages
             {
                 // The command is created on first access and then reused, so bindings always see
                 // the same instance.
-                return this._initPageCommand ?? (this._initPageCommand = new RelayCommand((Action<object>)(x =>
+                return this._initPageCommand ?? (this._initPageCommand = new RelayCommand(x =>
                 {
                     // The bound page is kept so CloseCommand can find its host window; it stays
                     // null until this command has run.
                     this._page = x as Page;
-                    Telemetry.Track(this.Experience, (Action)(() => RallaVik.DMF.FirstRun.Experience.Telemetry.TrackPageView("ErrorPage")));
-                })));
+                    Telemetry.Track(this.Experience, () => RallaVik.DMF.FirstRun.Experience.Telemetry.TrackPageView("ErrorPage"));
+                }));
             }
         }
 
@@ -40,19 +40,19 @@ namespace RallaVik.DMF.FirstRun.UI.Pages
         {
             get
             {
-                return this._startAgainCommand ?? (this._startAgainCommand = new RelayCommand((Action<object>)(x =>
+                return this._startAgainCommand ?? (this._startAgainCommand = new RelayCommand(x =>
                 {
                     // TenantType is read when the command runs, so DiscoveryInfo must be set by
                     // then or this throws.
                     Dictionary<string, string> telemetryProperties = new()
                     {
-                        { "TenantType", Enum.GetName(typeof(TenantType), (object)this.Experience.Model.DiscoveryInfo.TenantType) }
+                        { "TenantType", Enum.GetName(typeof(TenantType), this.Experience.Model.DiscoveryInfo.TenantType) }
                     };
-                    Telemetry.Track(this.Experience, (Action)(() => RallaVik.DMF.FirstRun.Experience.Telemetry.TrackEvent("StartAgainCommand", telemetryProperties)));
+                    Telemetry.Track(this.Experience, () => RallaVik.DMF.FirstRun.Experience.Telemetry.TrackEvent("StartAgainCommand", telemetryProperties));
                     WelcomePage experience = new WelcomePage(this.Experience);
                     ((WelcomePageViewModel)experience.DataContext).SkipWelcome = true;
                     this.Experience.NavigationService.Navigate(experience);
-                })));
+                }));
             }
         }
 
@@ -60,20 +60,20 @@ namespace RallaVik.DMF.FirstRun.UI.Pages
         {
             get
             {
-                return this._closeCommand ?? (this._closeCommand = new RelayCommand((Action<object>)(x =>
+                return this._closeCommand ?? (this._closeCommand = new RelayCommand(x =>
                 {
                     Dictionary<string, string> telemetryProperties = new()
                     {
-                        { "TenantType", Enum.GetName(typeof(TenantType), (object)this.Experience.Model.DiscoveryInfo.TenantType) }
+                        { "TenantType", Enum.GetName(typeof(TenantType), this.Experience.Model.DiscoveryInfo.TenantType) }
                     };
-                    Telemetry.Track(this.Experience, (Action)(() => RallaVik.DMF.FirstRun.Experience.Telemetry.TrackEvent("CloseCommand", telemetryProperties)));
+                    Telemetry.Track(this.Experience, () => RallaVik.DMF.FirstRun.Experience.Telemetry.TrackEvent("CloseCommand", telemetryProperties));
                     // If InitPageCommand never ran, _page is null, no window is found and the
                     // command does nothing.
-                    Window window = Window.GetWindow((DependencyObject)this._page);
+                    Window window = Window.GetWindow(this._page);
                     if (window == null)
                         return;
                     window.Close();
-                })));
+                }));
             }
         }
 
@@ -88,7 +88,7 @@ namespace RallaVik.DMF.FirstRun.UI.Pages
                 this._error = value;
                 // Each assignment reports the exception to telemetry, including a null value, so
                 // set Error only once per failure.
-                Telemetry.Track(this.Experience, (Action)(() => RallaVik.DMF.FirstRun.Experience.Telemetry.TrackException(value)));
+                Telemetry.Track(this.Experience, () => RallaVik.DMF.FirstRun.Experience.Telemetry.TrackException(value));
                 this.OnPropertyChanged(nameof(Error));
             }
         }
