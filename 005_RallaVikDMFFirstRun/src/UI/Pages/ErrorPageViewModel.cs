@@ -49,9 +49,9 @@ namespace RallaVik.DMF.FirstRun.UI.Pages
                         { "TenantType", Enum.GetName(typeof(TenantType), this.Experience.Model.DiscoveryInfo.TenantType) }
                     };
                     Telemetry.Track(this.Experience, () => RallaVik.DMF.FirstRun.Experience.Telemetry.TrackEvent("StartAgainCommand", telemetryProperties));
-                    WelcomePage experience = new WelcomePage(this.Experience);
-                    ((WelcomePageViewModel)experience.DataContext).SkipWelcome = true;
-                    this.Experience.NavigationService.Navigate(experience);
+                    WelcomePage welcomePage = new WelcomePage(this.Experience);
+                    ((WelcomePageViewModel)welcomePage.DataContext).SkipWelcome = true;
+                    this.Experience.NavigationService.Navigate(welcomePage);
                 }));
             }
         }
