@@ -23,7 +23,7 @@ namespace RallaVik.DMF.FirstRun.UI.Pages
         {
             get
             {
-                return this._initPageCommand ?? (this._initPageCommand = new RelayCommand((Action<object>)(x =>
+                return this._initPageCommand ?? (this._initPageCommand = new RelayCommand(x =>
                 {
                     // Any other argument skips the discovery wiring but the page view is still
                     // tracked.
@@ -35,8 +35,8 @@ namespace RallaVik.DMF.FirstRun.UI.Pages
                         discoveryPage.ServerDiscovery.CompleteAction = OnAfterServerDiscovery;
                         discoveryPage.ServerDiscovery.WelcomeFooterText = "Sign in to Microsoft 365 to automatically add SharePoint Online and OneDrive servers. If you have an on-premises SharePoint server select that option and enter the URL.";
                     }
-                    Telemetry.Track(this.Experience, (Action)(() => RallaVik.DMF.FirstRun.Experience.Telemetry.TrackPageView("DiscoveryPage")));
-                })));
+                    Telemetry.Track(this.Experience, () => RallaVik.DMF.FirstRun.Experience.Telemetry.TrackPageView("DiscoveryPage"));
+                }));
             }
         }
 
@@ -46,7 +46,7 @@ namespace RallaVik.DMF.FirstRun.UI.Pages
             {
                 // The sample library lookup runs only when a My Site host was found; otherwise
                 // SampleContentExists keeps its previous value.
-                if (this.Experience.Model.DiscoveryInfo.MySiteHostUri != (Uri)null)
+                if (this.Experience.Model.DiscoveryInfo.MySiteHostUri != null)
                 {
                     ServiceOperations serviceOperations = new ServiceOperations(this.Experience.Model.DiscoveryInfo);
                     ExperienceModel model = this.Experience.Model;
@@ -64,9 +64,9 @@ namespace RallaVik.DMF.FirstRun.UI.Pages
                 await AddServersAsync();
 
                 if (this.Experience.Model.CanProvisionSampleContent)
-                    this.Experience.NavigationService.Navigate((object)new SampleContentPage(this.Experience));
+                    this.Experience.NavigationService.Navigate(new SampleContentPage(this.Experience));
                 else
-                    this.Experience.NavigationService.Navigate((object)new LaunchPage(this.Experience));
+                    this.Experience.NavigationService.Navigate(new LaunchPage(this.Experience));
             }
             catch (Exception ex)
             {
@@ -78,7 +78,7 @@ namespace RallaVik.DMF.FirstRun.UI.Pages
         {
             // A missing source cache is not an error, because an on-premises sign-in may produce
             // no cache file.
-            if (path == (Uri)null || !File.Exists(this.Experience.Model.DiscoveryInfo.TokenCacheFilePath))
+            if (path == null || !File.Exists(this.Experience.Model.DiscoveryInfo.TokenCacheFilePath))
                 return;
             string createdFolder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "RallaVik DMF", "Cache", "TokenCache");
             Directory.CreateDirectory(createdFolder);
@@ -92,14 +92,14 @@ namespace RallaVik.DMF.FirstRun.UI.Pages
         private async Task AddServersAsync()
         {
             List<ServiceTypes.Server> serversToAdd = new();
-            if (this.Experience.Model.DiscoveryInfo.RootSiteUri != (Uri)null)
+            if (this.Experience.Model.DiscoveryInfo.RootSiteUri != null)
             {
                 // Online tenants are titled by organization name; on-premises servers are titled
                 // by host name, since they may have no organization name.
                 ServiceTypes.Server server1 = this.Experience.Model.DiscoveryInfo.TenantType == TenantType.SharePointOnline ? CreateServer(this.Experience.Model, "SharePoint Online - " + this.Experience.Model.DiscoveryInfo.OrganizationDisplayName, this.Experience.Model.DiscoveryInfo.RootSiteUri) : CreateServer(this.Experience.Model, "SharePoint - " + this.Experience.Model.DiscoveryInfo.RootSiteUri.GetComponents(UriComponents.Host, UriFormat.SafeUnescaped), this.Experience.Model.DiscoveryInfo.RootSiteUri);
                 serversToAdd.Add(server1);
             }
-            if (this.Experience.Model.DiscoveryInfo.MySiteHostUri != (Uri)null)
+            if (this.Experience.Model.DiscoveryInfo.MySiteHostUri != null)
             {
                 // The OneDrive entry reuses the organization name, which can be empty for
                 // on-premises tenants.
