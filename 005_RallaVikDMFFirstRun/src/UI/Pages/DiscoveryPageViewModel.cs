@@ -96,15 +96,15 @@ namespace RallaVik.DMF.FirstRun.UI.Pages
             {
                 // Online tenants are titled by organization name; on-premises servers are titled
                 // by host name, since they may have no organization name.
-                ServiceTypes.Server server1 = this.Experience.Model.DiscoveryInfo.TenantType == TenantType.SharePointOnline ? CreateServer(this.Experience.Model, "SharePoint Online - " + this.Experience.Model.DiscoveryInfo.OrganizationDisplayName, this.Experience.Model.DiscoveryInfo.RootSiteUri) : CreateServer(this.Experience.Model, "SharePoint - " + this.Experience.Model.DiscoveryInfo.RootSiteUri.GetComponents(UriComponents.Host, UriFormat.SafeUnescaped), this.Experience.Model.DiscoveryInfo.RootSiteUri);
-                serversToAdd.Add(server1);
+                ServiceTypes.Server rootSiteServer = this.Experience.Model.DiscoveryInfo.TenantType == TenantType.SharePointOnline ? CreateServer(this.Experience.Model, "SharePoint Online - " + this.Experience.Model.DiscoveryInfo.OrganizationDisplayName, this.Experience.Model.DiscoveryInfo.RootSiteUri) : CreateServer(this.Experience.Model, "SharePoint - " + this.Experience.Model.DiscoveryInfo.RootSiteUri.GetComponents(UriComponents.Host, UriFormat.SafeUnescaped), this.Experience.Model.DiscoveryInfo.RootSiteUri);
+                serversToAdd.Add(rootSiteServer);
             }
             if (this.Experience.Model.DiscoveryInfo.MySiteHostUri != null)
             {
                 // The OneDrive entry reuses the organization name, which can be empty for
                 // on-premises tenants.
-                ServiceTypes.Server server2 = CreateServer(this.Experience.Model, "OneDrive - " + this.Experience.Model.DiscoveryInfo.OrganizationDisplayName, this.Experience.Model.DiscoveryInfo.MySiteHostUri);
-                serversToAdd.Add(server2);
+                ServiceTypes.Server oneDriveServer = CreateServer(this.Experience.Model, "OneDrive - " + this.Experience.Model.DiscoveryInfo.OrganizationDisplayName, this.Experience.Model.DiscoveryInfo.MySiteHostUri);
+                serversToAdd.Add(oneDriveServer);
             }
             // The registry service is contacted only when at least one server was found.
             if (serversToAdd.Any<ServiceTypes.Server>())
