@@ -95,10 +95,10 @@ namespace RallaVik.DMF.FirstRun.UI
                 return;
             }
 
-            DispatcherUtility.BeginInvoke((Action)(() =>
+            DispatcherUtility.BeginInvoke(() =>
             {
                 this._navigateAction?.Invoke(html);
-            }));
+            });
         }
 
         private void SetupWebView2Control()
@@ -111,7 +111,7 @@ namespace RallaVik.DMF.FirstRun.UI
                     this._webView2.CoreWebView2InitializationCompleted += this.WebView2_InitializationCompleted;
                     this._navigateAction = new Action<string>(this.NavigateToStringWebView2Control);
                     this.MainGrid.Children.Clear();
-                    this.MainGrid.Children.Add((UIElement)this._webView2);
+                    this.MainGrid.Children.Add(this._webView2);
 
                     var env = await CoreWebView2Environment.CreateAsync(null, WebView2UserDataFolder);
                     await this._webView2.EnsureCoreWebView2Async(env);
@@ -242,15 +242,15 @@ namespace RallaVik.DMF.FirstRun.UI
 
         private void SetupBrowserControl()
         {
-            DispatcherUtility.BeginInvoke((Action)(() =>
+            DispatcherUtility.BeginInvoke(() =>
             {
                 this._webBrowser = new WebBrowser();
                 this._webBrowser.Navigated += new System.Windows.Navigation.NavigatedEventHandler(WebViewControl.WebBrowser_Navigated);
                 this._webBrowser.Loaded += this.WebBrowser_Loaded;
                 this._navigateAction = new Action<string>(this.NavigateToStringBrowserControl);
                 this.MainGrid.Children.Clear();
-                this.MainGrid.Children.Add((UIElement)this._webBrowser);
-            }));
+                this.MainGrid.Children.Add(this._webBrowser);
+            });
         }
 
         private void WebBrowser_Loaded(object sender, RoutedEventArgs e)
@@ -296,13 +296,10 @@ namespace RallaVik.DMF.FirstRun.UI
                 if (webBrowserControl == null)
                     return;
                 FieldInfo field = typeof(System.Windows.Controls.WebBrowser).GetField("_axIWebBrowser2", BindingFlags.Instance | BindingFlags.NonPublic);
-                if (field == (FieldInfo)null)
+                if (field == null)
                     return;
-                object obj = field.GetValue((object)webBrowserControl);
-                obj?.GetType().InvokeMember("Silent", BindingFlags.SetProperty, (Binder)null, obj, new object[1]
-                {
-          (object) true
-                });
+                object obj = field.GetValue(webBrowserControl);
+                obj?.GetType().InvokeMember("Silent", BindingFlags.SetProperty, null, obj, new object[] { true });
             }
             catch (Exception ex)
             {
@@ -345,7 +342,7 @@ namespace RallaVik.DMF.FirstRun.UI
         public void Dispose()
         {
             this.Dispose(true);
-            GC.SuppressFinalize((object)this);
+            GC.SuppressFinalize(this);
         }
 
         ~WebViewControl() => this.Dispose(false);
