@@ -298,8 +298,8 @@ namespace RallaVik.DMF.FirstRun.UI
                 FieldInfo field = typeof(System.Windows.Controls.WebBrowser).GetField("_axIWebBrowser2", BindingFlags.Instance | BindingFlags.NonPublic);
                 if (field == null)
                     return;
-                object obj = field.GetValue(webBrowserControl);
-                obj?.GetType().InvokeMember("Silent", BindingFlags.SetProperty, null, obj, new object[] { true });
+                object axWebBrowser = field.GetValue(webBrowserControl);
+                axWebBrowser?.GetType().InvokeMember("Silent", BindingFlags.SetProperty, null, axWebBrowser, new object[] { true });
             }
             catch (Exception ex)
             {
