@@ -39,13 +39,13 @@ namespace RallaVik.DMF.FirstRun.UI
         {
             // With the invariant culture, null reads as false, the strings "True" and "False"
             // parse, and any nonzero number is true. Other strings throw FormatException.
-            var val = System.Convert.ToBoolean(value, CultureInfo.InvariantCulture);
+            var isVisible = System.Convert.ToBoolean(value, CultureInfo.InvariantCulture);
             if (IsReversed)
             {
-                val = !val;
+                isVisible = !isVisible;
             }
 
-            if (val)
+            if (isVisible)
             {
                 return Visibility.Visible;
             }
