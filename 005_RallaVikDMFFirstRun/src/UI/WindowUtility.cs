@@ -9,8 +9,7 @@ namespace RallaVik.DMF.FirstRun.UI
     public static class WindowUtility
     {
         /// <summary>
-        /// These literal values are used directly in RemoveIcon below rather than by name, so keep
-        /// both in step if either changes.
+        /// Window styles, SetWindowPos flags and icon message values used by RemoveIcon below.
         /// </summary>
         private const int GWL_EXSTYLE = -20;
         private const int WS_EX_DLGMODALFRAME = 1;
@@ -54,16 +53,15 @@ namespace RallaVik.DMF.FirstRun.UI
             // The handle is zero until the window has been shown or its source created, so call
             // this after the window exists.
             nint handle = new WindowInteropHelper(w).Handle;
-            int windowLong = WindowUtility.GetWindowLong(handle, -20);
+            int windowLong = WindowUtility.GetWindowLong(handle, GWL_EXSTYLE);
             // Adding the modal dialog frame style is what lets the title bar drop its icon.
-            WindowUtility.SetWindowLong(handle, -20, windowLong | 1);
+            WindowUtility.SetWindowLong(handle, GWL_EXSTYLE, windowLong | WS_EX_DLGMODALFRAME);
             // Clearing both the small and big icons with WM_SETICON stops the system from drawing
             // a cached icon.
-            WindowUtility.SendMessage(handle, 128U, (nint)0, (nint)0);
-            WindowUtility.SendMessage(handle, 128U, (nint)1, (nint)0);
-            // 39 is SWP_NOSIZE | SWP_NOMOVE | SWP_NOZORDER | SWP_FRAMECHANGED (1+2+4+32), so only
-            // the frame is redrawn and position, size and z-order stay unchanged.
-            WindowUtility.SetWindowPos(handle, (nint)0, 0, 0, 0, 0, 39U);
+            WindowUtility.SendMessage(handle, WM_SETICON, ICON_SMALL, (nint)0);
+            WindowUtility.SendMessage(handle, WM_SETICON, ICON_BIG, (nint)0);
+            // Only the frame is redrawn; position, size and z-order stay unchanged.
+            WindowUtility.SetWindowPos(handle, (nint)0, 0, 0, 0, 0, SWP_NOSIZE | SWP_NOMOVE | SWP_NOZORDER | SWP_FRAMECHANGED);
         }
 
         ///Temp directory for WebView2
