@@ -187,10 +187,9 @@ namespace RallaVik.DMF.FirstRun.UI.Pages
                         var hwnd = outlooks.First().MainWindowHandle;
 
                         // bring Outlook window to front
-                        int SW_SHOWMAXIMIZED = 3;
                         // Maximises the window before asking for the foreground, so the existing
                         // Outlook window is restored as well as focused.
-                        NativeMethods.ShowWindowAsync(hwnd, SW_SHOWMAXIMIZED);
+                        NativeMethods.ShowWindowAsync(hwnd, WindowUtility.SW_SHOWMAXIMIZED);
                         NativeMethods.SetForegroundWindow(hwnd);
                     }
                     else
