@@ -602,32 +602,32 @@ namespace RallaVik.SharePoint.Types
         /// </summary>
         public static List<FieldValue> CreateForContentType(miveRenContentType ct)
         {
-            FieldValue value1 = new FieldValue();
-            value1._field = new Field();
-            value1._field.InternalName = "ContentType";
-            value1._displayValue = ct.Name;
-            value1._field.Type = "Text";
-            FieldValue value2 = new FieldValue();
-            value2._field = new Field();
-            value2._field.InternalName = "ContentTypeId";
-            value2._displayValue = ct.Id;
-            value2._field.Type = "Text";
-            return new List<FieldValue>() { value1, value2 };
+            FieldValue contentTypeValue = new FieldValue();
+            contentTypeValue._field = new Field();
+            contentTypeValue._field.InternalName = "ContentType";
+            contentTypeValue._displayValue = ct.Name;
+            contentTypeValue._field.Type = "Text";
+            FieldValue contentTypeIdValue = new FieldValue();
+            contentTypeIdValue._field = new Field();
+            contentTypeIdValue._field.InternalName = "ContentTypeId";
+            contentTypeIdValue._displayValue = ct.Id;
+            contentTypeIdValue._field.Type = "Text";
+            return new List<FieldValue>() { contentTypeValue, contentTypeIdValue };
         }
 
         public static List<FieldValue> CreateForContentType(miveRenContentTypeInfo ct)
         {
-            FieldValue value1 = new FieldValue();
-            value1._field = new Field();
-            value1._field.InternalName = "ContentType";
-            value1._displayValue = ct.Name;
-            value1._field.Type = "Text";
-            FieldValue value2 = new FieldValue();
-            value2._field = new Field();
-            value2._field.InternalName = "ContentTypeId";
-            value2._displayValue = ct.Id;
-            value2._field.Type = "Text";
-            return new List<FieldValue>() { value1, value2 };
+            FieldValue contentTypeValue = new FieldValue();
+            contentTypeValue._field = new Field();
+            contentTypeValue._field.InternalName = "ContentType";
+            contentTypeValue._displayValue = ct.Name;
+            contentTypeValue._field.Type = "Text";
+            FieldValue contentTypeIdValue = new FieldValue();
+            contentTypeIdValue._field = new Field();
+            contentTypeIdValue._field.InternalName = "ContentTypeId";
+            contentTypeIdValue._displayValue = ct.Id;
+            contentTypeIdValue._field.Type = "Text";
+            return new List<FieldValue>() { contentTypeValue, contentTypeIdValue };
         }
 
         public static FieldValue GetTitleField(string val)
