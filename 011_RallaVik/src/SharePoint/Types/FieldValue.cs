@@ -274,8 +274,8 @@ namespace RallaVik.SharePoint.Types
         {
             try
             {
-                string val = DisplayValue;
-                if (string.IsNullOrEmpty(val))
+                string displayValue = DisplayValue;
+                if (string.IsNullOrEmpty(displayValue))
                 {
                     return;
                 }
@@ -285,9 +285,9 @@ namespace RallaVik.SharePoint.Types
                     case "DateTime":
                     case "Date":
                         {
-                            if (!DateTimeUtility.TryParseISO8601String(val, out DateTime tmp))
+                            if (!DateTimeUtility.TryParseISO8601String(displayValue, out DateTime tmp))
                             {
-                                Logger.WriteWarning("Unable to parse DateTime string. Expected an ISO 8601 string. DisplayValue=" + val);
+                                Logger.WriteWarning("Unable to parse DateTime string. Expected an ISO 8601 string. DisplayValue=" + displayValue);
                             }
                             break;
                         }
