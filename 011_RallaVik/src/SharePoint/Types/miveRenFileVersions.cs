@@ -194,7 +194,7 @@ namespace RallaVik.SharePoint.Types
             }
             catch (Exception)
             {
-                // Issue with determining if versioning is enabled where versions are from child site (Bug# 21252). Some other server-related issues too.
+                // Issue with determining if versioning is enabled where versions are from child site. Some other server-related issues too.
                 versioningEnabled = true;
             }
 
@@ -233,7 +233,7 @@ namespace RallaVik.SharePoint.Types
             }
             catch (Exception)
             {
-                // Issue with determining if versioning is enabled where versions are from child site (Bug# 21252). Some other server-related issues too.
+                // Issue with determining if versioning is enabled where versions are from child site. Some other server-related issues too.
                 versioningEnabled = true;
             }
 
