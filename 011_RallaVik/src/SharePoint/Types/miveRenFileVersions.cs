@@ -224,11 +224,11 @@ namespace RallaVik.SharePoint.Types
                 }
                 else
                 {
-                    string val = dom.Element("results").Element("versioning").Attributes("enabled").Select(p => p)
+                    string strEnabled = dom.Element("results").Element("versioning").Attributes("enabled").Select(p => p)
                         .FirstOrDefault().Value;
-                    versioningEnabled = Convert.ToInt32(val) > 0;
-                    string gid = dom.Element("results").Elements("list").Select(p => p).Attributes("id").FirstOrDefault().Value;
-                    listID = new Guid(gid);
+                    versioningEnabled = Convert.ToInt32(strEnabled) > 0;
+                    string listGuid = dom.Element("results").Elements("list").Select(p => p).Attributes("id").FirstOrDefault().Value;
+                    listID = new Guid(listGuid);
                 }
             }
             catch (Exception)
