@@ -38,14 +38,14 @@ namespace RallaVik.SharePoint.Types
                 // row. With display name "Cost Centre" the prefix is
                 // "Cost_x0020_Centre_x003a__x0020_", so "Cost_x0020_Centre_x003a__x0020_Code"
                 // reads column "Code".
-                var val = Convert.ToString(dr[df.columnName.Replace(field.DisplayName.Replace(" ", "_x0020_") + "_x003a__x0020_", "")]);
+                var columnValue = Convert.ToString(dr[df.columnName.Replace(field.DisplayName.Replace(" ", "_x0020_") + "_x003a__x0020_", "")]);
                 // The first display field with a given column name wins and later duplicates are
                 // skipped. The passed field's value is also overwritten, so the shared list ends
                 // up holding the most recently read row.
                 if (!displayValues.ContainsKey(df.columnName))
                 {
-                    df.value = val;
-                    displayValues.Add(df.columnName, new bdcDisplayField(df.displayName, df.columnName, val));
+                    df.value = columnValue;
+                    displayValues.Add(df.columnName, new bdcDisplayField(df.displayName, df.columnName, columnValue));
                 }
                     
             }
