@@ -45,8 +45,7 @@ namespace RallaVik.SharePoint.Types
         {
             try
             {
-                Guid g = new System.Guid(value);
-                return g;
+                return new System.Guid(value);
             }
             catch
             {
