@@ -68,11 +68,11 @@ namespace RallaVik.DMF.OutlookShared
 			var rulesPath = DMFUtilities.DMFSettings.Current.CorporateRulesFilePath.Value;
 			if (string.IsNullOrEmpty(rulesPath)) return null;
 			LocalServiceClient.LocalServiceNoCallback.RunOnChannel(proxy => { corporateRules = proxy.GetCorporateRules(rulesPath); });
-			if (string.IsNullOrEmpty(corporateRules)) return (IWorkflowRules)null;
+			if (string.IsNullOrEmpty(corporateRules)) return null;
 
 			var mailRules = new CorporateWorkflowRules();
 			var corporateWorkflowRules = mailRules.DeserializeWorkflowRules(corporateRules);
-			return (IWorkflowRules)corporateWorkflowRules;
+			return corporateWorkflowRules;
 		}
 
 		/// <summary>
