@@ -385,8 +385,7 @@ namespace RallaVik.DMF.OutlookShared
 		private static IList<MatchedRule> CheckForExistingFilingTags(IWorkflowRules mailRules, IMailItem mailItem)
 		{
 			var workflowRuleset = ((CorporateWorkflowRules)mailRules).GetWorkflowRulesetContainingSubjectExpression();
-			var existingTags = mailRules.GetMatchedRuleLocations(workflowRuleset, mailItem, RuleScope.Both, DMFUtilities.DMFSettings.Current.StopCorporateRuleEvaluationAfterFirstMatch.Value);
-			return existingTags;
+			return mailRules.GetMatchedRuleLocations(workflowRuleset, mailItem, RuleScope.Both, DMFUtilities.DMFSettings.Current.StopCorporateRuleEvaluationAfterFirstMatch.Value);
 		}
 
 		private static void HandleExistingFilingTags(OutlookItem mailItem, ICollection<MatchedRule> matchedRules, string newFilingTag, string tagName)
