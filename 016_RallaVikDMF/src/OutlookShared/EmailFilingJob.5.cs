@@ -54,7 +54,7 @@ namespace RallaVik.DMF.OutlookShared
             }
             catch (Exception ex)
             {
-                DMFUtilities.Trace.WriteError(string.Format("{0}: {1}", (object) nameof (FileIncomingEmailWithCEFOrPEFAsync), (object) ex));
+                DMFUtilities.Trace.WriteError(string.Format("{0}: {1}", nameof(FileIncomingEmailWithCEFOrPEFAsync), ex));
             }
         }
 
