@@ -762,16 +762,14 @@ namespace RallaVik.DMF.OutlookShared
         /// </summary>
         private bool CanFileUsingCEF()
         {
-            var canFile = IsCEFEnabled() && ((int)_rulesProvider & 2) == 2;
-            return canFile;
+            return IsCEFEnabled() && ((int)_rulesProvider & 2) == 2;
         }
 
         private bool CanFileUsingPEF()
         {
             // PEF also has to be enabled and set to fully automatic. The flag bit alone is not
             // enough.
-            var canFile = IsPEFEnabledAndSetToFullyAutomatic() && ((int)_rulesProvider & 4) == 4;
-            return canFile;
+            return IsPEFEnabledAndSetToFullyAutomatic() && ((int)_rulesProvider & 4) == 4;
         }
 
         private bool CanFileOutgoingEmailsUsingPersonalRules(out string outgoingPersonalRulesXml)
@@ -787,8 +785,7 @@ namespace RallaVik.DMF.OutlookShared
             outgoingPersonalRulesXml = saveOnSendRulesXml;
             // Empty rules XML makes the item ineligible whatever the flags say. The SaveOnSend
             // setting must also be on.
-            var canFile = DMFSettings.Current.SaveOnSend.Value && ((int)_rulesProvider & 1) == 1;
-            return canFile;
+            return DMFSettings.Current.SaveOnSend.Value && ((int)_rulesProvider & 1) == 1;
         }
 
         private bool CanFileIncomingEmailsUsingPersonalRules(out string incomingPersonalRulesXml)
@@ -804,8 +801,7 @@ namespace RallaVik.DMF.OutlookShared
             incomingPersonalRulesXml = incomingRulesXml;
             // Same gate as for outgoing mail, but using the IncomingRules XML and the
             // EnableIncomingRules setting.
-            var canFile = DMFSettings.Current.EnableIncomingRules.Value && ((int)_rulesProvider & 1) == 1;
-            return canFile;
+            return DMFSettings.Current.EnableIncomingRules.Value && ((int)_rulesProvider & 1) == 1;
         }
 
         #endregion
