@@ -172,7 +172,7 @@ namespace RallaVik.DMF.OutlookShared
         {
             // Incoming and outgoing mail switch to Personal rules when bit 1 of the provider flags
             // is set; otherwise they take the PEF branch below.
-            var rulesProvider = ((int)_rulesProvider & 1) == 1 ? RulesProvider.Personal : RulesProvider.PEF;
+            var rulesProvider = (_rulesProvider & RulesProvider.Personal) == RulesProvider.Personal ? RulesProvider.Personal : RulesProvider.PEF;
             var rulesInformationText = !isIncomingEmail && rulesProvider == RulesProvider.Personal ? "Saving Outgoing Email with Personal Rules..." : "Saving Email with PEF...";
 
             _addIn.BackstageEvents.OnFileSaving(new SaveCompleteEventArgs() { ConfigurationInformationText = rulesInformationText });
@@ -762,14 +762,14 @@ namespace RallaVik.DMF.OutlookShared
         /// </summary>
         private bool CanFileUsingCEF()
         {
-            return IsCEFEnabled() && ((int)_rulesProvider & 2) == 2;
+            return IsCEFEnabled() && (_rulesProvider & RulesProvider.CEF) == RulesProvider.CEF;
         }
 
         private bool CanFileUsingPEF()
         {
             // PEF also has to be enabled and set to fully automatic. The flag bit alone is not
             // enough.
-            return IsPEFEnabledAndSetToFullyAutomatic() && ((int)_rulesProvider & 4) == 4;
+            return IsPEFEnabledAndSetToFullyAutomatic() && (_rulesProvider & RulesProvider.PEF) == RulesProvider.PEF;
         }
 
         private bool CanFileOutgoingEmailsUsingPersonalRules(out string outgoingPersonalRulesXml)
@@ -785,7 +785,7 @@ namespace RallaVik.DMF.OutlookShared
             outgoingPersonalRulesXml = saveOnSendRulesXml;
             // Empty rules XML makes the item ineligible whatever the flags say. The SaveOnSend
             // setting must also be on.
-            return DMFSettings.Current.SaveOnSend.Value && ((int)_rulesProvider & 1) == 1;
+            return DMFSettings.Current.SaveOnSend.Value && (_rulesProvider & RulesProvider.Personal) == RulesProvider.Personal;
         }
 
         private bool CanFileIncomingEmailsUsingPersonalRules(out string incomingPersonalRulesXml)
@@ -801,7 +801,7 @@ namespace RallaVik.DMF.OutlookShared
             incomingPersonalRulesXml = incomingRulesXml;
             // Same gate as for outgoing mail, but using the IncomingRules XML and the
             // EnableIncomingRules setting.
-            return DMFSettings.Current.EnableIncomingRules.Value && ((int)_rulesProvider & 1) == 1;
+            return DMFSettings.Current.EnableIncomingRules.Value && (_rulesProvider & RulesProvider.Personal) == RulesProvider.Personal;
         }
 
         #endregion
