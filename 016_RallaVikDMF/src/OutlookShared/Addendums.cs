@@ -43,9 +43,9 @@ namespace RallaVik.DMF.OutlookShared
                     // the divider, so the earlier note is cut from the divider up to the next
                     // closing body tag.
                     int iEndBodyPos = sHTML.ToUpper().IndexOf("</BODY>", iDividerPosStart, StringComparison.Ordinal);
-                    string s1 = sHTML.Substring(0, iDividerPosStart);
-                    string s2 = sHTML.Substring(iEndBodyPos);
-                    sHTML = s1 + s2;
+                    string beforeDivider = sHTML.Substring(0, iDividerPosStart);
+                    string fromBodyEnd = sHTML.Substring(iEndBodyPos);
+                    sHTML = beforeDivider + fromBodyEnd;
                 }
 
                 // The closing tags are written again because the match above only confirmed that
