@@ -417,13 +417,13 @@ namespace RallaVik.DMF.OutlookShared
             try
             {
                 var prop = itemType.GetProperty(propertyName);
-                object val = null;
+                object value = null;
                 if (prop != null)
                 {
-                    val = prop.GetValue(item, null);
+                    value = prop.GetValue(item, null);
                 }
 
-                return val;
+                return value;
             }
             catch
             {
