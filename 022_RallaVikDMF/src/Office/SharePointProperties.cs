@@ -190,7 +190,7 @@ namespace RallaVik.DMF.Office
         {
             try
             {
-                var text = string.Empty;
+                var propertyXml = string.Empty;
                 var field = fieldValue?.Field;
                 if (field == null)
                 {
@@ -215,7 +215,7 @@ namespace RallaVik.DMF.Office
                 }
                 else
                 {
-                    text = prop.Xml;
+                    propertyXml = prop.Xml;
                 }
 
                 if (fieldValue.FieldsName == TitleFieldName)
@@ -231,7 +231,7 @@ namespace RallaVik.DMF.Office
                 }
 
 
-                return text;
+                return propertyXml;
             }
             catch (Exception e)
             {
