@@ -442,7 +442,7 @@ namespace RallaVik.DMF.OutlookShared
 
         private async Task ProcessEmailPropertiesAsync(IEnumerable<object> items, IOutlookItems outlookItems, EmailListFileUploader emailUploader, string fieldCondition, bool skipSaveDialogPrompt, bool isAutomaticFiling, IList<IOutlookData> itemsWithTagList)
         {
-            var emailRulesOptions = ((IDmfAddInModule)_addIn).EmailRulesOptions;
+            var emailRulesOptions = _addIn.EmailRulesOptions;
 
             // The mails being filed give the item data, as they do for a save of selected mails (MessageHelper.SaveSelectedAsync).
             if (outlookItems != null && !(outlookItems.ItemData?.Count > 0))
