@@ -87,22 +87,22 @@ namespace RallaVik.SharePoint.Types
         {
             // Lists built from XML are rebuilt from it so Fields are parsed again; a list made
             // without XML gets an empty field collection.
-            var x = _listXml != null ? new miveRenList(_listXml, _listUrl) : new miveRenList();
-            x._listUrl = _listUrl;
-            x.Name = Name;
-            x.webID = webID;
-            x.Id = Id;
-            x.Title = Title;
-            x._webUrl = _webUrl;
-            x.IsPictureLibrary = IsPictureLibrary;
-            x.RequireCheckout = RequireCheckout;
-            x.EnableFolderCreation = EnableFolderCreation;
-            x.EnableVersioning = EnableVersioning;
-            x.EnableModeration = EnableModeration;
-            x.EnableMinorVersion = EnableMinorVersion;
-            x.ItemId = ItemId;
+            var clone = _listXml != null ? new miveRenList(_listXml, _listUrl) : new miveRenList();
+            clone._listUrl = _listUrl;
+            clone.Name = Name;
+            clone.webID = webID;
+            clone.Id = Id;
+            clone.Title = Title;
+            clone._webUrl = _webUrl;
+            clone.IsPictureLibrary = IsPictureLibrary;
+            clone.RequireCheckout = RequireCheckout;
+            clone.EnableFolderCreation = EnableFolderCreation;
+            clone.EnableVersioning = EnableVersioning;
+            clone.EnableModeration = EnableModeration;
+            clone.EnableMinorVersion = EnableMinorVersion;
+            clone.ItemId = ItemId;
 
-            return x;
+            return clone;
         }
 
         public miveRenList()
