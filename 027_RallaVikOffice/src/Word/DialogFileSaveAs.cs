@@ -27,7 +27,7 @@ namespace RallaVik.Office.Word
         {
             get
             {
-                object dlgObj = (object)dlg;
+                object dlgObj = dlg;
                 // Name is not a member of the typed Dialog interface, so it is read and written by
                 // name through late binding.
                 return Convert.ToString(dlgObj.GetType().InvokeMember(
@@ -39,7 +39,7 @@ namespace RallaVik.Office.Word
             }
             set
             {
-                object dlgObj = (object)dlg;
+                object dlgObj = dlg;
                 dlgObj.GetType().InvokeMember(
                     "Name",
                     BindingFlags.SetProperty,
@@ -68,7 +68,7 @@ namespace RallaVik.Office.Word
             set
             {
                 object[] args = new object[1];
-                args[0] = (object)value;
+                args[0] = value;
 
                 dlg.GetType().InvokeMember(
                     "Format",
