@@ -14,8 +14,7 @@ namespace RallaVik.SharePoint.WebServices.Core
         /// </summary>
         public string CreateAuthorizationHeader()
         {
-            string result = $"Bearer {AccessToken}";
-            return result;
+            return $"Bearer {AccessToken}";
         }
     }
 }
