@@ -18,8 +18,7 @@ namespace RallaVik.SharePoint.WebServices.Core
 
         public string GetCacheKey(Uri path)
         {
-            string result = path.GetComponents(UriComponents.StrongAuthority, UriFormat.SafeUnescaped);
-            return result;
+            return path.GetComponents(UriComponents.StrongAuthority, UriFormat.SafeUnescaped);
         }
 
         public bool Contains(Uri path)
