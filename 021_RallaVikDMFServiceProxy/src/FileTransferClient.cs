@@ -14,8 +14,7 @@ namespace RallaVik.DMF.ServiceProxy
         public static async Task<UploadJobInfo> UploadAsync(UploadJobCreationInfo creationInfo, CancellationToken cancellationToken)
         {
             var uploadJob = await CreateUploadJobAsync(creationInfo);
-            var result = await WaitJobCompletedAsync(uploadJob, cancellationToken);
-            return result;
+            return await WaitJobCompletedAsync(uploadJob, cancellationToken);
         }
 
         private static async Task<UploadJobInfo> CreateUploadJobAsync(UploadJobCreationInfo creationInfo)
