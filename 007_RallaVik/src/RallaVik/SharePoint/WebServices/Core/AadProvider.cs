@@ -195,8 +195,7 @@ namespace RallaVik.SharePoint.WebServices.Core
             {
                 var tokenStorageProperties = new StorageCreationPropertiesBuilder(key, TokenCachePath)
                     .Build();
-                var asyncHelper = new AsyncLazy<MsalCacheHelper>(() => MsalCacheHelper.CreateAsync(tokenStorageProperties), _joinableTaskFactory);
-                return asyncHelper;
+                return new AsyncLazy<MsalCacheHelper>(() => MsalCacheHelper.CreateAsync(tokenStorageProperties), _joinableTaskFactory);
             });
             // Existence is checked before the helper is created, so "created" reflects whether the
             // file was absent before this call.
@@ -534,8 +533,7 @@ namespace RallaVik.SharePoint.WebServices.Core
             {
                 authority = CreateAuthority(cloudInstance, tenantId);
             }
-            AuthenticationResult result = await GetTokenAsync(path, authority, new[] { defaultScope }, DefaultAppInfo);
-            return result;
+            return await GetTokenAsync(path, authority, new[] { defaultScope }, DefaultAppInfo);
         }
 
         ICookieProvider ICredentialProvider.CookieProvider { get; set; }
