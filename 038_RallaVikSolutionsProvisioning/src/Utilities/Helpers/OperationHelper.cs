@@ -24,8 +24,7 @@ namespace RallaVik.Solutions.Provisioning.Utilities.Helpers
             var optionKey = arguments.GetStringProperty("OPTIONKEY", true);
             var packageKey = arguments.GetStringProperty("PACKAGEKEY", true);
 
-            var solution = new Solution(optionKey, packageKey);
-            return solution;
+            return new Solution(optionKey, packageKey);
         }
 
 
