@@ -14,9 +14,9 @@ namespace RallaVik.DMF.Cache
 
             // Reading Value forces evaluation. It may run the factory and rethrow its exception. A
             // null object or null value yields default(T).
-            var val = lazyCacheObject?.Value;
-            if (val is T)
-                value = (T)val;
+            var cachedValue = lazyCacheObject?.Value;
+            if (cachedValue is T)
+                value = (T)cachedValue;
             else
                 return default(T);
 
