@@ -75,7 +75,7 @@ namespace RallaVik.SharePoint.WebServices.Core
                 req.AllowAutoRedirect = true;
                 // Ten seconds, so an unreachable server falls through to the prompt rather than
                 // hanging.
-                req.Timeout = 10000;
+                req.Timeout = ServiceAuthenticator.Timeout;
                 req.Method = "GET";
                 req.CookieContainer = CredentialProviders.RegisteredCredentialPromptProviders[PromptTypes.ClaimsPrompt].CookieProvider.GetCookieContainer(wsa.BasePath.ToString());
                 response = (HttpWebResponse)req.GetResponse();
