@@ -33,7 +33,7 @@ namespace RallaVik.SharePoint.WebServices.Core
         /// <summary>
         /// Null when the base class holds a client of another type.
         /// </summary>
-        private Copy.Copy versionsService
+        private Copy.Copy copyService
         {
             get
             {
@@ -57,7 +57,7 @@ namespace RallaVik.SharePoint.WebServices.Core
             CopyResult[] results1 = null;
             // Out parameters cannot be captured by a lambda, so results go through locals and are
             // copied out after the call.
-            var res = (uint)invokeWebMethod(() => { return versionsService.CopyIntoItems(SourceUrl, DestinationUrls, Fields, Stream, out results1); });
+            var res = (uint)invokeWebMethod(() => { return copyService.CopyIntoItems(SourceUrl, DestinationUrls, Fields, Stream, out results1); });
             Results = results1;
             return res;
         }
@@ -71,7 +71,7 @@ namespace RallaVik.SharePoint.WebServices.Core
         public uint CopyIntoItemsLocal(string SourceUrl, string[] DestinationUrls, out CopyResult[] Results)
         {
             CopyResult[] results1 = null;
-            var res = (uint)invokeWebMethod(() => { return versionsService.CopyIntoItemsLocal(SourceUrl, DestinationUrls, out results1); });
+            var res = (uint)invokeWebMethod(() => { return copyService.CopyIntoItemsLocal(SourceUrl, DestinationUrls, out results1); });
             Results = results1;
             return res;
         }
@@ -88,7 +88,7 @@ namespace RallaVik.SharePoint.WebServices.Core
             Byte[] Stream1 = null;
             FieldInformation[] Fields1 = null;
             // On a failed call the outs stay null, since the locals start as null.
-            var res = (uint)invokeWebMethod(() => { return versionsService.GetItem(Url, out Fields1, out Stream1); });
+            var res = (uint)invokeWebMethod(() => { return copyService.GetItem(Url, out Fields1, out Stream1); });
             Stream = Stream1;
             Fields = Fields1;
             return res;
