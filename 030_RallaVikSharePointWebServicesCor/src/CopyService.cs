@@ -54,11 +54,11 @@ namespace RallaVik.SharePoint.WebServices.Core
         /// <returns></returns>
         public uint CopyIntoItems(string SourceUrl, string[] DestinationUrls, FieldInformation[] Fields, byte[] Stream, out CopyResult[] Results)
         {
-            CopyResult[] results1 = null;
+            CopyResult[] copyResults = null;
             // Out parameters cannot be captured by a lambda, so results go through locals and are
             // copied out after the call.
-            var res = (uint)invokeWebMethod(() => { return copyService.CopyIntoItems(SourceUrl, DestinationUrls, Fields, Stream, out results1); });
-            Results = results1;
+            var res = (uint)invokeWebMethod(() => { return copyService.CopyIntoItems(SourceUrl, DestinationUrls, Fields, Stream, out copyResults); });
+            Results = copyResults;
             return res;
         }
         /// <summary>
@@ -70,9 +70,9 @@ namespace RallaVik.SharePoint.WebServices.Core
         /// <returns></returns>
         public uint CopyIntoItemsLocal(string SourceUrl, string[] DestinationUrls, out CopyResult[] Results)
         {
-            CopyResult[] results1 = null;
-            var res = (uint)invokeWebMethod(() => { return copyService.CopyIntoItemsLocal(SourceUrl, DestinationUrls, out results1); });
-            Results = results1;
+            CopyResult[] copyResults = null;
+            var res = (uint)invokeWebMethod(() => { return copyService.CopyIntoItemsLocal(SourceUrl, DestinationUrls, out copyResults); });
+            Results = copyResults;
             return res;
         }
 
@@ -85,12 +85,12 @@ namespace RallaVik.SharePoint.WebServices.Core
         /// <returns></returns>
         public uint GetItem(string Url, out FieldInformation[] Fields, out byte[] Stream)
         {
-            Byte[] Stream1 = null;
-            FieldInformation[] Fields1 = null;
+            Byte[] itemStream = null;
+            FieldInformation[] itemFields = null;
             // On a failed call the outs stay null, since the locals start as null.
-            var res = (uint)invokeWebMethod(() => { return copyService.GetItem(Url, out Fields1, out Stream1); });
-            Stream = Stream1;
-            Fields = Fields1;
+            var res = (uint)invokeWebMethod(() => { return copyService.GetItem(Url, out itemFields, out itemStream); });
+            Stream = itemStream;
+            Fields = itemFields;
             return res;
         }
         #endregion
