@@ -224,18 +224,18 @@ namespace RallaVik.DMF.SharePointArtifacts
 			if (TryGetXmlAttributeValue(xac, "Title", out temp))
 				DisplayText = temp;
 
-			Guid tguid;
-			if (TryGetXmlAttributeValue(xac, "Id", out temp) && Guid.TryParse(temp, out tguid))
-				ID = tguid;
+			Guid id;
+			if (TryGetXmlAttributeValue(xac, "Id", out temp) && Guid.TryParse(temp, out id))
+				ID = id;
 
 			long count;
 			if (TryGetXmlAttributeValue(xac, "Children", out temp) && long.TryParse(temp, out count))
 				Children = count;
 
-			bool boolTemp = false;
-			bool boolTemp2 = false;
-			bool boolTemp3 = false;
-			ulong ultemp;
+			bool metadataNav = false;
+			bool hideFoldersNode = false;
+			bool hasDocumentSetContentType = false;
+			ulong effectivePermissions;
 			bool addPermission = false;
 			
 			if (TryGetXmlAttributeValue(xac, "AbsUrl", out temp))
@@ -246,17 +246,17 @@ namespace RallaVik.DMF.SharePointArtifacts
 			}
 			if (TryGetXmlAttributeValue(xac, "Description", out temp))
 				Description = temp;
-			HasMetadataNavigation = TryGetXmlAttributeValue(xac, "MetadataNav", out temp) && !String.IsNullOrEmpty(temp) && bool.TryParse(temp, out boolTemp) && boolTemp;
-			HideFoldersNode = TryGetXmlAttributeValue(xac, "HideFoldersNode", out temp) && !String.IsNullOrEmpty(temp) && bool.TryParse(temp, out boolTemp2) && boolTemp2;
+			HasMetadataNavigation = TryGetXmlAttributeValue(xac, "MetadataNav", out temp) && !String.IsNullOrEmpty(temp) && bool.TryParse(temp, out metadataNav) && metadataNav;
+			HideFoldersNode = TryGetXmlAttributeValue(xac, "HideFoldersNode", out temp) && !String.IsNullOrEmpty(temp) && bool.TryParse(temp, out hideFoldersNode) && hideFoldersNode;
 			if (TryGetXmlAttributeValue(xac, "ChToken", out temp) && !String.IsNullOrEmpty(temp))
 				ChangeToken = temp;
-			HasDocumentSetContentType = TryGetXmlAttributeValue(xac, "HasDocumentSetContentType", out temp) && !String.IsNullOrEmpty(temp) && bool.TryParse(temp, out boolTemp3) && boolTemp3;
+			HasDocumentSetContentType = TryGetXmlAttributeValue(xac, "HasDocumentSetContentType", out temp) && !String.IsNullOrEmpty(temp) && bool.TryParse(temp, out hasDocumentSetContentType) && hasDocumentSetContentType;
 			if (TryGetXmlAttributeValue(xac, "DefaultView", out temp) && !String.IsNullOrEmpty(temp))
 				DefaultViewTitle = temp;
 
 			// When the attribute is missing or cannot be parsed, long.MaxValue is used, which sets
 			// every bit except the top one.
-			EffectiveBasePermissions = (SPBasePermissions)(TryGetXmlAttributeValue(xac, "EffectivePermissions", out temp) && ulong.TryParse(temp, out ultemp) ? ultemp : long.MaxValue);
+			EffectiveBasePermissions = (SPBasePermissions)(TryGetXmlAttributeValue(xac, "EffectivePermissions", out temp) && ulong.TryParse(temp, out effectivePermissions) ? effectivePermissions : long.MaxValue);
 			
 			// The older "Add" attribute can only add AddListItems on top of the parsed
 			// permissions.
