@@ -36,11 +36,11 @@ namespace RallaVik.DMF.PushFavorites.Internal
                 string subsQueryXml = BuildQuery(subsQuery.SelectMany(x => ((FieldUserValue[])x["mvFollowing"]).Select(u => u.LookupId)).Distinct().Select(x => x.ToString()).ToList(), "Or",
                     "<Query><Where>{0}</Where></Query>",
                     "<And><Eq><FieldRef Name='mvSubscriber' LookupId='TRUE'/><Value Type='User'>{0}</Value></Eq><IsNull><FieldRef Name='mvFollowing' /></IsNull></And>");
-                CamlQuery camlQuery2 = new CamlQuery();
-                camlQuery2.ViewXml =
+                CamlQuery followingQuery = new CamlQuery();
+                followingQuery.ViewXml =
                     @"<View Scope='Default'>" + subsQueryXml +
                     @"<ViewFields><FieldRef Name='Title' /><FieldRef Name='mvSubscriber' /><FieldRef Name='mvSubscriptionUrl' /><FieldRef Name='mvFollowing' /><FieldRef Name='mvFavoriteType' /><FieldRef Name='mvFavoriteGroup' /></ViewFields><RowLimit>2000</RowLimit></View>";
-                ListItemCollection followingItems = list.GetItems(camlQuery2);
+                ListItemCollection followingItems = list.GetItems(followingQuery);
                 context.Load(followingItems);
                 context.ExecuteQuery();
 
