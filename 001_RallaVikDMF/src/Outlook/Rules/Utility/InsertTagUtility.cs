@@ -94,11 +94,11 @@ namespace RallaVik.DMF.Outlook.Rules.Utility
 
                 }
 
-                else if (DoesSelectedPathMatchSpecifiedSavePath(location.Path, currentRule, subjectKeywords, out var namedGroupToMatchedValueMapping2))
+                else if (DoesSelectedPathMatchSpecifiedSavePath(location.Path, currentRule, subjectKeywords, out var namedGroupToMatchedValueMapping))
 
                 {
 
-                    SetFilingTagAndMatchingRule(subjectKeywords, namedGroupToMatchedValueMapping2, currentRule, out filingTag, out matchingRule);
+                    SetFilingTagAndMatchingRule(subjectKeywords, namedGroupToMatchedValueMapping, currentRule, out filingTag, out matchingRule);
 
 
 
