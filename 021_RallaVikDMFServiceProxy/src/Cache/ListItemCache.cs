@@ -165,9 +165,9 @@ namespace RallaVik.DMF.ServiceProxy.Cache
 
 			if (server.IsLite ?? false)
 			{
-				var x = service.GetLiteListItemsValuesFromPath(webUrl, files, listId);
+				var liteValues = service.GetLiteListItemsValuesFromPath(webUrl, files, listId);
 
-				foreach (var doc in x)
+				foreach (var doc in liteValues)
 				{
 					miveRenListItem item = miveRenListItem.CreateFromLiteValues(doc); // this gets a list item from a dendron.webservice if it exists
 
