@@ -333,13 +333,13 @@ namespace RallaVik.DMF.PushFavorites.Internal
 			if (xml == null)
 				return;
 
-			var str = xml.OuterXml;
+			var favouritesXml = xml.OuterXml;
 			// A reply containing an error element is treated as no favourites instead of being
 			// parsed.
-			if (str.Contains("<error>"))
+			if (favouritesXml.Contains("<error>"))
 				return;
 
-			var groups = DeserializeServerGroups(str);
+			var groups = DeserializeServerGroups(favouritesXml);
 			if (groups.Count > 0)
 				Merge(pushedFavorites, groups);
 		}
