@@ -70,16 +70,16 @@ namespace RallaVik.DMF.ServiceProxy.Cache
 	{
 		public static web create(XmlNode n)
 		{
-			XmlSerializer x = new XmlSerializer(typeof(web));
+			XmlSerializer serializer = new XmlSerializer(typeof(web));
 
 			// The xmlns attribute is removed from the caller's node before deserializing, since
 			// XmlSerializer expects the type's own root namespace; this modifies the node passed
 			// in.
 			n.Attributes.Remove(n.Attributes["xmlns"]);
 
-			XmlNodeReader r = new XmlNodeReader(n);
+			XmlNodeReader reader = new XmlNodeReader(n);
 
-			return (web)x.Deserialize(r);
+			return (web)serializer.Deserialize(reader);
 		}
 
 		[XmlAttribute]
