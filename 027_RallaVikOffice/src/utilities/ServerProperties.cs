@@ -125,15 +125,15 @@ namespace rallavik.office.utilities
             // Whitespace is stripped before the XML is stored, so indentation and line breaks in
             // the source do not end up in the part. XML that is not well formed throws here, and
             // nothing is added.
-            CustomXMLPart retVal = customXmlParts.Add(RemoveWhiteSpace(xml), System.Type.Missing);
+            CustomXMLPart addedPart = customXmlParts.Add(RemoveWhiteSpace(xml), System.Type.Missing);
 
             // Properties from the new part are appended to the existing list and are not merged
             // with it. Adding a part whose names are already present gives duplicates; Exists and
             // the indexer then find only the earlier one.
-            if (retVal != null)
-                DeserializeProperties(retVal);
+            if (addedPart != null)
+                DeserializeProperties(addedPart);
 
-            return retVal;
+            return addedPart;
         }
 
 
