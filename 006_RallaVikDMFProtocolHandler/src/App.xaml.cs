@@ -162,10 +162,10 @@ namespace RallaVik.DMF.ProtocolHandler
         private static bool TryGetServerForUrl(string path, Guid farmId, out Server? server)
         {
             //first try to find a full match
-            var sc = ServerCollection.Current[DMFStringProcessing.GetPathAuthority(path)];
-            if (sc != null)
+            var fullMatchServer = ServerCollection.Current[DMFStringProcessing.GetPathAuthority(path)];
+            if (fullMatchServer != null)
             {
-                server = sc;
+                server = fullMatchServer;
                 return true;
             }
 
