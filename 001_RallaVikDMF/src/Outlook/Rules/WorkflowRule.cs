@@ -202,10 +202,10 @@ namespace RallaVik.DMF.Outlook.Rules
         #region Workflow Serialization and Deserialization
 
         /// <summary>
-        /// ANDs every non-Regex expression into one CodeDom condition. Regex expressions are
-        /// skipped here. Each item is cast to the concrete WorkflowExpression, so any other
-        /// IWorkflowExpression implementation throws InvalidCastException. With no usable
-        /// expressions the result is null.
+        /// ANDs every non-Regex expression into one CodeDom condition. Regex expressions, and
+        /// expressions that give no condition, are skipped here. Each item is cast to the
+        /// concrete WorkflowExpression, so any other IWorkflowExpression implementation throws
+        /// InvalidCastException. With no usable expressions the result is null.
         /// </summary>
         public System.CodeDom.CodeExpression GetWorkflowExpression()
         {
@@ -213,15 +213,16 @@ namespace RallaVik.DMF.Outlook.Rules
             LinkedListNode<System.CodeDom.CodeExpression> current = null;
             foreach (RallaVik.DMF.Outlook.Rules.WorkflowExpression workflowExpression in Expressions)
             {
-                if (workflowExpression.KeywordMatchType != RuleMatchType.Regex && workflowExpression.GetWorkflowExpression() != null)
+                System.CodeDom.CodeExpression expression = workflowExpression.KeywordMatchType != RuleMatchType.Regex ? workflowExpression.GetWorkflowExpression() : null;
+                if (expression != null)
                 {
                     if (current == null)
                     {
-                        current = codeExpressions.AddFirst(workflowExpression.GetWorkflowExpression());
+                        current = codeExpressions.AddFirst(expression);
                     }
                     else
                     {
-                        current = codeExpressions.AddAfter(current, workflowExpression.GetWorkflowExpression());
+                        current = codeExpressions.AddAfter(current, expression);
                     }
                 }
             }
