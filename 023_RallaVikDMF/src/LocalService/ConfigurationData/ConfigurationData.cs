@@ -23,8 +23,6 @@ namespace RallaVik.DMF.LocalService.ConfigurationData
 
         static string s_lastChangeToken = string.Empty;
 
-        static bool s_lastDownloadSucceeded;
-
         static string LastChangeTokenFilePath => Path.Combine(StoreLocation, "ConfigurationDataChangeToken.bin");
 
         /// <summary>
@@ -77,11 +75,11 @@ namespace RallaVik.DMF.LocalService.ConfigurationData
 
             // When nothing changed, this call still fetches any of the four entries that are
             // missing locally, so a deleted local file or folder is restored without a new token.
-            await DownloadConfigurationFilesFromCentralLocationAsync(isUpdateAvailable);
+            bool downloadSucceeded = await DownloadConfigurationFilesFromCentralLocationAsync(isUpdateAvailable);
 
             // The token is saved only after the download call returns. That call catches its own
             // exceptions, so the token is advanced only when the download succeeded.
-            if (isUpdateAvailable && s_lastDownloadSucceeded)
+            if (isUpdateAvailable && downloadSucceeded)
             {
                 PersistUpdatedChangeToken(lastChangeToken);
             }
@@ -124,9 +122,8 @@ namespace RallaVik.DMF.LocalService.ConfigurationData
             }
         }
 
-        static async Task DownloadConfigurationFilesFromCentralLocationAsync(bool isUpdateAvailable)
+        static async Task<bool> DownloadConfigurationFilesFromCentralLocationAsync(bool isUpdateAvailable)
         {
-            s_lastDownloadSucceeded = true;
             try
             {
                 foreach (var relativeFileOrFolderPath in DataToBeDownloaded)
@@ -144,12 +141,13 @@ namespace RallaVik.DMF.LocalService.ConfigurationData
                         relativeFileOrFolderPath,
                         StoreLocation);
                 }
+                return true;
             }
             catch (Exception ex)
             {
-                s_lastDownloadSucceeded = false;
                 Trace.WriteWarning(
                     $"Exception occurred while trying to download configuration files from central location: {CentralConfigurationLocation} - {ex}");
+                return false;
             }
         }
 
