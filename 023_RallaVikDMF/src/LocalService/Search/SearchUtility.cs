@@ -73,7 +73,7 @@ namespace RallaVik.DMF.LocalService.Search
             {
                 string userPhrase = ExchangePlaceholderWithUserName(siteUrl, "\"[Me]\"");
                 string userName = userPhrase.Substring(1, userPhrase.Length - 2);
-                sqlWhere = sqlWhere.Replace("\"[Me]\"", "\"" + userName.Replace("%", "%25").Replace("'", "''").Replace("&", "%26").Replace("#", "%23").Replace("+", "%2B") + "\"");
+                sqlWhere = sqlWhere.Replace("\"[Me]\"", "\"" + SPOUtility.EscapeReservedUriCharacters(userName) + "\"");
             }
 
             sqlWhere += "'";
