@@ -40,9 +40,14 @@ Public Class DMFAdvancedOutlookProcessing
     If oFolderTarget Is Nothing Then Exit Sub
 
     Dim i As Integer
-    ' Outlook selections are indexed from 1 to Count.
-    For i = 1 To oOutlookApp.activeexplorer.Selection.Count()
-      oItem = oOutlookApp.activeexplorer.Selection(i)
+    ' The selection is copied first, so deleting items does not shift it.
+    Dim oSelection As New List(Of [Object])
+    For Each oSelected As [Object] In oOutlookApp.activeexplorer.Selection
+      oSelection.Add(oSelected)
+    Next
+    For i = 1 To oSelection.Count
+      Err.Clear()
+      oItem = oSelection(i - 1)
 
       ' Only mail, post and sharing items are copied directly; anything else is wrapped as an
       ' attachment.
@@ -94,12 +99,13 @@ Public Class DMFAdvancedOutlookProcessing
 
       'Move our message to the dropit folder
       oMailCopy.Move(oFolderTarget)
+      If (Not IsNothing(oMailCopy)) Then Marshal.ReleaseComObject(oMailCopy)
       oMailCopy = Nothing
 
       Application.DoEvents()
-      ' Runs only after the move. Under On Error Resume Next it still runs if an earlier step
+      ' Runs only after the move, and only if no earlier step for this item
       ' failed.
-      If bDeleteAttachment Then
+      If bDeleteAttachment And Err.Number = 0 Then
         oItem.Delete()
       End If
 
