@@ -37,8 +37,8 @@ Public Class EmailListFileUploader
     Private preLoadCancelled As Boolean = False
 
     ''' <summary>
-    ''' preLoadCancelled is not reset anywhere in this class. After a cancel, every later Lite
-    ''' preload on this instance marks all entries cancelled and returns False.
+    ''' preLoadCancelled is reset at the start of each UploadEmailsAsync call. After a cancel,
+    ''' the Lite preload of that call marks all entries cancelled and returns False.
     ''' </summary>
     Public Overrides Sub Cancel()
         preLoadCancelled = True
@@ -227,6 +227,7 @@ Public Class EmailListFileUploader
                                 ' UploadEmailsAsync then returns without uploading.
                                 xmlNode = client.GetListItemsFromPath(WebUrl, preloadAsyncFiles, ContentTypes(0).List.Id.ToString())
                             Catch ex As Exception
+                                DMFUtilities.Trace.WriteError(ex.ToString())
                                 Return False
                             End Try
                             ' AndAlso binds tighter than OrElse. The preload fails for a
@@ -282,6 +283,7 @@ Public Class EmailListFileUploader
         ' of this call.
         UploadFileInfos.Clear()
         cancelRemaining = False
+        preLoadCancelled = False
         ' The Ctrl state is read once at the start and applies to every item in this call.
         If System.Windows.Input.Keyboard.IsKeyDown(System.Windows.Input.Key.LeftCtrl) OrElse System.Windows.Input.Keyboard.IsKeyDown(System.Windows.Input.Key.RightCtrl) Then
             IsCtrlKeyPressedOnDrop = True
@@ -388,6 +390,7 @@ Public Class EmailListFileUploader
                                                         ' and no completion event is raised. The Finally
                                                         ' blocks below still dispose the message and release
                                                         ' the COM item.
+                                                        CloseWaitDialog()
                                                         Return
                                                     End If
                                                 Else
@@ -422,16 +425,14 @@ Public Class EmailListFileUploader
                         End Try
                     End If
 
-                    ' Dictionary.Add throws on a key present in both the email values and the
-                    ' rule values. That exception is caught below, and the item becomes an
-                    ' "Unsupported Message" entry with a corrupt-message error.
+                    ' A rule value replaces an email value that has the same key.
                     If Not IsNothing(ruleProperties) Then
                         Dim values As New Dictionary(Of String, String)
                         For Each pair As KeyValuePair(Of String, String) In emailProperties(0).Values
                             values.Add(pair.Key, pair.Value)
                         Next
                         For Each pair As KeyValuePair(Of String, String) In ruleProperties
-                            values.Add(pair.Key, pair.Value)
+                            values(pair.Key) = pair.Value
                         Next
                         emailFile = New FileWithProperties(New FileInfo(tempFile), values, ServerCollection.Current(item.WebAppUrl))
                     ElseIf Not IsNothing(emailProperties(0)) Then
@@ -488,6 +489,7 @@ Public Class EmailListFileUploader
                             cancelledInfo.checkInDialogResult.checkInType = CType(-1, CheckInDialogResult.CheckInTypeEnum)
                             cancelledInfo.CancelReason = CancelReasons.UploadCancel
                             UploadFileInfos.Add(cancelledInfo)
+                            CloseWaitDialog()
                             Return
                         End If
 
@@ -588,6 +590,7 @@ Public Class EmailListFileUploader
         ' A failed or cancelled preload ends the call without sending and without raising
         ' completion.
         If Not preLoaded Then
+            CloseWaitDialog()
             Return
         End If
 
@@ -595,14 +598,17 @@ Public Class EmailListFileUploader
         remainingFilesVersionPrompt = UploadFileInfos.Count
         remainingFilesDuplicatePrompt = UploadFileInfos.Count
         Dim autoFiling As Boolean = isAutomaticFiling
+        Dim ruleAutoFiling As Boolean = False
 
         For Each uploadInfo As UploadFileInfo In UploadFileInfos
             If uploadInfo.Error Is Nothing Then
                 uploadInfo.ListPath = listPath
-                ' Only the last branch stops once versionCancelled is set. Entries taking the
-                ' first branch are still prompted after a cancel, and all entries are marked
-                ' cancelled below anyway.
+                ' The prompting branches stop once versionCancelled is set, and all entries
+                ' are marked cancelled below.
                 If DMFSettings.Current.PromptVersionComments.Value AndAlso uploadInfo.OutlookFileType <> OutlookFileType.Email Then
+                    If versionCancelled Then
+                        Exit For
+                    End If
                     DispatcherUtility.Invoke(Sub() PromptVersionDialog(uploadInfo, versionCancelled))
                 ElseIf DMFSettings.Current.DontPromptToOverwriteDuplicates.Value Then
                     ' With duplicate prompts turned off, every check-in is a major version and
@@ -645,6 +651,7 @@ Public Class EmailListFileUploader
         ' FindAll takes a snapshot, so entries can be cancelled inside the loop without
         ' disturbing the iteration.
         For Each uploadInfo As UploadFileInfo In UploadFileInfos.FindAll(Function(x) Not CType(x, IFileUpload).Cancelled)
+            Dim itemAutoFiling As Boolean = autoFiling
             If Cancelled Then
                 uploadInfo.cancelled = True
                 uploadInfo.CancelReason = CancelReasons.UploadCancel
@@ -665,21 +672,21 @@ Public Class EmailListFileUploader
                 End If
                 If Not IsNothing(uploadInfo.arg) Then
                     Dim outlookData As IOutlookData = CType(args, IOutlookItems).ItemData.Cast(Of IOutlookData)().FirstOrDefault(Function(i) i.EntryId = uploadInfo.arg)
-                    ' autoFiling is shared by the whole loop and is only reassigned while it
-                    ' is False. Once one item with the "From" condition has a rule match, it
-                    ' stays True for every later item. It also stays True for the flagging and
-                    ' tag handling after the loop.
-                    If Not IsNothing(outlookData) AndAlso Not autoFiling AndAlso emailRulesOptions = EmailRulesOptions.None AndAlso Not String.IsNullOrEmpty(CType(args, IOutlookItems).IncomingFieldCondition) Then
+                    ' itemAutoFiling starts from autoFiling for each item and is only
+                    ' reassigned while it is False. An item with the "From" condition and a
+                    ' rule match is filed automatically; later items are not affected.
+                    If Not IsNothing(outlookData) AndAlso Not itemAutoFiling AndAlso emailRulesOptions = EmailRulesOptions.None AndAlso Not String.IsNullOrEmpty(CType(args, IOutlookItems).IncomingFieldCondition) Then
                         If CType(args, IOutlookItems).IncomingFieldCondition = PredictiveEmailFilingCondition.From.ToString() Then
-                            autoFiling = outlookData.HasRuleMatch
+                            itemAutoFiling = outlookData.HasRuleMatch
+                            ruleAutoFiling = ruleAutoFiling OrElse itemAutoFiling
                         End If
                     End If
                 End If
 
-                ' IsProfilingRequiredAsync is awaited only when autoFiling is True. Cancelling
-                ' for profiling happens only when IsInteractive is False; interactive filing
-                ' falls through to the metadata prompt.
-                If autoFiling AndAlso Await IsProfilingRequiredAsync(uploadInfo, server, dontPrompt) AndAlso Not IsInteractive Then
+                ' IsProfilingRequiredAsync is awaited only when itemAutoFiling is True.
+                ' Cancelling for profiling happens only when IsInteractive is False; interactive
+                ' filing falls through to the metadata prompt.
+                If itemAutoFiling AndAlso Await IsProfilingRequiredAsync(uploadInfo, server, dontPrompt) AndAlso Not IsInteractive Then
                     DMFUtilities.Trace.WriteInformation(String.Format("Cancelling automatic filing as profiling is required for destination '{0}'", uploadInfo.destinationFilePath))
                     uploadInfo.checkInDialogResult.checkInType = CType(-1, CheckInDialogResult.CheckInTypeEnum)
                     uploadInfo.CancelReason = CancelReasons.ProfilingRequired
@@ -737,7 +744,7 @@ Public Class EmailListFileUploader
                         ' Items cancelled for profiling during automatic filing are flagged in
                         ' Outlook. Tracking tags are removed only from the other entries, and
                         ' only when not auto filing.
-                        If autoFiling AndAlso cancelledInfo.CancelReason = CancelReasons.ProfilingRequired Then
+                        If (autoFiling OrElse ruleAutoFiling) AndAlso cancelledInfo.CancelReason = CancelReasons.ProfilingRequired Then
                             clsOutlookExplorer.AddProfilingRequiredFlag(outlookItem.Application, outlookItem, UsedFilingRule)
                         Else
                             filedTags.Add(tag)
@@ -753,7 +760,7 @@ Public Class EmailListFileUploader
         ElseIf Not IsNothing(CancelledFileInfos) AndAlso CancelledFileInfos.Count > 0 Then
             ' Without a PEF server URL, the only action is flagging profiling-required items
             ' during automatic filing.
-            For Each outlookItem As Object In CancelledFileInfos.Select(Function(ufi) CType(ufi, UploadFileInfo)).Where(Function(ufi) autoFiling AndAlso ufi.CancelReason = CancelReasons.ProfilingRequired).Select(Function(ufi) Utils.GetItemFromId(args.olNameSpace, CStr(ufi.arg), CStr(args.StoreID)))
+            For Each outlookItem As Object In CancelledFileInfos.Select(Function(ufi) CType(ufi, UploadFileInfo)).Where(Function(ufi) (autoFiling OrElse ruleAutoFiling) AndAlso ufi.CancelReason = CancelReasons.ProfilingRequired).Select(Function(ufi) Utils.GetItemFromId(args.olNameSpace, CStr(ufi.arg), CStr(args.StoreID)))
                 clsOutlookExplorer.AddProfilingRequiredFlag(outlookItem.Application, outlookItem, UsedFilingRule)
             Next
         End If
@@ -762,6 +769,7 @@ Public Class EmailListFileUploader
         ' The call completes without sending when nothing is active or every remaining entry
         ' was skipped. Example: two entries, both VersionControl, give skippedCount 2 = Count.
         If activeCount = 0 OrElse skippedCount = UploadFileInfos.Count Then
+            CloseWaitDialog()
             RaiseUploadCompletedEvent()
             If Not IsNothing(UploadFileInfos) Then
                 If UploadFileInfos.Exists(Function(x) x.CancelReason = CancelReasons.VersionControl OrElse x.CancelReason = CancelReasons.SaveStubEmail) AndAlso ShowUserNotificationAfterSaveOperation() Then
@@ -779,22 +787,28 @@ Public Class EmailListFileUploader
                 End If
             End If
         Else
-            Try
-                If Not IsNothing(optionsDialog) Then
-                    If Not IsNothing(optionsDialog.Dialog) Then
-                        ' The wait dialog is closed before sending. optionsDialog is cleared
-                        ' so the next call can show a new one.
-                        optionsDialog.Dialog.ClickCustomButton(0)
-                        optionsDialog.Dialog = Nothing
-                    End If
-                    optionsDialog = Nothing
-                End If
-            Catch exClose As Exception
-                DMFUtilities.Trace.WriteError(exClose.ToString())
-            End Try
+            CloseWaitDialog()
             Await SendFilesAsync(showUploadDialog)
         End If
     End Function
+
+    ''' <summary>
+    ''' Closes the wait dialog, if one is shown, and clears optionsDialog so the next call can
+    ''' show a new one.
+    ''' </summary>
+    Private Sub CloseWaitDialog()
+        Try
+            If Not IsNothing(optionsDialog) Then
+                If Not IsNothing(optionsDialog.Dialog) Then
+                    optionsDialog.Dialog.ClickCustomButton(0)
+                    optionsDialog.Dialog = Nothing
+                End If
+                optionsDialog = Nothing
+            End If
+        Catch exClose As Exception
+            DMFUtilities.Trace.WriteError(exClose.ToString())
+        End Try
+    End Sub
 
     Private Delegate Sub WaitForDialog()
 
