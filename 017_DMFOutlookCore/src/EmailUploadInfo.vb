@@ -116,6 +116,7 @@ Public Class EmailUploadInfo
             If OutlookFileType = OutlookFileType.Email Then
                 ' get original filename : either as tempfile or name of point outlook item
                 If NewFileName = OutlookEntryId Then
+                    If IsNothing(oOutlook) Then oOutlook = New clsOutlook
                     NewFileName = oOutlook.GetFormattedFilename(oItem, False, toName, "")
                 End If
                 Dim newPath As String = Path.Combine(tempFilePath, NewFileName)
