@@ -77,7 +77,9 @@ Public Class Utils
         Try
             ' A missing value gives ",". A missing key makes OpenSubKey return Nothing, which
             ' throws and is caught below.
-            listSeparatorValue = CType(Registry.CurrentUser.OpenSubKey("Control Panel\International").GetValue("sList", ","), String)
+            Using internationalKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Control Panel\International")
+                listSeparatorValue = CType(internationalKey.GetValue("sList", ","), String)
+            End Using
         Catch ex As Exception
             DMFUtilities.Trace.WriteError($"Exception occurred while trying to get sList value in registry under (HKEY_CURRENT_USER\Control Panel\International): {ex} Using comma as list separator.")
             listSeparatorValue = ","
@@ -116,16 +118,16 @@ Public Class Utils
             Dim powerpointFormats As String = ".pptx|.pptm|.potx|.potm|.ppsx|.ppsm|.ppt|.pot|.pps|.thmx"
             Dim outlookFormats As String = ".msg|.eml"
 
-            If excelFormats.Contains("." & extension.ToLower()) Then
+            If excelFormats.Split("|"c).Contains("." & extension.ToLower()) Then
                 Dim formats As String() = New String() {".xlsx", ".xlsm", ".xltx", ".xltm", ".xlsb", ".xls", ".xlt", ".xlam", ".xla", ".csv", ".dif", ".slk"}
                 fileTypes.AddRange(formats)
-            ElseIf wordFormats.Contains("." & extension.ToLower()) Then
+            ElseIf wordFormats.Split("|"c).Contains("." & extension.ToLower()) Then
                 Dim formats As String() = New String() {".docx", ".docm", ".dotx", ".dotm", ".doc", ".dot"}
                 fileTypes.AddRange(formats)
-            ElseIf powerpointFormats.Contains("." & extension.ToLower()) Then
+            ElseIf powerpointFormats.Split("|"c).Contains("." & extension.ToLower()) Then
                 Dim formats As String() = New String() {".pptx", ".pptm", ".potx", ".potm", ".ppsx", ".ppsm", ".ppt", ".pot", ".pps", ".thmx"}
                 fileTypes.AddRange(formats)
-            ElseIf outlookFormats.Contains("." & extension.ToLower()) Then
+            ElseIf outlookFormats.Split("|"c).Contains("." & extension.ToLower()) Then
                 Dim formats As String() = New String() {".msg", ".eml"}
                 fileTypes.AddRange(formats)
             Else
