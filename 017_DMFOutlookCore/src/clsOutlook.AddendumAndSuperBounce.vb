@@ -71,7 +71,7 @@ Partial Public Class clsOutlook
                         ' System.Windows.Application.Current must exist or the exception goes to
                         ' the Catch.
                         sAddendum = "<br>This message has been saved to:<br>" _
-                                & "<a href=""" & DMFStringProcessing.HTMLEncode(sSaveAddress) & """>" & sSaveAddress & "</a><br>" _
+                                & "<a href=""" & DMFStringProcessing.HTMLEncode(sSaveAddress) & """>" & DMFStringProcessing.HTMLEncode(sSaveAddress) & "</a><br>" _
                                 & " on " & Now.ToString("dd MMM yyyy HH:mm:ss") _
                                 & " using " & System.Windows.Application.Current.Resources.Item("_DMF_BrandNameLong").ToString
                         sEmailContent = AddAddendumToHTMLEmailContent(sAddendum, sEmailContent)
@@ -261,6 +261,7 @@ Partial Public Class clsOutlook
                 + Err.Description & Environment.NewLine _
                 + "BounceFile was unable to upload '" & sSaveLocation & "' to '" & sSaveAddress & "'. This file may be in use, the folder may have been deleted or renamed, or this file type may be disallowed on this server's SharePoint allowed file types.")
             BulkAttachSuperBounce = False
+            Exit Function
         End If
 
         System.Windows.Forms.Application.DoEvents()
