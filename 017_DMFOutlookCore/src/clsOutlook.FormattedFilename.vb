@@ -138,9 +138,11 @@ Partial Public Class clsOutlook
 
             ' The item is saved as a Unicode .msg file in the temp folder, named after its cleaned
             ' subject, so that its MAPI properties can be read through MapiMessage.
+            Dim pMapiMessage As MapiMessage = Nothing
+            Try
             oThisEmail.SaveAs(msgFilePath, OlSaveAsType.olMSGUnicode)
 
-            Dim pMapiMessage As MapiMessage = MapiMessage.Load(msgFilePath)
+            pMapiMessage = MapiMessage.Load(msgFilePath)
 
             '' get Mapi Properties of message
             Dim mapiRepresenting As MapiProperty = pMapiMessage.Properties(MapiPropertyTag.PR_SENT_REPRESENTING_NAME)
@@ -156,7 +158,7 @@ Partial Public Class clsOutlook
             sFilename = ReplaceSenderPlaceholder(sFilename, pMapiMessage.SenderName, _
                 oThisEmail.Session.CurrentUser.Name, bIsDraftItem, If(mapiRepresenting IsNot Nothing, mapiRepresenting.GetString, Nothing))
 
-            sFilename = ReplaceVariousPlaceholder(sFilename, pMapiMessage.DisplayTo, If(mapiSize IsNot Nothing, mapiSize.GetString, Nothing), mapiImportance)
+            sFilename = ReplaceVariousPlaceholder(sFilename, pMapiMessage.DisplayTo, If(mapiSize IsNot Nothing, CObj(mapiSize.GetInt32), Nothing), mapiImportance)
 
             sFilename = ReplaceSubjectPlaceholder(sFilename, sSubject)
 
@@ -170,14 +172,18 @@ Partial Public Class clsOutlook
             sFilename = Trim(Microsoft.VisualBasic.Left(sFilename, 124))
 
             Return sFilename
+            Finally
+                If pMapiMessage IsNot Nothing Then pMapiMessage.Dispose()
+                File.Delete(msgFilePath)
+            End Try
         Catch exc As System.Exception
             Trace.WriteError(exc.ToString())
             Try
                 Trace.WriteInformation("Trying fallback of subject and creation time in case this is an item type that does not have msg properties.")
-                Return oThisEmail.subject & " " & CDate(oThisEmail.CreationTime).ToString("ddMMMyyyy HH.mm.ss")
+                Return RemoveInvalidCharacters(oThisEmail.subject & " " & CDate(oThisEmail.CreationTime).ToString("ddMMMyyyy HH.mm.ss"))
             Catch exc2 As System.Exception
                 Trace.WriteError(exc2.ToString())
-                Return sFilename
+                Return RemoveInvalidCharacters(sFilename)
             End Try
         End Try
     End Function
@@ -185,10 +191,11 @@ Partial Public Class clsOutlook
     Public Shared Function GetFormattedFilename(filePath As String) As String
         Dim sFilename As String = String.Empty
 
+        Dim pMapiMessage As MapiMessage = Nothing
         Try
             sFilename = (DMFSettings.Current.OutlookFormat.Value)
 
-            Dim pMapiMessage As MapiMessage =
+            pMapiMessage =
                     MapiMessage.Load(filePath)
 
             ' Callers get the input path back unchanged when the file cannot be loaded, and also
@@ -235,13 +242,12 @@ Partial Public Class clsOutlook
             ' Remove leading and trailing spaces.
             sFilename = Trim(Microsoft.VisualBasic.Left(sFilename, 124))
 
-            ' The message is disposed only on the success path.
-            If pMapiMessage IsNot Nothing Then pMapiMessage.Dispose()
-
             Return sFilename
         Catch exc As System.Exception
             Trace.WriteError(exc)
             Return filePath
+        Finally
+            If pMapiMessage IsNot Nothing Then pMapiMessage.Dispose()
         End Try
     End Function
 
