@@ -288,7 +288,6 @@ Partial Public Class clsOutlook
             Return attachmentPath
         Catch exception As Exception
             DMFUtilities.Trace.WriteError(exception)
-            If attachment IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(attachment)
             Return String.Empty
         End Try
     End Function
@@ -302,6 +301,7 @@ Partial Public Class clsOutlook
         If DMFUtilities.DMFSettings.Current.ReuseEmailPropertiesToApplyToAttachments.Value = False Then
             fileWithOriginalProperties = New FileWithProperties(New FileInfo(localFilePath))
             EnsureFileWithPropertiesAttachmentCount(localFilePath, fileWithOriginalProperties)
+            Return fileWithOriginalProperties
         End If
 
         Dim newFileWithProperties As Object = _
