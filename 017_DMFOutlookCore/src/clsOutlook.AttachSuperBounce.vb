@@ -295,6 +295,7 @@ Catch_Exception:
         DMFUtilities.Trace.WriteError("RobustEmailSendItem" & vbNewLine &
              Err.Number & ControlChars.NewLine & Err.Description &
              vbNewLine & "No redemption detected.")
+        Err.Clear()
         oEmail.Send()
         System.Windows.Forms.Application.DoEvents()
       Else
