@@ -44,6 +44,7 @@ Partial Public Class clsOutlook
                 Try
                     Dim htmlBodyContent As String = Nothing
                     Dim tempAttachLocation As String = String.Empty
+                    Dim blnItemAttachError As Boolean = False
                     Dim tempEmailLocation As String
                     Dim strAttachFile As String
                     Dim strHyperlinkContent As String
@@ -144,7 +145,7 @@ Partial Public Class clsOutlook
                             If Not IsNothing(DMFSettings.Current.UseDocIdRedir) AndAlso DMFSettings.Current.UseDocIdRedir.Value AndAlso Not String.IsNullOrEmpty(documentId) Then
                                 ' TrimEnd drops a trailing slash from SitePath, so the address
                                 ' never contains "//_layouts".
-                                strHyperlinkContent = String.Format("{0}/_layouts/DocIdRedir.aspx?ID={1}&{2}", CType(item, FileListItem).SitePath.TrimEnd("/"c), documentId, strProtocolIdentifier)
+                                strHyperlinkContent = String.Format("{0}/_layouts/DocIdRedir.aspx?ID={1}{2}", CType(item, FileListItem).SitePath.TrimEnd("/"c), documentId, If(String.IsNullOrEmpty(strProtocolIdentifier), String.Empty, "&" & strProtocolIdentifier.TrimStart("?"c)))
                                 strAttachFile = CType(item, FileListItem).FileName
                             ElseIf Not String.IsNullOrEmpty(attachmentNewPath) Then
                                 strHyperlinkContent = String.Format("{0}{1}", attachmentNewPath.CreateEncodedAbsoluteUri(), strProtocolIdentifier)
@@ -203,7 +204,7 @@ Partial Public Class clsOutlook
                                 ' conversion.
                                 If Not IsNothing(DMFSettings.Current.UseDocIdRedir) AndAlso DMFSettings.Current.UseDocIdRedir.Value AndAlso Not String.IsNullOrEmpty(documentId) Then
                                     hyperlinkAddress = String.Format("{0}/_layouts/DocIdRedir.aspx?ID={1}", CType(item, FileListItem).SitePath.TrimEnd("/"c), documentId)
-                                    hyperlinkAddress &= If(DMFSettings.Current.EnableFarmIdForProtocolHandler.Value, String.Format("&{0}", strProtocolIdentifier), String.Empty)
+                                    hyperlinkAddress &= If(Not String.IsNullOrEmpty(strProtocolIdentifier), String.Format("&{0}", strProtocolIdentifier.TrimStart("?"c)), String.Empty)
                                     hyperlinkAddress = If(useProtocolHandler, UrlUtility.ConvertUrlToProtocolHandlerUri(hyperlinkAddress), hyperlinkAddress)
                                     linkAddress = hyperlinkAddress
                                 Else
@@ -449,17 +450,18 @@ Partial Public Class clsOutlook
 
                                 Catch ex As Exception
                                     Trace.WriteError(ex.ToString())
+                                    blnItemAttachError = True
                                 End Try
                             End If
                         Catch ex As Exception
                             ' Failures not caught by the inner handlers flag the item for the
                             ' local-copy fallback below.
                             Trace.WriteError($"InsertMultiAttachmentsIntoEmailWithFullDetails{Environment.NewLine}{Err.Number}{Environment.NewLine}{Err.Description}{Environment.NewLine}Unable to attach the file directly, trying local attachment method.'{tempAttachLocation}'.")
-                            blnAttachError = True
+                            blnItemAttachError = True
                         End Try
 
-                        If blnAttachError Then
-                            blnAttachError = False
+                        If blnItemAttachError Then
+                            blnItemAttachError = False
 
 
                             ' The fallback fetches a local copy. An empty location means none
@@ -479,12 +481,12 @@ Partial Public Class clsOutlook
                                     Else
                                         originalLeafRef = clsOutlook.GetItemOriginalFileName(item)
                                     End If
-                                    ' A .msg file is attached from filePath with
+                                    ' A .msg file is attached from the downloaded copy with
                                     ' originalLeafRef as its display name (the fourth argument
                                     ' of Attachments.Add). It is not renamed on disk.
                                     If Path.GetExtension(filePath).Trim("."c).ToLowerInvariant() = "msg" Then
                                         Dim attachmentObject As Object = oThisEmail.Attachments
-                                        attachmentObject.Add(filePath, Outlook.OlAttachmentType.olByValue, Type.Missing, originalLeafRef)
+                                        attachmentObject.Add(tempAttachLocation, Outlook.OlAttachmentType.olByValue, Type.Missing, originalLeafRef)
                                     Else
                                         ' Other types are copied within the temp download
                                         ' directory under the original name, so the attachment
