@@ -30,10 +30,10 @@ Partial Class clsOutlook
         Dim dlg As RallaVik.DMF.WPFExtensions.Windows.InsertDialog = Nothing
         Try
             dlg = New RallaVik.DMF.WPFExtensions.Windows.InsertDialog(isInsertLink)
-            dlg.ShowDialog()
+            If Not dlg.ShowDialog().GetValueOrDefault() Then Return oSettings
 
-            ' A cancel is read from the settings' ActionXML, not from the dialog; the settings
-            ' return unchanged and Finally still closes the dialog.
+            ' A cancel or close of the dialog, or a cancel in the settings' ActionXML, returns the
+            ' settings unchanged; Finally still closes the dialog.
             If oSettings.ActionXML.InnerXml = "<cancel />" Then Return oSettings
 
             Dim asLink As Boolean = dlg.AsLink
