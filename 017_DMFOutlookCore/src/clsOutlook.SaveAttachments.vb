@@ -53,8 +53,9 @@ Partial Public Class clsOutlook
         End If
       End If
     Catch ex As Exception
-      ' Failures here are only traced. The user gets no message.
+      ' Failures here are traced and shown to the user.
       DMFUtilities.Trace.WriteError(ex.ToString)
+      DMFUtilities.DMFMessageBox.ShowError(ex.Message)
     End Try
   End Function
 
