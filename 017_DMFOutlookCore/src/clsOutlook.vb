@@ -123,6 +123,11 @@ Partial Public Class clsOutlook
                             ' Returning Nothing here means the whole method yields no dictionary,
                             ' not just an empty sender, so callers must check for Nothing before
                             ' reading keys.
+                            Try
+                                If IO.File.Exists(sMsg) Then IO.File.Delete(sMsg)
+                            Catch ex As System.Exception
+                                DMFUtilities.Trace.WriteWarning(ex.ToString)
+                            End Try
                             Return Nothing
                         End If
                     Else
