@@ -325,7 +325,7 @@ CleanUp:
             Trace.WriteWarning(ex.ToString)
         End Try
 
-        Return mvItem.Values
+        Return If(IsNothing(mvItem), Nothing, mvItem.Values)
     End Function
 
     Public Shared Function RemoveAndDeleteTrackingTag(ByVal oItems As List(Of EmailTagContainer), ByVal outlookItems As PEF.IOutlookItems) As Dictionary(Of String, String)
