@@ -191,9 +191,9 @@ Partial Public Class clsOutlookExplorer
                     ' handler.
                     Dim bIsRestore As Boolean = (fi.CancelReason = DMFUtilities.CancelReasons.RestoreCancelled OrElse fi.CancelReason = DMFUtilities.CancelReasons.RestoreNotAllowed OrElse fi.CancelReason = DMFUtilities.CancelReasons.PasteEmailNotAllowed)
                     If bIsRestore Then
-                        ' The match uses fi.arg, so outlookData can be Nothing.
+                        ' outlookData can be Nothing when no item data matches.
                         ' IsEmailFiledByRulesOrPEF treats Nothing as filed, so no delete happens.
-                        outlookData = CType(e.Args, IOutlookItems).ItemData.Cast(Of IOutlookData)().FirstOrDefault(Function(t) t.OutlookStringId = CStr(fi.arg))
+                        outlookData = CType(e.Args, IOutlookItems).ItemData.Cast(Of IOutlookData)().FirstOrDefault(Function(t) t.OutlookStringId = outlookStringId)
 
                         AddSavedFlags(outlookItem.application, outlookItem, GetUsedFilingRule(lfu), fi.destinationFilePath)
 
@@ -354,7 +354,7 @@ Partial Public Class clsOutlookExplorer
         ' converts to True. With an empty server the list stays empty.
         If Not String.IsNullOrEmpty(predictiveEmailFilingServer) AndAlso Convert.ToBoolean(pefLicenceDetails.DocumentElement.Attributes.GetNamedItem("HasLicence").Value) Then
 
-            Dim outlookItem As Object = Utils.GetItemFromId(e.Args.olNameSpace, CType(ufi.arg, String), e.Args.StoreID)
+            Dim outlookItem As Object = Utils.GetItemFromId(e.Args.olNameSpace, outlookData.OutlookStringId, e.Args.StoreID)
             Dim objEmailTagContainer As New EmailTagContainer
             ' outlookData is dereferenced here, so a Nothing value throws. Every caller wraps this
             ' in Try and logs.
