@@ -56,12 +56,12 @@ Partial Public Class clsOutlookExplorer
                 frm.Close()
                 frm.Dispose()
                 frm = Nothing
+                If objnodes Is Nothing Then
+                    Exit Sub
+                End If
                 ' Stops before any upload when the selected folders' total item count is over the
                 ' bulk file limit.
                 If (DMFUtilities.FileUtils.IsMaximumBulkFileCountExceeded(CInt(objnodes.SelectSingleNode("//selectedfolders").Attributes.GetNamedItem("totalitems").Value))) Then
-                    Exit Sub
-                End If
-                If objnodes Is Nothing Then
                     Exit Sub
                 End If
                 If objnodes.ChildNodes.Item(0).ChildNodes.Count = 0 Then
@@ -85,6 +85,7 @@ Partial Public Class clsOutlookExplorer
             End If
 
         Catch ex As Exception
+            DMFUtilities.Trace.WriteError("OfflineUpload" & vbNewLine & ex.ToString)
         End Try
 
     End Sub
