@@ -138,10 +138,10 @@ Partial Public Class clsOutlookExplorer
 
                     sNewFileName = (Utils.GetClsOutlook().GetFormattedFilename(objItem, False, sFilename, ""))
 
-                    ' Worked number: a 120-char name becomes "<name>.msg" (124 chars). A 124-char
-                    ' name becomes 128 chars with ".msg" and is cut back to 124, which drops the
-                    ' extension.
-                    sNewFileName = Trim(Left(sNewFileName, 124))
+                    ' Worked number: a 120-char name becomes "<name>.msg" (124 chars). A longer
+                    ' name is first cut to 120 chars, so ".msg" always fits within 124 and is
+                    ' kept.
+                    sNewFileName = Trim(Left(sNewFileName, 120))
                     sNewFileName = Left($"{sNewFileName}.msg", 124)
 
                     sTempFullFileName = $"{sPath}\{sListID}\{sNewFileName}"
