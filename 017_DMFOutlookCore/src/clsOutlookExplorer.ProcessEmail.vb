@@ -69,6 +69,7 @@ Partial Public Class clsOutlookExplorer
           emailListUploader.args = outlookItems
         Else
           sourceEmailUploader.args = outlookItems
+          emailListUploader = sourceEmailUploader
         End If
         Return emailListUploader
       End If
@@ -409,19 +410,28 @@ skippedSaveDialog:
                 End If
 
                 If String.IsNullOrEmpty(CStr(originalItem.GetNewTagForSubject)) = False Then
-                  Dim formattedFileName As String = Utils.GetClsOutlook().GetFormattedFilename(Utils.GetItemFromId(oOutlookApp.GetNamespace("MAPI"), originalItem.EntryId, oOutlookApp.ActiveExplorer.CurrentFolder.StoreID), False, "", originalItem.GetNewTagForSubject)
-                  originalItem.FileName = originalItem.ReplaceEmailTag(formattedFileName, newTagId, CType(existingTag, String), isPreviouslyTagged)
+                  Dim newTagMailItem As Object = Utils.GetItemFromId(oOutlookApp.GetNamespace("MAPI"), originalItem.EntryId, oOutlookApp.ActiveExplorer.CurrentFolder.StoreID)
+                  Try
+                    Dim formattedFileName As String = Utils.GetClsOutlook().GetFormattedFilename(newTagMailItem, False, "", originalItem.GetNewTagForSubject)
+                    originalItem.FileName = originalItem.ReplaceEmailTag(formattedFileName, newTagId, CType(existingTag, String), isPreviouslyTagged)
+                  Finally
+                    If Not IsNothing(newTagMailItem) Then Marshal.ReleaseComObject(newTagMailItem)
+                  End Try
                 End If
 
                 'Get the filename with existing tagged subject
                 If String.IsNullOrEmpty(originalItem.GetExistingTagForSubject) = False Then
                   ' If formatting from the mail item fails, the tag is stripped from the current
                   ' FileName instead.
+                  Dim existingTagMailItem As Object = Nothing
                   Try
-                    Dim fn As String = Utils.GetClsOutlook().GetFormattedFilename(Utils.GetItemFromId(oOutlookApp.GetNamespace("MAPI"), originalItem.EntryId, oOutlookApp.ActiveExplorer.CurrentFolder.StoreID), False, "", originalItem.GetExistingTagForSubject())
+                    existingTagMailItem = Utils.GetItemFromId(oOutlookApp.GetNamespace("MAPI"), originalItem.EntryId, oOutlookApp.ActiveExplorer.CurrentFolder.StoreID)
+                    Dim fn As String = Utils.GetClsOutlook().GetFormattedFilename(existingTagMailItem, False, "", originalItem.GetExistingTagForSubject())
                     originalItem.FileName = originalItem.RemoveExistingEmailTag(fn, originalItem.ExistingTagId)
                   Catch ex As Exception
                     originalItem.FileName = originalItem.RemoveExistingEmailTag(originalItem.FileName, originalItem.ExistingTagId)
+                  Finally
+                    If Not IsNothing(existingTagMailItem) Then Marshal.ReleaseComObject(existingTagMailItem)
                   End Try
                 End If
 
