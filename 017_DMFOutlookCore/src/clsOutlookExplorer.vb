@@ -231,7 +231,11 @@ Partial Public Class clsOutlookExplorer
 
         lItems = oFolder.Items.Count
         While lItems >= 1
+            If Not IsNothing(oItem) Then
+                Marshal.ReleaseComObject(oItem)
+            End If
             oItem = Nothing
+            oMailItem = Nothing
 
             oItem = oFolder.Items.Item(lItems)
 
@@ -263,6 +267,12 @@ Partial Public Class clsOutlookExplorer
 
                 Dim sourcePath As String = String.Empty
                 sFilename = Utils.GetClsOutlook().GetFormattedFilename(oItem, False, sourcePath, "")
+
+                If Err.Number <> 0 OrElse IsNothing(oDMFProperties) OrElse String.IsNullOrEmpty(sFilename) Then
+                    sErrors = sErrors & "*" & "Item '" & oItem.Subject & "' was not saved: " & Err.Description & vbCrLf
+
+                    GoTo Continue_Node
+                End If
 
                 ' ".msg" is added before the length test, so the 128 limit includes it. A
                 ' 125-character formatted name becomes 129 and is rejected.
