@@ -49,10 +49,7 @@ Partial Public Class clsOutlookExplorer
 
             Dim oIncludeTypes As New List(Of String)
 
-            If oSettings.ActionXML.
-                SelectSingleNode("multisave").
-                SelectSingleNode("options").
-                SelectSingleNode("type") IsNot Nothing Then
+            If oSettings.ActionXML.SelectSingleNode("multisave/options/type") IsNot Nothing Then
                 ' The types are pipe-separated, so "pdf|docx" adds "pdf" and "docx".
                 For Each sType As String In oSettings.ActionXML.SelectSingleNode("multisave/options/type").InnerText.Split("|".ToCharArray)
                     oIncludeTypes.Add(sType)
@@ -84,6 +81,8 @@ Partial Public Class clsOutlookExplorer
             DMFUtilities.DMFMessageBox.ShowError()
 
         End Try
+
+        Return oSettings
 
     End Function
 
