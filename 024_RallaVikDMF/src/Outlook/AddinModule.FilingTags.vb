@@ -394,12 +394,12 @@ Namespace Outlook
         Private Sub SelectLocationAndInsertFilingTag(ByVal mailObject As Object)
 
 
-            Dim item = New WorkflowOutlookItem(mailObject)
-            ' Rules are loaded once, before the dialog opens, and are shared by CanExecute and the
-            ' insertion.
-            Dim mailRules = EmailFilingUtilities.GetCorporateFilingRules()
-
             Try
+
+                Dim item = New WorkflowOutlookItem(mailObject)
+                ' Rules are loaded once, before the dialog opens, and are shared by CanExecute and the
+                ' insertion.
+                Dim mailRules = EmailFilingUtilities.GetCorporateFilingRules()
 
                 Dim treeItemVM = PromptForLocationAndGenerateFilingTag(mailRules)
 
@@ -416,6 +416,7 @@ Namespace Outlook
 
             Catch ex As Exception
                 Trace.WriteError(ex)
+                DMFMessageBox.ShowError()
 
             Finally
                 ' This method releases the mail object on every path, so callers must not release
