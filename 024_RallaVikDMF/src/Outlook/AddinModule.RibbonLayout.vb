@@ -568,7 +568,9 @@ Partial Public Class AddinModule
     End Function
 
     Public Sub NavigateTreeView(location As String, enforceNavigateToLocation As Boolean)
-        DirectCast(Me.OutlookPane.GetCurrentForm(AddinExpress.OL.EmbeddedFormStates.Visible), RallaVik.DMF.Outlook.OutlookPane).DMFOutlookTabs.SetMode(ViewMode.OutlookExplorerMode, location, enforceNavigateToLocation)
+        Dim dmfOutlookPane = DirectCast(Me.OutlookPane.GetCurrentForm(AddinExpress.OL.EmbeddedFormStates.Visible), RallaVik.DMF.Outlook.OutlookPane)
+        If dmfOutlookPane Is Nothing Then Return
+        dmfOutlookPane.DMFOutlookTabs.SetMode(ViewMode.OutlookExplorerMode, location, enforceNavigateToLocation)
     End Sub
 
     Public Sub SetMode(treeMode As RallaVik.DMF.WPFExtensions.TreeView.TreeMode)
