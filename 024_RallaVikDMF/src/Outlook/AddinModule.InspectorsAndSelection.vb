@@ -41,7 +41,7 @@ Partial Public Class AddinModule
 
             'prevent moving local files or folders
             If (From item As FileListItem In selectedItems
-                    Where Not TypeOf selectedItem Is LocalFolderItem AndAlso Not TypeOf selectedItem Is LocalFileItem
+                    Where TypeOf item Is LocalFolderItem OrElse TypeOf item Is LocalFileItem
                     Select item).FirstOrDefault IsNot Nothing Then
                 Return False
             End If
@@ -281,10 +281,11 @@ Partial Public Class AddinModule
                 Me._explorerSelection = outlookExplorer.Selection
                 If IsSameSelection(oldSelection, Me._explorerSelection) Then
                     ' no change in selection so skip all actions below
+                    Marshal.ReleaseComObject(oldSelection)
                     Return
                 End If
 
-                ' The old selection's COM reference is released only once it has been replaced by
+                ' The old selection's COM reference is released once it has been replaced by
                 ' a different selection.
                 If oldSelection IsNot Nothing Then
                     Marshal.ReleaseComObject(oldSelection)
