@@ -77,7 +77,9 @@ Namespace Outlook
 
                 DMFMessageBox.ShowError()
             Finally
-                Marshal.ReleaseComObject(inspectorItem)
+                If inspectorItem IsNot Nothing Then
+                    Marshal.ReleaseComObject(inspectorItem)
+                End If
             End Try
         End Sub
 
