@@ -76,7 +76,9 @@ Partial Public Class AddinModule
 
         ' The selection is copied into a list before the job starts. An empty selection gives an
         ' empty list.
-        Dim items = ribbonExplorer.Selection.OfType(Of Object)().ToList()
+        Dim ribbonSelection = ribbonExplorer.Selection
+        Dim items = ribbonSelection.OfType(Of Object)().ToList()
+        UCOM.ReleaseComObject(ribbonSelection)
 
         Try
             Dim filingJob = New EmailFilingJob(Me, items, RulesProvider.All, True)
@@ -148,6 +150,7 @@ Partial Public Class AddinModule
             Await Me.RefreshAfterClosingSettingsWindowAsync(settingsWindow)
         Catch ex As Exception
             Trace.WriteError("Error saving Options changes In Outlook" + ex.ToString)
+            DMFMessageBox.ShowError()
         Finally
             ' A Nothing DialogResult here means the window was never closed through ShowDialog.
             ' That happens on the add-server path, so the window is closed explicitly.
