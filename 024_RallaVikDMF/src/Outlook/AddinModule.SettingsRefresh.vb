@@ -136,6 +136,7 @@ Namespace Outlook
 
         Private Async Sub AddFavorite()
             Dim dmfTreeView As TreeView.TreeView = GetDmfTreeView()
+            If dmfTreeView Is Nothing Then Return
             ' In Search mode, or when a saved search is selected in Favourites, the favourite
             ' comes from the file list, not the tree.
             If dmfTreeView.CurrentMode = TreeView.TreeMode.Search OrElse (dmfTreeView.CurrentMode = TreeView.TreeMode.Favorites AndAlso TypeOf dmfTreeView.SelectedItem Is DMF.WPFExtensions.Models.SearchVM) Then
