@@ -89,9 +89,9 @@ Partial Public Class AddinModule
         End Try
     End Function
 
-    Private Async Sub AdxOutlookEvents_ItemSend(sender As Object, e As ADXOlItemSendEventArgs) Handles adxOutlookEvents.ItemSend
+    Private Sub AdxOutlookEvents_ItemSend(sender As Object, e As ADXOlItemSendEventArgs) Handles adxOutlookEvents.ItemSend
         Try
-            ' Done before the first Await so the continuations below have a synchronization
+            ' Done before the save runs so its continuations have a synchronization
             ' context to resume on.
             DmfApplication.Current.EnsureSynchronizationContext()
 
@@ -99,7 +99,7 @@ Partial Public Class AddinModule
             If DMFSettings.Current.SaveOnSendNoRules.Value Then
                 Dim mySendAndSave =
                         New SendAndSave(AddinExpress.MSO.ADXAddinModule.CurrentInstance.HostApplication, Me.GetOutlookItems, Me.GetClsOutlookExplorer, e.Item)
-                Dim saveThenSend As Boolean = Await mySendAndSave.OutlookApplication_ItemSendAsync(e.Item)
+                Dim saveThenSend As Boolean = DMFApplication.JoinableTaskFactory.Run(Function() mySendAndSave.OutlookApplication_ItemSendAsync(e.Item))
                 If saveThenSend Then e.Cancel = True
             End If
         Catch ex As Exception
