@@ -153,11 +153,11 @@ Partial Public Class AddinModule
     End Sub
 
     ''' <summary>
-    ''' Refresh is shared with the file list. This turns it off even while the file list is still
+    ''' Refresh is shared with the file list. This leaves it on while the file list is still
     ''' active.
     ''' </summary>
     Public Sub DisableTreeViewShortcuts()
-        RefreshShortCut.Enabled = False
+        RefreshShortCut.Enabled = IsFileListActive
         IsTreeViewActive = False
     End Sub
 
@@ -189,7 +189,7 @@ Partial Public Class AddinModule
 
         Try
             ' A session marked Offline counts as offline before the Exchange mode is read. Among
-            ' the connection modes, only olCachedDisconnected counts as disconnected. Any
+            ' the connection modes, olCachedDisconnected and olDisconnected count as disconnected. Any
             ' exception, including one from a missing active explorer, reports the host as online.
             If (outlookApp.ActiveExplorer _
               .Session.Offline = True) Then
@@ -206,7 +206,7 @@ Partial Public Class AddinModule
 
             Select Case connectionMode
 
-                Case OlExchangeConnectionMode.olCachedDisconnected
+                Case OlExchangeConnectionMode.olCachedDisconnected, OlExchangeConnectionMode.olDisconnected
 
                     Return True
 
