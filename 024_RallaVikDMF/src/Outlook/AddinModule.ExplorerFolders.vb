@@ -274,10 +274,11 @@ Partial Public Class AddinModule
 
     Private Sub CurrentExplorer_Close() Handles CurrentExplorer.Close
         Try
-            Marshal.ReleaseComObject(Me.CurrentExplorer)
+            Dim closedExplorer = Me.CurrentExplorer
             ' Clearing the field unhooks the event handlers and lets the next NewExplorer run
             ' setup again.
             Me.CurrentExplorer = Nothing
+            Marshal.ReleaseComObject(closedExplorer)
 
         Catch x As Exception
             Trace.WriteError("CurrentExplorer_Close" & Environment.NewLine + x.ToString)
@@ -439,7 +440,14 @@ Partial Public Class AddinModule
     End Function
 
     Private Function IsDMFOutlookFolder(folder As MAPIFolder) As Boolean
-        Return IsDMFOutlookFolder(folder, GetDMFSharePointOutlookFolder())
+        Dim dmfSharePointFolder As MAPIFolder = GetDMFSharePointOutlookFolder()
+        Try
+            Return IsDMFOutlookFolder(folder, dmfSharePointFolder)
+        Finally
+            If dmfSharePointFolder IsNot Nothing Then
+                Marshal.ReleaseComObject(dmfSharePointFolder)
+            End If
+        End Try
     End Function
 
     ''' <summary>
@@ -549,13 +557,27 @@ Partial Public Class AddinModule
             Return True
         End If
 
-        Dim SharePointfolder = GetDMFSharePointOutlookFolder()
+        Dim SharePointfolder As MAPIFolder = Nothing
+        Dim explorerFolder As MAPIFolder = Nothing
 
-        If IsDMFOutlookFolder(CurrentExplorer.CurrentFolder, SharePointfolder) Then
-            Return True
-        End If
+        Try
+            SharePointfolder = GetDMFSharePointOutlookFolder()
+            explorerFolder = CurrentExplorer.CurrentFolder
 
-        Return False
+            If IsDMFOutlookFolder(explorerFolder, SharePointfolder) Then
+                Return True
+            End If
+
+            Return False
+        Finally
+            If explorerFolder IsNot Nothing Then
+                Marshal.ReleaseComObject(explorerFolder)
+            End If
+            If SharePointfolder IsNot Nothing Then
+                Marshal.ReleaseComObject(SharePointfolder)
+            End If
+            Marshal.ReleaseComObject(CurrentExplorer)
+        End Try
     End Function
 
 End Class
