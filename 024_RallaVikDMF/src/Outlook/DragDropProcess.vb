@@ -69,21 +69,24 @@ Namespace Outlook
 
                 ' A size above Integer.MaxValue makes CInt throw OverflowException, which ends up
                 ' in the catch below.
-                Dim ptrDataHandle As IntPtr = Marshal.AllocHGlobal(CInt(iStreamInfo.cbSize))
-                'Lock the handle and put a pointer to the first byte in the string.
-
-                NativeMethods.GlobalLock(New Runtime.InteropServices.HandleRef(Me, ptrDataHandle))
-                'Retrieve data returns the bytes read from the stream.
-                stream.Read(ptrDataHandle, CInt(iStreamInfo.cbSize))
-
-                ' Copy the memory block to a byte array for the listeners.
                 Dim byteArrayData(CInt(iStreamInfo.cbSize) - 1) As Byte
-                ' Listeners get only this managed copy, because the unmanaged block is freed right
-                ' after.
-                Marshal.Copy(ptrDataHandle, byteArrayData, 0, CInt(iStreamInfo.cbSize))
+                Dim ptrDataHandle As IntPtr = Marshal.AllocHGlobal(CInt(iStreamInfo.cbSize))
+                Try
+                    'Lock the handle and put a pointer to the first byte in the string.
 
-                NativeMethods.GlobalUnlock(New Runtime.InteropServices.HandleRef(Me, ptrDataHandle))
-                Marshal.FreeHGlobal(ptrDataHandle)
+                    NativeMethods.GlobalLock(New Runtime.InteropServices.HandleRef(Me, ptrDataHandle))
+                    'Retrieve data returns the bytes read from the stream.
+                    stream.Read(ptrDataHandle, CInt(iStreamInfo.cbSize))
+
+                    ' Copy the memory block to a byte array for the listeners.
+                    ' Listeners get only this managed copy, because the unmanaged block is freed right
+                    ' after.
+                    Marshal.Copy(ptrDataHandle, byteArrayData, 0, CInt(iStreamInfo.cbSize))
+
+                Finally
+                    NativeMethods.GlobalUnlock(New Runtime.InteropServices.HandleRef(Me, ptrDataHandle))
+                    Marshal.FreeHGlobal(ptrDataHandle)
+                End Try
                 ' Raised after the unmanaged memory is freed, so no listener can touch that
                 ' memory.
                 RaiseEvent DroppedByteArrayAvailable(Me, filename, byteArrayData)
@@ -115,42 +118,48 @@ Namespace Outlook
 
                     Dim iInternalStorage As NativeMethods.IStorage = NativeMethods.StgCreateDocfileOnILockBytes(iLockBytes, grfmode, 0)
 
-                    ' The copy has to be flushed and committed before Stat, or the size and the
-                    ' block would not reflect it.
-                    storage.CopyTo(0, Nothing, IntPtr.Zero, iInternalStorage)
+                    Try
+                        ' The copy has to be flushed and committed before Stat, or the size and the
+                        ' block would not reflect it.
+                        storage.CopyTo(0, Nothing, IntPtr.Zero, iInternalStorage)
 
-                    iLockBytes.Flush()
-                    iInternalStorage.Commit(0)
+                        iLockBytes.Flush()
+                        iInternalStorage.Commit(0)
 
 
-                    Dim statDestStream As New NativeMethods.STATSTG
-                    ' Flag 1 (STATFLAG_NONAME) asks for the size only, so no name string is
-                    ' allocated.
-                    iLockBytes.Stat(statDestStream, 1)
+                        Dim statDestStream As New NativeMethods.STATSTG
+                        ' Flag 1 (STATFLAG_NONAME) asks for the size only, so no name string is
+                        ' allocated.
+                        iLockBytes.Stat(statDestStream, 1)
 
-                    ' This block belongs to iLockBytes and is freed with it on release, after the
-                    ' unlock below.
-                    Dim ptrDataHandle As IntPtr = NativeMethods.GetHGlobalFromILockBytes(iLockBytes)
+                        ' This block belongs to iLockBytes and is freed with it on release, after the
+                        ' unlock below.
+                        Dim ptrDataHandle As IntPtr = NativeMethods.GetHGlobalFromILockBytes(iLockBytes)
 
-                    Dim hDataHandle As New Runtime.InteropServices.HandleRef(Me, ptrDataHandle)
-                    Dim pointerDataBuffer As IntPtr = NativeMethods.GlobalLock(hDataHandle)
+                        Dim hDataHandle As New Runtime.InteropServices.HandleRef(Me, ptrDataHandle)
+                        Dim pointerDataBuffer As IntPtr = NativeMethods.GlobalLock(hDataHandle)
 
-                    ' create a bytearray to hold the result
-                    Dim byteArrayData(CInt(statDestStream.cbSize) - 1) As Byte
+                        Try
+                            ' create a bytearray to hold the result
+                            Dim byteArrayData(CInt(statDestStream.cbSize) - 1) As Byte
 
-                    ' copy from the unmanaged block to the managed block
-                    Marshal.Copy(pointerDataBuffer, byteArrayData, 0, CInt(statDestStream.cbSize))
+                            ' copy from the unmanaged block to the managed block
+                            Marshal.Copy(pointerDataBuffer, byteArrayData, 0, CInt(statDestStream.cbSize))
 
-                    ' if there is an attachment listening for events, raise them!
-                    RaiseEvent DroppedByteArrayAvailable(Me, filename, byteArrayData)
+                            ' if there is an attachment listening for events, raise them!
+                            RaiseEvent DroppedByteArrayAvailable(Me, filename, byteArrayData)
 
-                    ' Release the handle to allow garbage collection to take place
-                    NativeMethods.GlobalUnlock(hDataHandle)
+                        Finally
+                            ' Release the handle to allow garbage collection to take place
+                            NativeMethods.GlobalUnlock(hDataHandle)
+                        End Try
 
-                    ' Allow the IStorage interface to garbage collect
-                    Marshal.ReleaseComObject(iInternalStorage)
-                    ' Released last, because its HGLOBAL backs the storage released just above.
-                    Marshal.ReleaseComObject(iLockBytes)
+                    Finally
+                        ' Allow the IStorage interface to garbage collect
+                        Marshal.ReleaseComObject(iInternalStorage)
+                        ' Released last, because its HGLOBAL backs the storage released just above.
+                        Marshal.ReleaseComObject(iLockBytes)
+                    End Try
 
                 Catch ex As Exception
                     Console.WriteLine(ex)
