@@ -138,7 +138,7 @@ Namespace Outlook
                 Try
                     ' Folders(name) throws when no such subfolder exists, and the catch treats any
                     ' failure here as "missing" and adds the folder.
-                    Return (CType(defaultFolder.Parent, MAPIFolder)).Folders(sharePointFolderName)
+                    Return parentFolder.Folders(sharePointFolderName)
                 Catch ex As System.Exception
                     DMFUtilities.Trace.WriteWarning(ex.ToString())
                     ' Does not exist
@@ -184,7 +184,7 @@ Namespace Outlook
 
                 ' Sort and view are carried over only when both filters point at the same
                 ' location, compared ignoring case.
-                If Not existingFileListFilter.LocationUriString.Trim("/"c).Equals(fileListFilter.LocationUriString.TrimEnd("/"c), StringComparison.OrdinalIgnoreCase) Then
+                If Not existingFileListFilter.LocationUriString.TrimEnd("/"c).Equals(fileListFilter.LocationUriString.TrimEnd("/"c), StringComparison.OrdinalIgnoreCase) Then
                     Return
                 End If
 
