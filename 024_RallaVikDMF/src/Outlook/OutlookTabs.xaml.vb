@@ -43,6 +43,7 @@ Public Class OutlookTabs
     ''' works and starts it again afterwards.
     ''' </summary>
     Private isTrackingEnabledTimer As System.Windows.Forms.Timer
+    Private areLoadHandlersAttached As Boolean = False
 
 #Region "Members"
 
@@ -156,46 +157,49 @@ Public Class OutlookTabs
     End Function
 
     Private Sub OutlookTabs_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-        AddHandler DMFSearchPanel.SearchPanel_Search, AddressOf SearchHandler
+        If Not areLoadHandlersAttached Then
+            areLoadHandlersAttached = True
+            AddHandler DMFSearchPanel.SearchPanel_Search, AddressOf SearchHandler
 
-        Dim DMFTreeViewControlTreeView As RallaVik.DMF.WPFExtensions.TreeView.TreeView = DMFTreeView
-        AddHandler DMFTreeViewControlTreeView.MouseEnter, AddressOf TreeView_MouseEnter
-        AddHandler DMFTreeViewControlTreeView.MouseLeave, AddressOf TreeView_MouseLeave
+            Dim DMFTreeViewControlTreeView As RallaVik.DMF.WPFExtensions.TreeView.TreeView = DMFTreeView
+            AddHandler DMFTreeViewControlTreeView.MouseEnter, AddressOf TreeView_MouseEnter
+            AddHandler DMFTreeViewControlTreeView.MouseLeave, AddressOf TreeView_MouseLeave
 
-        AddHandler lblTrackingTagStatus.DragOver, AddressOf dropZone_DragOver
-        AddHandler lblTrackingTagStatus.Drop, AddressOf dropZone_Drop
-        Me.DMFTreeView.AddHandler(RallaVik.DMF.WPFExtensions.TreeView.TreeView.ServerCollectionChanged, New RoutedEventHandler(AddressOf ServerCollectionChanged))
+            AddHandler lblTrackingTagStatus.DragOver, AddressOf dropZone_DragOver
+            AddHandler lblTrackingTagStatus.Drop, AddressOf dropZone_Drop
+            Me.DMFTreeView.AddHandler(RallaVik.DMF.WPFExtensions.TreeView.TreeView.ServerCollectionChanged, New RoutedEventHandler(AddressOf ServerCollectionChanged))
 
-        Dim bindingBrowseMode As New CommandBinding()
-        bindingBrowseMode.Command = RallaVik.DMF.WPFExtensions.Commands.RibbonCommands.BrowseMode
+            Dim bindingBrowseMode As New CommandBinding()
+            bindingBrowseMode.Command = RallaVik.DMF.WPFExtensions.Commands.RibbonCommands.BrowseMode
 
-        AddHandler bindingBrowseMode.Executed, AddressOf BrowseModeBinding_Executed
-        CommandBindings.Add(bindingBrowseMode)
+            AddHandler bindingBrowseMode.Executed, AddressOf BrowseModeBinding_Executed
+            CommandBindings.Add(bindingBrowseMode)
 
-        Dim bindingFavoritesMode As New CommandBinding()
-        bindingFavoritesMode.Command = RallaVik.DMF.WPFExtensions.Commands.RibbonCommands.FavoritesMode
+            Dim bindingFavoritesMode As New CommandBinding()
+            bindingFavoritesMode.Command = RallaVik.DMF.WPFExtensions.Commands.RibbonCommands.FavoritesMode
 
-        AddHandler bindingFavoritesMode.Executed, AddressOf FavoritesModeBinding_Executed
-        CommandBindings.Add(bindingFavoritesMode)
+            AddHandler bindingFavoritesMode.Executed, AddressOf FavoritesModeBinding_Executed
+            CommandBindings.Add(bindingFavoritesMode)
 
-        Dim bindingRecentMode As New CommandBinding()
-        bindingRecentMode.Command = RallaVik.DMF.WPFExtensions.Commands.RibbonCommands.RecentMode
+            Dim bindingRecentMode As New CommandBinding()
+            bindingRecentMode.Command = RallaVik.DMF.WPFExtensions.Commands.RibbonCommands.RecentMode
 
-        AddHandler bindingRecentMode.Executed, AddressOf RecentModeBinding_Executed
-        CommandBindings.Add(bindingRecentMode)
+            AddHandler bindingRecentMode.Executed, AddressOf RecentModeBinding_Executed
+            CommandBindings.Add(bindingRecentMode)
 
-        Dim bindingSearchMode As New CommandBinding()
-        bindingSearchMode.Command = RallaVik.DMF.WPFExtensions.Commands.RibbonCommands.SearchMode
+            Dim bindingSearchMode As New CommandBinding()
+            bindingSearchMode.Command = RallaVik.DMF.WPFExtensions.Commands.RibbonCommands.SearchMode
 
-        AddHandler bindingSearchMode.Executed, AddressOf SearchModeBinding_Executed
-        CommandBindings.Add(bindingSearchMode)
+            AddHandler bindingSearchMode.Executed, AddressOf SearchModeBinding_Executed
+            CommandBindings.Add(bindingSearchMode)
 
-        Dim bindingShowMask As New CommandBinding()
+            Dim bindingShowMask As New CommandBinding()
 
-        AddHandler bindingShowMask.Executed, AddressOf ShowSearchMaskBinding_Executed
-        AddHandler bindingShowMask.CanExecute, AddressOf ShowSearchMaskBinding_CanExecute
-        bindingShowMask.Command = TreeCommands.ShowMask
-        CommandBindings.Add(bindingShowMask)
+            AddHandler bindingShowMask.Executed, AddressOf ShowSearchMaskBinding_Executed
+            AddHandler bindingShowMask.CanExecute, AddressOf ShowSearchMaskBinding_CanExecute
+            bindingShowMask.Command = TreeCommands.ShowMask
+            CommandBindings.Add(bindingShowMask)
+        End If
 
         ' The timers are only created when absent, so a repeat Loaded restarts the existing timer
         ' instead of adding a second Tick handler.
@@ -788,7 +792,7 @@ Public Class OutlookTabs
 
             ' When handlers exist, every supported one receives the drop and the built-in filing
             ' below is skipped.
-            If SupportedDropZoneHandlers.Any Then
+            If SupportedDropZoneHandlers?.Any() Then
                 For Each handler As IDropZoneHandler In SupportedDropZoneHandlers
                     handler.OnDrop(AddinModule.Current, e)
                 Next
