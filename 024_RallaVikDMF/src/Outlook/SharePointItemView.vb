@@ -195,6 +195,7 @@ Partial Public Class SharePointItemView
     ''' </summary>
     Private Sub InitializeSearchResultSortingOrders()
         Dim fileList = DMFOutlook.AddinModule.Current?.GetFileList()
+        If fileList Is Nothing Then Return
         If fileList IsNot Nothing Then
             If fileList.OrderComboBox?.SelectedItem Is Nothing Then
                 Dim sortOrders = New List(Of String)
@@ -958,6 +959,7 @@ Partial Public Class SharePointItemView
                                                        ' and the loop moves on. One failure does not stop
                                                        ' the rest.
                                                        offlineRequests.Add(item)
+                                                       DMFUtilities.Trace.WriteError("Exception taking item offline: " & item.FullFilePath & " " & ex.ToString)
                                                    Finally
                                                        progress.Increment()
                                                    End Try
@@ -972,6 +974,10 @@ Partial Public Class SharePointItemView
 
                             Return Task.FromResult(0)
                         End Function, Nothing, True)
+
+                If offlineRequests.Count > 0 Then
+                    DMFUtilities.DMFMessageBox.ShowError()
+                End If
 
             End If
         Catch ex As Exception
@@ -1088,7 +1094,7 @@ Partial Public Class SharePointItemView
                         Dim item = If(actualItem IsNot Nothing, actualItem, spitem)
 
                         ' UniqueID must parse as a Guid. Otherwise the FormatException ends the
-                        ' whole open in the empty Catch below, and nothing is opened.
+                        ' whole open in the Catch below, and nothing is opened.
                         documentids.Add(New Guid(item.UniqueID))
                         ' folderUrl is saved in entity before the call and put back afterwards.
                         ' The only case it is not put back is the first call that leaves an
@@ -1180,6 +1186,8 @@ Partial Public Class SharePointItemView
                                                      End Sub)
                     End If
                 Catch ex As Exception
+                    DMFUtilities.Trace.WriteError(ex)
+                    DMFUtilities.DMFMessageBox.ShowError()
                 End Try
             Else
                 Try
@@ -1267,6 +1275,8 @@ Partial Public Class SharePointItemView
                                                      End Sub)
                     End If
                 Catch ex As Exception
+                    DMFUtilities.Trace.WriteError(ex)
+                    DMFUtilities.DMFMessageBox.ShowError()
                 End Try
             End If
 
