@@ -229,7 +229,11 @@ Namespace Outlook
                 ' The web view is turned off, given the URL and turned on again, in that order,
                 ' before the explorer shows the folder.
                 myFolder.WebViewOn = False
-                myFolder.WebViewURL = url
+                Try
+                    myFolder.WebViewURL = url
+                Catch ex As Exception
+                    Trace.WriteError(ex)
+                End Try
                 myFolder.WebViewOn = True
                 explorer.CurrentFolder = myFolder
             Catch ex As Exception
@@ -249,6 +253,7 @@ Namespace Outlook
             Dim oNameSpace As Object = Nothing
             Dim oRoot As MSOutlook.Folder = Nothing
             Dim outlookRootPath As MSOutlook.Folder = Nothing
+            Dim rootFolders As MSOutlook.Folders = Nothing
             ' 6 is olFolderInbox in the Outlook folder enumeration.
             Const folderInboxConst = 6
 
@@ -257,11 +262,12 @@ Namespace Outlook
                 oNameSpace = oOutlookApp.GetNamespace("MAPI")
                 oRoot = oNameSpace.GetDefaultFolder(folderInboxConst)
                 outlookRootPath = oRoot.Parent
+                rootFolders = outlookRootPath.Folders
                 ' The folder name is the platform label in angle brackets, e.g. label "X" gives
                 ' "<X>".
                 Dim sPath As String = $"<{Application.Current.Resources("_DMF_PlatformLabel")}>"
                 Try
-                    dmfSharePointFolder = oRoot.Parent.Folders(sPath)
+                    dmfSharePointFolder = rootFolders(sPath)
                     If Not dmfSharePointFolder Is Nothing Then
                         Return True
                     End If
@@ -269,7 +275,7 @@ Namespace Outlook
                     Trace.WriteWarning(ex.ToString)
                 End Try
                 Try
-                    dmfSharePointFolder = oRoot.Parent.Folders("<SharePoint>")
+                    dmfSharePointFolder = rootFolders("<SharePoint>")
                     If Not dmfSharePointFolder Is Nothing Then
                         Trace.WriteInformation($"Renaming <SharePoint> folder to {sPath}")
                         dmfSharePointFolder.Name = sPath
@@ -280,13 +286,16 @@ Namespace Outlook
                 End Try
                 ' -- folder missing - add it again
                 Trace.WriteInformation($"Adding new folder {sPath}")
-                dmfSharePointFolder = outlookRootPath.Folders.Add(sPath, Reflection.Missing.Value)
+                dmfSharePointFolder = rootFolders.Add(sPath, Reflection.Missing.Value)
 
                 Return Not dmfSharePointFolder Is Nothing
             Catch ex As Exception
                 Trace.WriteError(ex)
                 Return False
             Finally
+                If Not IsNothing(rootFolders) Then
+                    Runtime.InteropServices.Marshal.ReleaseComObject(rootFolders)
+                End If
                 If Not IsNothing(outlookRootPath) Then
                     Runtime.InteropServices.Marshal.ReleaseComObject(outlookRootPath)
                 End If
