@@ -1,5 +1,6 @@
 Imports System.Collections.Generic
 Imports System.Collections.Concurrent
+Imports System.Runtime.InteropServices
 
 Namespace Outlook
     Public Class clsFolderEvents : Inherits AddinExpress.MSO.ADXOutlookFoldersEvents
@@ -41,9 +42,9 @@ Namespace Outlook
 
                         ' An id with no pending entry is skipped.
                         If folderEvents.TryGetValue(folderId, oStoreId) Then
+                            Dim uploadCompletedEventHandler As EventHandler = Nothing
                             Try
                                 ' Once the upload has completed, detach the handler and remove the pending folder event on the main thread.
-                                Dim uploadCompletedEventHandler As EventHandler
                                 uploadCompletedEventHandler = New EventHandler(
                                     Sub()
                                         ' The handler removes itself, so it runs for one
@@ -61,8 +62,14 @@ Namespace Outlook
                                     Sub(state)
                                         ' Send blocks the worker until this finishes, so folders
                                         ' are processed one at a time.
-                                        Dim outlookFolder As Microsoft.Office.Interop.Outlook.MAPIFolder = CType(AddinModule.Current.HostApplication, Microsoft.Office.Interop.Outlook.Application).GetNamespace("MAPI").GetFolderFromID(folderId, oStoreId)
-                                        oDMFOutlookFolderCode.OutlookFoldersFolderChange(outlookFolder)
+                                        Dim outlookNamespace As Microsoft.Office.Interop.Outlook.NameSpace = CType(AddinModule.Current.HostApplication, Microsoft.Office.Interop.Outlook.Application).GetNamespace("MAPI")
+                                        Try
+                                            ' The folder is not released here: OutlookFoldersFolderChange is an Async Sub
+                                            ' that goes on using it (the offline upload) after this call returns.
+                                            oDMFOutlookFolderCode.OutlookFoldersFolderChange(outlookNamespace.GetFolderFromID(folderId, oStoreId))
+                                        Finally
+                                            Marshal.ReleaseComObject(outlookNamespace)
+                                        End Try
                                     End Sub, Nothing)
 
                             Catch ex As Exception
@@ -71,6 +78,9 @@ Namespace Outlook
                                 ' A failure releases the folder from the pending set, so a later
                                 ' change event can queue it again.
                                 folderEvents.TryRemove(folderId, oStoreId)
+                                If uploadCompletedEventHandler IsNot Nothing AndAlso oDMFOutlookFolderCode.oExplorerCode IsNot Nothing Then
+                                    RemoveHandler oDMFOutlookFolderCode.oExplorerCode.UploadCompleted, uploadCompletedEventHandler
+                                End If
                             End Try
                         End If
                     Next
