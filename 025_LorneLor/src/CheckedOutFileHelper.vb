@@ -46,7 +46,7 @@ Public Class CheckedOutFileHelper
                     ' their checkout state. ListID must parse as a Guid.
                     Dim fileItem As SPFileItem = SPFileItem.CreateFromFilePath(item.FullFilePath, item.SitePath, Guid.Parse(item.ListID))
 
-                    If fileItem.CheckedOutStatus <> "None" Then
+                    If Not String.IsNullOrEmpty(fileItem.CheckedOutStatus) AndAlso fileItem.CheckedOutStatus <> "None" Then
                         checkedOutItems.Add(New CheckedOutFileInfo(fileItem))
                     End If
                 Else
