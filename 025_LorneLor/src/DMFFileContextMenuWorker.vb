@@ -44,9 +44,9 @@ Public Class DMFFileContextMenuWorker
             ' Strips the authority and its slash, leaving a server-relative path that gets a
             ' leading "/" below; Replace removes every occurrence, not only the first.
             Dim sPath As String = Replace(currentItem.ContainerPath, DMFUtilities.DMFStringProcessing.GetPathAuthority(currentItem.ContainerPath) & "/", "")
-            ' Only the file name is URL-encoded; the container path is inserted as is, and the
+            ' The whole file path, container path included, is URL-encoded, and the
             ' list ID is wrapped in braces.
-            Dim versionsUrl As String = currentItem.SitePath & "/_layouts/Versions.aspx?list={" & currentItem.ListID & "}&ID=" & currentItem.ID & "&FileName=/" & sPath & "/" & System.Web.HttpUtility.UrlEncode(sFileName)
+            Dim versionsUrl As String = currentItem.SitePath & "/_layouts/Versions.aspx?list={" & currentItem.ListID & "}&ID=" & currentItem.ID & "&FileName=" & System.Web.HttpUtility.UrlEncode("/" & sPath & "/" & sFileName)
             oWindowsUtils.OpenWebPageInBrowser(versionsUrl)
         Catch ex As Exception
             DMFUtilities.Trace.WriteError($"File_ViewHistory Error -  Message: {ex}  StackTrace: {ex.StackTrace}")
