@@ -38,9 +38,8 @@ Public Class DMFPipe
             If objPipeHelper Is Nothing Then
                 Return Nothing
             Else
-                ' Only the name of the direct base type is compared, so a class two levels below
-                ' DMFPipeHelper is rejected.
-                If objPipeHelper.GetType.BaseType.Name <> "DMFPipeHelper" Then
+                ' Any class derived from DMFPipeHelper, directly or through intermediate classes, is accepted.
+                If Not objPipeHelper.GetType.IsSubclassOf(GetType(DMFPipeHelper)) Then
 
                     'a broken DMFPipeHelper is sent to us
                     'we could throw an error here......
