@@ -195,6 +195,7 @@ Public Class DMFSharePointTreeView
         Dim nodeUrl As String
 
         Try
+            nodeUrl = nodeTag.ToLower.Trim(New Char() {"/"c})
             url = url.ToLower.Trim(New Char() {"/"c})
             If Not IsNothing(url) Then
                 If nodeUrl.Equals(url) Then
@@ -208,7 +209,7 @@ Public Class DMFSharePointTreeView
     End Function
 
     Private Function nodeIsPossibleParent(url As String, node As TreeNode) As Boolean
-        Dim nodeTag As String
+        Dim nodeTag As String = node.Tag
         If Not IsNothing(nodeTag) Then
             If url.StartsWith(nodeTag) OrElse nodeTag = "DMFFolderPlaceHolder" Then
                 Return True
@@ -274,9 +275,9 @@ Public Class DMFSharePointTreeView
 
         If IsNothing(tempNode) = False Then
             If tempNode.ToolTipText <> "" Then
-                ' The tooltip is set only while inactive, so moving within the same node does not
-                ' reset it on every mouse move.
-                If nodeToolTip.Active = False Then
+                ' The tooltip is set only while inactive or when the text differs, so moving within
+                ' the same node does not reset it on every mouse move.
+                If nodeToolTip.Active = False OrElse nodeToolTip.GetToolTip(Me) <> tempNode.ToolTipText Then
                     nodeToolTip.SetToolTip(Me, tempNode.ToolTipText)
                     nodeToolTip.Active = True
                 End If
