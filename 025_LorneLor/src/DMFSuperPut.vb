@@ -49,6 +49,8 @@ Public Class DMFSuperPut
     Dim blnSucess As Boolean
     Dim blnCallComplete As Boolean
     Dim oSettings As RallaVikSettings
+    Dim currentUploadGuid As Guid
+    Private ReadOnly oUploadLock As New Object
 
     ''' <summary>
     ''' Sets the parent object which created this 
@@ -118,42 +120,44 @@ Public Class DMFSuperPut
             'loop through all the properties and look for the related field
 
             sRelatedTo = ""
-            For Each xmlPropertiesRelatedItems In xmlProperties.ChildNodes.Item(0).ChildNodes
-                If Not IsNothing(xmlPropertiesRelatedItems.ChildNodes.Item(1)) Then
-                    If xmlPropertiesRelatedItems.ChildNodes.Item(1).InnerText = "BDCRelatedField" Then
-                        ' XmlNode.Value is Nothing for element nodes, so a property counts only
-                        ' when its first child is a text node.
-                        If Not xmlPropertiesRelatedItems.ChildNodes.Item(0).Value Is Nothing Then
-                            'remember the value of the related field
-                            sRelatedTo = xmlPropertiesRelatedItems.ChildNodes.Item(0).InnerText
+            If Not xmlProperties Is Nothing Then
+                For Each xmlPropertiesRelatedItems In xmlProperties.ChildNodes.Item(0).ChildNodes
+                    If Not IsNothing(xmlPropertiesRelatedItems.ChildNodes.Item(1)) Then
+                        If xmlPropertiesRelatedItems.ChildNodes.Item(1).InnerText = "BDCRelatedField" Then
+                            ' XmlNode.Value is Nothing for element nodes, so a property counts only
+                            ' when its first child is a text node.
+                            If Not xmlPropertiesRelatedItems.ChildNodes.Item(0).Value Is Nothing Then
+                                'remember the value of the related field
+                                sRelatedTo = xmlPropertiesRelatedItems.ChildNodes.Item(0).InnerText
+                            End If
                         End If
                     End If
-                End If
-            Next
-            System.Windows.Forms.Application.DoEvents()
-            'sets all the properties
-            For Each xmlPropertiesRelatedItems In xmlProperties.ChildNodes.Item(0).ChildNodes
+                Next
                 System.Windows.Forms.Application.DoEvents()
-                If Not xmlPropertiesRelatedItems.ChildNodes.Item(0).Value Is Nothing Then
-                    ' Produces for example <property name="Title" type="Text">Report</property>
-                    ' under the customprops root.
-                    oSend = oTempXML.CreateNode(Xml.XmlNodeType.Element, "", "property", "")
-                    If Not xmlPropertiesRelatedItems.ChildNodes.Item(0).Value Is Nothing Then
-                        oSend.InnerText = xmlPropertiesRelatedItems.ChildNodes.Item(0).InnerText
-                    End If
-                    oNewNode.AppendChild(oSend)
-                    oTmpAttr = oTempXML.CreateAttribute("name")
-                    oTmpAttr.InnerText = xmlPropertiesRelatedItems.Name
-                    oSend.Attributes.Append(oTmpAttr)
-                    oTmpAttr = oTempXML.CreateAttribute("type")
-                    ' Every property sent must have a Type child. Without one this throws and the
-                    ' whole put returns False.
-                    oTmpAttr.InnerText = xmlPropertiesRelatedItems.SelectSingleNode("Type").InnerText
-                    oSend.Attributes.Append(oTmpAttr)
-
+                'sets all the properties
+                For Each xmlPropertiesRelatedItems In xmlProperties.ChildNodes.Item(0).ChildNodes
                     System.Windows.Forms.Application.DoEvents()
-                End If
-            Next
+                    If Not xmlPropertiesRelatedItems.ChildNodes.Item(0).Value Is Nothing Then
+                        ' Produces for example <property name="Title" type="Text">Report</property>
+                        ' under the customprops root.
+                        oSend = oTempXML.CreateNode(Xml.XmlNodeType.Element, "", "property", "")
+                        If Not xmlPropertiesRelatedItems.ChildNodes.Item(0).Value Is Nothing Then
+                            oSend.InnerText = xmlPropertiesRelatedItems.ChildNodes.Item(0).InnerText
+                        End If
+                        oNewNode.AppendChild(oSend)
+                        oTmpAttr = oTempXML.CreateAttribute("name")
+                        oTmpAttr.InnerText = xmlPropertiesRelatedItems.Name
+                        oSend.Attributes.Append(oTmpAttr)
+                        oTmpAttr = oTempXML.CreateAttribute("type")
+                        ' Every property sent must have a Type child. Without one this throws and the
+                        ' whole put returns False.
+                        oTmpAttr.InnerText = xmlPropertiesRelatedItems.SelectSingleNode("Type").InnerText
+                        oSend.Attributes.Append(oTmpAttr)
+
+                        System.Windows.Forms.Application.DoEvents()
+                    End If
+                Next
+            End If
             System.Windows.Forms.Application.DoEvents()
 
             oLocNode = oNewNode
@@ -169,10 +173,13 @@ Public Class DMFSuperPut
             timedout = False
             ' Reset before RunWorkerAsync because the instance keeps state between calls, and the
             ' worker may finish at once. Resetting afterwards could overwrite its outcome.
-            blnCallComplete = False
-            blnSucess = False
-            Me.Cancelled = False
-            Me.ErrorMessage = ""
+            SyncLock oUploadLock
+                currentUploadGuid = uploadGuid
+                blnCallComplete = False
+                blnSucess = False
+                Me.Cancelled = False
+                Me.ErrorMessage = ""
+            End SyncLock
 
             ' The file is always sent uncompressed on this path.
             Dim args As New uploadFileArgs(sServer, sSiteURL, sLocalFile, sList, oLocNode, sFolderURL, sFileURL, False, uploadGuid, server)
@@ -243,9 +250,12 @@ Public Class DMFSuperPut
             Dim binFile() As Byte
             ' The whole file is held in memory. Convert.ToInt32 throws for files of 2 GB or more,
             ' and that is reported as an upload error.
-            binFile = oRead.ReadBytes(Convert.ToInt32(oRead.BaseStream.Length))
-            ' Closed before the upload so the local file is not held open during the server call.
-            oRead.Close()
+            Try
+                binFile = oRead.ReadBytes(Convert.ToInt32(oRead.BaseStream.Length))
+            Finally
+                ' Closed before the upload so the local file is not held open during the server call.
+                oRead.Close()
+            End Try
             If binFile Is Nothing Then
                 DMFUtilities.Trace.WriteError("UploadFileUsingWebservice" & System.Environment.NewLine & "Couldn't create binFile file object" & System.Environment.NewLine & Err.Number.ToString & " " & Err.Description)
                 Throw New Exception("File could not be read")
@@ -267,16 +277,22 @@ Public Class DMFSuperPut
 
             ' Cancellation is seen only here, after the server call has returned. An upload that
             ' reached the server after the user stopped waiting is still reported as cancelled.
-            If worker.CancellationPending Then
-                ws_UploadFileCompleted(True, Nothing)
-            Else
-                ws_UploadFileCompleted(False, Nothing)
-            End If
+            SyncLock oUploadLock
+                If args.UserState <> currentUploadGuid Then Return
+                If worker.CancellationPending Then
+                    ws_UploadFileCompleted(True, Nothing)
+                Else
+                    ws_UploadFileCompleted(False, Nothing)
+                End If
+            End SyncLock
 
 
         Catch ex As Exception
             DMFUtilities.Trace.WriteError(ex)
-            ws_UploadFileCompleted(False, ex)
+            SyncLock oUploadLock
+                If args.UserState <> currentUploadGuid Then Return
+                ws_UploadFileCompleted(False, ex)
+            End SyncLock
         End Try
     End Sub
 
