@@ -791,12 +791,6 @@ Public Class OfficeFileHelper
         Public Async Sub uploadCompleted(ByVal sender As Object, ByVal e As ListFileUploader.UploadCompleteEventArgs)
             Dim bounceFileUploader As ListFileUploader = Nothing
             Try
-                ' A cancelled upload leaves the exported document open and shows no confirm
-                ' dialog.
-                If e.Cancel = True Then
-                    Return
-                End If
-
                 bounceFileUploader = sender
                 If bounceFileUploader.UploadFileInfos.Count = 0 OrElse e.Cancel = True Then
                     'close word
@@ -927,7 +921,7 @@ Public Class OfficeFileHelper
 
                 'original modified
                 oNode = m_oDoc.CreateNode(XmlNodeType.Element, "", "ORIGINAL_X0020_MODIFIED", "")
-                FileUtils.GetFileModified(oApplication.activeworkbook.fullname)
+                oNode.InnerText = FileUtils.GetFileModified(oApplication.activeworkbook.fullname)
                 m_oRoot.AppendChild(oNode)
 
                 'original author
@@ -1698,7 +1692,7 @@ Public Class OfficeFileHelper
             Try
                 oNode.InnerText = RallaVik.SharePoint.Types.Utilities.DateTimeUtility.ToRoundtripISO8601String(DateTime.SpecifyKind(oApplication.activepresentation.builtindocumentproperties("Creation Date").value, System.DateTimeKind.Local))
             Catch ex As Exception
-                oNode.InnerText = oApplication.activedocument.builtindocumentproperties("Creation Date").value.ToString
+                oNode.InnerText = oApplication.activepresentation.builtindocumentproperties("Creation Date").value.ToString
             End Try
             m_oRoot.AppendChild(oNode)
 
@@ -1797,7 +1791,7 @@ Public Class OfficeFileHelper
                 ' The effective read-only state also counts ReadOnlyRecommended. A recommended
                 ' presentation opened for editing is therefore treated as a mismatch and handled
                 ' below.
-                Dim presentationReadOnly As Boolean = If(presentation.ReadOnly = Microsoft.Office.Core.MsoTriState.msoCTrue, True, presentationReadOnlyRecommended)
+                Dim presentationReadOnly As Boolean = If(presentation.ReadOnly = Microsoft.Office.Core.MsoTriState.msoTrue OrElse presentation.ReadOnly = Microsoft.Office.Core.MsoTriState.msoCTrue, True, presentationReadOnlyRecommended)
 
                 Dim docOpenedAsExpected As Boolean = presentationReadOnly = openAsReadonly
 
