@@ -141,7 +141,7 @@ Public Class ShellDataObject
     End Sub
 
     Private Function FindFile(ByVal item As String, ByVal filename As String)
-        Return item.Contains(filename)
+        Return String.Equals(item, filename)
     End Function
 
     Private Sub bgProcess_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles bgProcess.RunWorkerCompleted
