@@ -75,6 +75,7 @@ Public Class ComHelper
             If String.IsNullOrWhiteSpace(url) Then
                 Trace.WriteWarning("WISDOMDMFWrapper.EnsureUncPath - url is empty")
                 uncPath = String.Empty
+                Return
             End If
 
             uncPath = FileHelper.EnsureUncPathAndCookies(url)
@@ -104,6 +105,9 @@ Public Class ComHelper
 
             ' Get save location
             Dim target = GetSaveInformation(filePath, types)
+            If String.IsNullOrEmpty(target.Item1) Then
+                Return
+            End If
             ' Item1 is the local path, Item2 the list URL and Item3 the list name. In a broker
             ' process the upload runs to completion and the local file is deleted. Elsewhere it is
             ' only started, and this returns without waiting.

@@ -14,8 +14,7 @@ Namespace Wrapper
         End Sub
 
         ''' <summary>
-        ''' Without a local service the lookup fails; the error is traced and the blank path set for the
-        ''' blank URL stands (takes about 35 s of connection attempts).
+        ''' A blank URL gives a blank path at once, without a lookup through the local service.
         ''' </summary>
         <Fact>
         Public Sub EnsureUncPath_WithoutALocalService_GivesABlankPathForABlankUrl()
