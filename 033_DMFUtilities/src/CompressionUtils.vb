@@ -71,12 +71,12 @@ Public Class CompressionUtils
         Dim compressed As String = String.Empty
         Using ms = New MemoryStream()
             Using sw = New GZipStream(ms, CompressionMode.Compress, True)
-                sw.Write(buffer, 0, buffer.Length - 1)
+                sw.Write(buffer, 0, buffer.Length)
             End Using
             ms.Position = 0
             Dim outputStream = New MemoryStream()
             Dim compressedData(CInt(ms.Length)) As Byte
-            Dim gZipBuffer(compressedData.Length) As Byte
+            Dim gZipBuffer(compressedData.Length - 2) As Byte
             ms.Read(compressedData, 0, compressedData.Length - 1)
 
             System.Buffer.BlockCopy(compressedData, 0, gZipBuffer, 0, compressedData.Length - 1)
