@@ -67,7 +67,7 @@ Public Class DMFFileInfoRetriever
         threadError = Nothing
 
         Dim getVersionsThread As New Thread(New ParameterizedThreadStart(AddressOf getVersions))
-        getVersionsThread.Start()
+        getVersionsThread.Start(sitePath)
 
         Dim getCultureThread As New Thread(New ParameterizedThreadStart(AddressOf getCulture))
         getCultureThread.Start()
@@ -90,12 +90,13 @@ Public Class DMFFileInfoRetriever
     ''' </summary>
     Private Sub getVersions(state As Object)
         Dim fileUrl As String = filePath.OriginalString
+        Dim versionSitePath As String = CStr(state)
 
         Try
             ' Lite servers always use GetVersions. Other servers try GetVersionData first.
             If CurrentServer.IsLite Then
                 'Just use GetVersions
-                node = XElement.Parse((service.GetVersions(fileUrl, sitePath, listid, uniqueid).OuterXml))
+                node = XElement.Parse((service.GetVersions(fileUrl, versionSitePath, listid, uniqueid).OuterXml))
             Else
                 node = XElement.Parse(dmfService.GetVersionData(fileUrl).OuterXml)
             End If
@@ -107,12 +108,11 @@ Public Class DMFFileInfoRetriever
             If ex.Message = "Server did not recognize the value of HTTP Header SOAPAction: http://www.rallavik.com.au/DMF/MessageServer/GetVersionData." OrElse ex.Message.ToUpper().Contains("404: NOT FOUND") Then
                 'Some down level machines do not support this. Drop down to old level.
                 Try
-                    node = XElement.Parse((service.GetVersions(fileUrl, sitePath, listid, uniqueid).OuterXml))
+                    node = XElement.Parse((service.GetVersions(fileUrl, versionSitePath, listid, uniqueid).OuterXml))
                     Return
                 Catch ex2 As Exception
-                    ' If the fallback also fails, the error is only traced, and getFileVersions
-                    ' does not throw for it.
-                    threadError = Nothing
+                    ' If the fallback also fails, the error is traced and stored in threadError.
+                    threadError = ex2
                     Trace.WriteError("Error retrieving versions for item " & filePath.OriginalString & "." & ex2.ToString)
                     Return
                 End Try
