@@ -60,6 +60,7 @@ Public MustInherit Class DMFMDTreeNode
 
                     If xd.SelectNodes("//filter[@fieldid='" & FieldID.ToString & "']/values/value").Count > 0 Then
                         Dim li As Xml.XmlNode
+                        Dim navAdded As Boolean = False
 
 
                         For Each li In xd.SelectNodes("//filter[@fieldid='" & FieldID.ToString & "']/values/value")
@@ -67,7 +68,7 @@ Public MustInherit Class DMFMDTreeNode
                             Dim lab = li.Attributes.GetNamedItem("fromnav")
 
                             ' A value marked fromnav FALSE is kept, and this node's text is
-                            ' appended beside it as a navigation value.
+                            ' appended once as a navigation value.
                             If Not IsNothing(lab) Then
                                 If lab.Value.ToUpper = "FALSE" Then
                                     xmlValueElement = xd.CreateElement("value")
@@ -76,7 +77,8 @@ Public MustInherit Class DMFMDTreeNode
                                     xmlAttribute.Value = "TRUE"
                                     xmlValueElement.Attributes.Append(xmlAttribute)
 
-                                    xmlValuesElement.AppendChild(xmlValueElement)
+                                    If Not navAdded Then xmlValuesElement.AppendChild(xmlValueElement)
+                                    navAdded = True
 
                                 Else
                                     li.InnerText = Me.Text
