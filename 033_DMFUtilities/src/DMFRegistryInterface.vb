@@ -53,16 +53,18 @@ Public Class DMFRegistryInterface
 
                 'If the new key exists - fall through to populateDMFTree
                 Dim dmfNewKey As RegistryKey = Global.Microsoft.Win32.Registry.CurrentUser.OpenSubKey(newKey, True)
+                Try
+                    'Key didn't exist.  Create it.
+                    If dmfNewKey Is Nothing Then dmfNewKey = Global.Microsoft.Win32.Registry.CurrentUser.CreateSubKey(newKey)
 
-                'Key didn't exist.  Create it.
-                If dmfNewKey Is Nothing Then dmfNewKey = Global.Microsoft.Win32.Registry.CurrentUser.CreateSubKey(newKey)
+                    'Populate possibly existing, possibly new key
+                    PopulateDMFTree(dmfOldKey, dmfNewKey)
 
-                'Populate possibly existing, possibly new key
-                PopulateDMFTree(dmfOldKey, dmfNewKey)
-
-                'Once populated, delete the old key and close the new
-                Global.Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree(oldKey)
-                dmfNewKey.Dispose()
+                    'Once populated, delete the old key and close the new
+                    Global.Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree(oldKey)
+                Finally
+                    If dmfNewKey IsNot Nothing Then dmfNewKey.Dispose()
+                End Try
             End Using
         Catch ex As Exception
             ' ReSharper disable once LocalizableElement
@@ -81,7 +83,7 @@ Public Class DMFRegistryInterface
         For Each sKeyValueName As String In sourceKey.GetValueNames()
             'Check if key already exists, do not overwrite
             If destinationKey.GetValue(sKeyValueName) Is Nothing Then
-                Dim vValueVariant As Object = sourceKey.GetValue(sKeyValueName)
+                Dim vValueVariant As Object = sourceKey.GetValue(sKeyValueName, Nothing, RegistryValueOptions.DoNotExpandEnvironmentNames)
                 Dim regKeyValueKind As RegistryValueKind = sourceKey.GetValueKind(sKeyValueName)
                 destinationKey.SetValue(sKeyValueName, vValueVariant, regKeyValueKind)
             End If
@@ -90,13 +92,18 @@ Public Class DMFRegistryInterface
         '2) Iterate through sub key tree and process each subkey
         For Each sSubKey As String In sourceKey.GetSubKeyNames
             Dim sSourceSubKey As RegistryKey = destinationKey.OpenSubKey(sSubKey)
-            ' Recursion happens only when the destination lacks this subkey. An existing
-            ' destination subkey stops the copy for that whole branch.
-            If sSourceSubKey Is Nothing Then
-                Dim sOldSubKey As RegistryKey = sourceKey.OpenSubKey(sSubKey)
-                sSourceSubKey = destinationKey.CreateSubKey(sSubKey)
-                PopulateDMFTree(sOldSubKey, sSourceSubKey)
-            End If
+            Try
+                ' Recursion happens only when the destination lacks this subkey. An existing
+                ' destination subkey stops the copy for that whole branch.
+                If sSourceSubKey Is Nothing Then
+                    Using sOldSubKey As RegistryKey = sourceKey.OpenSubKey(sSubKey)
+                        sSourceSubKey = destinationKey.CreateSubKey(sSubKey)
+                        PopulateDMFTree(sOldSubKey, sSourceSubKey)
+                    End Using
+                End If
+            Finally
+                If sSourceSubKey IsNot Nothing Then sSourceSubKey.Dispose()
+            End Try
         Next
     End Sub
 
@@ -112,7 +119,12 @@ Public Class DMFRegistryInterface
             OpenWordWithShell = False
         Else
             ' The UseShell value exists.
-            Dim regValue As Object = mainSubKey.GetValue("UseShellForWord")
+            Dim regValue As Object
+            Try
+                regValue = mainSubKey.GetValue("UseShellForWord")
+            Finally
+                mainSubKey.Dispose()
+            End Try
 
             ' Need to fail elegantly if no value exists
             If regValue Is Nothing Then
@@ -381,7 +393,11 @@ Public Class DMFRegistryInterface
         If sHashReg <> "" Then
             ' CBool accepts "True"/"False" and numeric text, so "0" is False and "2" is True. This
             ' differs from the bool helper above, where "2" reads as False.
-            GetHashDuplicateCheck = CBool(GetRegistryKeySoftwareValueWithPolicyCheck(UserOptionsRegKey, sHashDuplicateCheck))
+            Try
+                GetHashDuplicateCheck = CBool(GetRegistryKeySoftwareValueWithPolicyCheck(UserOptionsRegKey, sHashDuplicateCheck))
+            Catch ex As InvalidCastException
+                GetHashDuplicateCheck = False
+            End Try
         Else
             GetHashDuplicateCheck = False
         End If
@@ -635,14 +651,20 @@ Public Class DMFRegistryInterface
                                                                                                      True)
 
             'If the favorite update manager subkey does not exist, we create it
-            If IsNothing(subKeyHandle.OpenSubKey("FavoriteUpdates")) Then subKeyHandle.CreateSubKey("FavoriteUpdates")
+            Using existingUpdatesKey As RegistryKey = subKeyHandle.OpenSubKey("FavoriteUpdates")
+                If IsNothing(existingUpdatesKey) Then subKeyHandle.CreateSubKey("FavoriteUpdates").Dispose()
+            End Using
 
             'Once we are assured that the favorite update manager key exists, we see if the uniqueMachineKey key exists.
             'If this machine already added the key, it does not need to add it again.
             'If the key already exists it is deleted.  
             Dim favoriteUpdatesKeyHandle As RegistryKey =
                     Global.Microsoft.Win32.Registry.CurrentUser.OpenSubKey($"{PreferencesRegKey}\FavoriteUpdates", True)
-            If Not IsNothing(favoriteUpdatesKeyHandle.OpenSubKey(HashUtils.GetUniqueUserMachineID())) Then _
+            Dim machineKeyExists As Boolean
+            Using machineKey As RegistryKey = favoriteUpdatesKeyHandle.OpenSubKey(HashUtils.GetUniqueUserMachineID())
+                machineKeyExists = Not IsNothing(machineKey)
+            End Using
+            If machineKeyExists Then _
                 favoriteUpdatesKeyHandle.DeleteSubKey(HashUtils.GetUniqueUserMachineID())
             favoriteUpdatesKeyHandle.Dispose()
             subKeyHandle.Dispose()
@@ -662,7 +684,7 @@ Public Class DMFRegistryInterface
     Public Shared Sub SetFavoritesRequireUpdateOff()
         Try
             Dim favoriteUpdatesKeyHandle As RegistryKey =
-                    Global.Microsoft.Win32.Registry.CurrentUser.OpenSubKey($"{PreferencesRegKey}\FavoriteUpdates", True)
+                    Global.Microsoft.Win32.Registry.CurrentUser.CreateSubKey($"{PreferencesRegKey}\FavoriteUpdates")
 
             'If the uniqueMachineKey key does not already exist, this machine has already added the hash.  
             'If it already exists the key is added.
@@ -685,12 +707,14 @@ Public Class DMFRegistryInterface
         End If
 
         Dim keyToCheck As String = $"{PreferencesRegKey}\FavoriteUpdates\{HashUtils.GetUniqueUserMachineID()}"
-        If IsNothing(Global.Microsoft.Win32.Registry.CurrentUser.OpenSubKey(keyToCheck)) Then
-            Return True
-        Else
-            'IF the key exists then we do NOT want to update our favorites.
-            Return False
-        End If
+        Using markerKey As RegistryKey = Global.Microsoft.Win32.Registry.CurrentUser.OpenSubKey(keyToCheck)
+            If IsNothing(markerKey) Then
+                Return True
+            Else
+                'IF the key exists then we do NOT want to update our favorites.
+                Return False
+            End If
+        End Using
     End Function
 
     Public Shared Function GetExternalCustomFieldAssemblies() As String
@@ -780,8 +804,12 @@ Public Class DMFRegistryInterface
                                                                                                    False)
             ' When the key or value is missing, GetValue or ToString throws. The catch then
             ' returns an empty string and logs a warning.
-            Dim regValue As String = mainSubKey.GetValue("DMFPlus_RedemptionDLLName").ToString()
-            mainSubKey.Dispose()
+            Dim regValue As String
+            Try
+                regValue = mainSubKey.GetValue("DMFPlus_RedemptionDLLName").ToString()
+            Finally
+                If mainSubKey IsNot Nothing Then mainSubKey.Dispose()
+            End Try
             Return regValue
         Catch ex As Exception
             Trace.WriteWarning(ex.ToString())
@@ -866,7 +894,12 @@ Public Class DMFRegistryInterface
             End If
 
             'Get the timeout value stored in the Registry (if it exists).
-            Dim retVal As Object = mainSubKey.GetValue("shellTimeOut")
+            Dim retVal As Object
+            Try
+                retVal = mainSubKey.GetValue("shellTimeOut")
+            Finally
+                mainSubKey.Dispose()
+            End Try
 
             If retVal Is Nothing Then
                 'Return 10 (seconds) if no value is found
