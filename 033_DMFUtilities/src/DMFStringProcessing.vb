@@ -382,7 +382,7 @@ Public Class DMFStringProcessing
             If islookup Then
                 Dim s() As String = Regex.Split(value, "#")
                 Dim terms As String = String.Empty
-                If s.Count < 1 Then
+                If s.Count > 1 Then
                     For j As Integer = 0 To s.GetLength(0) - 1
                         Dim part As String = s(j)
                         'Terms use odd entries
