@@ -415,7 +415,7 @@ Public Class FileHelper
         If (url.Length > MaxOfficeUrlLength OrElse fileName.Length > maxLength) Then
             Trace.WriteWarning(
                 $"{NameOf(OpenExcelWorkbookWithApp)} - FileNameLength:{fileName.Length} > {maxLength} Or Url ""{url}"" is longer than {MaxOfficeUrlLength} characters. Expect issues.")
-            Return GetExcelWorkbookUsingRegistryArgs(url, False)
+            Return GetExcelWorkbookUsingRegistryArgs(url, openAsReadOnly)
         End If
         Dim isCsv = url.EndsWith(".csv", StringComparison.OrdinalIgnoreCase)
         Try
@@ -443,7 +443,7 @@ Public Class FileHelper
         End If
 
 
-        Dim regArgsWorkbook = GetExcelWorkbookUsingRegistryArgs(url, False)
+        Dim regArgsWorkbook = GetExcelWorkbookUsingRegistryArgs(url, openAsReadOnly)
         If regArgsWorkbook IsNot Nothing Then Return regArgsWorkbook
 
         Return OpenExcelWorkbookSafeMode(app, url, openAsReadOnly, 1)
@@ -1344,7 +1344,7 @@ Public Class FileHelper
         Dim tempSubFolder = CreateRandomFolderName()
         Dim newFolder = Path.Combine(tempFolder, tempSubFolder)
         While Directory.Exists(newFolder)
-            newFolder = Path.Combine(tempFolder, tempSubFolder)
+            newFolder = Path.Combine(tempFolder, CreateRandomFolderName())
         End While
         Directory.CreateDirectory(newFolder)
         Return newFolder
