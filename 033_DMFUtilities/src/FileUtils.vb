@@ -69,7 +69,7 @@ Public Class FileUtils
     Public Shared Function HashFile(ByVal filepath As String) As String
         Dim sSHA256Hash As String
         Try
-            Dim fs As New FileStream(filepath, FileMode.Open, FileAccess.Read)
+            Using fs As New FileStream(filepath, FileMode.Open, FileAccess.Read)
 
             Dim SHA256 As New Security.Cryptography.SHA256CryptoServiceProvider()
             Dim HashDataBytes As Byte() = SHA256.ComputeHash(fs)
@@ -82,6 +82,7 @@ Public Class FileUtils
 
             fs.Close()
             Return sSHA256Hash
+            End Using
         Catch ex As Exception
             Trace.WriteWarning("Could not generate Hash value. Duplicate check will fail. " + ex.ToString())
             sSHA256Hash = String.Empty
@@ -486,6 +487,8 @@ Public Class FileUtils
         Catch
 
         End Try
+
+        If Not _registryKey Is Nothing Then _registryKey.Close()
 
         _registryKey = Registry.LocalMachine
 
