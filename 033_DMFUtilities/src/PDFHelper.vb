@@ -44,19 +44,20 @@ Public Class PDFHelper
 
             ' Starting a file path launches the default PDF handler. Nothing comes back when an
             ' already running handler takes the file, so there is no window to bring forward.
-            Dim p = Process.Start(filePath)
-            If p Is Nothing Then
-                Return
-            End If
+            Using p = Process.Start(filePath)
+                If p Is Nothing Then
+                    Return
+                End If
 
-            ' The handle is zero when the viewer has not created its window yet. The window is
-            ' then simply not brought forward.
-            Dim handle As IntPtr = p.MainWindowHandle
-            If handle = IntPtr.Zero Then
-                Return
-            End If
+                ' The handle is zero when the viewer has not created its window yet. The window is
+                ' then simply not brought forward.
+                Dim handle As IntPtr = p.MainWindowHandle
+                If handle = IntPtr.Zero Then
+                    Return
+                End If
 
-            FileHelper.SetForegroundWindow(handle)
+                FileHelper.SetForegroundWindow(handle)
+            End Using
         Catch ex As Exception
             Trace.WriteError($"OpenPdf - {ex}")
             'Do not show any message to user in case of any failure.
@@ -67,19 +68,24 @@ Public Class PDFHelper
     Public Shared Function getDmfLocation(localFile As String) As String
         Try
             Dim pdfDoc As PdfFileInfo = New PdfFileInfo(localFile)
-            ' Metadata of a password-protected file cannot be read without the password, so the
-            ' user is asked first.
-            If pdfDoc.HasOpenPassword Then
-                ' Ask for password here, and pass it to Pdf constructor
-                Dim _password = Interaction.InputBox(DMFLanguageCentre._PDFPasswordPrompt(Path.GetFileName(localFile)), System.Windows.Application.Current.Resources("_DMF_BrandNameLong").ToString, "")
-                pdfDoc = New PdfFileInfo(localFile, _password)
-            End If
+            Try
+                ' Metadata of a password-protected file cannot be read without the password, so the
+                ' user is asked first.
+                If pdfDoc.HasOpenPassword Then
+                    ' Ask for password here, and pass it to Pdf constructor
+                    Dim _password = Interaction.InputBox(DMFLanguageCentre._PDFPasswordPrompt(Path.GetFileName(localFile)), System.Windows.Application.Current.Resources("_DMF_BrandNameLong").ToString, "")
+                    pdfDoc.Dispose()
+                    pdfDoc = New PdfFileInfo(localFile, _password)
+                End If
 
-            Trace.WriteInformation("DMF Location: " & pdfDoc.GetMetaInfo("DMFLocation"))
-            Trace.WriteInformation("Decoded DMF Location: " & Uri.UnescapeDataString(pdfDoc.GetMetaInfo("DMFLocation")))
-            ' The value is unescaped, so "a%20b" comes back as "a b". Any failure, including a
-            ' wrong password, yields an empty string.
-            Return Uri.UnescapeDataString(pdfDoc.GetMetaInfo("DMFLocation"))
+                Trace.WriteInformation("DMF Location: " & pdfDoc.GetMetaInfo("DMFLocation"))
+                Trace.WriteInformation("Decoded DMF Location: " & Uri.UnescapeDataString(pdfDoc.GetMetaInfo("DMFLocation")))
+                ' The value is unescaped, so "a%20b" comes back as "a b". Any failure, including a
+                ' wrong password, yields an empty string.
+                Return Uri.UnescapeDataString(pdfDoc.GetMetaInfo("DMFLocation"))
+            Finally
+                pdfDoc.Dispose()
+            End Try
         Catch
             Return String.Empty
         End Try
