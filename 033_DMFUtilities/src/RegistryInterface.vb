@@ -246,13 +246,24 @@ Public Class RegistryInterface
             If userServersKey IsNot Nothing Then
                 userServersKey.Close()
             End If
+
+            If policyServersKey IsNot Nothing Then
+                policyServersKey.Close()
+            End If
         End Try
 
         Return result
     End Function
 
     Public Shared Function IsPolicyServer(serverName As String) As Boolean
-        Return FindPolicyServerKey(serverName) IsNot Nothing
+        Dim key As RegistryKey = FindPolicyServerKey(serverName)
+
+        If key IsNot Nothing Then
+            key.Close()
+            Return True
+        End If
+
+        Return False
     End Function
 
     Public Shared Function GetPolicyServerSetting(serverName As String, name As String) As Object
