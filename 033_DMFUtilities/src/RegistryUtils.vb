@@ -22,6 +22,8 @@ Public Class RegistryUtils
                 sourceReg.Close()
                 destReg.Close()
             End If
+        Else
+            destReg.Close()
         End If
     End Sub
 
@@ -29,8 +31,8 @@ Public Class RegistryUtils
         ' copy that subtree to "destination"
         ' copy values
         For Each name As String In sourceReg.GetValueNames()
-            Dim value As Object = sourceReg.GetValue(name)
-            destReg.SetValue(name, value)
+            Dim value As Object = sourceReg.GetValue(name, Nothing, Microsoft.Win32.RegistryValueOptions.DoNotExpandEnvironmentNames)
+            destReg.SetValue(name, value, sourceReg.GetValueKind(name))
         Next
 
         destReg.Flush()
