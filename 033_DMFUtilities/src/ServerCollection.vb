@@ -170,7 +170,7 @@ Public Class ServerCollection
                 End If
             Next
             For Each p As Server In _servers
-                If p.path.Host = serverPath.Host Then
+                If Not IsNothing(p.path) AndAlso p.path.Host = serverPath.Host Then
                     If p.path.Port = serverPath.Port Then
                         Return p
                     End If
