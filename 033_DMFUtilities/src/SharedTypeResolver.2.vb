@@ -39,6 +39,7 @@ Public Class SharedTypeResolver
                     Trace.WriteWarning("Unexpected error in ResolveName: Failed to load assembly " & typeNamespace & ". " & ex4.ToString())
                 End Try
             End Try
+            If assembly Is Nothing Then Return Nothing
             theType = If(knownTypeResolver.ResolveName(typeName, assembly.FullName, declaredType, Nothing),
              Type.GetType(typeName & ", " & assembly.FullName))
 
