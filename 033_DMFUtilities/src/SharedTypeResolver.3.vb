@@ -99,6 +99,7 @@ Public Class SharedTypeResolver
             End Try
 
             ' A finaly chance to resolve. It could work. Or not.
+            If loadedAssembly Is Nothing Then Return Nothing
             Return If(knownTypeResolver.ResolveName(typeName, loadedAssembly.FullName, declaredType, Nothing),
                       Type.GetType(typeName & ", " & loadedAssembly.FullName))
         End Try
