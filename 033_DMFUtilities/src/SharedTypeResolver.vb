@@ -38,9 +38,13 @@ Public Class SharedTypeResolver
                     Trace.WriteWarning("Unexpected error in ResolveName: Failed to load assembly " + typeNamespace + ". " + ex3.ToString())
                 End Try
             End Try
-            ret = knownTypeResolver.ResolveName(typeName, asm.FullName, declaredType, Nothing)
-            If (ret Is Nothing) Then
-                ret = Type.GetType(typeName + ", " + asm.FullName)
+            If asm IsNot Nothing Then
+                ret = knownTypeResolver.ResolveName(typeName, asm.FullName, declaredType, Nothing)
+                If (ret Is Nothing) Then
+                    ret = Type.GetType(typeName + ", " + asm.FullName)
+                End If
+            Else
+                ret = Nothing
             End If
         End Try
         Return ret
