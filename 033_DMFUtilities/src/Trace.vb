@@ -70,8 +70,7 @@ Partial Public Class Trace
 
 	Shared Sub New()
 		Try
-			' A failure here skips the remaining steps, including cleanup and starting the queue
-			' consumer.
+			' A failure here skips the remaining steps, including cleanup.
 			Level = DMFSettings.Current.LoggingLevel.Value
 			Select Case _level
 				Case TraceLevel.Information
@@ -85,12 +84,12 @@ Partial Public Class Trace
 
 			End Select
 			DeleteTraceFiles(False)
-			Call Task.Run(Async Function()
-							  Await MonitorLogQueueAsync()
-						  End Function)
 		Catch ex As Exception
 
 		End Try
+		Call Task.Run(Async Function()
+						  Await MonitorLogQueueAsync()
+					  End Function)
 	End Sub
 
 	Private Shared Sub LogExceptionToInsights(logItem As LogQueueItem)
@@ -116,15 +115,16 @@ Partial Public Class Trace
 	Private Shared Function GetStringFromRegistry(ByVal path As String, ByVal key As String) As String
 		GetStringFromRegistry = ""
 		Try
-			Dim localRegKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(path)
-			If localRegKey Is Nothing Then
-				GetStringFromRegistry = ""
-				Exit Function
-			End If
+			Using localRegKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(path)
+				If localRegKey Is Nothing Then
+					GetStringFromRegistry = ""
+					Exit Function
+				End If
 
-			' A missing value makes GetValue return Nothing, so ToString throws and the Catch
-			' returns "".
-			GetStringFromRegistry = localRegKey.GetValue(key).ToString()
+				' A missing value makes GetValue return Nothing, so ToString throws and the Catch
+				' returns "".
+				GetStringFromRegistry = localRegKey.GetValue(key).ToString()
+			End Using
 		Catch
 			GetStringFromRegistry = ""
 		End Try
@@ -332,6 +332,7 @@ Partial Public Class Trace
 			If Not IsNothing(declaringType) Then
 				' skip operations on classes we called from some internal methods
 				If Not ignoredMethods.Contains(declaringType.Name) AndAlso
+					Not ignoredMethods.Contains(method.Name) AndAlso
 					Not ignoredClasses.Contains(declaringType.FullName) AndAlso
 					declaringType.FullName.StartsWith("RallaVik") Then
 					Return New Tuple(Of String, String)(declaringType.FullName, method.Name)
