@@ -103,8 +103,8 @@ Public Class UrlUtility
 		' rest with "/". For example, "/sites/a/_vti_history/512/Docs/f.docx" becomes
 		' "/sites/a/Docs/f.docx".
 		Dim elements = path.Split("/"c).ToList()
-		Dim testList = New List(Of String) From {elements(elements.IndexOf("_vti_history")), elements(elements.IndexOf("_vti_history") + 1)}
-		path = String.Join("/", elements.Except(testList))
+		elements.RemoveRange(elements.IndexOf("_vti_history"), 2)
+		path = String.Join("/", elements)
 		Return path
 	End Function
 
@@ -292,7 +292,11 @@ Public Class UrlUtility
 		' Urls not recognised by ServerUtils.Is365 are decoded and passed to Uri whole, with
 		' no per-segment encoding.
 		If Not ServerUtils.Is365(url) Then
-			Return New Uri(Decode(url))
+			Dim result As Uri = Nothing
+			If Not Uri.TryCreate(Decode(url), UriKind.Absolute, result) Then
+				Trace.WriteError($"Could not create a Uri from {url}.")
+			End If
+			Return result
 		End If
 
 		Dim urlComponents As Tuple(Of String, String) = UrlUtility.GetServerRelativeUrlComponents(url)
@@ -410,7 +414,7 @@ Public Class UrlUtility
 		If String.IsNullOrWhiteSpace(url) OrElse url.Length <= 7 Then
 			Return url
 		End If
-		If url.StartsWith("dmf:", StringComparison.OrdinalIgnoreCase) Then
+		If IsUriADmfProtocolLink(url) Then
 			' Sometimes a URL can already be ENCODED.
 			' In that convert it back to a regular URL and then re-encode it.
 			Dim plainUrl As String = ConvertProtocolHandlerUriToUrl(url)
