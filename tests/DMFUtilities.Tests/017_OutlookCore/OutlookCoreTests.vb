@@ -56,4 +56,30 @@ Public Class OutlookCoreTests
                      "http://sp.example/sites/team/Shared Documents/Plans</a><br/>Regards</body></html>", mail.HTMLBody)
     End Sub
 
+    <Fact>
+    Public Sub EmailUploadInfo_ProcessFile_AfterAnEarlierEntryWasDisposed_SavesTheMail()
+        LocalServiceSetup.Ensure()
+        Dim outlook As New ApplicationClass()
+        Dim mail As MailItemClass = CType(outlook.CreateItem(OlItemType.olMailItem), MailItemClass)
+        mail.Subject = "Minutes"
+        mail.SenderName = "Ann Sender"
+        Dim inbox As FolderClass = CType(outlook.Session.GetDefaultFolder(OlDefaultFolders.olFolderInbox), FolderClass)
+        inbox.ItemsObject.Insert(mail)
+        Dim newEntry = Function() New DMFOutlookCore.EmailUploadInfo(
+            New RallaVik.DMF.FileOperations.ListFileUploader.FileWithProperties(New IO.FileInfo(mail.EntryID)), mail.EntryID, inbox.StoreID, outlook.Session) With {
+            .OutlookFileType = RallaVik.DMF.Extensibility.OutlookFileType.Email}
+        ' An earlier save's entries are disposed with their uploader before the next save sends its mail.
+        newEntry().Dispose()
+        Dim entry = newEntry()
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+        IO.Directory.CreateDirectory(folder)
+
+        entry.ProcessFile(folder)
+
+        ' A failure would replace the name with the invalid-type text.
+        Assert.Equal(mail.EntryID, entry.fileName)
+        Assert.True(entry.localFile.Exists)
+        Assert.Equal(folder, entry.localFile.DirectoryName)
+    End Sub
+
 End Class
