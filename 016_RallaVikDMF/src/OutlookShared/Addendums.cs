@@ -96,7 +96,7 @@ namespace RallaVik.DMF.OutlookShared
                         if (string.IsNullOrEmpty(sCustAddendum))
                         {
                             mailBody = AddAddendumToHTMLEmailContent("<br>This message has been saved to:<br><a href=\"" + DMFStringProcessing.HTMLEncode(sKnownNonFileURL) + "\">" +
-                                                                     sKnownNonFileURL + "</a><br> on " + DateTime.Now.ToString("dd MMM yyyy HH:mm:ss") + " using " + System.Windows.Application.Current.Resources["_DMF_BrandNameLong"].ToString(), mailBody);
+                                                                     DMFStringProcessing.HTMLEncode(sKnownNonFileURL) + "</a><br> on " + DateTime.Now.ToString("dd MMM yyyy HH:mm:ss") + " using " + System.Windows.Application.Current.Resources["_DMF_BrandNameLong"].ToString(), mailBody);
                         }
                         else
                         {
