@@ -345,7 +345,9 @@ Namespace Outlook
                 DMFMessageBox.ShowError()
 
             Finally
-                Marshal.ReleaseComObject(objInspector)
+                If objInspector IsNot Nothing Then
+                    Marshal.ReleaseComObject(objInspector)
+                End If
             End Try
         End Sub
 
@@ -421,7 +423,9 @@ Namespace Outlook
             Finally
                 ' This method releases the mail object on every path, so callers must not release
                 ' it again.
-                Marshal.ReleaseComObject(mailObject)
+                If mailObject IsNot Nothing Then
+                    Marshal.ReleaseComObject(mailObject)
+                End If
 
             End Try
 
