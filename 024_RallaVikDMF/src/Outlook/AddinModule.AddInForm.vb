@@ -170,13 +170,14 @@ Partial Public Class AddinModule
     End Sub
 
     ''' <summary>
-    ''' Refresh is turned off here too, even while the tree view is still active.
+    ''' Refresh is shared with the tree view. This leaves it on while the tree view is still
+    ''' active.
     ''' </summary>
     Public Sub DisableFileListShortcuts()
         CutShortCut.Enabled = False
         CopyShortCut.Enabled = False
         PasteShortcut.Enabled = False
-        RefreshShortCut.Enabled = False
+        RefreshShortCut.Enabled = IsTreeViewActive
         IsFileListActive = False
     End Sub
 
