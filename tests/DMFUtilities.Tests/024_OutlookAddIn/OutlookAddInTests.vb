@@ -152,6 +152,14 @@ Public Class OutlookAddInTests
         Assert.NotNull(addIn.AutomationService)
     End Sub
 
+    <Fact>
+    Public Sub OfflineCheck_AnOnlineExchangeMailboxThatLostItsConnection_CountsAsDisconnected()
+        Dim outlook As New ApplicationClass()
+        CType(outlook.Session, NameSpaceClass).ExchangeConnectionMode = OlExchangeConnectionMode.olDisconnected
+
+        Assert.True(RallaVik.DMF.Outlook.AddinModule.IsOutlookOfflineOrDisconnected(outlook))
+    End Sub
+
     ''' <summary>Runs the job on a worker, closing the message boxes it shows, until it has shown <paramref name="expected"/>; returns how many it showed.</summary>
     Friend Shared Function RunClosingMessageBoxes(job As System.Action, expected As Integer) As Integer
         Dim shown As New HashSet(Of Windows.Forms.Form)
