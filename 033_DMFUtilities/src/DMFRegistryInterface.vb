@@ -688,8 +688,9 @@ Public Class DMFRegistryInterface
 
             'If the uniqueMachineKey key does not already exist, this machine has already added the hash.  
             'If it already exists the key is added.
-            If IsNothing(favoriteUpdatesKeyHandle.OpenSubKey(HashUtils.GetUniqueUserMachineID())) Then _
-                favoriteUpdatesKeyHandle.CreateSubKey(HashUtils.GetUniqueUserMachineID())
+            Using machineKey As RegistryKey = favoriteUpdatesKeyHandle.OpenSubKey(HashUtils.GetUniqueUserMachineID())
+                If IsNothing(machineKey) Then favoriteUpdatesKeyHandle.CreateSubKey(HashUtils.GetUniqueUserMachineID()).Dispose()
+            End Using
 
             favoriteUpdatesKeyHandle.Dispose()
         Catch ex As Exception
