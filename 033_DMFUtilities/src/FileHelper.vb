@@ -517,7 +517,7 @@ Public Class FileHelper
         If url.Length > MaxOfficeUrlLength OrElse fileName.Length > maxLength Then
             Trace.WriteWarning(
                 $"{NameOf(OpenPowerPointPresentationWithApp)} - FileNameLength:{fileName.Length} > {maxLength} Or Url ""{url}"" is longer than {MaxOfficeUrlLength} characters. Expect issues.")
-            Return GetPowerPointPresentationUsingRegistryArgs(url, False)
+            Return GetPowerPointPresentationUsingRegistryArgs(url, openAsReadOnly)
         End If
 
         Try
@@ -530,7 +530,7 @@ Public Class FileHelper
         If Not FileUtils.HasSpecialCharactersForSharePointOnline(url) Then
             Trace.WriteWarning(
                 $"{NameOf(OpenPowerPointPresentationWithApp)} - Failed to open presentation and Url does not contain special characters. Cannot open presentation at url {url}")
-            Return GetPowerPointPresentationUsingRegistryArgs(url, False)
+            Return GetPowerPointPresentationUsingRegistryArgs(url, openAsReadOnly)
         End If
         'if the file has a backslash in the name it won't open correctly.
         'change the backslash to %5c so it will open
@@ -542,7 +542,7 @@ Public Class FileHelper
         Catch ex As Exception
             Trace.WriteError($"{NameOf(OpenPowerPointPresentationWithApp)} - {ex}")
         End Try
-        Return GetPowerPointPresentationUsingRegistryArgs(url, False)
+        Return GetPowerPointPresentationUsingRegistryArgs(url, openAsReadOnly)
     End Function
 #End Region
 
