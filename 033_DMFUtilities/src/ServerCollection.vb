@@ -132,7 +132,7 @@ Public Class ServerCollection
                     If s.Title.Trim(slash) = serverName.Trim(slash) Then
                         Return s
                     End If
-                    If s.path.OriginalString.Trim(slash) = serverName.Trim(slash) Then
+                    If Not IsNothing(s.path) AndAlso s.path.OriginalString.Trim(slash) = serverName.Trim(slash) Then
                         Return s
                     End If
                 Next
@@ -141,6 +141,7 @@ Public Class ServerCollection
                     If serverName.ToLower.StartsWith("http") Then
                         Dim serverUri As Uri = New Uri(serverName)
                         For Each s As Server In _servers
+                            If IsNothing(s.path) Then Continue For
                             If s.path.GetLeftPart(UriPartial.Authority) = New Uri(serverName.Trim(slash)).GetLeftPart(UriPartial.Authority) Then
                                 Return s
                             End If
