@@ -43,6 +43,19 @@ Public Class SettingsAndServersTests
     End Sub
 
     <Fact>
+    Public Sub ServerCollection_FindsAServerBesideANewServerWithoutAPath()
+        Dim servers As New ServerCollection
+        Dim unsaved = RallaVik.DMF.ServiceTypes.Server.GetNewServer()
+        unsaved.Title = "New server"
+        servers.Add(unsaved)
+        Dim intranet = NewServer("Intranet", "http://intranet.example:8080/")
+        servers.Add(intranet)
+
+        Assert.Same(intranet, servers(New Uri("http://intranet.example:8080/sites/team")))
+        Assert.Same(intranet, servers("Intranet"))
+    End Sub
+
+    <Fact>
     Public Sub ServerCollection_CurrentInTheLocalServiceComesFromTheCallback()
         LocalServiceSetup.Servers.Add(NewServer("Callback", "https://callback.example/"))
         Assert.Equal("Callback", ServerCollection.Current("https://callback.example/sites/x").Title)
