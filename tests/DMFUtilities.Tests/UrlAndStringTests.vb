@@ -15,6 +15,12 @@ Public Class UrlAndStringTests
     End Sub
 
     <Fact>
+    Public Sub ConvertSharePointFileHistoryUrlToRegularUrl_KeepsAFolderNamedLikeTheSite()
+        Assert.Equal("http://host/sites/team/Docs/team/plan.docx",
+                     UrlUtility.ConvertSharePointFileHistoryUrlToRegularUrl("http://host/sites/team/_vti_history/1536/Docs/team/plan.docx"))
+    End Sub
+
+    <Fact>
     Public Sub InvalidCharacters_OnlineKeepsWhatOnPremisesRemoves()
         Assert.Equal("myfile#1..docx", DMFStringProcessing.RemoveInvalidCharacters("my:file#1..docx", is365:=True, useStrictRemoval:=False))
         Assert.Equal("myfile1.docx", DMFStringProcessing.RemoveInvalidCharacters("my:file#1..docx", is365:=False, useStrictRemoval:=False))
