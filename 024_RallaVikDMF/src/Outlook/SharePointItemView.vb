@@ -196,17 +196,15 @@ Partial Public Class SharePointItemView
     Private Sub InitializeSearchResultSortingOrders()
         Dim fileList = DMFOutlook.AddinModule.Current?.GetFileList()
         If fileList Is Nothing Then Return
-        If fileList IsNot Nothing Then
-            If fileList.OrderComboBox?.SelectedItem Is Nothing Then
-                Dim sortOrders = New List(Of String)
-                sortOrders.Add(Application.Current.Resources("_DMF_Relevance").ToString())
-                sortOrders.Add(Application.Current.Resources("_DMF_Date_Newest").ToString())
-                sortOrders.Add(Application.Current.Resources("_DMF_Date_Oldest").ToString())
-                fileList.OrderComboBox.ItemsSource = sortOrders
-                fileList.OrderComboBox.SelectedItem = sortOrders(0)
-                Return
+        If fileList.OrderComboBox?.SelectedItem Is Nothing Then
+            Dim sortOrders = New List(Of String)
+            sortOrders.Add(Application.Current.Resources("_DMF_Relevance").ToString())
+            sortOrders.Add(Application.Current.Resources("_DMF_Date_Newest").ToString())
+            sortOrders.Add(Application.Current.Resources("_DMF_Date_Oldest").ToString())
+            fileList.OrderComboBox.ItemsSource = sortOrders
+            fileList.OrderComboBox.SelectedItem = sortOrders(0)
+            Return
 
-            End If
         End If
         ' Keeps the combo box in step with the current filter: "write-" selects newest first,
         ' "write+" selects oldest first, and anything else selects relevance. This assumes
