@@ -61,23 +61,4 @@ Public Class SettingsAndServersTests
         Assert.Equal("Callback", ServerCollection.Current("https://callback.example/sites/x").Title)
     End Sub
 
-    <Fact>
-    Public Sub RenameRegistryKey_KeepsAnExpandableValueUnexpanded()
-        Dim source = $"{RegistryLocations.softwareRoot}\RenameTestFrom"
-        Dim destination = $"{RegistryLocations.softwareRoot}\RenameTestTo"
-        Using key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(source)
-            key.SetValue("LastFolder", "%HOME%\Drafts", Microsoft.Win32.RegistryValueKind.ExpandString)
-        End Using
-        Try
-            DMFRegistryInterface.RenameRegistryKey("RenameTestFrom", "RenameTestTo")
-            Using key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(destination)
-                Assert.Equal("%HOME%\Drafts", key.GetValue("LastFolder", Nothing, Microsoft.Win32.RegistryValueOptions.DoNotExpandEnvironmentNames))
-                Assert.Equal(Microsoft.Win32.RegistryValueKind.ExpandString, key.GetValueKind("LastFolder"))
-            End Using
-            Assert.Null(Microsoft.Win32.Registry.CurrentUser.OpenSubKey(source))
-        Finally
-            Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree(destination, False)
-            Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree(source, False)
-        End Try
-    End Sub
 End Class

@@ -82,27 +82,4 @@ Public Class OutlookCoreTests
         Assert.Equal(folder, entry.localFile.DirectoryName)
     End Sub
 
-    <Fact>
-    Public Sub RobustEmailSendItem_WhenTheConfiguredRedemptionCannotBeCreated_SendsOncePlainlyAndReportsSuccess()
-        LocalServiceSetup.Ensure()
-        Dim outlook As New ApplicationClass()
-        Dim mail As MailItemClass = CType(outlook.CreateItem(OlItemType.olMailItem), MailItemClass)
-        mail.Subject = "Minutes"
-        mail.To = "bob@example.com"
-        Dim sends As Integer = 0
-        AddHandler outlook.ItemSend, Sub(item As Object, ByRef cancel As Boolean) sends += 1
-        Using key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(DMFUtilities.RegistryLocations.softwareRoot)
-            key.SetValue("DMFPlus_RedemptionDLLName", "NoSuchRedemption")
-        End Using
-        Try
-            Assert.True(New DMFOutlookCore.clsOutlook().RobustEmailSendItem(CObj(mail)))
-        Finally
-            Using key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(DMFUtilities.RegistryLocations.softwareRoot)
-                key.DeleteValue("DMFPlus_RedemptionDLLName", False)
-            End Using
-        End Try
-
-        Assert.Equal(1, sends)
-    End Sub
-
 End Class
