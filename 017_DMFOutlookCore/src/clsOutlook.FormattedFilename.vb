@@ -140,38 +140,38 @@ Partial Public Class clsOutlook
             ' subject, so that its MAPI properties can be read through MapiMessage.
             Dim pMapiMessage As MapiMessage = Nothing
             Try
-            oThisEmail.SaveAs(msgFilePath, OlSaveAsType.olMSGUnicode)
+                oThisEmail.SaveAs(msgFilePath, OlSaveAsType.olMSGUnicode)
 
-            pMapiMessage = MapiMessage.Load(msgFilePath)
+                pMapiMessage = MapiMessage.Load(msgFilePath)
 
-            '' get Mapi Properties of message
-            Dim mapiRepresenting As MapiProperty = pMapiMessage.Properties(MapiPropertyTag.PR_SENT_REPRESENTING_NAME)
-            Dim mapiCreationTime As MapiProperty = pMapiMessage.Properties(MapiPropertyTag.PR_CREATION_TIME)
-            Dim mapiSize As MapiProperty = pMapiMessage.Properties(MapiPropertyTag.PR_MESSAGE_SIZE)
-            ' Importance is always passed as 1, which means normal in MAPI, and is not read from
-            ' the message.
-            Dim mapiImportance As String = "1"
+                '' get Mapi Properties of message
+                Dim mapiRepresenting As MapiProperty = pMapiMessage.Properties(MapiPropertyTag.PR_SENT_REPRESENTING_NAME)
+                Dim mapiCreationTime As MapiProperty = pMapiMessage.Properties(MapiPropertyTag.PR_CREATION_TIME)
+                Dim mapiSize As MapiProperty = pMapiMessage.Properties(MapiPropertyTag.PR_MESSAGE_SIZE)
+                ' Importance is always passed as 1, which means normal in MAPI, and is not read from
+                ' the message.
+                Dim mapiImportance As String = "1"
 
-            ' ClientSubmitTime is converted to local time before it is formatted.
-            sFilename = ReplaceSentOnPlaceholder(sFilename, bIsDraftItem, pMapiMessage.ClientSubmitTime.ToLocalTime)
-            sFilename = ReplaceCreationTimePlaceholder(sFilename, mapiCreationTime.GetDateTime, True)
-            sFilename = ReplaceSenderPlaceholder(sFilename, pMapiMessage.SenderName, _
-                oThisEmail.Session.CurrentUser.Name, bIsDraftItem, If(mapiRepresenting IsNot Nothing, mapiRepresenting.GetString, Nothing))
+                ' ClientSubmitTime is converted to local time before it is formatted.
+                sFilename = ReplaceSentOnPlaceholder(sFilename, bIsDraftItem, pMapiMessage.ClientSubmitTime.ToLocalTime)
+                sFilename = ReplaceCreationTimePlaceholder(sFilename, mapiCreationTime.GetDateTime, True)
+                sFilename = ReplaceSenderPlaceholder(sFilename, pMapiMessage.SenderName, _
+                    oThisEmail.Session.CurrentUser.Name, bIsDraftItem, If(mapiRepresenting IsNot Nothing, mapiRepresenting.GetString, Nothing))
 
-            sFilename = ReplaceVariousPlaceholder(sFilename, pMapiMessage.DisplayTo, If(mapiSize IsNot Nothing, CObj(mapiSize.GetInt32), Nothing), mapiImportance)
+                sFilename = ReplaceVariousPlaceholder(sFilename, pMapiMessage.DisplayTo, If(mapiSize IsNot Nothing, CObj(mapiSize.GetInt32), Nothing), mapiImportance)
 
-            sFilename = ReplaceSubjectPlaceholder(sFilename, sSubject)
+                sFilename = ReplaceSubjectPlaceholder(sFilename, sSubject)
 
-            ' Remove leading and trailing spaces.
-            sFilename = Trim(sFilename)
-            ' Remove invalid characters.
-            sFilename = RemoveInvalidCharacters(sFilename)
-            ' Remove dots from start and end of file name.
-            sFilename = TrimDotsFromStartAndEndOfFileName(sFilename)
-            ' Remove leading and trailing spaces.
-            sFilename = Trim(Microsoft.VisualBasic.Left(sFilename, 124))
+                ' Remove leading and trailing spaces.
+                sFilename = Trim(sFilename)
+                ' Remove invalid characters.
+                sFilename = RemoveInvalidCharacters(sFilename)
+                ' Remove dots from start and end of file name.
+                sFilename = TrimDotsFromStartAndEndOfFileName(sFilename)
+                ' Remove leading and trailing spaces.
+                sFilename = Trim(Microsoft.VisualBasic.Left(sFilename, 124))
 
-            Return sFilename
+                Return sFilename
             Finally
                 If pMapiMessage IsNot Nothing Then pMapiMessage.Dispose()
                 File.Delete(msgFilePath)

@@ -71,17 +71,16 @@ Public Class FileUtils
         Try
             Using fs As New FileStream(filepath, FileMode.Open, FileAccess.Read)
 
-            Dim SHA256 As New Security.Cryptography.SHA256CryptoServiceProvider()
-            Dim HashDataBytes As Byte() = SHA256.ComputeHash(fs)
+                Dim SHA256 As New Security.Cryptography.SHA256CryptoServiceProvider()
+                Dim HashDataBytes As Byte() = SHA256.ComputeHash(fs)
 
-            sSHA256Hash = String.Empty
-            ' Example: bytes 5, 200, 17 give "520017".
-            For Each hashb In HashDataBytes
-                sSHA256Hash += hashb.ToString()
-            Next
+                sSHA256Hash = String.Empty
+                ' Example: bytes 5, 200, 17 give "520017".
+                For Each hashb In HashDataBytes
+                    sSHA256Hash += hashb.ToString()
+                Next
 
-            fs.Close()
-            Return sSHA256Hash
+                Return sSHA256Hash
             End Using
         Catch ex As Exception
             Trace.WriteWarning("Could not generate Hash value. Duplicate check will fail. " + ex.ToString())
