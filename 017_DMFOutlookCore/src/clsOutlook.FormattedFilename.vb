@@ -227,9 +227,9 @@ Partial Public Class clsOutlook
 
             ' Missing importance or size properties are passed as empty strings.
             Dim mapiImportance As Object = String.Empty
-            If Not IsNothing(pMapiMessage.Properties(MapiPropertyTag.PR_IMPORTANCE)) Then mapiImportance = pMapiMessage.Properties(MapiPropertyTag.PR_IMPORTANCE).ToString
+            If Not IsNothing(pMapiMessage.Properties(MapiPropertyTag.PR_IMPORTANCE)) Then mapiImportance = pMapiMessage.Properties(MapiPropertyTag.PR_IMPORTANCE).GetInt32
             Dim mapiSize As Object = String.Empty
-            If Not IsNothing(pMapiMessage.Properties(MapiPropertyTag.PR_MESSAGE_SIZE)) Then mapiSize = pMapiMessage.Properties(MapiPropertyTag.PR_MESSAGE_SIZE).ToString
+            If Not IsNothing(pMapiMessage.Properties(MapiPropertyTag.PR_MESSAGE_SIZE)) Then mapiSize = pMapiMessage.Properties(MapiPropertyTag.PR_MESSAGE_SIZE).GetInt32
             sFilename = ReplaceVariousPlaceholder(sFilename, pMapiMessage.DisplayTo, mapiSize, mapiImportance)
             sFilename = ReplaceSubjectPlaceholder(sFilename, sSubject)
 
