@@ -155,14 +155,13 @@ namespace RallaVik.DMF.Interop
             }
         }
         /// <summary>
-        /// If the source is not a TreeView, sourcetree is null and the call below throws
-        /// NullReferenceException.
+        /// If the source is not a TreeView, sourcetree is null and there is no item.
         /// </summary>
         internal TreeViewItem GetSelectedItem(TreeView sourcetree)
         {
             TreeItemVM sourceModel = null;
             // Uses the right-clicked item, not the selected one; returns null when there is none.
-            if (!sourcetree.TryGetRightClickItem(out sourceModel))
+            if (sourcetree == null || !sourcetree.TryGetRightClickItem(out sourceModel))
             {
                 return null;
             }
