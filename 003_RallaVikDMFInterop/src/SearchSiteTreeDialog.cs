@@ -24,7 +24,7 @@ namespace RallaVik.DMF.Interop
 
         public SearchSiteTreeDialog(string server, string site, XDocument configurationdata): this()
         {
-            _searchWindow = new SearchSiteTree();
+            _searchWindow = new SearchSiteTree(server, site, configurationdata, DMFUtilities.ServerCollection.Current[server]);
         }
 
         private static Assembly CurrentDomain_AssemblyResolve(object sender, ResolveEventArgs args)
