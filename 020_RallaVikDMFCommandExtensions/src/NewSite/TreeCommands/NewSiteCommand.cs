@@ -101,8 +101,9 @@ namespace RallaVik.DMF.CommandExtensions.NewSite.TreeCommands
 
 			try
 			{
-				// Relies on CanExecute having run for this item to fill SiteConfiguration.
-				var config = CommandUtility.SiteConfiguration;
+				// Looked up for this item: a cached CanExecute answer leaves SiteConfiguration with
+				// the item last computed.
+				CommandUtility.TryGetNewSiteConfiguration(CommandUtility.NewSiteConfig, selectedItem.Path, out var config);
 				if (CommandUtility.NewSiteConfig == null || config == null)
 				{
 					Logging.LogError("Unable to find site configuration.");

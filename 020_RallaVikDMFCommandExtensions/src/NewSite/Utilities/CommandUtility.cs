@@ -11,7 +11,7 @@ namespace RallaVik.DMF.CommandExtensions.NewSite.Utilities
 {
 	/// <summary>
 	/// Holds the loaded new-site settings and the per-site configuration chosen by the last
-	/// CanExecute check, which the Executed handler later reads.
+	/// CanExecute check; the Executed handler looks up its item's configuration itself.
 	/// </summary>
 	internal static class CommandUtility
 	{
@@ -112,7 +112,7 @@ namespace RallaVik.DMF.CommandExtensions.NewSite.Utilities
 		/// The first entry whose SiteCollectionUrl prefixes webUrl wins, in file order; the first
 		/// blank-URL entry is the fallback when nothing matches.
 		/// </summary>
-		private static bool TryGetNewSiteConfiguration<T>(Configurations.Interface.IConfiguration<T> newSiteConfig, string webUrl, out T siteConfiguration) where T : Configurations.Interface.IListConfiguration
+		internal static bool TryGetNewSiteConfiguration<T>(Configurations.Interface.IConfiguration<T> newSiteConfig, string webUrl, out T siteConfiguration) where T : Configurations.Interface.IListConfiguration
 		{
 			siteConfiguration = default;
 			if (newSiteConfig == null)
