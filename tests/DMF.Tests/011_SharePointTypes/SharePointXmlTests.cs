@@ -86,6 +86,7 @@ namespace DMF.Tests.SharePointTypes
             Assert.Equal("b.docx", first.FileLeafRef);
             Assert.Equal("ABC", first.UniqueID);
             Assert.Equal("12.5", first.GetFieldValue("OWS_AMOUNT"));
+            Assert.Equal("10", items.Items[1].GetFieldValue("ows_Amount"));
             Assert.True(first.IsCheckedOut());
             Assert.False(items.Items[1].IsCheckedOut());
 

@@ -368,8 +368,8 @@ namespace RallaVik.SharePoint.Types
 
         /// <summary>
         /// Drops everything up to and including the first ";#". For "float;#12.500000" the result
-        /// is "12.5", and for "float;#3.000" it is "3". Trimming zeros before the dot also turns
-        /// "float;#10" into "1".
+        /// is "12.5", and for "float;#3.000" it is "3". A value without a dot, such as
+        /// "float;#10", keeps its zeros.
         /// </summary>
         private static string CleanFieldValue(string value)
         {
@@ -377,8 +377,8 @@ namespace RallaVik.SharePoint.Types
             {
                 var index = value.IndexOf(";#", StringComparison.OrdinalIgnoreCase) + 2;
                 value = value.Substring(index, value.Length - index);
-                value = value.TrimEnd('0');
-                value = value.TrimEnd('.');
+                if (value.Contains("."))
+                    value = value.TrimEnd('0').TrimEnd('.');
             }
             else if (value.Contains(";#"))
             {
