@@ -73,6 +73,7 @@ namespace DMF.Tests.SharePointTypes
         public void Conversions_FormatNumbersCurrencyAndBooleansForTheFieldsCulture()
         {
             Assert.Equal("1234.50", new FieldValue(NewField("Number", "LCID='1033' Decimals='2'"), "1,234.5").DisplayValue);
+            Assert.Equal("0.00001", new FieldValue(NewField("Number", "LCID='1033'"), "0.00001").DisplayValue);
             Assert.Equal("$1,234.50", new FieldValue(NewField("Currency", "LCID='1033' Decimals='2'"), "1234.5").DisplayValue);
             Assert.Equal("abc", new FieldValue(NewField("Currency", "LCID='1033'"), "abc").DisplayValue);
             Assert.Equal("1", new FieldValue(NewField("Boolean"), "Yes").DisplayValue);

@@ -179,14 +179,14 @@ namespace RallaVik.SharePoint.Types
             return (decimals >= 0) ? decimals : DetermineDecimalPlaces((double)number);
         }
         /// <summary>
-        /// Counts fractional digits of the invariant round-trip text after trailing zeros are
-        /// dropped. 12.50 becomes "12.5", which gives 1. Whole numbers give 0.
+        /// Counts fractional digits of the invariant fixed-point text after trailing zeros are
+        /// dropped. 12.50 becomes "12.5", which gives 1, and 0.00001 gives 5. Whole numbers give 0.
         /// </summary>
         private static int DetermineDecimalPlaces(double numberValue)
         {
             if (Math.Abs(numberValue % 1) <= (Double.Epsilon * 100))
                 return 0;
-            var nums = numberValue.ToString(CultureInfo.InvariantCulture).Split(new char[] { '.' });
+            var nums = numberValue.ToString("0.############################", CultureInfo.InvariantCulture).Split(new char[] { '.' });
             if (nums.Length <= 1)
                 return 0;
             var numberAfterDp = nums[1];
