@@ -322,9 +322,9 @@ ItemSkip:
                 ' An action document of exactly "<cancel />" is treated as a cancelled upload.
                 ' Every item without the offline marker in its subject is then deleted.
                 If oSettings.ActionXML.OuterXml = LorneLor.RallaVikSettings.ActionCancelled Then
-                    For Each oItem In Folder.Items
+                    For lItem As Integer = Folder.Items.Count To 1 Step -1
 
-                        Dim objTarget As Object = oItem
+                        Dim objTarget As Object = Folder.Items.Item(lItem)
                         If Not objTarget.Subject.Contains("[RallaVik State=Offline]") Then
                             objTarget.Delete()
                             System.Windows.Forms.Application.DoEvents()
