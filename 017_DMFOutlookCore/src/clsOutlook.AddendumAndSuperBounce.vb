@@ -345,6 +345,7 @@ Partial Public Class clsOutlook
         ' olMSGUnicode writes a Unicode .msg file to the temp location, and that file is what
         ' SuperPut uploads.
         oThisEmail.SaveAs(sSaveLocation, Outlook.OlSaveAsType.olMSGUnicode)
+        If Err.Number Then Exit Function
 
         System.Windows.Forms.Application.DoEvents()
 
