@@ -103,8 +103,8 @@ namespace RallaVik.DMF.LocalService.Service
                     try
                     {
                         var result = CreateRecycleItemsSnapShotZipFile(itemstodelete, zipfilename);
-                        // The result of the zip call is not checked, so the purge below runs whatever
-                        // the archive outcome.
+                        // Without an archive nothing is purged: the items stay in the store.
+                        if (!result) return;
                     }
                     finally
                     {
