@@ -384,6 +384,32 @@ namespace DMF.Tests
             Assert.DoesNotContain(jobId, _service.DashboardPage("hangfire/recurring"));
         }
 
+        [Fact]
+        public async Task ALocalConfigurationFolderIsKeptWhenTheCentralLocationCannotBeRead()
+        {
+            if (!Unix) return;
+            var registry = _service.Registry();
+            var options = registry.GetUserOptions();
+            options.CentralConfigurationLocation.Value = "http://127.0.0.1:" + LocalServiceFixture.FreePort() + "/sites/team/Configuration";
+            registry.SaveUserOptions(options);
+            // The service's roaming AppData root as it spells it (MONO_IOMAP maps its backslashes).
+            string downloadLocation = Path.Combine(_service.Home, ".config") + "\\RallaVik DMF\\Central";
+            string local = Path.Combine(_service.Home, ".config", "RallaVik DMF", "Central", "Config");
+            Directory.CreateDirectory(local);
+            File.WriteAllText(Path.Combine(local, "Settings.xml"), "<settings/>");
+            try
+            {
+                await _service.Channel<IDMFServiceAsync>("PipeDMFServiceAsyncProxy").DownloadFileFromCentralConfigurationLocationAsync("Config", downloadLocation);
+            }
+            finally
+            {
+                options.CentralConfigurationLocation.Value = "";
+                registry.SaveUserOptions(options);
+            }
+
+            Assert.Equal("<settings/>", File.ReadAllText(Path.Combine(local, "Settings.xml")));
+        }
+
         /// <summary>A client window's callbacks as far as new recent files and favourites go.</summary>
         [CallbackBehavior(ConcurrencyMode = ConcurrencyMode.Multiple, UseSynchronizationContext = false)]
         public class ClientCallbacks : IMessageCallbacks

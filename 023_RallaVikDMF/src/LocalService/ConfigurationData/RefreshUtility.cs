@@ -212,9 +212,6 @@ namespace RallaVik.DMF.LocalService.ConfigurationData
         static async Task DownloadDirectoryToLocalDestinationAsync(string webUrl, string sourcePath, string destinationPath)
         {
             Trace.WriteInformation($"Downloading directory from source '{sourcePath}' to destination '{destinationPath}'.");
-            // The existing local folder is removed before anything is read from the server. If the
-            // server read fails, the local folder stays gone until a later download succeeds.
-            DeleteDirectory(destinationPath);
 
             var serverRelativeURL = LiteServerUtils.GetServerRelativeURLForLiteServer(webUrl, sourcePath);
 
@@ -233,6 +230,10 @@ namespace RallaVik.DMF.LocalService.ConfigurationData
 
                     context.Load(rootFolder);
                     await context.ExecuteQueryAsync();
+
+                    // The existing local folder is removed only once the server folder has been
+                    // read, so a server that cannot be reached leaves the local folder in place.
+                    DeleteDirectory(destinationPath);
 
                     // Clients are notified once for the whole folder, after every subfolder and
                     // file has been attempted. Failures of individual files are not reported here.
