@@ -416,6 +416,8 @@ namespace DMF.Tests
         {
             public readonly TaskCompletionSource<List<RecentFileItem>> Added = new TaskCompletionSource<List<RecentFileItem>>();
             public readonly SemaphoreSlim FavoritesUpdated = new SemaphoreSlim(0);
+            /// <summary>A recent file opened again: its taskbar entry is deleted and published anew.</summary>
+            public readonly TaskCompletionSource<RecentFileItem> Reopened = new TaskCompletionSource<RecentFileItem>();
             public void PublishNewRecentFiles(List<RecentFileItem> newRecentFiles) => Added.TrySetResult(newRecentFiles);
             public void UpdatedItems(IDMFItemsCollection item, string filterHash, List<string> changedIds, ItemFilter filter) { }
             public void UpdatedLiteItems(IDMFItemsCollection item, string filterHash, List<string> changedIds, ItemFilter filter) { }
@@ -428,7 +430,7 @@ namespace DMF.Tests
             public void PublishSearchUpdated(SearchVM recentSearchVM) { }
             public void PublishFavourites(FavouriteRootVM favourites, bool forceSave) { }
             public void PublishDeleteRecentFile(RecentFileItem recentFile) { }
-            public void PublishDeleteRecentFileTaskbar(RecentFileItem recentFile) { }
+            public void PublishDeleteRecentFileTaskbar(RecentFileItem recentFile) => Reopened.TrySetResult(recentFile);
             public void PublishDeleteRecentLocation(TreeItemVM recentLocation) { }
             public void PublishQatUpdated(string state, Guid instanceId) { }
             public void PublishServiceReady() { }

@@ -158,6 +158,25 @@ namespace DMF.Tests
             Assert.Equal(AccessTypes.Available, recent.AccessType);
         }
 
+        [Fact]
+        public async Task AFileReopenedUnderAPathOfOtherCaseRefreshesItsRecentEntry()
+        {
+            if (!Unix) return;
+            var client = new LocalServiceTests.ClientCallbacks();
+            Assert.True(_service.Channel<ILocalDMFService>("PipeDMFCache", client).Subscribe());
+            var cache = _service.Channel<ILocalDMFServiceNoCallBack>("PipeDMFCache");
+            RecentFileItem Recent(string path) => new RecentFileItem(new SPFileItem { FileName = "Kickoff minutes.txt", FullFilePath = Url(path), ContainerPath = Url("/sites/team/projects/Project Files"),
+                ServerRelativeFolderUrl = "/sites/team/projects/Project Files/", SitePath = Url("/sites/team/projects"), WebAppURL = _service.SharePointUrl, RootServerURL = _service.SharePointUrl }, AccessTypes.recent, null);
+
+            cache.AddRecentFile(Recent("/sites/team/projects/Project Files/Kickoff minutes.txt"));
+            Assert.Same(client.Added.Task, await Task.WhenAny(client.Added.Task, Task.Delay(60000)));
+            cache.AddRecentFile(Recent("/sites/team/projects/Project Files/kickoff minutes.txt"));
+
+            Assert.Same(client.Reopened.Task, await Task.WhenAny(client.Reopened.Task, Task.Delay(60000)));
+            Assert.Equal(Url("/sites/team/projects/Project Files/Kickoff minutes.txt"), (await client.Reopened.Task).FullFilePath);
+            Assert.Single(cache.GetRecentFilesFromCache().RecentFiles, r => r.FullFilePath.EndsWith("minutes.txt", StringComparison.OrdinalIgnoreCase));
+        }
+
         /// <summary>The user's favourites merged into the favourites file kept in a library: it is read, then written back under its ETag.</summary>
         [Fact]
         public async Task TheLocalFavouritesAreMergedIntoTheLibrarysFavouritesFile()

@@ -218,7 +218,7 @@ namespace RallaVik.DMF.LocalService.Service
                     else
                     {
                         ExistingRecentFileState existingState = new ExistingRecentFileState();
-                        existingState.existingRecentFile = urlState.recentFilesVM.RecentFiles.FirstOrDefault(this.existingFileFilter ?? (this.existingFileFilter = new System.Func<RallaVik.DMF.Types.RecentFileItem, bool>(MatchesRecentFilePath)));
+                        existingState.existingRecentFile = urlState.recentFilesVM.RecentFiles.FirstOrDefault(urlState.MatchesRecentFileUrl);
                         // A repeat open only refreshes the time of the existing entry. It keeps
                         // its position in the list and is not moved to the top.
                         existingState.existingRecentFile.LastAccessed = System.DateTime.Now;
@@ -292,7 +292,8 @@ namespace RallaVik.DMF.LocalService.Service
             internal bool MatchesRecentFilePath(RallaVik.DMF.Types.RecentFileItem a)
             {
                 // This is an exact, case-sensitive match, while MatchesRecentFileUrl ignores case.
-                // It is only run after that case-insensitive check has found a match.
+                // AddRecentFile takes the existing entry by MatchesRecentFileUrl, the check that
+                // found it, not by this one.
                 return ((RallaVik.DMF.Types.FileListItem)a).FullFilePath == ((RallaVik.DMF.Types.SlimListItem)recentFile).ActualItem.FullFilePath;
             }
         }
