@@ -520,7 +520,7 @@ Namespace Outlook
                 ' Can cut to if we can edit properties.  Basic assumption that it's enabled
                 Dim sp = TryCast(item, SPFileItem)
                 If sp IsNot Nothing Then
-                    canPaste = ((sp.EffectiveBasePermissions And SPBasePermissions.EditListItems) = SPBasePermissions.EditListItems)
+                    canPaste = canPaste AndAlso ((sp.EffectiveBasePermissions And SPBasePermissions.EditListItems) = SPBasePermissions.EditListItems)
                 Else
                     canPaste = False
                 End If
