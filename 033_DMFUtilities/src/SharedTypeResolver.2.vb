@@ -19,7 +19,7 @@ Public Class SharedTypeResolver
 
         Try
             theType = If(knownTypeResolver.ResolveName(typeName, typeNamespace, declaredType, Nothing),
-             Type.GetType(typeName & ", " & typeNamespace))
+             ExpectedType(Type.GetType(typeName & ", " & typeNamespace), declaredType))
         Catch ex As Exception
 
             Dim assembly As System.Reflection.Assembly = Nothing
@@ -41,11 +41,21 @@ Public Class SharedTypeResolver
             End Try
             If assembly Is Nothing Then Return Nothing
             theType = If(knownTypeResolver.ResolveName(typeName, assembly.FullName, declaredType, Nothing),
-             Type.GetType(typeName & ", " & assembly.FullName))
+             ExpectedType(Type.GetType(typeName & ", " & assembly.FullName), declaredType))
 
         End Try
 
         Return theType
 
+    End Function
+
+    ''' <summary>
+    ''' A type that the data names (and no known type) is read only where it is expected: of the member's declared type,
+    ''' which is not Object (there any type would do), with no generic arguments but simple values (string, number, date).
+    ''' Any other named type gives Nothing, and the serializer refuses the data instead of creating it.
+    ''' </summary>
+    Private Shared Function ExpectedType(namedType As System.Type, declaredType As System.Type) As System.Type
+        If namedType Is Nothing OrElse declaredType Is Nothing OrElse declaredType Is GetType(Object) OrElse Not declaredType.IsAssignableFrom(namedType) Then Return Nothing
+        Return If(namedType.GetGenericArguments().All(Function(argument) Type.GetTypeCode(argument) <> TypeCode.Object), namedType, Nothing)
     End Function
 End Class
