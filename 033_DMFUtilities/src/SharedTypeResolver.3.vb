@@ -65,7 +65,7 @@ Public Class SharedTypeResolver
 
             ' LAST RESOLUTION ATTEMPT. We combine the type name with the namespace as an assembly-qualified name.
             ' This should never be necessary, but I have seen BUILD servers do the darndest things recently.
-            _type = Type.GetType(typeName + ", " + typeNamespace)
+            _type = ExpectedType(Type.GetType(typeName + ", " + typeNamespace), declaredType)
             Return _type
 
         Catch e As Exception
@@ -101,9 +101,18 @@ Public Class SharedTypeResolver
             ' A finaly chance to resolve. It could work. Or not.
             If loadedAssembly Is Nothing Then Return Nothing
             Return If(knownTypeResolver.ResolveName(typeName, loadedAssembly.FullName, declaredType, Nothing),
-                      Type.GetType(typeName & ", " & loadedAssembly.FullName))
+                      ExpectedType(Type.GetType(typeName & ", " & loadedAssembly.FullName), declaredType))
         End Try
     End Function
 
+    ''' <summary>
+    ''' A type that the data names (and no known type) is read only where it is expected: of the member's declared type,
+    ''' which is not Object (there any type would do), with no generic arguments but simple values (string, number, date).
+    ''' Any other named type gives Nothing, and the serializer refuses the data instead of creating it.
+    ''' </summary>
+    Private Shared Function ExpectedType(namedType As Type, declaredType As Type) As Type
+        If namedType Is Nothing OrElse declaredType Is Nothing OrElse declaredType Is GetType(Object) OrElse Not declaredType.IsAssignableFrom(namedType) Then Return Nothing
+        Return If(namedType.GetGenericArguments().All(Function(argument) Type.GetTypeCode(argument) <> TypeCode.Object), namedType, Nothing)
+    End Function
 
 End Class
