@@ -20,7 +20,7 @@ Public Class SharedTypeResolver
         Try
             ret = knownTypeResolver.ResolveName(typeName, typeNamespace, declaredType, Nothing)
             If (ret Is Nothing) Then
-                ret = Type.GetType(typeName + ", " + typeNamespace)
+                ret = ExpectedType(Type.GetType(typeName + ", " + typeNamespace), declaredType)
             End If
         Catch ex As Exception
             Dim asm As System.Reflection.Assembly = Nothing
@@ -41,13 +41,23 @@ Public Class SharedTypeResolver
             If asm IsNot Nothing Then
                 ret = knownTypeResolver.ResolveName(typeName, asm.FullName, declaredType, Nothing)
                 If (ret Is Nothing) Then
-                    ret = Type.GetType(typeName + ", " + asm.FullName)
+                    ret = ExpectedType(Type.GetType(typeName + ", " + asm.FullName), declaredType)
                 End If
             Else
                 ret = Nothing
             End If
         End Try
         Return ret
+    End Function
+
+    ''' <summary>
+    ''' A type that the data names (and no known type) is read only where it is expected: of the member's declared type,
+    ''' which is not Object (there any type would do), with no generic arguments but simple values (string, number, date).
+    ''' Any other named type gives Nothing, and the serializer refuses the data instead of creating it.
+    ''' </summary>
+    Private Shared Function ExpectedType(ByVal namedType As Type, ByVal declaredType As Type) As Type
+        If namedType Is Nothing OrElse declaredType Is Nothing OrElse declaredType Is GetType(Object) OrElse Not declaredType.IsAssignableFrom(namedType) Then Return Nothing
+        Return If(namedType.GetGenericArguments().All(Function(argument) Type.GetTypeCode(argument) <> TypeCode.Object), namedType, Nothing)
     End Function
 
 End Class
