@@ -1,6 +1,11 @@
+using System;
+using System.IO;
 using System.Linq;
+using System.Runtime.Serialization;
+using System.Xml;
 using RallaVik.DMF.Extensibility.Outlook;
 using RallaVik.DMF.Outlook.Rules;
+using RallaVik.DMF.Outlook.Rules.Utility;
 using RallaVik.DMF.Outlook.Rules.Workflow;
 using Xunit;
 
@@ -84,6 +89,39 @@ namespace DMF.Tests.OutlookRules
                 Assert.Equal(new[] { "x y", "z" }, rule.Expressions.Select(e => e.Keywords));
                 Assert.True(rule.Expressions[0].CaseSensitive);
             }
+        }
+
+        [DataContract] public class Shelf { [DataMember] public Book Book { get; set; } [DataMember] public object Label { get; set; } }
+        [DataContract] public class Book { [DataMember] public string Title { get; set; } }
+        [DataContract] public class Novel : Book { }
+        [DataContract] public class Series<T> : Book { [DataMember] public T Volume { get; set; } }
+
+        private static DataContractSerializer ShelfSerializer => new DataContractSerializer(typeof(Shelf), null, int.MaxValue, false, false, null, new SharedTypeResolver());
+
+        private static string Write(Shelf shelf)
+        {
+            var stream = new MemoryStream();
+            ShelfSerializer.WriteObject(stream, shelf);
+            return System.Text.Encoding.UTF8.GetString(stream.ToArray());
+        }
+
+        private static Shelf Read(string xml) => (Shelf)ShelfSerializer.ReadObject(XmlReader.Create(new StringReader(xml)));
+
+        /// <summary>
+        /// The rules' resolver reads a derived type back where its base type is declared; a type that the data names where it
+        /// is not expected (where object is declared, or as the generic argument of an expected type) is refused instead of created.
+        /// </summary>
+        [Fact]
+        public void TheRulesResolver_ReadsDerivedTypesOfTheDeclaredType_ButNoOtherTypeTheDataNames()
+        {
+            Assert.Equal("Emma", Assert.IsType<Novel>(Read(Write(new Shelf { Book = new Novel { Title = "Emma" } })).Book).Title);
+
+            // the type's full name and its assembly, as the resolver writes a type that is not known
+            string labelled = Write(new Shelf()).Replace("<Label i:nil=\"true\"/>",
+                "<Label i:type=\"a:System.Version\" xmlns:a=\"mscorlib\" xmlns:b=\"http://schemas.datacontract.org/2004/07/System\">" +
+                "<b:_Build>-1</b:_Build><b:_Major>1</b:_Major><b:_Minor>2</b:_Minor><b:_Revision>-1</b:_Revision></Label>");
+            Assert.Throws<SerializationException>(() => Read(labelled));
+            Assert.Throws<SerializationException>(() => Read(Write(new Shelf { Book = new Series<Version> { Volume = new Version(3, 0) } })));
         }
     }
 }

@@ -1,5 +1,7 @@
 using System;
 
+using System.Linq;
+
 using System.Reflection;
 
 using System.Runtime.Serialization;
@@ -53,7 +55,7 @@ namespace RallaVik.DMF.Outlook.Rules.Utility
         /// Known types are resolved first. Only if that finds nothing or throws is the assembly named in the
         /// namespace loaded, first by the text before the first comma, then by the whole string. A
         /// type found that way is returned only if it equals Type.GetType for that name and
-        /// assembly; otherwise null.
+        /// assembly and is expected there (IsExpected); otherwise null.
         /// </summary>
         public override Type ResolveName(string typeName, string typeNamespace, Type declaredType, DataContractResolver knownTypeResolver)
 
@@ -111,7 +113,7 @@ namespace RallaVik.DMF.Outlook.Rules.Utility
 
                 }
 
-                if (assembly != null && assembly.GetType(typeName) == Type.GetType(typeName + ", " + assembly.FullName))
+                if (assembly != null && assembly.GetType(typeName) == Type.GetType(typeName + ", " + assembly.FullName) && IsExpected(assembly.GetType(typeName), declaredType))
 
                 {
 
@@ -122,6 +124,22 @@ namespace RallaVik.DMF.Outlook.Rules.Utility
                 return null;
 
             }
+
+        }
+
+
+
+        /// <summary>
+        /// A type that the data names (and no known type) is read only where it is expected: of the member's declared
+        /// type, which is not object (there any type would do), with no generic arguments but simple values (string,
+        /// number, date). The serializer refuses the data for any other named type instead of creating it.
+        /// </summary>
+        private static bool IsExpected(Type namedType, Type declaredType)
+
+        {
+
+            return namedType != null && declaredType != null && declaredType != typeof(object) && declaredType.IsAssignableFrom(namedType)
+                && namedType.GetGenericArguments().All(argument => Type.GetTypeCode(argument) != TypeCode.Object);
 
         }
 
