@@ -7,6 +7,8 @@ using RallaVik.DMF.Extensibility;
 using RallaVik.DMF.Extensibility.Commands;
 using RallaVik.DMF.Extensions.Commands;
 using RallaVik.DMF.Interop.Cache;
+using Microsoft.SharePoint.Client;
+using BasePermissions = RallaVik.DMF.Extensibility.BasePermissions;
 using RallaVik.DMF.PnpCore.Domain.SP;
 using RallaVik.DMF.PnpCore.Domain.UI;
 using System.Windows.Controls;
@@ -74,13 +76,15 @@ namespace RallaVik.Solutions.Provisioning.TreeCommands
         }
 
         /// <summary>
-        /// Allowed only for SharePoint Online addresses that are not OneDrive. No permission query
-        /// is made, so RequiredPermissions is EmptyMask.
+        /// Allowed only for SharePoint Online addresses that are not OneDrive, and only to a user
+        /// who may manage permissions there, as the other components commands ask of their site.
+        /// RequiredPermissions stays EmptyMask: a web application node carries no permission mask.
         /// </summary>
         private bool CanAddWebApplicationComponents(string webApplicationUrl)
         {
             return  SharePointHelper.IsOffice365SharePoint(webApplicationUrl) 
-                && !SharePointHelper.IsOffice365OneDrive(webApplicationUrl);
+                && !SharePointHelper.IsOffice365OneDrive(webApplicationUrl)
+                && ProvisionCommand.CsomHelper.HasEffectivePermission(webApplicationUrl, PermissionKind.ManagePermissions);
         }
 
         private void OnCommandExecuted(object sender, System.Windows.Input.ExecutedRoutedEventArgs args)

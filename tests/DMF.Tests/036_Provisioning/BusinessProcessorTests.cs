@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Linq;
+using DMF.Tests.CommandExtensions;
 using Microsoft.SharePoint.Client;
 using RallaVik.DMF.PnpCore;
 using RallaVik.DMF.PnpCore.Domain.Data;
@@ -8,6 +9,7 @@ using RallaVik.DMF.PnpCore.Domain.SP;
 using RallaVik.DMF.PnpCore.Domain.UI;
 using RallaVik.Solutions.Provisioning;
 using RallaVik.Solutions.Provisioning.Interfaces;
+using RallaVik.Solutions.Provisioning.TreeCommands;
 using Xunit;
 
 namespace DMF.Tests.Provisioning
@@ -128,6 +130,54 @@ namespace DMF.Tests.Provisioning
             Assert.Contains("Site Url: " + _department.Url, log);
             Assert.Contains("PnP Get Template Export failed", log);
             Assert.Contains("Unsupported SpItem.ItemSpScope of 'SiteList'", log);
+        }
+    }
+
+    /// <summary>
+    /// "Add Web Application Components" on a SharePoint Online web application node, against the in-memory farm (with modern
+    /// authentication off, AuthenticationManager hands out plain contexts).
+    /// </summary>
+    public class WebApplicationComponentsTests : IClassFixture<AadAuthServiceStandIn>, IClassFixture<RegistryServiceStandIn>, IDisposable
+    {
+        private const string WebApplicationUrl = "https://contoso.sharepoint.com";
+
+        public WebApplicationComponentsTests(RegistryServiceStandIn registry)
+        {
+            registry.Options.EnableModernAuthentication.Value = false;
+            // pack: URIs (the commands' icons) are known once the host's application type is, as in WPF
+            _ = System.IO.Packaging.PackUriHelper.UriSchemePack;
+            InMemoryFarm.Clear();
+            InMemoryFarm.AddSite(WebApplicationUrl, "Contoso", "STS#3");
+        }
+
+        public void Dispose()
+        {
+            InMemoryFarm.CurrentUserPermissions = Microsoft.SharePoint.Client.BasePermissions.Full();
+            InMemoryFarm.Clear();
+        }
+
+        private static void ReadOnlyUser()
+        {
+            var read = new Microsoft.SharePoint.Client.BasePermissions();
+            read.Set(PermissionKind.Open);
+            read.Set(PermissionKind.ViewListItems);
+            InMemoryFarm.CurrentUserPermissions = read;
+        }
+
+        /// <summary>
+        /// The command's check, which it runs in the background and keeps through the dispatcher (Dispatcher.BeginInvoke,
+        /// which Mono does not implement, so the tree never sees its answer here): it is asked directly.
+        /// </summary>
+        private static bool CanAddWebApplicationComponents() =>
+            (bool)typeof(AddWebApplicationComponentsCommand).GetMethod("CanAddWebApplicationComponents", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
+                .Invoke(new AddWebApplicationComponentsCommand(), new object[] { WebApplicationUrl });
+
+        [Fact]
+        public void AddWebApplicationComponentsCommand_IsAllowedOnlyToAUserWhoMayManagePermissionsThere()
+        {
+            Assert.True(CanAddWebApplicationComponents());
+            ReadOnlyUser();
+            Assert.False(CanAddWebApplicationComponents());
         }
     }
 }
