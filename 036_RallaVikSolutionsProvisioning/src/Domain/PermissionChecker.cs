@@ -78,7 +78,8 @@ namespace RallaVik.Solutions.Provisioning.Domain
             {
                 try
                 {
-                    return SharePointHelper.IsOffice365SharePoint(webApplicationUrl);
+                    // Manage Lists, as CanExecute asks for the site, library and site collection entries.
+                    return SharePointHelper.IsOffice365SharePoint(webApplicationUrl) && _csomHelper.Has_Effective_Permission(webApplicationUrl, Microsoft.SharePoint.Client.PermissionKind.ManageLists);
                 }
                 catch (Exception)
                 {

@@ -1,8 +1,12 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Windows.Input;
 using DMF.Tests.CommandExtensions;
 using Microsoft.SharePoint.Client;
+using RallaVik.DMF.Extensibility;
+using RallaVik.DMF.Extensibility.Commands;
 using RallaVik.DMF.PnpCore;
 using RallaVik.DMF.PnpCore.Domain.Data;
 using RallaVik.DMF.PnpCore.Domain.SP;
@@ -141,6 +145,43 @@ namespace DMF.Tests.Provisioning
     {
         private const string WebApplicationUrl = "https://contoso.sharepoint.com";
 
+        private sealed class WebApplication : IDMFTreeViewItem
+        {
+            public TreeItemTypes BaseItemType => TreeItemTypes.WebApplication;
+            public string Path => WebApplicationUrl;
+            public string WebUrl => Path;
+            public string WebAppUrl => Path;
+            public Guid ID { get; } = Guid.NewGuid();
+            public bool CanNavigate => true;
+            public string Description => null;
+            public RallaVik.DMF.Extensibility.BasePermissions EffectiveBasePermissions => RallaVik.DMF.Extensibility.BasePermissions.EmptyMask;
+            public bool HasChildren => true;
+            public bool HasNewContent => false;
+            public bool IsExpanded => false;
+            public bool IsFiltered => false;
+            public bool IsPushFavourite => false;
+            public bool IsSelected => true;
+            public System.Windows.Controls.TreeViewItem Item => null;
+            public DateTime LastAccessed => DateTime.Now;
+            public bool LimitedAccess => false;
+            public string Name => "contoso";
+            public IDMFTreeViewItem Parent => null;
+            public IServer Server => null;
+            public IEnumerable<IDMFTreeViewItem> Children => Enumerable.Empty<IDMFTreeViewItem>();
+            public IDMFTreeViewItem Copy() => this;
+        }
+
+        /// <summary>The tree with a web application node selected (a new one each time, so no earlier answer is cached for it).</summary>
+        private sealed class TreeElement : System.Windows.UIElement, IDMFTreeView
+        {
+            public bool IsFromDialog => false;
+            public TreeModes Mode => TreeModes.SharePoint;
+            public void RefreshSelectedItem() { }
+            public IDMFTreeViewItem SelectedItem { get; } = new WebApplication();
+            public System.Windows.Controls.TreeView TreeView => null;
+            public void SetMode(TreeModes mode, string navigateLocation = "") { }
+        }
+
         public WebApplicationComponentsTests(RegistryServiceStandIn registry)
         {
             registry.Options.EnableModernAuthentication.Value = false;
@@ -178,6 +219,23 @@ namespace DMF.Tests.Provisioning
             Assert.True(CanAddWebApplicationComponents());
             ReadOnlyUser();
             Assert.False(CanAddWebApplicationComponents());
+        }
+
+        /// <summary>The older entry (the Provision menu's child), bound on the tree as the tree binds a plug-in command.</summary>
+        private static bool AddWebApplicationFeaturesIsEnabled()
+        {
+            var command = new AddWebApplicationFeatures();
+            var tree = new TreeElement();
+            tree.CommandBindings.Add(new CommandBinding(command, command.CommandExecuted, command.CommandCanExecute));
+            return command.CanExecute(null, tree);
+        }
+
+        [Fact]
+        public void AddWebApplicationFeatures_IsEnabledOnlyForAUserWhoMayManageListsThere()
+        {
+            Assert.True(AddWebApplicationFeaturesIsEnabled());
+            ReadOnlyUser();
+            Assert.False(AddWebApplicationFeaturesIsEnabled());
         }
     }
 }
