@@ -93,7 +93,7 @@ Public Class DMFXMLTaskWorker
             Dim docLibUrl As String = If(pos > 0, fileUrl.Substring(0, pos), fileUrl)
             LocalServiceClient.LocalServiceNoCallback.RunOnChannel(Sub(proxy) webUrl = proxy.GetWebUrlFromUrl(docLibUrl))
             ' Needs webUrl from the previous call, so the two lookups must stay in this order.
-            LocalServiceClient.LocalServiceNoCallback.RunOnChannel(Sub(proxy) listId = CStr(proxy.GetListItemIdFromPath(fileUrl, webUrl)))
+            LocalServiceClient.LocalServiceNoCallback.RunOnChannel(Sub(proxy) listId = proxy.GetListIdFromListItem(webUrl, DMFUtilities.UrlUtility.GetServerRelativeUrlFromUrl(fileUrl), False).ToString())
             Await OpenFile(fileUrl, webUrl, listId, openAsReadOnly, isCheckedOutToSomeoneElse)
         Catch ex As Exception
             ' Failures here are only traced as a warning; the user gets no message.
