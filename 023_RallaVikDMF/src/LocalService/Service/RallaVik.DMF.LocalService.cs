@@ -149,7 +149,6 @@ namespace RallaVik.DMF.LocalService.Service
             public System.Func<RallaVik.DMF.WPFExtensions.Models.TreeItemVM, bool> locationFilter;
             public System.Func<RallaVik.DMF.ServiceTypes.Server, bool> serverFilter;
             public System.Action<RallaVik.DMF.ServiceTypes.ServiceContracts.IMessageCallbacks> newRecentFileCallback;
-            public System.Func<RallaVik.DMF.Types.RecentFileItem, bool> existingFileFilter;
             internal void AddRecentFile(object obj)
             {
                 try
@@ -287,14 +286,6 @@ namespace RallaVik.DMF.LocalService.Service
                 callback.PublishNewRecentFiles(new System.Collections.Generic.List<RallaVik.DMF.Types.RecentFileItem>() {
                             recentFile});
                 callback.PublishNewRecentFileTaskbar(recentFile);
-            }
-
-            internal bool MatchesRecentFilePath(RallaVik.DMF.Types.RecentFileItem a)
-            {
-                // This is an exact, case-sensitive match, while MatchesRecentFileUrl ignores case.
-                // AddRecentFile takes the existing entry by MatchesRecentFileUrl, the check that
-                // found it, not by this one.
-                return ((RallaVik.DMF.Types.FileListItem)a).FullFilePath == ((RallaVik.DMF.Types.SlimListItem)recentFile).ActualItem.FullFilePath;
             }
         }
 
