@@ -75,8 +75,7 @@ Public Class DMFRegistryInterface
     ''' <summary>
     ''' Values already in the destination are never overwritten, and each copied value keeps its
     ''' original RegistryValueKind, so a DWORD stays a DWORD. A subkey that already exists in the
-    ''' destination is not descended into at all. Values missing from such a subkey are therefore
-    ''' not copied.
+    ''' destination is descended into as well, so values missing from it are copied too.
     ''' </summary>
     Private Shared Sub PopulateDMFTree(ByVal sourceKey As RegistryKey, ByVal destinationKey As RegistryKey)
         '1) Copy all values into new DMF section
@@ -91,16 +90,14 @@ Public Class DMFRegistryInterface
 
         '2) Iterate through sub key tree and process each subkey
         For Each sSubKey As String In sourceKey.GetSubKeyNames
-            Dim sSourceSubKey As RegistryKey = destinationKey.OpenSubKey(sSubKey)
+            Dim sSourceSubKey As RegistryKey = destinationKey.OpenSubKey(sSubKey, True)
             Try
-                ' Recursion happens only when the destination lacks this subkey. An existing
-                ' destination subkey stops the copy for that whole branch.
-                If sSourceSubKey Is Nothing Then
-                    Using sOldSubKey As RegistryKey = sourceKey.OpenSubKey(sSubKey)
-                        sSourceSubKey = destinationKey.CreateSubKey(sSubKey)
-                        PopulateDMFTree(sOldSubKey, sSourceSubKey)
-                    End Using
-                End If
+                ' The destination subkey is created only when missing; an existing one is filled
+                ' in the same way.
+                Using sOldSubKey As RegistryKey = sourceKey.OpenSubKey(sSubKey)
+                    If sSourceSubKey Is Nothing Then sSourceSubKey = destinationKey.CreateSubKey(sSubKey)
+                    PopulateDMFTree(sOldSubKey, sSourceSubKey)
+                End Using
             Finally
                 If sSourceSubKey IsNot Nothing Then sSourceSubKey.Dispose()
             End Try

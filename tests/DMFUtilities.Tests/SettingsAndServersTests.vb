@@ -23,6 +23,33 @@ Public Class SettingsAndServersTests
     End Sub
 
     <Fact>
+    Public Sub RenameRegistryKey_CopiesValuesIntoASubkeyTheDestinationAlreadyHas()
+        Dim root = Microsoft.Win32.Registry.CurrentUser
+        Dim source = $"{RegistryLocations.softwareRoot}\RenameTestFrom"
+        Dim destination = $"{RegistryLocations.softwareRoot}\RenameTestTo"
+        Try
+            Using k = root.CreateSubKey(source & "\Files")
+                k.SetValue("a.docx", "old")
+                k.SetValue("b.docx", "kept")
+            End Using
+            Using k = root.CreateSubKey(destination & "\Files")
+                k.SetValue("a.docx", "new")
+            End Using
+
+            DMFRegistryInterface.RenameRegistryKey("RenameTestFrom", "RenameTestTo")
+
+            Assert.Null(root.OpenSubKey(source))
+            Using k = root.OpenSubKey(destination & "\Files")
+                Assert.Equal("new", k.GetValue("a.docx"))
+                Assert.Equal("kept", k.GetValue("b.docx"))
+            End Using
+        Finally
+            root.DeleteSubKeyTree(source, False)
+            root.DeleteSubKeyTree(destination, False)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ServerCollection_AddFindRemove()
         Dim servers As New ServerCollection
         Dim intranet = NewServer("Intranet", "http://intranet.example:8080/")
