@@ -308,9 +308,9 @@ namespace RallaVik.DMF.OutlookShared
 
                         var client = new DMFServiceClient(firstPrediction.PredictionResult.Destination, server);
                         var listDetails = client.GetListDetailsFromURL(firstPrediction.PredictionResult.Destination, true);
-                        var name = listDetails.FirstChild.Attributes?["name"]?.Value;
-                        var id = listDetails.FirstChild.Attributes?["id"]?.Value;
-                        var serverRelativeUrl = listDetails.FirstChild.Attributes?["serverrelativeurl"]?.Value;
+                        var name = listDetails?.FirstChild.Attributes?["name"]?.Value;
+                        var id = listDetails?.FirstChild.Attributes?["id"]?.Value;
+                        var serverRelativeUrl = listDetails?.FirstChild.Attributes?["serverrelativeurl"]?.Value;
 
                         // The setting is negated. When DontPromptToOverwriteDuplicates is false,
                         // the user may overwrite duplicates.
