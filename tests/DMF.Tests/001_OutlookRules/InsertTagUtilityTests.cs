@@ -79,6 +79,14 @@ namespace DMF.Tests.OutlookRules
             Assert.Equal("PRJ-5", Check(bySelection, "sites/Cases/a", name: "Project 5").Item2);
             Assert.False(Check(bySelection, "sites/Cases/a", name: "Project 5", isFolder: false, web: "Project 5").Item1);
         }
+
+        [Fact]
+        public void MalformedKeywords_MatchNoLocation()
+        {
+            var corporate = Rule(new CorporateWorkflowRule(), "sites/Cases/*", @"PRJ\-(?<Id>\d+").With(r => r.SavePathProperty = new SavePathProperty { ObjectType = "Folder", InternalName = "Title" });
+            Assert.Equal((false, "", (IWorkflowRule)null), Check(Rules(corporate), "sites/Cases/a", name: "Anything"));
+            Assert.Equal((false, "", (IWorkflowRule)null), Check(Rules(Rule(new OutgoingWorkflowRule(), "sites/Cases", @"PRJ\-(?<Id>\d+")), "sites/Cases"));
+        }
     }
 
     internal static class RuleTestExtensions

@@ -76,7 +76,7 @@ namespace RallaVik.DMF.Outlook.Rules.Utility
 
 
 
-                    if (!DoesSelectedTitleMatchCurrentRule(titleToMatch, namedGroupToRegexMapping, out var namedGroupToMatchedValueMapping))
+                    if (namedGroupToRegexMapping == null || !DoesSelectedTitleMatchCurrentRule(titleToMatch, namedGroupToRegexMapping, out var namedGroupToMatchedValueMapping))
 
                     {
 
@@ -184,6 +184,16 @@ namespace RallaVik.DMF.Outlook.Rules.Utility
 
 
             var namedGroupToRegexMapping = CreateNamedGroupToRegexMappingForRuleKeywords(subjectKeywords);
+
+            if (namedGroupToRegexMapping == null)
+
+            {
+
+                namedGroupToMatchedValueMapping = null;
+
+                return false;
+
+            }
 
 
 
@@ -558,7 +568,7 @@ namespace RallaVik.DMF.Outlook.Rules.Utility
         /// parentheses. GetGroupNames only sets how many passes run; each name is read from the
         /// text, and each found group is replaced by its bare regex so the next pass finds the next
         /// one. Group "0" is the whole match. The 3-second timeout bounds slow patterns; an invalid
-        /// pattern gives an empty mapping.
+        /// pattern gives null, and its rule matches no location.
         /// </summary>
         private static Dictionary<string, string> CreateNamedGroupToRegexMappingForRuleKeywords(string keywords)
 
@@ -614,7 +624,7 @@ namespace RallaVik.DMF.Outlook.Rules.Utility
 
             {
 
-                return new Dictionary<string, string>();
+                return null;
 
             }
 
