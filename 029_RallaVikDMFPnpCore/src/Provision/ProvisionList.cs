@@ -29,8 +29,8 @@ namespace RallaVik.DMF.PnpCore.Provision
         {
             DeleteList(packageProcessor, context);
             FindList(packageProcessor, context);
-            AddColumnsToListContentTypes(packageProcessor, context);
             CreateOrUpdateList(packageProcessor, context, resultComponents);
+            AddColumnsToListContentTypes(packageProcessor, context);
             DeleteContentTypesFromList(packageProcessor, context);
             DeleteViewsFromList(packageProcessor, context);
             AdditionalListSettings(packageProcessor, context);
