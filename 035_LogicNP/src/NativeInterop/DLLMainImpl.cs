@@ -101,6 +101,10 @@ namespace NativeInterop {
 		}
 
 		internal void DestroyViewWindow() {
+			// A deactivation (SetStyle with state 0) has already torn the view down when the shell then
+			// destroys it; the teardown runs once.
+			if (this.View.IsDisposed) return;
+
 			if (EventSink != null) {
 				int hr = EventSink.SetFlags(AdviseCookie);
 				EventSink = null;
