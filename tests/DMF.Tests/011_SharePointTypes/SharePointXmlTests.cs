@@ -106,6 +106,15 @@ namespace DMF.Tests.SharePointTypes
         }
 
         [Fact]
+        public void CreateFromXml_ReadsEachServiceFileItemFromItsOwnNode()
+        {
+            var items = Load("<items><SPFileItem><ID>4</ID><FileLeafRef>c.docx</FileLeafRef></SPFileItem>" +
+                             "<SPFileItem><fields ows_ID='5' ows_FileLeafRef='d.docx' /></SPFileItem></items>");
+
+            Assert.Equal(new[] { "c.docx", "d.docx" }, items.ChildNodes.Cast<XmlNode>().Select(n => miveRenListItem.CreateFromXML(n).FileName));
+        }
+
+        [Fact]
         public void GetListContentTypes_ReadsEachContentTypeInfo()
         {
             var xml = $"<ContentTypes xmlns='{Soap}'><ContentType Name='Document' ID='0x0101' Description='A document' Scope='http://host/sites/a' />" +

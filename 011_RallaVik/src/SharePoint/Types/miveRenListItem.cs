@@ -283,9 +283,9 @@ namespace RallaVik.SharePoint.Types
                 if (n.OuterXml.StartsWith("<SPFileItem"))
                 {
                     var values = new SerializableDictionary<string, string>();
-                    // "//fields" searches the whole owning document, not just this node, so a
-                    // fields element elsewhere in the same document switches this path.
-                    if (n.SelectSingleNode("//fields") == null)
+                    // ".//fields" searches this node only, so a fields element elsewhere in the
+                    // same document does not switch this path.
+                    if (n.SelectSingleNode(".//fields") == null)
                     {
                         foreach (var node in n.ChildNodes)
                         {
@@ -309,7 +309,7 @@ namespace RallaVik.SharePoint.Types
                         return new miveRenListItem(values);
                     }
 
-                    return new miveRenListItem(n.SelectSingleNode("//fields"));
+                    return new miveRenListItem(n.SelectSingleNode(".//fields"));
                 }
 
                 return n.OuterXml.StartsWith("<error") || n.OuterXml.Contains("not found") ? null : new miveRenListItem(n);
