@@ -106,6 +106,15 @@ namespace DMF.Tests.SharePointTypes
         }
 
         [Fact]
+        public void CreateFromXml_KeepsARowWhoseValuesSayNotFound()
+        {
+            var item = miveRenListItem.CreateFromXML(Load("<row ows_ID='9' ows_Title='Page not found report' ows_FileLeafRef='9;#r.docx' />"));
+
+            Assert.Equal("Page not found report", item.Title);
+            Assert.Null(miveRenListItem.CreateFromXML(Load("<notfound>File not found</notfound>")));
+        }
+
+        [Fact]
         public void CreateFromXml_ReadsEachServiceFileItemFromItsOwnNode()
         {
             var items = Load("<items><SPFileItem><ID>4</ID><FileLeafRef>c.docx</FileLeafRef></SPFileItem>" +

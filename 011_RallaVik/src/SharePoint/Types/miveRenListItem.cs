@@ -264,8 +264,8 @@ namespace RallaVik.SharePoint.Types
         /// <summary>
         /// Dispatches on the root tag in the outer XML. A serialized miveRenListItem goes through
         /// DataContractSerializer, an SPFileItem is read from child elements or from a fields node,
-        /// and any other node takes its attributes. Error nodes, nodes whose text contains "not
-        /// found", and any exception all return null, and the exception is also logged.
+        /// and any other node takes its attributes. Error and notfound nodes, and any exception,
+        /// all return null, and the exception is also logged.
         /// </summary>
         public static miveRenListItem CreateFromXML(XmlNode n)
         {
@@ -312,7 +312,7 @@ namespace RallaVik.SharePoint.Types
                     return new miveRenListItem(n.SelectSingleNode(".//fields"));
                 }
 
-                return n.OuterXml.StartsWith("<error") || n.OuterXml.Contains("not found") ? null : new miveRenListItem(n);
+                return n.OuterXml.StartsWith("<error") || n.OuterXml.StartsWith("<notfound") ? null : new miveRenListItem(n);
 
             }
             catch (Exception ex)
