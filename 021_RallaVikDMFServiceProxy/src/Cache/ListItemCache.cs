@@ -213,10 +213,10 @@ namespace RallaVik.DMF.ServiceProxy.Cache
 
 			foreach (XmlNode listItemNode in listItemsNode.ChildNodes)
 			{
-				// Child nodes reporting "not found" are skipped one at a time, so the remaining
+				// Notfound and error child nodes are skipped one at a time, so the remaining
 				// items are still returned.
 				if (listItemNode != null &&
-					!listItemNode.OuterXml.StartsWith("<notfound") && !listItemNode.OuterXml.Contains("not found"))
+					!listItemNode.OuterXml.StartsWith("<notfound") && !listItemNode.OuterXml.StartsWith("<error"))
 				{
 					miveRenListItem item = miveRenListItem.CreateFromXML(listItemNode);
 
