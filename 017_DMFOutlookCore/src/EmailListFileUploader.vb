@@ -238,7 +238,7 @@ Public Class EmailListFileUploader
                             End If
                             If xmlNode IsNot Nothing Then
                                 For Each node As XmlNode In xmlNode.ChildNodes
-                                    If node IsNot Nothing AndAlso Not node.OuterXml.StartsWith("<notfound") AndAlso Not node.OuterXml.Contains("not found") Then
+                                    If node IsNot Nothing AndAlso Not node.OuterXml.StartsWith("<notfound") AndAlso Not node.OuterXml.StartsWith("<error") Then
                                         Dim listItem As miveRenListItem = miveRenListItem.CreateFromXML(node)
                                         If listItem IsNot Nothing Then
                                             Dim itemUri As New Uri(listItem.EncodedAbsUrl)
