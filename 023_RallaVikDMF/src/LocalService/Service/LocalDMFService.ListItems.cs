@@ -140,7 +140,7 @@ namespace RallaVik.DMF.LocalService.Service
                 }
                 // A "not found" reply is detected by looking at the XML text instead of a status
                 // code, so a missing file leaves all items unchanged.
-                if (outerXml.StartsWith("<notfound") || outerXml.Contains("not found"))
+                if (outerXml.StartsWith("<notfound") || outerXml.StartsWith("<error"))
                 {
                     DMFUtilities.Trace.WriteWarning("File not found.");
                     return;
