@@ -106,6 +106,20 @@ namespace DMF.Tests.SharePointTypes
         }
 
         [Fact]
+        public void CreateFromXml_ReadsASerializedListItem()
+        {
+            var item = new miveRenListItem(Load("<row ows_ID='7' ows_Title='Zeta' ows_FileLeafRef='7;#b.docx' ows_UniqueId='7;#{ABC}' ows_EncodedAbsUrl='http://host/b.docx'" +
+                                                " ows_GUID='{DEF}' ows_Modified='2024-01-02' RootServerURL='http://host' />"));
+            var xml = new System.IO.StringWriter();
+            using (var writer = XmlWriter.Create(xml))
+                new System.Runtime.Serialization.DataContractSerializer(typeof(miveRenListItem)).WriteObject(writer, item);
+
+            var copy = miveRenListItem.CreateFromXML(Load(xml.ToString()));
+
+            Assert.Equal(("7", "Zeta", "b.docx"), (copy.Id, copy.Title, copy.FileLeafRef));
+        }
+
+        [Fact]
         public void CreateFromXml_KeepsARowWhoseValuesSayNotFound()
         {
             var item = miveRenListItem.CreateFromXML(Load("<row ows_ID='9' ows_Title='Page not found report' ows_FileLeafRef='9;#r.docx' />"));

@@ -13,9 +13,10 @@ namespace RallaVik.SharePoint.Types
 {
     /// <summary>
     /// Wraps one list item as a case-insensitive map of field names to raw values, keyed with the
-    /// "ows_" prefix the server uses on row attributes. Setters that throw exist only so
-    /// serializers see read/write properties.
+    /// "ows_" prefix the server uses on row attributes. Its data contract is Values alone; the
+    /// setters that throw exist only so other serializers see read/write properties.
     /// </summary>
+    [DataContract]
     public class miveRenListItem : ISPListItem
     {
         #region Private Members
@@ -246,6 +247,7 @@ namespace RallaVik.SharePoint.Types
             return string.Empty;
         }
 
+        [DataMember]
         public SerializableDictionary<string, string> Values
         {
             get
