@@ -438,7 +438,7 @@ namespace RallaVik.SharePoint.WebServices.Core
                     {
                         if (exception.Status == WebExceptionStatus.ProtocolError && exception.Response != null)
                         {
-                            var response = (HttpWebResponse)exception.Response;
+                            using var response = (HttpWebResponse)exception.Response;
                             // An app-proxy 302 must be checked before the generic redirect
                             // handling, which would otherwise treat it as forms sign-in.
                             if (IsAadAppProxyAuthResponse(response, out var appProxyInfo))
