@@ -49,6 +49,7 @@ namespace RallaVik.SharePoint.WebServices.Core
                             // propagates without another prompt.
                             if (IsUnauthorizedStatusCode(webEx))
                             {
+                                webEx.Response.Close();
                                 retry++;
                                 continue;
                             }
@@ -93,6 +94,7 @@ namespace RallaVik.SharePoint.WebServices.Core
             {
                 if (IsUnauthorizedStatusCode(webEx))
                 {
+                    webEx.Response.Close();
                     return false;
                 }
 
