@@ -282,9 +282,10 @@ namespace RallaVik.SharePoint.WebServices.Core
                         return proxyInfo;
                     }
                 }
-                catch
+                catch (Exception ex)
                 {
                     // error response from server, not AAD
+                    (ex as WebException)?.Response?.Close();
                 }
 
                 return null;
