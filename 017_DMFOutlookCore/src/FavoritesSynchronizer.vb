@@ -415,12 +415,12 @@ Public Class FavoritesSynchronizer
             If f.Description <> "<GROUP/>" Then
                 DMFUtilities.Trace.WriteInformation(f.Name & " is valid.")
                 Return True
-            Else
-                Return HasAnyValidFolders(f)
+            ElseIf HasAnyValidFolders(f) Then
+                Return True
             End If
         Next
-        ' if no valid folders, but empty groups folder found, is invalid
-        If parentFolder.Description = "<GROUP/>" And parentFolder.Folders.Count = 0 Then
+        ' if no valid folders, only empty groups below it, a group folder is invalid
+        If parentFolder.Description = "<GROUP/>" Then
             DMFUtilities.Trace.WriteInformation(parentFolder.Name & " is not valid.")
             Return False
         End If

@@ -82,4 +82,22 @@ Public Class OutlookCoreTests
         Assert.Equal(folder, entry.localFile.DirectoryName)
     End Sub
 
+    <Fact>
+    Public Sub FavoritesSynchronizer_RemoveEmptyFolders_KeepsAGroupWhoseFirstSubfolderIsAnEmptyGroup()
+        LocalServiceSetup.Ensure()
+        Dim outlook As New ApplicationClass()
+        Dim top = outlook.Session.GetDefaultFolder(OlDefaultFolders.olFolderInbox).Folders.Add("Favourites")
+        Dim group = top.Folders.Add("Team")
+        group.Description = "<GROUP/>"
+        group.Folders.Add("Empty").Description = "<GROUP/>"
+        group.Folders.Add("Plans").Description = "<SPListFilter/>"
+
+        GetType(DMFOutlookCore.FavoritesSynchronizer).GetMethod("removeEmptyFolders", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) _
+            .Invoke(New DMFOutlookCore.FavoritesSynchronizer(outlook), New Object() {top, True})
+
+        ' Only the empty group goes; the group and its list folder stay.
+        Assert.Equal({"Team"}, top.Folders.Cast(Of MAPIFolder)().Select(Function(f) f.Name))
+        Assert.Equal({"Plans"}, group.Folders.Cast(Of MAPIFolder)().Select(Function(f) f.Name))
+    End Sub
+
 End Class
