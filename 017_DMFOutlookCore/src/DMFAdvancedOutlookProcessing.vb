@@ -40,6 +40,7 @@ Public Class DMFAdvancedOutlookProcessing
     If oFolderTarget Is Nothing Then Exit Sub
 
     Dim i As Integer
+    Dim oTransferError As Exception = Nothing
     ' The selection is copied first, so deleting items does not shift it.
     Dim oSelection As New List(Of [Object])
     For Each oSelected As [Object] In oOutlookApp.activeexplorer.Selection
@@ -104,7 +105,8 @@ Public Class DMFAdvancedOutlookProcessing
 
       Application.DoEvents()
       ' Runs only after the move, and only if no earlier step for this item
-      ' failed.
+      ' failed. A failed item is kept and reported once all items were tried.
+      If Err.Number <> 0 Then oTransferError = Err.GetException()
       If bDeleteAttachment And Err.Number = 0 Then
         oItem.Delete()
       End If
@@ -116,6 +118,8 @@ Public Class DMFAdvancedOutlookProcessing
 
     If (Not IsNothing(oFolderTarget)) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oFolderTarget)
     Application.DoEvents()
+    On Error GoTo 0
+    If oTransferError IsNot Nothing Then Throw oTransferError
 
   End Sub
 
