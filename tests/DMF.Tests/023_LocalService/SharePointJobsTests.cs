@@ -159,6 +159,21 @@ namespace DMF.Tests
         }
 
         [Fact]
+        public async Task ARecentFileWithoutAWebApplicationAddressInANewLocationReachesTheSubscribedClients()
+        {
+            if (!Unix) return;
+            var client = new LocalServiceTests.ClientCallbacks();
+            Assert.True(_service.Channel<ILocalDMFService>("PipeDMFCache", client).Subscribe());
+
+            var file = new SPFileItem { FileName = "Budget.txt", FullFilePath = Url("/sites/team/Shared Documents/Reports/Budget.txt"), ContainerPath = Url("/sites/team/Shared Documents/Reports"),
+                ServerRelativeFolderUrl = "/sites/team/Shared Documents/Reports/", SitePath = Url("/sites/team") };
+            _service.Channel<ILocalDMFServiceNoCallBack>("PipeDMFCache").AddRecentFile(new RecentFileItem(file, AccessTypes.recent, null));
+
+            Assert.Same(client.Added.Task, await Task.WhenAny(client.Added.Task, Task.Delay(60000)));
+            Assert.Equal(Url("/sites/team/Shared Documents/Reports/Budget.txt"), Assert.Single(await client.Added.Task).FullFilePath);
+        }
+
+        [Fact]
         public async Task AFileReopenedUnderAPathOfOtherCaseRefreshesItsRecentEntry()
         {
             if (!Unix) return;

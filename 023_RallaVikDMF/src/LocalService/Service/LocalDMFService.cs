@@ -346,9 +346,11 @@ namespace RallaVik.DMF.LocalService.Service
 			RecentRootVM recentRootVM = this.GetRecents();
 			RecentLocationsVM recentLocations = loc ?? recentRootVM.GetRecentLocationsVM();
 			XmlNode listData = null;
+			// The method does nothing when no server is known for the location (none of the user's
+			// servers matched), when no web URL can be derived or, below, when the list details
+			// cannot be fetched.
+			if (currentServer == null) return;
 			string webUrl = GetWebUrlFromUrl(fullUrl);
-			// The method does nothing when no web URL can be derived or, below, when the list
-			// details cannot be fetched.
 			if (string.IsNullOrEmpty(webUrl)) return;
 			bool isLiteServer = currentServer.IsLiteServer;
 			if (isLiteServer)
