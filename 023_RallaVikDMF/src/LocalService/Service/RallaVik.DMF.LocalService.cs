@@ -403,6 +403,9 @@ namespace RallaVik.DMF.LocalService.Service
                         {
                             recentFile.AccessType = RallaVik.DMF.Types.AccessTypes.favourite;
                         }
+
+                        // The updated entry takes the existing one's place in the list.
+                        recentFilesVM.RecentFiles[recentFilesVM.RecentFiles.IndexOf(existingRecentFile)] = recentFile;
                     }
                 }
                 catch (System.NullReferenceException nex)
