@@ -765,9 +765,9 @@ namespace RallaVik.DMF.LocalService.Service
         public WpfFavouriteRootVM FindFavouritesWithPath(string path)
         {
             WpfFavouriteRootVM cache = LocalServiceApplication.Current.TrayApp.LoadFavoritesCacheAsync().Result;
-            // The matches are a lazy query over the cached tree, which is pruned below. The
-            // pruning changes the cached favourites themselves, not a copy.
-            var treeItems = cache.AllChildItems.Where(i => i.Path == path);
+            // The matches are taken before the cached tree is pruned below. The pruning changes
+            // the cached favourites themselves, not a copy, so the cache is reloaded afterwards.
+            var treeItems = cache.AllChildItems.Where(i => i.Path == path).ToList();
             var foundItems = new WpfFavouriteRootVM();
 
             foreach (var foundItem in treeItems)
@@ -783,6 +783,8 @@ namespace RallaVik.DMF.LocalService.Service
                 // The top of the kept branch is added to the result.
                 foundItems.AddChild(new List<WpfTreeItemVM> { item });
             }
+
+            LocalServiceApplication.Current.TrayApp.LoadFavoritesCacheAsync().Wait();
 
             return foundItems;
         }
