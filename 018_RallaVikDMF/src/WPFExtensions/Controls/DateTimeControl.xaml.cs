@@ -103,7 +103,7 @@ namespace RallaVik.DMF.WPFExtensions.Controls
 
         /// <summary>
         /// Last non-null date. It is restored when the checkbox is ticked again, and its time of
-        /// day is carried into dates typed as text.
+        /// day is carried into dates typed as text without a time.
         /// </summary>
         private DateTime? _prevDateValue;
 
@@ -214,11 +214,11 @@ namespace RallaVik.DMF.WPFExtensions.Controls
                 // produce, so partial or differently formatted input leaves DateValue null.
                 if (this.TryParseDateStringValue(value, out DateTime pDate))
                 {
-                    if (this._prevDateValue.HasValue)
+                    if (!this.DateAndTime && this._prevDateValue.HasValue)
                     {
-                        // A non-midnight time from the previous value replaces the parsed time,
-                        // and milliseconds are dropped. For example, a previous time of
-                        // 14:30:15.250 makes the typed date 14:30:15.
+                        // A date typed without a time keeps the non-midnight time of the previous
+                        // value, and milliseconds are dropped. For example, a previous time of
+                        // 14:30:15.250 makes the typed date 14:30:15. A typed time is kept.
                         if (this._prevDateValue.Value.TimeOfDay != TimeSpan.Zero)
                         {
                             TimeSpan time = this._prevDateValue.Value.TimeOfDay;
