@@ -415,6 +415,8 @@ Namespace Outlook
         End Sub
 
         Private Sub CopyShortCut_Action(sender As Object) Handles CopyShortCut.Action
+            ' Without a file list pane there is nothing to copy.
+            If GetDmfFileList() Is Nothing Then Exit Sub
             ' When keyboard focus is in the breadcrumb path or the search box, the text goes to
             ' the system clipboard and no files are copied.
             If GetDmfFileList().BreadcrumbGrid?.IsKeyboardFocusWithin Then
