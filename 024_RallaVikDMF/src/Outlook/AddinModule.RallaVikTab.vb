@@ -471,6 +471,8 @@ Namespace Outlook
         End Sub
 
         Private Sub CutShortCut_Action(sender As Object) Handles CutShortCut.Action
+            ' Without a file list pane there is nothing to cut.
+            If GetDmfFileList() Is Nothing Then Exit Sub
             ' Cutting inside the breadcrumb path or the search box copies the text and then clears
             ' the box, the same as a text cut.
             If GetDmfFileList().BreadcrumbGrid?.IsKeyboardFocusWithin Then
