@@ -167,6 +167,8 @@ namespace RallaVik.DMF.Interop
 
         private RallaVik.DMF.WPFExtensions.Search.SearchMask _ContextSearchMask;
 
+        private RallaVik.DMF.WPFExtensions.Search.SearchPanel _ContextSearchPanel;
+
         /// <summary>
         /// Occurs when the field value is is being submitted to SharePoint.
         /// </summary>
@@ -207,6 +209,7 @@ namespace RallaVik.DMF.Interop
             _Element = element;
             _Element.DataContextChanged += ElementDataContextChanged;
             _Element.Loaded += ElementLoaded;
+            _Element.Unloaded += ElementUnloaded;
 
             InitContext();
         }
@@ -231,17 +234,29 @@ namespace RallaVik.DMF.Interop
 
         private void ElementLoaded(object sender, RoutedEventArgs e)
         {
-            // Only a SearchPanel ancestor sets the mask. Otherwise ServerLocation looks it up
-            // later.
+            // Only a SearchPanel ancestor sets the mask, and its searches raise Submitted until the
+            // element is unloaded. Otherwise ServerLocation looks the mask up later.
             if (CustomFieldUtility.TryFindParent<RallaVik.DMF.WPFExtensions.Search.SearchPanel>(_Element) != null)
-                _ContextSearchMask = CustomFieldUtility.TryFindParent<RallaVik.DMF.WPFExtensions.Search.SearchPanel>(_Element).SelectedMask;
+            {
+                _ContextSearchPanel = CustomFieldUtility.TryFindParent<RallaVik.DMF.WPFExtensions.Search.SearchPanel>(_Element);
+                _ContextSearchMask = _ContextSearchPanel.SelectedMask;
+                _ContextSearchPanel.SearchPanel_Search -= ContextFieldValue_Submitted;
+                _ContextSearchPanel.SearchPanel_Search += ContextFieldValue_Submitted;
+            }
 
             if (Loaded != null) Loaded(this, EventArgs.Empty);
         }
 
-        private void ContextFieldValue_Submitted(object sender, EventArgs e)
+        private void ElementUnloaded(object sender, RoutedEventArgs e)
         {
-            if (Submitted != null)
+            if (_ContextSearchPanel != null)
+                _ContextSearchPanel.SearchPanel_Search -= ContextFieldValue_Submitted;
+        }
+
+        private void ContextFieldValue_Submitted(object sender, RoutedPropertyChangedEventArgs<object> e)
+        {
+            // The panel's Reset raises the same event without a mask to search with: nothing is submitted.
+            if (Submitted != null && e.NewValue != null)
                 Submitted(sender, e);
         }
 
