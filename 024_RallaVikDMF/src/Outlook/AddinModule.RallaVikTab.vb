@@ -455,9 +455,11 @@ Namespace Outlook
                         'Determine if we have a move or copy 
                         InternalClipboard.CopyItems = listOfItems
                         InternalClipboard.CopyMode = InternalClipboard.copyModeEnum.Copy
+                        ' Cleared first, so a failed lookup below leaves no earlier copy's folder.
+                        InternalClipboard.SourceFolder = Nothing
 
                         'used as source folder for this copy operation
-                        If spFiles(0).ContainerPath IsNot Nothing Then
+                        If spFiles.Count > 0 AndAlso spFiles(0).ContainerPath IsNot Nothing Then
                             Dim details As XmlNode = New DMFServiceClient(spFiles(0).ContainerPath,
                                         ServerCollection.Current(GetDmfFileList().ItemData.CurrentItemFilter.WebAppUrl)).GetListDetailsFromFileName(spFiles(0).FullFilePath)
                             InternalClipboard.SourceFolder = New miveRenFolder(details,
@@ -466,6 +468,7 @@ Namespace Outlook
                         End If
                     End If
                 Catch ex As Exception
+                    DMFUtilities.Trace.WriteError(ex)
                 End Try
             End If
         End Sub
