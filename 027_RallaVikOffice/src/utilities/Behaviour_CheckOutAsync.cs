@@ -80,16 +80,19 @@ namespace rallavik.office.utilities
             {
                 excelApp = ((ExcelWorkbook)file).File.Application;
             }
+            var attempts = 0;
             // Loops while the application reports the file can still be checked out, so a failed
             // attempt is retried until the check-out takes effect; forceInitialCheckOut guarantees
-            // at least one attempt even when CanCheckOut is false. There is no attempt limit.
-            while (DispatcherUtility.Invoke(() => file.OfficeApplication.CanCheckOut(e.Argument.ToString())) || forceInitialCheckOut)
+            // at least one attempt even when CanCheckOut is false. Ten attempts at most, so a
+            // check-out that keeps failing, or a menu command that checks out another active file,
+            // still ends and reports completion.
+            while ((DispatcherUtility.Invoke(() => file.OfficeApplication.CanCheckOut(e.Argument.ToString())) || forceInitialCheckOut) && attempts++ < 10)
             {
                 // Alerts are switched off on every pass, before each attempt, because the
                 // check-out call can otherwise raise a modal prompt that blocks the loop.
                 if (excelApp != null) DispatcherUtility.Invoke(() => excelApp.DisplayAlerts = false);
                 // Cleared after the first pass so the forced attempt happens only once; later
-                // passes depend solely on CanCheckOut.
+                // passes depend on CanCheckOut (and the attempt limit).
                 forceInitialCheckOut = false;
                 try
                 {

@@ -1,7 +1,12 @@
 using System;
 using System.Collections.Generic;
+using System.ComponentModel;
 using System.Diagnostics;
+using System.Linq;
+using System.Reflection;
 using System.Runtime.InteropServices;
+using System.Threading;
+using System.Windows;
 using Microsoft.Office.Core;
 using rallavik.office.utilities;
 using Xunit;
@@ -21,6 +26,40 @@ namespace DMF.Tests
         }
 
         private static string NewUrl(string extension) => $"https://sp.example/Shared Documents/{Guid.NewGuid():N}.{extension}";
+
+        /// <summary>
+        /// Runs an asynchronous check-out / check-in behaviour's background work (its bw_DoWork) for the file on a thread
+        /// that owns a WPF application (in place of Application.Current meanwhile), so DispatcherUtility runs the Office
+        /// calls inline (Mono's Dispatcher.Invoke from another thread never returns). Returns what the work threw, or null;
+        /// fails when it has not ended within 10 s.
+        /// </summary>
+        private static Exception DoWork(string behaviour, IOfficeFile file, params object[] args)
+        {
+            var type = typeof(OfficeFile).Assembly.GetType("rallavik.office.utilities." + behaviour);
+            var instance = Activator.CreateInstance(type, BindingFlags.NonPublic | BindingFlags.Instance, null, new object[] { file }.Concat(args).ToArray(), null);
+            var current = typeof(Application).GetProperty(nameof(Application.Current));
+            var previous = Application.Current;
+            Exception error = null;
+            var thread = new Thread(() =>
+            {
+                current.SetValue(null, null);
+                new Application();
+                _ = System.Windows.Threading.Dispatcher.CurrentDispatcher; // the UI thread's, as WPF makes it
+                try
+                {
+                    type.GetMethod("bw_DoWork", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(instance, new object[] { null, new DoWorkEventArgs(file.FullName) });
+                }
+                catch (TargetInvocationException e)
+                {
+                    error = e.InnerException;
+                }
+            }) { IsBackground = true };
+            thread.Start();
+            var ended = thread.Join(10000);
+            current.SetValue(null, previous);
+            Assert.True(ended, behaviour + " has not ended");
+            return error;
+        }
 
         [Fact]
         public void CheckOut_SaveOverCurrentVersion_CheckIn()
@@ -76,6 +115,19 @@ namespace DMF.Tests
             app.CheckOut(url);
             Assert.False(app.CanCheckOut(url));
             Assert.Throws<COMException>(() => app.CheckOut(url));
+        }
+
+        [Fact]
+        public void CheckOutAsync_ByTheMenuCommandWhileAnotherWorkbookIsActive_Ends()
+        {
+            var excel = new Excel.ApplicationClass();
+            var app = new ExcelApplication(excel);
+            var workbook = new ExcelWorkbook(excel.Workbooks.Open(NewUrl("xlsx")), app.Files);
+            excel.Workbooks.Open(NewUrl("xlsx"));
+
+            Assert.Null(DoWork("Behaviour_CheckOutAsync", workbook, false, true));
+            Assert.False(workbook.IsCheckedOut());
+            Assert.True(excel.DisplayAlerts);
         }
 
         [Fact]
