@@ -113,13 +113,14 @@ namespace rallavik.office.utilities
             if (log.IsInfoEnabled) { log.Info(MethodBase.GetCurrentMethod().Name); }
 
             // The first attempt always runs. After a failed attempt, another one follows every 100
-            // ms while IsCheckedOut returns true. The loop ends once it returns false, and the
-            // number of attempts has no limit.
+            // ms while IsCheckedOut returns true. The loop ends once it returns false, or after ten
+            // attempts, so a check-in that keeps failing while the file stays checked out still ends.
             bool? firstTime = true;
+            var attempts = 0;
 
             // Office objects are queried through the dispatcher because DoWork runs on a pool
             // thread.
-            while (DispatcherUtility.Invoke(() => this.file.IsCheckedOut()) || firstTime.Value)
+            while ((DispatcherUtility.Invoke(() => this.file.IsCheckedOut()) || firstTime.Value) && attempts++ < 10)
             {
                 firstTime = false;
                 try

@@ -130,6 +130,27 @@ namespace DMF.Tests
             Assert.True(excel.DisplayAlerts);
         }
 
+        /// <summary>A workbook whose check-in the server refuses (as for missing required properties): it stays checked out.</summary>
+        private sealed class RefusedCheckInWorkbook : ExcelWorkbook
+        {
+            public RefusedCheckInWorkbook(Excel.Workbook workbook, OfficeFiles files) : base(workbook, files) { }
+
+            public override void CheckIn(string comments, OfficeUtils.MsoCheckInVersionType type, bool closeDocument) =>
+                throw new COMException("The file could not be checked in.");
+        }
+
+        [Fact]
+        public void CheckInAsync_RefusedWhileTheWorkbookStaysCheckedOut_Ends()
+        {
+            var excel = new Excel.ApplicationClass();
+            var app = new ExcelApplication(excel);
+            var workbook = new RefusedCheckInWorkbook(excel.Workbooks.Open(NewUrl("xlsx")), app.Files);
+            workbook.CheckOut();
+
+            DoWork("Behaviour_CheckInAsync", workbook, "release", OfficeUtils.MsoCheckInVersionType.msoCheckInMajorVersion, true);
+            Assert.True(workbook.IsCheckedOut());
+        }
+
         [Fact]
         public void FileTypeTables()
         {
