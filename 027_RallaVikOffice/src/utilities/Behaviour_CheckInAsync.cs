@@ -117,6 +117,7 @@ namespace rallavik.office.utilities
             // attempts, so a check-in that keeps failing while the file stays checked out still ends.
             bool? firstTime = true;
             var attempts = 0;
+            Exception error = null;
 
             // Office objects are queried through the dispatcher because DoWork runs on a pool
             // thread.
@@ -130,13 +131,18 @@ namespace rallavik.office.utilities
                     // DispatcherUtility and caught below for a retry.
                     DispatcherUtility.Invoke(() => this.file.CheckIn(this.comment, this.checkInType, this.closeDocument));
                     // Stops after the first check-in that does not throw.
-                    break;
+                    return;
                 }
-                catch
+                catch (Exception ex)
                 {
+                    error = ex;
                     Thread.Sleep(100);
                 }
             }
+
+            // Only a failed last attempt gets here: its exception fails the worker, so the check-in
+            // is not reported as done.
+            throw error;
         }
 
         /// <summary>
@@ -158,9 +164,11 @@ namespace rallavik.office.utilities
                     this.bw.Dispose();
                 }
 
-                // CheckInCompleted is raised whatever the outcome, since e.Error is not inspected.
-                // BeginInvoke makes subscribers run later on the UI thread.
-                if (this.CheckInCompleted != null)
+                // CheckInCompleted is raised only for a check-in that succeeded; a failed one is
+                // logged. BeginInvoke makes subscribers run later on the UI thread.
+                if (e.Error != null)
+                    log.Error(MethodBase.GetCurrentMethod().Name, e.Error);
+                else if (this.CheckInCompleted != null)
                     DispatcherUtility.BeginInvoke(() => CheckInCompleted(this.file));
             }
             catch (Exception ex)

@@ -140,15 +140,28 @@ namespace DMF.Tests
         }
 
         [Fact]
-        public void CheckInAsync_RefusedWhileTheWorkbookStaysCheckedOut_Ends()
+        public void CheckInAsync_RefusedWhileTheWorkbookStaysCheckedOut_EndsWithTheError()
         {
             var excel = new Excel.ApplicationClass();
             var app = new ExcelApplication(excel);
             var workbook = new RefusedCheckInWorkbook(excel.Workbooks.Open(NewUrl("xlsx")), app.Files);
             workbook.CheckOut();
 
-            DoWork("Behaviour_CheckInAsync", workbook, "release", OfficeUtils.MsoCheckInVersionType.msoCheckInMajorVersion, true);
+            Assert.IsType<COMException>(DoWork("Behaviour_CheckInAsync", workbook, "release", OfficeUtils.MsoCheckInVersionType.msoCheckInMajorVersion, true));
             Assert.True(workbook.IsCheckedOut());
+        }
+
+        [Fact]
+        public void CheckInAsync_OfAWorkbookThatIsNotCheckedOut_FailsWithTheError()
+        {
+            var excel = new Excel.ApplicationClass();
+            var app = new ExcelApplication(excel);
+            var url = NewUrl("xlsx");
+            var workbook = new ExcelWorkbook(excel.Workbooks.Open(url), app.Files);
+
+            var error = DoWork("Behaviour_CheckInAsync", workbook, "release", OfficeUtils.MsoCheckInVersionType.msoCheckInMajorVersion, true);
+            Assert.Contains("not checked out", Assert.IsType<COMException>(error).Message);
+            Assert.Equal(1, LibraryFile.Get(url).Major);
         }
 
         [Fact]
