@@ -2,11 +2,14 @@ using System;
 using System.Collections.Generic;
 using System.ComponentModel.Composition;
 using System.Linq;
+using System.Threading.Tasks;
 using Microsoft.SharePoint.Client;
 using Microsoft.SharePoint.Client.Taxonomy;
 using RallaVik.DMF.Extensibility.PushFavorites;
 using RallaVik.DMF.PushFavorites;
 using RallaVik.DMF.PushFavorites.Internal;
+using RallaVik.DMF.PushFavorites.Management;
+using Model = RallaVik.DMF.PushFavorites.Management.Model;
 using RallaVik.DMF.WPFExtensions.Utilities;
 using Xunit;
 using Group = RallaVik.DMF.PushFavorites.Internal.Group;
@@ -14,7 +17,8 @@ using ServerCollection = DMFUtilities.ServerCollection;
 
 namespace DMF.Tests.PushFavorites
 {
-    public class PushFavoritesTests : IClassFixture<DMF.Tests.WPFExtensions.ExtensionLicenceServiceStandIn>
+    public class PushFavoritesTests : IClassFixture<DMF.Tests.WPFExtensions.ExtensionLicenceServiceStandIn>, IClassFixture<DMF.Tests.CommandExtensions.AadAuthServiceStandIn>,
+        IClassFixture<RegistryServiceStandIn>
     {
         [ImportMany]
         public IEnumerable<Lazy<IRefreshableFavoritesProvider, IDictionary<string, object>>> FavoritesProviders { get; set; }
@@ -102,6 +106,27 @@ namespace DMF.Tests.PushFavorites
             Assert.Equal("Intranet", Assert.Single(mine.LiteFavorites.Values).Name);
             var projectGroup = Assert.Single(mine.Groups.Values);
             Assert.Equal(("Projects", "Beta matter"), (projectGroup.Name, Assert.Single(projectGroup.LiteFavorites.Values).Name));
+        }
+    
+
+        [Fact]
+        public async Task NewSubscription_SavedWhileTheServerFails_ShowsTheError()
+        {
+            Site site = InMemoryFarm.AddSite("http://push-new.test", "Home", "STS#3");
+            ItemPropertiesViewModel Save() => new ItemPropertiesViewModel
+            {
+                ContentTypes = new Model.ContentTypeCollection(new Model.List { ParentWebUrl = "http://push-new.test" }, new Model.ContentType[0])
+            };
+
+            var failed = Save();
+            await failed.CreateSubscriptionAsync();
+            Assert.True(failed.LoadFailed);
+            Assert.Contains("Subscriptions", failed.LastErrorMessage);
+
+            site.RootWeb.Lists.Add(new ListCreationInformation { Title = "Subscriptions", TemplateType = 100 });
+            var saved = Save();
+            await saved.CreateSubscriptionAsync();
+            Assert.False(saved.LoadFailed);
         }
     }
 }

@@ -228,7 +228,7 @@ namespace RallaVik.DMF.PushFavorites.Management
         }
 
         /// <summary>
-        /// Saving needs a finished, successful load and no outstanding validation errors.
+        /// Saving needs a finished, successful load (and save) and no outstanding validation errors.
         /// </summary>
         private bool CanExecuteAction(object obj)
         {
@@ -265,7 +265,8 @@ namespace RallaVik.DMF.PushFavorites.Management
         }
 
         /// <summary>
-        /// Errors are traced here, so callers never see an exception.
+        /// Errors are traced here and shown through LastErrorMessage and LoadFailed, so callers
+        /// never see an exception.
         /// </summary>
         public async Task CreateSubscriptionAsync()
         {
@@ -279,6 +280,8 @@ namespace RallaVik.DMF.PushFavorites.Management
             catch (Exception ex)
             {
                 DMFUtilities.Trace.WriteError(ex);
+                LastErrorMessage = ex.Message;
+                LoadFailed = true;
             }
         }
 
@@ -303,14 +306,15 @@ namespace RallaVik.DMF.PushFavorites.Management
 
                     newItem.Update();
 
-                    // Nothing is sent until this call. Errors are logged and not rethrown, so the
-                    // dialog still closes.
+                    // Nothing is sent until this call. Errors are logged and rethrown, so the
+                    // dialog stays open and shows them.
                     await context.ExecuteQueryAsync();
                 }
             }
             catch (Exception ex)
             {
                 Logging.LogError(ex);
+                throw;
             }
         }
 
@@ -353,12 +357,14 @@ namespace RallaVik.DMF.PushFavorites.Management
         }
 
         /// <summary>
-        /// The window closes after the create attempt, whether or not it succeeded.
+        /// The window closes after the create attempt only if it succeeded; otherwise it stays
+        /// open with the error and the entered values.
         /// </summary>
         private async Task SaveAsync(DependencyObject view)
         {
             await CreateSubscriptionAsync();
-            CloseWindow(view);
+            if (!LoadFailed)
+                CloseWindow(view);
         }
 
         private static void Cancel(DependencyObject button)
