@@ -43,7 +43,8 @@ namespace rallavik.office.utilities
         }
 
         /// <summary>
-        /// Runs Save on the UI thread from a background worker; SaveCompleted follows on the UI thread, also after a failure.
+        /// Runs Save on the UI thread from a background worker; SaveCompleted follows on the UI thread after a save that
+        /// succeeded, a failed one is logged.
         /// </summary>
         internal void Save_Async()
         {
@@ -56,7 +57,7 @@ namespace rallavik.office.utilities
                 {
                     log.Error(MethodBase.GetCurrentMethod().Name, e.Error);
                 }
-                if (this.SaveCompleted != null)
+                else if (this.SaveCompleted != null)
                 {
                     DispatcherUtility.BeginInvoke(() => this.SaveCompleted(this.file));
                 }
