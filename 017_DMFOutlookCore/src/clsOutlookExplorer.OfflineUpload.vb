@@ -75,11 +75,8 @@ Partial Public Class clsOutlookExplorer
                 For Each oFavNode In objnodes.ChildNodes.Item(0).ChildNodes
                     Dim res As String = Await FindFavoriteFolderAProcessUploadAsync(oFavNode.Attributes("entryid").Value, oMailFolders, sCurrentUser, outlookItems, outlookMefExplorer)
                     ' Cancelling one folder also skips every folder still left in the selection.
-                    ' A folder that failed is reported and the next one is uploaded.
                     If res = DMFUtilities.DMFStringTerminals.CancelTerminal Then
                         Exit Sub
-                    ElseIf res = DMFUtilities.DMFStringTerminals.ErrorTerminal AndAlso bDisplayMessages Then
-                        DMFUtilities.DMFMessageBox.ShowError()
                     End If
                     ' Restores the snapshot after each folder, so changes made by one folder's
                     ' upload do not carry over to the next.

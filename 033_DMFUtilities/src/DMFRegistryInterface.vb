@@ -92,12 +92,18 @@ Public Class DMFRegistryInterface
         For Each sSubKey As String In sourceKey.GetSubKeyNames
             Dim sSourceSubKey As RegistryKey = destinationKey.OpenSubKey(sSubKey, True)
             Try
-                ' The destination subkey is created only when missing; an existing one is filled
-                ' in the same way.
-                Using sOldSubKey As RegistryKey = sourceKey.OpenSubKey(sSubKey)
-                    If sSourceSubKey Is Nothing Then sSourceSubKey = destinationKey.CreateSubKey(sSubKey)
-                    PopulateDMFTree(sOldSubKey, sSourceSubKey)
-                End Using
+                ' A subkey the destination lacks is created; one it already has is filled in the
+                ' same way, so no value of the source branch is lost.
+                If sSourceSubKey Is Nothing Then
+                    Using sOldSubKey As RegistryKey = sourceKey.OpenSubKey(sSubKey)
+                        sSourceSubKey = destinationKey.CreateSubKey(sSubKey)
+                        PopulateDMFTree(sOldSubKey, sSourceSubKey)
+                    End Using
+                Else
+                    Using sOldSubKey As RegistryKey = sourceKey.OpenSubKey(sSubKey)
+                        PopulateDMFTree(sOldSubKey, sSourceSubKey)
+                    End Using
+                End If
             Finally
                 If sSourceSubKey IsNot Nothing Then sSourceSubKey.Dispose()
             End Try

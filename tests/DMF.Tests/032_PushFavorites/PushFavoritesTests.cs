@@ -107,7 +107,6 @@ namespace DMF.Tests.PushFavorites
             var projectGroup = Assert.Single(mine.Groups.Values);
             Assert.Equal(("Projects", "Beta matter"), (projectGroup.Name, Assert.Single(projectGroup.LiteFavorites.Values).Name));
         }
-    
 
         [Fact]
         public async Task NewSubscription_SavedWhileTheServerFails_ShowsTheError()
