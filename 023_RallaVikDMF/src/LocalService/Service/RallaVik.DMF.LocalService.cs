@@ -276,9 +276,9 @@ namespace RallaVik.DMF.LocalService.Service
 
             internal bool IsRecentFileServer(RallaVik.DMF.ServiceTypes.Server srv)
             {
-                // Compares authorities in lower case. Both sides of the OR build a Uri from
-                // WebAppURL only when it is not blank, so a file without one matches no server.
-                return !string.IsNullOrWhiteSpace(((RallaVik.DMF.Types.FileListItem)recentFile).WebAppURL) && srv.path.GetLeftPart(System.UriPartial.Authority).ToLowerInvariant() == new System.Uri(((RallaVik.DMF.Types.FileListItem)recentFile).WebAppURL).GetLeftPart(System.UriPartial.Authority).ToLowerInvariant() || (!string.IsNullOrWhiteSpace(((RallaVik.DMF.Types.FileListItem)recentFile).WebAppURL) && srv.path.GetLeftPart(System.UriPartial.Authority).ToLowerInvariant() == new System.Uri(((RallaVik.DMF.Types.FileListItem)recentFile).WebAppURL).GetLeftPart(System.UriPartial.Authority).ToLowerInvariant());
+                // Compares authorities in lower case. A Uri is built from WebAppURL only when it is
+                // not blank, so a file without one matches no server.
+                return !string.IsNullOrWhiteSpace(((RallaVik.DMF.Types.FileListItem)recentFile).WebAppURL) && srv.path.GetLeftPart(System.UriPartial.Authority).ToLowerInvariant() == new System.Uri(((RallaVik.DMF.Types.FileListItem)recentFile).WebAppURL).GetLeftPart(System.UriPartial.Authority).ToLowerInvariant();
             }
 
             internal void PublishNewRecentFile(RallaVik.DMF.ServiceTypes.ServiceContracts.IMessageCallbacks callback)
