@@ -19,7 +19,7 @@ namespace RallaVik.DMF.OutlookShared
         /// Resolves the current user's name and the explorer wrapper, then hands the actual filing
         /// to ExplorerCode.SaveEmailObjectsAsync.
         /// </summary>
-        public async Task SaveEmailAsync(dynamic item, EmailListFileUploader emailUploader, bool isAutomaticFiling, EmailRulesOptions emailRulesOptions, bool showUploadDialog, Dictionary<string, string> ruleProperties)
+        public async Task SaveEmailAsync(dynamic item, EmailListFileUploader emailUploader, EmailRulesOptions emailRulesOptions, bool isAutomaticFiling, bool showUploadDialog, Dictionary<string, string> ruleProperties)
         {
             string entryId = item.Subject;
             string conversationId = item.EntryID;
