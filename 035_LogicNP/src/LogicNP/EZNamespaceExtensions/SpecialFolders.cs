@@ -59,6 +59,8 @@ namespace LogicNP.EZNamespaceExtensions
 		RESOURCESLOCALIZED = 0x0039,
 		COMMONOEMLINKS = 0x003a,
 		CDBURNAREA = 0x003b,
-		COMPUTERSNEARME = 0x003D
+		COMPUTERSNEARME = 0x003D,
+		// No shell folder has this value; GetSpecialFolderPIDL returns zero for it.
+		Office_MyDocuments_11 = 0x003E
 	}
 }
